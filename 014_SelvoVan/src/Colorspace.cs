@@ -1,0 +1,10 @@
+/// <summary>
+/// Pixel component orders and colour models a rendered image can use.
+/// </summary>
+public enum ColorSpace
+{
+    Rgb,
+    Bgr,
+    Cmyk,
+    Gray
+}

@@ -1,0 +1,8 @@
+/// <summary>
+/// Two-dimensional coordinate with single-precision components.
+/// </summary>
+public struct Point
+{
+    public float X;
+    public float Y;
+}

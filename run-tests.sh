@@ -1,0 +1,23 @@
+#!/usr/bin/env bash
+# Installs what is missing, builds Enterprise.sln and runs tests/Enterprise.Tests under Mono.
+set -uo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
+need=()
+command -v mono >/dev/null || need+=(mono-complete)
+command -v xvfb-run >/dev/null || need+=(xvfb xauth)
+command -v soffice >/dev/null || need+=(libreoffice-writer libreoffice-calc libreoffice-impress)
+if [ ${#need[@]} -gt 0 ]; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq --no-install-recommends "${need[@]}" >/dev/null || { echo "0 passed, 1 failed"; exit 1; }
+fi
+dotnet restore Enterprise.sln >/tmp/enterprise-restore.log 2>&1 || { tail -30 /tmp/enterprise-restore.log; echo "0 passed, 1 failed"; exit 1; }
+dotnet build Enterprise.sln --no-restore -nologo -v q >/tmp/enterprise-build.log 2>&1 || { grep -E 'error' /tmp/enterprise-build.log | sort -u | head -60; echo "0 passed, 1 failed"; exit 1; }
+runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+out=tests/Enterprise.Tests/bin/Debug
+xml=$(mktemp)
+xvfb-run -a mono "$runner" "$out/Enterprise.Tests.dll" -noshadow -parallel none -xml "$xml"
+rc=$?
+passed=$(grep -o 'passed="[0-9]*"' "$xml" | head -1 | grep -o '[0-9]*')
+failed=$(grep -o 'failed="[0-9]*"' "$xml" | head -1 | grep -o '[0-9]*')
+echo "${passed:-0} passed, ${failed:-1} failed"
+[ "$rc" -eq 0 ] && [ "${failed:-1}" -eq 0 ]

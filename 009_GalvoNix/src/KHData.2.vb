@@ -224,9 +224,9 @@ Partial Public Class KHData
         End If
     End Sub
 
-    Public Shared Event AzureAuthentication(ByVal sAzure As String, ByVal sEncrypted As String, ByVal sServer As String, ByVal sDatabase As String, ByVal sConnectionID As String)
-    Public Shared Event AzureHandler(ByVal sAzure As String, ByVal sEncrypted As String, ByVal sServer As String, ByVal sDatabase As String, ByVal sConnectionID As String, ByVal sHandlerCode As String, ByVal sEmail As String)
-    Public Shared Event IPChanged(ByVal sAzure As String, ByVal sEncrypted As String, ByVal sServer As String, ByVal sDatabase As String, ByVal sConnectionID As String, ByVal sIP As String)
+    Public Shared Event AzureAuthentication As AzureAuthenticationEventHandler
+    Public Shared Event AzureHandler As AzureHandlerEventHandler
+    Public Shared Event IPChanged As IPChangedEventHandler
 
     ''' <summary>
     ''' The user name is exposed here only in encrypted form.

@@ -19,7 +19,9 @@ namespace SelvoVan
         {
             success = 0,
             failure = 1,
-            passwordprotected = 2
+            passwordprotected = 2,
+            open_success = success,
+            open_failure = failure
         }
 
         /// <summary>

@@ -10,6 +10,14 @@ command -v soffice >/dev/null || need+=(libreoffice-writer libreoffice-calc libr
 if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq --no-install-recommends "${need[@]}" >/dev/null || { echo "0 passed, 1 failed"; exit 1; }
 fi
+# Azurite, the Azure Storage emulator from npm, for KHAzureFunctions' tests (installed outside the repo).
+AZ=/tmp/enterprise-azurite
+if [ ! -x "$AZ/node_modules/.bin/azurite-blob" ]; then
+  command -v npm >/dev/null || { apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq nodejs npm >/dev/null; }
+  mkdir -p "$AZ" && { [ -f "$AZ/package.json" ] || echo '{"private":true}' > "$AZ/package.json"; }
+  (cd "$AZ" && npm install --no-audit --no-fund azurite@3.37.0 >/dev/null 2>&1)
+fi
+export AZURITE_BLOB="$AZ/node_modules/.bin/azurite-blob"
 dotnet restore Enterprise.sln >/tmp/enterprise-restore.log 2>&1 || { tail -30 /tmp/enterprise-restore.log; echo "0 passed, 1 failed"; exit 1; }
 dotnet build Enterprise.sln --no-restore -nologo -v q >/tmp/enterprise-build.log 2>&1 || { grep -E 'error' /tmp/enterprise-build.log | sort -u | head -60; echo "0 passed, 1 failed"; exit 1; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)

@@ -41,13 +41,13 @@ Public Class AzureAuthentication
 
 			End Try
 			Try
-				' Clearing the dialog lets bFetchAzureConnection pass its guard and show a new
+				' Clearing the dialog lets AzureAuthentication pass its guard and show a new
 				' sign-in. The values it parses are discarded here.
 				moAuth = Nothing
 			Catch ex As Exception
 
 			End Try
-			bFetchAzureConnection(msReAuthMaster, msReAuthProvider, sServer, sPort, sDatabase, sUserName, sPassword, sEMailAddress)
+			AzureAuthentication(msReAuthMaster, msReAuthProvider, sServer, sPort, sDatabase, sUserName, sPassword, sEMailAddress)
 		End If
 		Return True
 	End Function
@@ -86,7 +86,7 @@ Public Class AzureAuthentication
 		Return True
 	End Function
 
-	Public Shared Sub bFetchAzureConnection(ByVal sAzureMaster As String, ByVal sAzureProvider As String, ByRef sAzureServer As String, ByRef sAzurePort As String, ByRef sAzureDatabase As String, ByRef sAzureUsername As String, ByRef sAzurePassword As String, ByRef sAzureEmailAddress As String)
+	Public Shared Sub AzureAuthentication(ByVal sAzureMaster As String, ByVal sAzureProvider As String, ByRef sAzureServer As String, ByRef sAzurePort As String, ByRef sAzureDatabase As String, ByRef sAzureUsername As String, ByRef sAzurePassword As String, ByRef sAzureEmailAddress As String)
 		mbIsAzure = True
 		msReAuthMaster = sAzureMaster
 		msReAuthProvider = sAzureProvider

@@ -360,7 +360,7 @@ Partial Public Class Pose
         TargetFilePath = IO.Path.GetDirectoryName(sFile)        'we will save to the source folder
 
         ' The source checks ran against sFile with no target folder.
-        If Not rr.Response = ConverterResponse.complete Then Return rr
+        If Not rr.Response = ConverterResponse.ok Then Return rr
 
         ' PrepareConverter does not reject an empty source name, so it is caught here.
         If String.IsNullOrEmpty(sFile) Then
@@ -499,7 +499,7 @@ Partial Public Class Pose
         Dim TargetFilePath As String = String.Empty
         TargetFilePath = IO.Path.GetDirectoryName(sFile)
 
-        If Not rr.Response = ConverterResponse.complete Then Return rr
+        If Not rr.Response = ConverterResponse.ok Then Return rr
 
         If String.IsNullOrEmpty(sFile) Then
             rr = New ConverterResult

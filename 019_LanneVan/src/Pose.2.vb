@@ -28,7 +28,7 @@ Partial Public Class Pose
         Const CBriefInfoFile As String = ""
         ' Any non-success result from PrepareConverter is returned unchanged.
         oResult = PrepareConverter(sFile, CBriefInfoFile, String.Empty, False, String.Empty)
-        If oResult.Response <> ConverterResponse.success Then Return oResult
+        If oResult.Response <> ConverterResponse.ok Then Return oResult
         If String.IsNullOrEmpty(sFile) Then
             oResult = New ConverterResult
             oResult.Response = ConverterResponse.filenotfound
@@ -128,7 +128,7 @@ Partial Public Class Pose
         oResult = ConvertToPDF(sToCopy, Path.GetDirectoryName(sToCopy), Path.GetFileNameWithoutExtension(sToCopy), True, False, Nothing, False, False, True)
         ' The output goes to the temp folder under the TIFF's base name. The last True keeps TIFF
         ' file sizes.
-        If oResult.Response <> ConverterResponse.success Then Return oResult
+        If oResult.Response <> ConverterResponse.ok Then Return oResult
 
         Try
             ' A TIFF that cannot be removed does not change the successful result.

@@ -33,7 +33,7 @@ Partial Public Class Pose
     ''' <para>If left blank the source filename will be used</para></param>
     ''' <param name="bOverWriteIfExists">If target file already exists should it be overwritten</param>
     ''' <returns>ConverterResult</returns>
-    Public Shared Function ConvertToXPS(ByVal sFile As String,
+    Public Overloads Shared Function ConvertToXPS(ByVal sFile As String,
                                         ByVal sToFolder As String,
                                         ByVal sToFileName As String,
                                         ByVal bOverWriteIfExists As Boolean) As ConverterResult
@@ -64,9 +64,9 @@ Partial Public Class Pose
 
         cr = PrepareConverter(sFile, sToFolder, sToFileName, bOverWriteIfExists, "xps")
 
-        ' Any response other than okay from PrepareConverter is passed back unchanged, and no file
+        ' Any response other than ok from PrepareConverter is passed back unchanged, and no file
         ' is touched.
-        If Not cr.Response = ConverterResponse.okay Then
+        If Not cr.Response = ConverterResponse.ok Then
             ' something has gone wrong so exit the function
             Return cr
         End If

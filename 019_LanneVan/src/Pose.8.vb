@@ -507,5 +507,11 @@ Partial Public Class Pose
         Return ConvertResult
     End Function
 
+    Private Shared Sub ConvertDocumentToHtml(ByVal sFile As String, ByVal sToFileName As String, ByVal bHTMLOnly As Boolean)
+        Dim oDoc As New Aspose.Words.Document(sFile)
+        oDoc.LayoutOptions.Callback = New AsposeWordsRenderPageLayoutCallback()
+        oDoc.Save(sToFileName, If(bHTMLOnly, Aspose.Words.SaveFormat.Html, Aspose.Words.SaveFormat.Mhtml))
+    End Sub
+
 
 End Class

@@ -387,7 +387,7 @@ Partial Public Class Pose
             ' The DocX pass and then the HTML pass exist only to load those conversion paths once.
             ' Both outputs are deleted, and no result is kept.
             Dim oConv As ConverterResult = ConvertToDocX(sFile, sDir, "ini" & DateTime.Now.Ticks.ToString, True)
-            If oConv.Response = EnumSuccessResponse.Success Then
+            If oConv.Response = ConverterResponse.ok Then
                 Try
                     Try
                         If IO.File.Exists(oConv.ConvertedFile) Then
@@ -395,7 +395,7 @@ Partial Public Class Pose
                             ' The HTML step reads the DocX output, so it must run before that file
                             ' is deleted below.
                             Dim oConv2 As ConverterResult = ConvertToHTML(oConv.ConvertedFile, sDir, "ini" & DateTime.Now.Ticks.ToString, True)
-                            If oConv2.Response = EnumSuccessResponse.Success Then
+                            If oConv2.Response = ConverterResponse.ok Then
                                 If IO.File.Exists(oConv2.ConvertedFile) Then IO.File.SetAttributes(oConv2.ConvertedFile, IO.FileAttributes.Normal)
                                 IO.File.Delete(oConv2.ConvertedFile)
                             End If

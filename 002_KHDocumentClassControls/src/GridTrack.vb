@@ -1,0 +1,3 @@
+' KHDocumentClassControls: GridTrack, the type that 010 IManageHandler.StoreFile declares (it only holds Nothing there; no member is called).
+Public Class GridTrack
+End Class

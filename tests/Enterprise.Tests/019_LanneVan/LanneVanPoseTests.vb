@@ -1,0 +1,158 @@
+Imports System.IO
+Imports LanneVan
+Imports Xunit
+
+Public Class LanneVanPoseTests
+    Implements IDisposable
+    Private ReadOnly msDir As String = Path.Combine(Path.GetTempPath, "LanneVanTests_" & Guid.NewGuid.ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(msDir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(msDir, True)
+    End Sub
+
+    Private Function Make(sName As String, sText As String) As String
+        Dim sFile As String = Path.Combine(msDir, sName)
+        File.WriteAllText(sFile, sText)
+        Return sFile
+    End Function
+
+    Private Function MakePdf(sName As String, iPages As Integer) As String
+        Dim sFile As String = Path.Combine(msDir, sName)
+        Using d As New PdfSharp.Pdf.PdfDocument
+            For i As Integer = 1 To iPages
+                d.AddPage()
+            Next
+            d.Save(sFile)
+        End Using
+        Return sFile
+    End Function
+
+    Private Shared Function PageCount(sPdf As String) As Integer
+        Using d = UglyToad.PdfPig.PdfDocument.Open(sPdf)
+            Return d.NumberOfPages
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ConvertToPDF_WordTextAndMissingFile()
+        Dim sDocx As String = Pose.CreatePlaintextDocx(String.Join(vbLf, Enumerable.Range(1, 70).Select(Function(i) "Line " & i)), msDir, "two", True).ConvertedFile
+        Dim r As ConverterResult = Pose.ConvertToPDF(sDocx, msDir)
+        Assert.Equal(Pose.ConverterResponse.ok, r.Response)
+        Assert.Equal(Path.Combine(msDir, "two.pdf"), r.ConvertedFile)
+        Assert.Equal(1, r.FirstPage)
+        Assert.Equal(2, r.LastPage)
+        Assert.Equal(2, PageCount(r.ConvertedFile))
+
+        r = Pose.ConvertToPDF(Make("note.txt", "Plain text line" & vbCrLf & "Second line"), msDir)
+        Assert.Equal(Pose.ConverterResponse.ok, r.Response)
+        Dim t As ConverterResult = Pose.ConvertToText(r.ConvertedFile)
+        Assert.Contains("Plain text line", t.Data)
+        Assert.Contains("Second line", t.Data)
+
+        r = Pose.ConvertToPDF(Path.Combine(msDir, "missing.docx"), msDir)
+        Assert.Equal(Pose.ConverterResponse.filenotfound, r.Response)
+    End Sub
+
+    <Fact>
+    Public Sub ConvertToPDF_ImageGivesOnePageHoldingIt()
+        Dim sPng As String = Path.Combine(msDir, "pic.png")
+        Using b As New System.Drawing.Bitmap(300, 200)
+            b.Save(sPng, System.Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim r As ConverterResult = Pose.ConvertToPDF(sPng, msDir)
+        Assert.Equal(Pose.ConverterResponse.ok, r.Response)
+        Assert.Equal(1, r.LastPage)
+        Using d = UglyToad.PdfPig.PdfDocument.Open(r.ConvertedFile)
+            Assert.Equal(1, d.NumberOfPages)
+            Assert.Single(d.GetPage(1).GetImages())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ProduceBrief_MergesPdfsUnderNestedBookmarks()
+        Dim sOut As String = Path.Combine(msDir, "out")
+        Directory.CreateDirectory(sOut)
+        Dim oDocs As New List(Of BriefDocument) From {
+            New BriefDocument With {.sPath = MakePdf("a.pdf", 2), .sDocument = "Claim", .dDocumentDate = New Date(2024, 3, 1), .nSection = 1, .sSection = "Pleadings"},
+            New BriefDocument With {.sPath = MakePdf("b.pdf", 3), .sDocument = "Defence", .dDocumentDate = New Date(2024, 4, 2), .nSection = 1, .sSection = "Pleadings"}}
+        Dim sBrief As String = Pose.ProduceBrief(oDocs, MakePdf("toc.pdf", 1), sOut, False, True, True)
+        Assert.Equal(Path.Combine(sOut, "Brief"), sBrief)
+        Using d = UglyToad.PdfPig.PdfDocument.Open(sBrief & ".pdf")
+            Assert.Equal(6, d.NumberOfPages)
+            Dim oMarks As UglyToad.PdfPig.Outline.Bookmarks = Nothing
+            Assert.True(d.TryGetBookmarks(oMarks))
+            Dim oRoot = Assert.Single(oMarks.Roots)
+            Assert.Equal("Brief", oRoot.Title)
+            Dim oSection = Assert.Single(oRoot.Children)
+            Assert.Equal("Pleadings", oSection.Title)
+            Assert.Equal({"1 - Claim (01 Mar 2024)", "2 - Defence (02 Apr 2024)"}, oSection.Children.Select(Function(b) b.Title).ToArray)
+            Assert.Equal({2, 4}, oSection.Children.Select(Function(b) DirectCast(b, UglyToad.PdfPig.Outline.DocumentBookmarkNode).PageNumber).ToArray)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Mail_EmlToMsgAndBack_KeepsSenderBodyAndAttachment()
+        Dim sEml As String = Make("mail.eml", String.Join(vbCrLf, "From: Alice Smith <alice@example.com>", "To: Bob <bob@example.com>", "Subject: Report", "Date: Tue, 05 Mar 2024 10:00:00 +0000", "MIME-Version: 1.0",
+            "Content-Type: multipart/mixed; boundary=""XX""", "", "--XX", "Content-Type: text/plain; charset=utf-8", "", "Hello Bob, see the note.", "--XX",
+            "Content-Type: text/plain; name=""note.txt""", "Content-Disposition: attachment; filename=""note.txt""", "", "attached text", "--XX--", ""))
+        Dim r As ConverterResult = Pose.ConvertToMSG(sEml, msDir)
+        Assert.Equal(Pose.ConverterResponse.ok, r.Response)
+        Using m As New MsgReader.Outlook.Storage.Message(r.ConvertedFile)
+            Assert.Equal("alice@example.com", m.Sender.Email)
+            Assert.Equal("Alice Smith", m.Sender.DisplayName)
+            Assert.Contains("Hello Bob, see the note.", m.BodyText)
+        End Using
+
+        Dim oFiles As New List(Of String)
+        Assert.Equal(Pose.ConverterResponse.ok, Pose.ExtractAttachments(r.ConvertedFile, oFiles).Response)
+        Assert.Equal("attached text", File.ReadAllText(Assert.Single(oFiles)).Trim)
+
+        Dim sBack As String = Path.Combine(msDir, "back")
+        r = Pose.ConvertToEML(r.ConvertedFile, sBack)
+        Assert.Equal(Pose.ConverterResponse.ok, r.Response)
+        Dim oMime As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(r.ConvertedFile)
+        Assert.Equal("alice@example.com", oMime.From.Mailboxes.Single.Address)
+        Assert.Equal("Alice Smith", oMime.From.Mailboxes.Single.Name)
+        Assert.Contains("Hello Bob, see the note.", oMime.TextBody)
+    End Sub
+
+    <Fact>
+    Public Sub ZipFile_ReplacesAnEntryAndReadsItBack()
+        Dim sZip As String = Path.Combine(msDir, "pack.zip")
+        Using oZip As New LanneVan.ZipFile(sZip)
+            oZip.UpdateEntry("word\document.xml", Text.Encoding.UTF8.GetBytes("old body"))
+            oZip.UpdateEntry("other.txt", Text.Encoding.UTF8.GetBytes("other"))
+            oZip.Save(sZip)
+        End Using
+        Dim sWork As String = Path.Combine(msDir, "work")
+        Directory.CreateDirectory(Path.Combine(sWork, "word"))
+        File.WriteAllText(Path.Combine(sWork, "word", "document.xml"), "new body")
+
+        Using oZip As New LanneVan.ZipFile(sZip)
+            Assert.True(oZip.ContainsEntry("word\document.xml"))
+            oZip.UpdateFile(sWork, "word\document.xml")
+            oZip.Save(sZip)
+        End Using
+        Dim sOut As String = Path.Combine(msDir, "unzipped")
+        Using oZip As New LanneVan.ZipFile(sZip)
+            Assert.Equal(2, oZip.Count)
+            oZip.ExtractSelectedEntry("word\document.xml", sOut)
+        End Using
+        Assert.Equal("new body", File.ReadAllText(Path.Combine(sOut, "word", "document.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub SetPDFPassword_IsValidPDFThenNeedsIt()
+        Dim sPdf As String = MakePdf("locked.pdf", 1)
+        Assert.True(Pose.IsValidPDF(sPdf, String.Empty))
+        Pose.SetPDFPassword(sPdf, "s3cret")
+        Assert.False(Pose.IsValidPDF(sPdf, String.Empty))
+        Assert.False(Pose.IsValidPDF(sPdf, "wrong"))
+        Assert.True(Pose.IsValidPDF(sPdf, "s3cret"))
+        Assert.False(Pose.IsValidPDF(Make("plain.txt", "x"), String.Empty))
+    End Sub
+End Class

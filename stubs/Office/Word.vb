@@ -1,0 +1,588 @@
+' Stand-in for Microsoft.Office.Interop.Word: Word with its open documents (text, custom properties, save, close, PDF export) and the events it raises.
+Imports System.Collections
+Imports System.Collections.Generic
+Imports System.IO
+Imports System.Runtime.InteropServices
+Imports Microsoft.Office.Core
+
+Namespace Microsoft.Office.Interop.Word
+
+#Region "Enums"
+    Public Enum WdSaveOptions
+        wdDoNotSaveChanges = 0
+        wdSaveChanges = -1
+        wdPromptToSaveChanges = -2
+    End Enum
+
+    Public Enum WdViewType
+        wdNormalView = 1
+        wdOutlineView = 2
+        wdPrintView = 3
+    End Enum
+
+    Public Enum WdWindowState
+        wdWindowStateNormal = 0
+        wdWindowStateMaximize = 1
+        wdWindowStateMinimize = 2
+    End Enum
+
+    Public Enum WdSaveFormat
+        wdFormatDocument = 0
+        wdFormatText = 2
+        wdFormatXMLDocument = 12
+        wdFormatDocumentDefault = 16
+        wdFormatPDF = 17
+    End Enum
+
+    Public Enum WdExportFormat
+        wdExportFormatPDF = 17
+        wdExportFormatXPS = 18
+    End Enum
+
+    Public Enum WdExportItem
+        wdExportDocumentContent = 0
+        wdExportDocumentWithMarkup = 7
+    End Enum
+
+    Public Enum WdExportOptimizeFor
+        wdExportOptimizeForPrint = 0
+        wdExportOptimizeForOnScreen = 1
+    End Enum
+
+    Public Enum WdExportRange
+        wdExportAllDocument = 0
+    End Enum
+
+    Public Enum WdSpecialPane
+        wdPaneNone = 0
+    End Enum
+
+    Public Enum WdSeekView
+        wdSeekMainDocument = 0
+        wdSeekCurrentPageHeader = 9
+        wdSeekCurrentPageFooter = 10
+    End Enum
+
+    Public Enum WdFieldType
+        wdFieldAsk = 38
+        wdFieldFillIn = 39
+        wdFieldFormTextInput = 70
+    End Enum
+
+    Public Enum WdStoryType
+        wdMainTextStory = 1
+    End Enum
+
+    Public Enum WdConstants
+        wdUndefined = 9999999
+    End Enum
+
+    Public Enum WdCompatibilityMode
+        wdWord2010 = 14
+        wdWord2013 = 15
+        wdCurrent = 65535
+    End Enum
+
+    Public Enum WdOriginalFormat
+        wdWordDocument = 0
+        wdOriginalDocumentFormat = 1
+    End Enum
+#End Region
+
+#Region "Events"
+    Public Delegate Sub ApplicationEvents4_DocumentOpenEventHandler(Doc As Document)
+    Public Delegate Sub ApplicationEvents4_DocumentBeforeCloseEventHandler(Doc As Document, ByRef Cancel As Boolean)
+    Public Delegate Sub ApplicationEvents4_DocumentBeforeSaveEventHandler(Doc As Document, ByRef SaveAsUI As Boolean, ByRef Cancel As Boolean)
+    Public Delegate Sub ApplicationEvents4_NewDocumentEventHandler(Doc As Document)
+    Public Delegate Sub ApplicationEvents4_QuitEventHandler()
+
+    Public Interface ApplicationEvents4_Event
+        Event DocumentOpen As ApplicationEvents4_DocumentOpenEventHandler
+        Event DocumentBeforeClose As ApplicationEvents4_DocumentBeforeCloseEventHandler
+        Event DocumentBeforeSave As ApplicationEvents4_DocumentBeforeSaveEventHandler
+        Event NewDocument As ApplicationEvents4_NewDocumentEventHandler
+        Event Quit As ApplicationEvents4_QuitEventHandler
+    End Interface
+#End Region
+
+    Public Class _Application
+        Friend ReadOnly moDocs As Documents
+        Friend mbQuit As Boolean
+        Public Property Visible As Boolean
+        Public Property DisplayAlerts As Integer
+        Public Property Version As String = "16.0"
+        Public Property Name As String = "Microsoft Word"
+        Public Property ScreenUpdating As Boolean = True
+        Public ReadOnly Property Options As New Options()
+
+        Protected Sub New()
+            moDocs = New Documents(CType(Me, Application))
+        End Sub
+
+        Public ReadOnly Property Documents As Documents
+            Get
+                Return moDocs
+            End Get
+        End Property
+
+        Public ReadOnly Property ActiveDocument As Document
+            Get
+                If moDocs.Active Is Nothing Then Throw New COMException("This command is not available because no document is open.")
+                Return moDocs.Active
+            End Get
+        End Property
+
+        Public ReadOnly Property Selection As Selection
+            Get
+                Return ActiveDocument.Selection
+            End Get
+        End Property
+
+        Public ReadOnly Property ActiveWindow As Window
+            Get
+                Return ActiveDocument.ActiveWindow
+            End Get
+        End Property
+
+        ''' <summary>Closes every document (saving or not as asked) and ends Word.</summary>
+        Public Sub Quit(Optional SaveChanges As Object = Nothing, Optional OriginalFormat As Object = Nothing, Optional RouteDocument As Object = Nothing)
+            For Each d In moDocs.ToArray()
+                d.Close(SaveChanges)
+                If Not d.mbClosed Then Return
+            Next
+            mbQuit = True
+            CType(Me, Application).OnQuit()
+        End Sub
+    End Class
+
+    ''' <summary>Word. CreateObject("Word.Application") gives a new, empty instance.</summary>
+    <ComVisible(True), ProgId("Word.Application")>
+    Public Class Application
+        Inherits _Application
+        Implements ApplicationEvents4_Event
+
+        Public Event DocumentOpen As ApplicationEvents4_DocumentOpenEventHandler Implements ApplicationEvents4_Event.DocumentOpen
+        Public Event DocumentBeforeClose As ApplicationEvents4_DocumentBeforeCloseEventHandler Implements ApplicationEvents4_Event.DocumentBeforeClose
+        Public Event DocumentBeforeSave As ApplicationEvents4_DocumentBeforeSaveEventHandler Implements ApplicationEvents4_Event.DocumentBeforeSave
+        Public Event NewDocument As ApplicationEvents4_NewDocumentEventHandler Implements ApplicationEvents4_Event.NewDocument
+        Public Event ApplicationQuit As ApplicationEvents4_QuitEventHandler Implements ApplicationEvents4_Event.Quit
+
+        Friend Sub OnOpen(d As Document)
+            RaiseEvent DocumentOpen(d)
+        End Sub
+        Friend Sub OnNew(d As Document)
+            RaiseEvent NewDocument(d)
+        End Sub
+        Friend Function OnBeforeClose(d As Document) As Boolean
+            Dim bCancel As Boolean = False
+            RaiseEvent DocumentBeforeClose(d, bCancel)
+            Return bCancel
+        End Function
+        Friend Function OnBeforeSave(d As Document) As Boolean
+            Dim bCancel As Boolean = False
+            RaiseEvent DocumentBeforeSave(d, False, bCancel)
+            Return bCancel
+        End Function
+        Friend Sub OnQuit()
+            RaiseEvent ApplicationQuit()
+        End Sub
+    End Class
+
+    Public Class Options
+        Public Property CheckSpellingAsYouType As Boolean = True
+        Public Property CheckGrammarAsYouType As Boolean = True
+        Public Property CheckGrammarWithSpelling As Boolean = True
+        Public Property ContextualSpeller As Boolean = True
+    End Class
+
+    Public Class Documents
+        Implements IEnumerable
+        Private ReadOnly moApp As Application
+        Private ReadOnly moList As New List(Of Document)
+        Private mnNew As Integer
+        Friend Property Active As Document
+
+        Friend Sub New(app As Application)
+            moApp = app
+        End Sub
+
+        ''' <summary>Opens a file (DocumentOpen fires); a file already open gives its document.</summary>
+        Public Function Open(FileName As Object, Optional ConfirmConversions As Object = Nothing, Optional [ReadOnly] As Object = Nothing, Optional AddToRecentFiles As Object = Nothing,
+                             Optional PasswordDocument As Object = Nothing, Optional PasswordTemplate As Object = Nothing, Optional Revert As Object = Nothing,
+                             Optional WritePasswordDocument As Object = Nothing, Optional WritePasswordTemplate As Object = Nothing, Optional Format As Object = Nothing,
+                             Optional Encoding As Object = Nothing, Optional Visible As Object = Nothing, Optional OpenAndRepair As Object = Nothing,
+                             Optional DocumentDirection As Object = Nothing, Optional NoEncodingDialog As Object = Nothing, Optional XMLTransform As Object = Nothing) As Document
+            Dim sFull As String = System.IO.Path.GetFullPath(CStr(FileName))
+            Dim d As Document = moList.Find(Function(x) String.Equals(x.FullName, sFull, StringComparison.OrdinalIgnoreCase))
+            If d Is Nothing Then
+                If Not File.Exists(sFull) Then Throw New COMException("Sorry, we couldn't find your file. " & sFull)
+                d = New Document(moApp, sFull, IsTrue([ReadOnly]))
+                moList.Add(d)
+                Active = d
+                moApp.OnOpen(d)
+            End If
+            Active = d
+            Return d
+        End Function
+
+        Public Function Add(Optional Template As Object = Nothing, Optional NewTemplate As Object = Nothing, Optional DocumentType As Object = Nothing, Optional Visible As Object = Nothing) As Document
+            mnNew += 1
+            Dim d As New Document(moApp, Nothing, False, "Document" & mnNew)
+            moList.Add(d)
+            Active = d
+            moApp.OnNew(d)
+            Return d
+        End Function
+
+        Friend Sub RemoveDocument(d As Document)
+            moList.Remove(d)
+            If Active Is d Then Active = If(moList.Count > 0, moList(moList.Count - 1), Nothing)
+        End Sub
+
+        Friend Function ToArray() As Document()
+            Return moList.ToArray()
+        End Function
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return moList.Count
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(Index As Object) As Document
+            Get
+                If TypeOf Index Is String Then Return moList.Find(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) OrElse String.Equals(x.FullName, CStr(Index), StringComparison.OrdinalIgnoreCase))
+                Return moList(CInt(Index) - 1)
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return moList.ToArray().GetEnumerator()
+        End Function
+
+        Friend Shared Function IsTrue(o As Object) As Boolean
+            If o Is Nothing OrElse TypeOf o Is System.Reflection.Missing Then Return False
+            Return CBool(o)
+        End Function
+    End Class
+
+    Public Class _Document
+        Inherits HostDocument
+
+        Friend ReadOnly moApp As Application
+        Public ReadOnly Property ActiveWindow As Window
+        Public ReadOnly Property Content As Range
+        Public ReadOnly Property StoryRanges As StoryRanges
+        Public ReadOnly Property Hyperlinks As Hyperlinks
+        Friend ReadOnly Property Selection As Selection
+        Public Property SaveFormat As Integer = WdSaveFormat.wdFormatDocumentDefault
+        Public Property CompatibilityMode As Integer = WdCompatibilityMode.wdCurrent
+
+        Friend Sub New(app As Application, sFile As String, bReadOnly As Boolean, Optional sNewName As String = "")
+            MyBase.New(sFile, sNewName, bReadOnly)
+            moApp = app
+            ActiveWindow = New Window(Me)
+            Content = New Range(Me)
+            StoryRanges = New StoryRanges(Me)
+            Hyperlinks = New Hyperlinks(Me)
+            Selection = New Selection(Me)
+        End Sub
+
+        Public ReadOnly Property Application As Application
+            Get
+                Return moApp
+            End Get
+        End Property
+
+        Public Property Saved As Boolean
+            Get
+                Return mbSaved
+            End Get
+            Set(v As Boolean)
+                mbSaved = v
+            End Set
+        End Property
+
+        Public ReadOnly Property [ReadOnly] As Boolean
+            Get
+                Return mbReadOnly
+            End Get
+        End Property
+
+        Public Sub Activate()
+            moApp.Documents.Active = CType(Me, Document)
+        End Sub
+
+        ''' <summary>Selects the whole document.</summary>
+        Public Sub [Select]()
+            Activate()
+            Selection.SelectAll()
+        End Sub
+
+        ''' <summary>Saves to the document's file (DocumentBeforeSave may cancel).</summary>
+        Public Sub Save()
+            If moApp.OnBeforeSave(CType(Me, Document)) Then Return
+            SaveDocument()
+        End Sub
+
+        Public Sub SaveAs2(Optional FileName As Object = Nothing, Optional FileFormat As Object = Nothing, Optional LockComments As Object = Nothing, Optional Password As Object = Nothing,
+                           Optional AddToRecentFiles As Object = Nothing, Optional WritePassword As Object = Nothing, Optional ReadOnlyRecommended As Object = Nothing,
+                           Optional EmbedTrueTypeFonts As Object = Nothing, Optional SaveNativePictureFormat As Object = Nothing, Optional SaveFormsData As Object = Nothing,
+                           Optional SaveAsAOCELetter As Object = Nothing, Optional Encoding As Object = Nothing, Optional InsertLineBreaks As Object = Nothing,
+                           Optional AllowSubstitutions As Object = Nothing, Optional LineEnding As Object = Nothing, Optional AddBiDiMarks As Object = Nothing, Optional CompatibilityMode As Object = Nothing)
+            If FileName Is Nothing OrElse TypeOf FileName Is System.Reflection.Missing Then
+                Save()
+                Return
+            End If
+            If moApp.OnBeforeSave(CType(Me, Document)) Then Return
+            If FileFormat IsNot Nothing AndAlso Not TypeOf FileFormat Is System.Reflection.Missing Then
+                If CInt(FileFormat) = WdSaveFormat.wdFormatPDF Then
+                    WritePdf(CStr(FileName))
+                    Return
+                End If
+                SaveFormat = CInt(FileFormat)
+            End If
+            SaveDocumentAs(CStr(FileName))
+        End Sub
+
+        Public Sub SaveAs(Optional FileName As Object = Nothing, Optional FileFormat As Object = Nothing, Optional LockComments As Object = Nothing, Optional Password As Object = Nothing,
+                          Optional AddToRecentFiles As Object = Nothing, Optional WritePassword As Object = Nothing, Optional ReadOnlyRecommended As Object = Nothing,
+                          Optional EmbedTrueTypeFonts As Object = Nothing, Optional SaveNativePictureFormat As Object = Nothing, Optional SaveFormsData As Object = Nothing,
+                          Optional SaveAsAOCELetter As Object = Nothing, Optional Encoding As Object = Nothing, Optional InsertLineBreaks As Object = Nothing,
+                          Optional AllowSubstitutions As Object = Nothing, Optional LineEnding As Object = Nothing, Optional AddBiDiMarks As Object = Nothing)
+            SaveAs2(FileName, FileFormat)
+        End Sub
+
+        Public Sub ExportAsFixedFormat(OutputFileName As String, ExportFormat As WdExportFormat, Optional OpenAfterExport As Boolean = False, Optional OptimizeFor As WdExportOptimizeFor = WdExportOptimizeFor.wdExportOptimizeForPrint,
+                                       Optional Range As WdExportRange = WdExportRange.wdExportAllDocument, Optional From As Integer = 1, Optional [To] As Integer = 1,
+                                       Optional Item As WdExportItem = WdExportItem.wdExportDocumentContent, Optional IncludeDocProps As Boolean = False, Optional KeepIRM As Boolean = True,
+                                       Optional CreateBookmarks As Integer = 0, Optional DocStructureTags As Boolean = True, Optional BitmapMissingFonts As Boolean = True, Optional UseISO19005_1 As Boolean = False, Optional FixedFormatExtClassPtr As Object = Nothing)
+            If ExportFormat <> WdExportFormat.wdExportFormatPDF Then Throw New COMException("Only PDF export is available")
+            WritePdf(OutputFileName)
+        End Sub
+
+        ''' <summary>Closes the document: DocumentBeforeClose may cancel; unsaved changes are saved when asked (wdSaveChanges).</summary>
+        Public Sub Close(Optional SaveChanges As Object = Nothing, Optional OriginalFormat As Object = Nothing, Optional RouteDocument As Object = Nothing)
+            If mbClosed Then Throw New COMException("The object has been deleted.")
+            If moApp.OnBeforeClose(CType(Me, Document)) Then Return
+            If SaveChanges IsNot Nothing AndAlso Not TypeOf SaveChanges Is System.Reflection.Missing AndAlso CInt(SaveChanges) = WdSaveOptions.wdSaveChanges AndAlso Not mbSaved Then Save()
+            mbClosed = True
+            moApp.Documents.RemoveDocument(CType(Me, Document))
+        End Sub
+
+        Private Const WNs As String = "http://schemas.openxmlformats.org/wordprocessingml/2006/main"
+
+        ''' <summary>The paragraphs of word/document.xml, one line each.</summary>
+        Protected Overrides Function ReadText(z As System.IO.Compression.ZipArchive) As String
+            Dim e = z.GetEntry("word/document.xml")
+            If e Is Nothing Then Return ""
+            Dim x As System.Xml.Linq.XDocument
+            Using st = e.Open()
+                x = System.Xml.Linq.XDocument.Load(st)
+            End Using
+            Dim w As System.Xml.Linq.XNamespace = WNs
+            Return String.Join(vbCr, x.Descendants(w + "p").Select(Function(p) String.Concat(p.Descendants(w + "t").Select(Function(t) t.Value))))
+        End Function
+
+        ''' <summary>Writes the text back as the body's paragraphs (their formatting is not kept; the section settings are).</summary>
+        Protected Overrides Function WithText(b As Byte()) As Byte()
+            Dim w As System.Xml.Linq.XNamespace = WNs
+            Using ms As New MemoryStream()
+                ms.Write(b, 0, b.Length)
+                Using z As New System.IO.Compression.ZipArchive(ms, System.IO.Compression.ZipArchiveMode.Update, True)
+                    Dim e = z.GetEntry("word/document.xml")
+                    If e Is Nothing Then Return b
+                    Dim x As System.Xml.Linq.XDocument
+                    Using st = e.Open()
+                        x = System.Xml.Linq.XDocument.Load(st)
+                    End Using
+                    Dim body = x.Root.Element(w + "body")
+                    Dim sect = body.Element(w + "sectPr")
+                    body.RemoveNodes()
+                    For Each l In Text.Replace(vbCr & vbLf, vbCr).Split(ChrW(13), ChrW(10))
+                        body.Add(New System.Xml.Linq.XElement(w + "p", New System.Xml.Linq.XElement(w + "r", New System.Xml.Linq.XElement(w + "t", New System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xml + "space", "preserve"), l))))
+                    Next
+                    If sect IsNot Nothing Then body.Add(sect)
+                    e.Delete()
+                    Using sw As New StreamWriter(z.CreateEntry("word/document.xml").Open(), New System.Text.UTF8Encoding(False))
+                        sw.Write(x.Declaration?.ToString() & x.ToString(System.Xml.Linq.SaveOptions.DisableFormatting))
+                    End Using
+                End Using
+                Return ms.ToArray()
+            End Using
+        End Function
+
+        Protected Overrides Function NewPackage() As Byte()
+            Dim body As New Text.StringBuilder()
+            For Each l In Text.Replace(vbCr & vbLf, vbCr).Split(ChrW(13), ChrW(10))
+                body.Append("<w:p><w:r><w:t xml:space=""preserve"">").Append(Security.SecurityElement.Escape(l)).Append("</w:t></w:r></w:p>")
+            Next
+            Return Package(New Dictionary(Of String, String) From {
+                {"[Content_Types].xml", "<?xml version=""1.0"" encoding=""UTF-8""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>"},
+                {"_rels/.rels", "<?xml version=""1.0"" encoding=""UTF-8""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>"},
+                {"word/document.xml", "<?xml version=""1.0"" encoding=""UTF-8""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body>" & body.ToString() & "</w:body></w:document>"}})
+        End Function
+    End Class
+
+    Public Class Document
+        Inherits _Document
+        Friend Sub New(app As Application, sFile As String, bReadOnly As Boolean, Optional sNewName As String = "")
+            MyBase.New(app, sFile, bReadOnly, sNewName)
+        End Sub
+    End Class
+
+    Public Class Window
+        Private ReadOnly moDoc As _Document
+        Public Property WindowState As WdWindowState = WdWindowState.wdWindowStateNormal
+        Public Property Visible As Boolean = True
+        Public ReadOnly Property View As New View()
+        Friend Sub New(d As _Document)
+            moDoc = d
+        End Sub
+        Public ReadOnly Property Document As Document
+            Get
+                Return CType(moDoc, Document)
+            End Get
+        End Property
+        Public Sub Activate()
+            moDoc.Activate()
+        End Sub
+    End Class
+
+    Public Class View
+        Public Property Type As WdViewType = WdViewType.wdPrintView
+        Public Property SeekView As WdSeekView = WdSeekView.wdSeekMainDocument
+    End Class
+
+    ''' <summary>The document's text.</summary>
+    Public Class Range
+        Private ReadOnly moDoc As _Document
+        Friend Sub New(d As _Document)
+            moDoc = d
+        End Sub
+        Public Property Text As String
+            Get
+                Return moDoc.Text
+            End Get
+            Set(v As String)
+                moDoc.SetText(v)
+            End Set
+        End Property
+        Public Sub InsertAfter(Text As String)
+            moDoc.AppendText(Text)
+        End Sub
+    End Class
+
+    Public Class StoryRanges
+        Implements IEnumerable
+        Private ReadOnly moMain As Range
+        Friend Sub New(d As _Document)
+            moMain = New Range(d)
+        End Sub
+        Default Public ReadOnly Property Item(Index As WdStoryType) As Range
+            Get
+                If Index <> WdStoryType.wdMainTextStory Then Throw New COMException("The requested member of the collection does not exist.")
+                Return moMain
+            End Get
+        End Property
+        Public ReadOnly Property Count As Integer
+            Get
+                Return 1
+            End Get
+        End Property
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return New Range() {moMain}.GetEnumerator()
+        End Function
+    End Class
+
+    ''' <summary>The insertion point at the end of the document's text.</summary>
+    Public Class Selection
+        Private ReadOnly moDoc As _Document
+        Friend Sub New(d As _Document)
+            moDoc = d
+        End Sub
+        Public ReadOnly Property Range As Range
+            Get
+                Return moDoc.Content
+            End Get
+        End Property
+        Private mnStart As Integer = -1
+        ''' <summary>Position of the insertion point in the text (the end of the text until set).</summary>
+        Public Property Start As Integer
+            Get
+                Return If(mnStart < 0 OrElse mnStart > moDoc.Text.Length, moDoc.Text.Length, mnStart)
+            End Get
+            Set(v As Integer)
+                mnStart = v
+            End Set
+        End Property
+        Private mnEnd As Integer = -1
+        ''' <summary>Word's clipboard (the host's own, shared by its documents).</summary>
+        Private Shared msClipboard As String = ""
+        Public Sub SetRange(Start As Integer, [End] As Integer)
+            mnStart = Start
+            mnEnd = [End]
+        End Sub
+        Friend Sub SelectAll()
+            mnStart = 0
+            mnEnd = moDoc.Text.Length
+        End Sub
+        Public ReadOnly Property Text As String
+            Get
+                Dim e As Integer = Math.Min(Math.Max(mnEnd, Start), moDoc.Text.Length)
+                Return moDoc.Text.Substring(Start, e - Start)
+            End Get
+        End Property
+        Public Sub Copy()
+            msClipboard = Text
+        End Sub
+        ''' <summary>Replaces the selection with the clipboard text.</summary>
+        Public Sub Paste()
+            Dim n As Integer = Start
+            Dim e As Integer = Math.Min(Math.Max(mnEnd, n), moDoc.Text.Length)
+            moDoc.SetText(moDoc.Text.Remove(n, e - n).Insert(n, msClipboard))
+            mnStart = n + msClipboard.Length
+            mnEnd = mnStart
+        End Sub
+        ''' <summary>Inserts the text at the insertion point, which moves past it.</summary>
+        Public Sub TypeText(Text As String)
+            Dim n As Integer = Start
+            moDoc.SetText(moDoc.Text.Insert(n, Text))
+            mnStart = n + Text.Length
+            mnEnd = mnStart
+        End Sub
+        Public Sub TypeParagraph()
+            TypeText(vbCr)
+        End Sub
+    End Class
+
+    Public Class Hyperlink
+        Public Property Address As String
+        Public Property TextToDisplay As String
+    End Class
+
+    Public Class Hyperlinks
+        Implements IEnumerable
+        Private ReadOnly moDoc As _Document
+        Private ReadOnly moList As New List(Of Hyperlink)
+        Friend Sub New(d As _Document)
+            moDoc = d
+        End Sub
+        ''' <summary>Adds a link; its text goes into the document.</summary>
+        Public Function Add(Anchor As Object, Optional Address As Object = Nothing, Optional SubAddress As Object = Nothing, Optional ScreenTip As Object = Nothing, Optional TextToDisplay As Object = Nothing, Optional Target As Object = Nothing) As Hyperlink
+            Dim h As New Hyperlink With {.Address = CStr(Address), .TextToDisplay = If(TextToDisplay Is Nothing OrElse TypeOf TextToDisplay Is System.Reflection.Missing, CStr(Address), CStr(TextToDisplay))}
+            moList.Add(h)
+            moDoc.AppendText(h.TextToDisplay)
+            Return h
+        End Function
+        Public ReadOnly Property Count As Integer
+            Get
+                Return moList.Count
+            End Get
+        End Property
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return moList.GetEnumerator()
+        End Function
+    End Class
+
+End Namespace

@@ -350,7 +350,7 @@ Public Class NSDocItem
             ' missing CASECODE or STATUS column, ends the method with 0.
             Dim oTask As OleDb.OleDbParameter() = New OleDb.OleDbParameter() {New OleDb.OleDbParameter("ActionID", OleDb.OleDbType.Integer)}
             With oTask
-                .Item(0).Value = nActionID
+                oTask(0).Value = nActionID
             End With
 
             If odb IsNot Nothing Then
@@ -669,12 +669,12 @@ Public Class NSDocItem
                                                                                         New OleDb.OleDbParameter("Handler", OleDb.OleDbType.VarChar, 10),
                                                                                         New OleDb.OleDbParameter("Status", OleDb.OleDbType.VarChar, 5)}
                     With oParams
-                        .Item(0).Value = Me.TrackReference
-                        .Item(1).Value = nActionID
-                        .Item(2).Value = nTrackRef
-                        .Item(3).Value = sNewLocation
-                        .Item(4).Value = NetworkSecurity.CurrentHandlerCode
-                        .Item(5).Value = _status
+                        oParams(0).Value = Me.TrackReference
+                        oParams(1).Value = nActionID
+                        oParams(2).Value = nTrackRef
+                        oParams(3).Value = sNewLocation
+                        oParams(4).Value = NetworkSecurity.CurrentHandlerCode
+                        oParams(5).Value = _status
 
                     End With
                     ' The attachment row is recorded before the file is copied. A negative result
@@ -705,8 +705,8 @@ Public Class NSDocItem
                         Dim oTask As OleDb.OleDbParameter() = New OleDb.OleDbParameter() {New OleDb.OleDbParameter("@TRACKREFERENCE", OleDb.OleDbType.Integer),
                                                                                           New OleDb.OleDbParameter("@Handler", OleDb.OleDbType.VarChar, 10)}
                         With oTask
-                            .Item(0).Value = nTrackRef
-                            .Item(1).Value = (odb.CurrentHandlerCode)
+                            oTask(0).Value = nTrackRef
+                            oTask(1).Value = (odb.CurrentHandlerCode)
                         End With
                         odb.ExecuteNonQuery("[dbo].[ky_NETAADeleteAttachments2]", oTask, True)
                         nTrackRef = 0
@@ -2956,7 +2956,7 @@ Public Class NSDocItem
             '' Get the the Case/Partner reference from the Handler details for the sent passed in
             Dim oTask As OleDb.OleDbParameter() = New OleDb.OleDbParameter() {New OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)}
             With oTask
-                .Item(0).Value = nTrackReference
+                oTask(0).Value = nTrackReference
             End With
             Try
                 If odb IsNot Nothing Then

@@ -505,7 +505,7 @@ Partial Public Class NetworkSecurity
                     Else
                         aR = KHAzureFunctions.AzureFunctions.DownloadDocumentFromAzureIfNewer(sDATTrackReference, Globals.AzureBlobStorageClientFolder, Path.GetDirectoryName(sTargetFilePath), Path.GetFileName(sTargetFilePath))
                     End If
-                    If aR.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.OK Then
+                    If aR.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.Success Then
 
                         Return sTargetFilePath
                     Else
@@ -562,7 +562,7 @@ Partial Public Class NetworkSecurity
                         Else
                             aR = KHAzureFunctions.AzureFunctions.DownloadDocumentFromAzureIfNewer(sDATTrackReference, Globals.AzureBlobStorageClientFolder, Path.GetDirectoryName(sTargetFilePath), Path.GetFileName(sTargetFilePath))
                         End If
-                        If aR.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.OK Then
+                        If aR.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.Success Then
                             'if already exists then it will not do the download 
                             'return that it exists 
 

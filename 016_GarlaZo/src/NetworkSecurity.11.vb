@@ -49,7 +49,7 @@ Partial Public Class NetworkSecurity
         End Try
         If oKHD IsNot Nothing Then
             Try
-                If oKHD.KHErrorCode <> ErrorCodes.kNoError Then
+                If oKHD.KHErrorCode <> 0 Then
                     Dim sMsg As String = "Error establishing Evlavel connection: " & oKHD.KHErrorCode.ToString
                     ' Reading the error text is guarded so that a failure here still ends with the
                     ' connection disposed and an exception returned.
@@ -226,7 +226,7 @@ Partial Public Class NetworkSecurity
                         Dim oMD As AzureMetaData = NetworkSecurity.GetAllFileMetadata(nTargetTrackReference, 0)
                         oRes = AzureFunctions.UploadDocumentToAzure(sSource, sTargetBlob, Globals.AzureBlobStorageClientFolder, oMD)
                     End If
-                    If oRes.ErrorCode = AzureResult.AzureResultCode.kSuccess Then
+                    If oRes.ErrorCode = AzureResult.AzureResultCode.Success Then
                         bSuccess = True
                         If bIsNewVersion Then
                             ' The current copy is always cleared under version 0, whatever version
@@ -478,7 +478,7 @@ Partial Public Class NetworkSecurity
                         Else
                             oRes = AzureFunctions.DownloadDocumentFromAzureIfNewer(sSourceBlob, Globals.AzureBlobStorageClientFolder, System.IO.Path.GetDirectoryName(sTarget), System.IO.Path.GetFileName(sTarget))
                         End If
-                        If oRes.ErrorCode = AzureResult.AzureResultCode.kSuccess Then
+                        If oRes.ErrorCode = AzureResult.AzureResultCode.Success Then
                             Exit Sub
                         End If
                     End If
@@ -525,7 +525,7 @@ Partial Public Class NetworkSecurity
                                 Else
                                     oRes = AzureFunctions.DownloadDocumentFromAzureIfNewer(sSourceBlob, Globals.AzureBlobStorageClientFolder, System.IO.Path.GetDirectoryName(sTarget), System.IO.Path.GetFileName(sTarget))
                                 End If
-                                If oRes.ErrorCode = AzureResult.AzureResultCode.kSuccess Then
+                                If oRes.ErrorCode = AzureResult.AzureResultCode.Success Then
                                     Exit Sub
                                 End If
                             End If

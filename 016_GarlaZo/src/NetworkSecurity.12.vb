@@ -127,8 +127,8 @@ Partial Public Class NetworkSecurity
 							Else
 								oAzureResult = AzureFunctions.DownloadDocumentFromAzureIfNewer(sDestination, Globals.AzureBlobStorageClientFolder, CInt(oTimeOut.TotalSeconds), Path.GetDirectoryName(sTarget), Path.GetFileName(sTarget))
 							End If
-							'returns AzureResult.AzureResultSuccess if file downloaded
-							If oAzureResult.ErrorCode = AzureResult.AzureResultCode.AzureResultSuccess OrElse (oAzureResult.Ex IsNot Nothing AndAlso oAzureResult.Ex.Message.IndexOf("timeout", 0, StringComparison.CurrentCultureIgnoreCase) > -1) Then
+							'returns AzureResult.Success if file downloaded
+							If oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success OrElse (oAzureResult.Ex IsNot Nothing AndAlso oAzureResult.Ex.Message.IndexOf("timeout", 0, StringComparison.CurrentCultureIgnoreCase) > -1) Then
 								' A timeout message counts the same as a success here, so no share
 								' copy is tried. The download may still be in progress and would
 								' otherwise race with it.
@@ -186,8 +186,8 @@ Partial Public Class NetworkSecurity
 								Else
 									oAzureResult = AzureFunctions.DownloadDocumentFromAzureIfNewer(sDestination, Globals.AzureBlobStorageClientFolder, CInt(oTimeOut.TotalSeconds), Path.GetDirectoryName(sTarget), Path.GetFileName(sTarget))
 								End If
-								'returns AzureResult.AzureResultSuccess if file downloaded
-								If oAzureResult.ErrorCode = AzureResult.AzureResultCode.AzureResultSuccess Then
+								'returns AzureResult.Success if file downloaded
+								If oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success Then
 									Exit Sub
 								End If
 							End If

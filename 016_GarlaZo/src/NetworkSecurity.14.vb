@@ -712,7 +712,7 @@ SkipImpersonationFinal:
                 oFCResA = AzureFunctions.GetAzureDocumentURI(sMatterFolder, Globals.AzureBlobStorageClientFolder, nMinutes, oReUp)
             End If
 
-            If oFCResA.ErrorCode = AzureResult.AzureResultCode.NoError Then
+            If oFCResA.ErrorCode = AzureResult.AzureResultCode.Success Then
                 Return oReUp
             End If
         End If
@@ -862,7 +862,7 @@ SkipImpersonationFinal:
                     Return Nothing
                 End If
 
-                If oFCResA.ErrorCode <> AzureResult.AzureResultCode.NoError Then
+                If oFCResA.ErrorCode <> AzureResult.AzureResultCode.Success Then
                     Return Nothing
                 End If
 
@@ -871,12 +871,12 @@ SkipImpersonationFinal:
                 If oFCResA Is Nothing Then
                     Return Nothing
                 End If
-                If oFCResA.ErrorCode <> AzureResult.AzureResultCode.NoError Then
+                If oFCResA.ErrorCode <> AzureResult.AzureResultCode.Success Then
                     Return Nothing
                 End If
                 ' The preview is returned only when its last write time is at least that of the
                 ' native blob. A stale preview is returned only when bPreviewOnly is set.
-                ' Otherwise oReUp stays Nothing, and the NoError result from the time check makes
+                ' Otherwise oReUp stays Nothing, and the Success result from the time check makes
                 ' the method return Nothing.
                 If FileCheck >= FileCheck2 Then
 
@@ -891,7 +891,7 @@ SkipImpersonationFinal:
 
                 End If
 
-                If oFCResA.ErrorCode = AzureResult.AzureResultCode.NoError Then
+                If oFCResA.ErrorCode = AzureResult.AzureResultCode.Success Then
                     Return oReUp
                 End If
 

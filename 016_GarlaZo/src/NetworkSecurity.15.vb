@@ -7,13 +7,6 @@ Imports LanneVan
 
 Partial Public Class NetworkSecurity
 
-    Private Const msUnableToConvertDocument As String = "{\rtf1\ansi\ansicpg1252\deff0\nouicompat\deflang1033{\fonttbl{\f0\fnil\fcharset0 Calibri;}}" & vbCrLf &
-    "{\*\generator Riched20 10.0.22000}\viewkind4\uc1 " & vbCrLf &
-    "\pard\ri-22\sa200\sl276\slmult1\f0\fs40\lang9 Cannot convert document for\line Preview or inclusion in Briefs\par" & vbCrLf &
-    vbCrLf &
-  "\pard\sa200\sl276\slmult1\par" & vbCrLf &
-  "Reason: \line %01\fs22\par" & vbCrLf &
-  "}"
 
     ''' <summary>
     ''' Builds or refreshes the PDF mirror of the current version of a document. Every failure ends
@@ -130,7 +123,7 @@ Partial Public Class NetworkSecurity
                     ' A missing mirror, usually a 404, leaves dMirrorLWT at Nothing, which is
                     ' Date.MinValue. Any real source time then compares newer, and a rebuild is
                     ' forced.
-                    Dim dMirrorLWT As Date = AzureFunctions.GetDocumentFileTime(sPDFFile, Globals.AzureBlobStorageBriefMirrors, AzureFunctions.FileTimeValue.LastModified, oAzureResult)
+                    Dim dMirrorLWT As Date = AzureFunctions.GetDocumentFileTime(sPDFFile, Globals.AzureBlobStorageBriefMirrors, AzureFunctions.FileTimeValue.LastWriteTime, oAzureResult)
                     If oAzureResult Is Nothing Then
                         dMirrorLWT = Nothing
                     End If
@@ -139,7 +132,7 @@ Partial Public Class NetworkSecurity
                         dMirrorLWT = Nothing
                     End If
                     oAzureResult = Nothing
-                    Dim dFileLWT As Date = AzureFunctions.GetDocumentFileTime(sDestAddressFromDB, Globals.AzureBlobStorageClientFolder, AzureFunctions.FileTimeValue.LastModified, oAzureResult)
+                    Dim dFileLWT As Date = AzureFunctions.GetDocumentFileTime(sDestAddressFromDB, Globals.AzureBlobStorageClientFolder, AzureFunctions.FileTimeValue.LastWriteTime, oAzureResult)
                     If oAzureResult Is Nothing Then
                         'weird
                         Exit Sub
@@ -173,10 +166,10 @@ Partial Public Class NetworkSecurity
                                     'Extra step!
                                     'Need to convert to html first
                                     oConversion = Pose.ConvertToHTML(sTempFile, sTempFolder, Path.GetFileNameWithoutExtension(sTempFile), True)
-                                    If oConversion.Response = Pose.ConverterResponse.Success Then
+                                    If oConversion.Response = Pose.ConverterResponse.ok Then
                                         'All good!
                                         oConversion = Pose.ConvertToPDF(oConversion.ConvertedFile, sTempFolder, String.Empty, True, False, Nothing, False, False, True)
-                                        If oConversion.Response = Pose.ConverterResponse.Success Then
+                                        If oConversion.Response = Pose.ConverterResponse.ok Then
                                             sResultFile = oConversion.ConvertedFile
                                         Else
                                             'Need to create a bogus file
@@ -193,7 +186,7 @@ Partial Public Class NetworkSecurity
                                             sBogusData = msUnableToConvertDocument.Replace("%01", sBogusData)
                                             File.WriteAllText(Path.Combine(sTempFolder, Path.GetFileNameWithoutExtension(sTempFile) & ".rtf"), sBogusData)
                                             oConversion = Pose.ConvertToPDF(Path.Combine(sTempFolder, Path.GetFileNameWithoutExtension(sTempFile) & ".rtf"), sTempFolder, String.Empty, True, False, Nothing, False, False, True)
-                                            If oConversion.Response = Pose.ConverterResponse.Success Then
+                                            If oConversion.Response = Pose.ConverterResponse.ok Then
                                                 sResultFile = oConversion.ConvertedFile
                                             End If
                                         End If
@@ -208,7 +201,7 @@ Partial Public Class NetworkSecurity
                                         sBogusData = msUnableToConvertDocument.Replace("%01", sBogusData)
                                         File.WriteAllText(Path.Combine(sTempFolder, Path.GetFileNameWithoutExtension(sTempFile) & ".rtf"), sBogusData)
                                         oConversion = Pose.ConvertToPDF(Path.Combine(sTempFolder, Path.GetFileNameWithoutExtension(sTempFile) & ".rtf"), sTempFolder, String.Empty, True, False, Nothing, False, False, True)
-                                        If oConversion.Response = Pose.ConverterResponse.Success Then
+                                        If oConversion.Response = Pose.ConverterResponse.ok Then
                                             sResultFile = oConversion.ConvertedFile
                                         End If
                                     End If
@@ -239,7 +232,7 @@ Partial Public Class NetworkSecurity
                                         sTempFile = Path.Combine(Path.GetDirectoryName(sTempFile), Path.GetFileNameWithoutExtension(sTempFile) & ".xml")
                                         xDoc.Save(sTempFile)
                                         oConversion = Pose.ConvertToPDF(sTempFile, sTempFolder, String.Empty, True, False, Nothing, False, False, True)
-                                        If oConversion.Response = Pose.ConverterResponse.Success Then
+                                        If oConversion.Response = Pose.ConverterResponse.ok Then
                                             sResultFile = oConversion.ConvertedFile
                                         Else
                                             'Need to create a bogus archive
@@ -252,7 +245,7 @@ Partial Public Class NetworkSecurity
                                             sBogusData = msUnableToConvertDocument.Replace("%01", sBogusData)
                                             File.WriteAllText(Path.Combine(sTempFolder, Path.GetFileNameWithoutExtension(sTempFile) & ".rtf"), sBogusData)
                                             oConversion = Pose.ConvertToPDF(Path.Combine(sTempFolder, Path.GetFileNameWithoutExtension(sTempFile) & ".rtf"), sTempFolder, String.Empty, True, False, Nothing, False, False, True)
-                                            If oConversion.Response = Pose.ConverterResponse.Success Then
+                                            If oConversion.Response = Pose.ConverterResponse.ok Then
                                                 sResultFile = oConversion.ConvertedFile
                                             End If
                                         End If
@@ -263,7 +256,7 @@ Partial Public Class NetworkSecurity
                                         ' HResult in hex becomes the preview instead.
                                         File.WriteAllText(sTempFile, "Error reading archive: " & ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
                                         oConversion = Pose.ConvertToPDF(sTempFile, sTempFolder, String.Empty, True, False, Nothing, False, False, True)
-                                        If oConversion.Response = Pose.ConverterResponse.Success Then
+                                        If oConversion.Response = Pose.ConverterResponse.ok Then
                                             sResultFile = oConversion.ConvertedFile
                                         Else
                                             'Need to create a bogus archive
@@ -276,7 +269,7 @@ Partial Public Class NetworkSecurity
                                             sBogusData = msUnableToConvertDocument.Replace("%01", sBogusData)
                                             File.WriteAllText(Path.Combine(sTempFolder, Path.GetFileNameWithoutExtension(sTempFile) & ".rtf"), sBogusData)
                                             oConversion = Pose.ConvertToPDF(Path.Combine(sTempFolder, Path.GetFileNameWithoutExtension(sTempFile) & ".rtf"), sTempFolder, String.Empty, True, False, Nothing, False, False, True)
-                                            If oConversion.Response = Pose.ConverterResponse.Success Then
+                                            If oConversion.Response = Pose.ConverterResponse.ok Then
                                                 sResultFile = oConversion.ConvertedFile
                                             End If
                                         End If
@@ -292,7 +285,7 @@ Partial Public Class NetworkSecurity
                                     End Try
                                 Case Else
                                     oConversion = Pose.ConvertToPDF(sTempFile, sTempFolder, String.Empty, True, False, Nothing, False, False, True)
-                                    If oConversion.Response = Pose.ConverterResponse.Success Then
+                                    If oConversion.Response = Pose.ConverterResponse.ok Then
                                         sResultFile = oConversion.ConvertedFile
                                     Else
                                         'Need to create a bogus file
@@ -305,7 +298,7 @@ Partial Public Class NetworkSecurity
                                         sBogusData = msUnableToConvertDocument.Replace("%01", sBogusData)
                                         File.WriteAllText(Path.Combine(sTempFolder, Path.GetFileNameWithoutExtension(sTempFile) & ".rtf"), sBogusData)
                                         oConversion = Pose.ConvertToPDF(Path.Combine(sTempFolder, Path.GetFileNameWithoutExtension(sTempFile) & ".rtf"), sTempFolder, String.Empty, True, False, Nothing, False, False, True)
-                                        If oConversion.Response = Pose.ConverterResponse.Success Then
+                                        If oConversion.Response = Pose.ConverterResponse.ok Then
                                             sResultFile = oConversion.ConvertedFile
                                         End If
                                     End If
@@ -318,7 +311,7 @@ Partial Public Class NetworkSecurity
                             ' upload only happens if the mirror is still older than the source. A
                             ' mirror written by another caller while this one was converting is
                             ' then left in place.
-                            dMirrorLWT = AzureFunctions.GetDocumentFileTime(sPDFFile, Globals.AzureBlobStorageBriefMirrors, AzureFunctions.FileTimeValue.LastModified, oAzureResult)
+                            dMirrorLWT = AzureFunctions.GetDocumentFileTime(sPDFFile, Globals.AzureBlobStorageBriefMirrors, AzureFunctions.FileTimeValue.LastWriteTime, oAzureResult)
                             If oAzureResult Is Nothing Then
                                 dMirrorLWT = Nothing
                             End If
@@ -404,7 +397,7 @@ Partial Public Class NetworkSecurity
                     Dim oConvert As ConverterResult =
                 Pose.ConvertToPDF(sFromFilePath, sFilePathToDestDirectory, "Document", True, False, Nothing, False, False, True)
 
-                    If oConvert.Response = Pose.ConverterResponse.Success Then
+                    If oConvert.Response = Pose.ConverterResponse.ok Then
 
                         'Raise an event to say that a mirror has been created
                         If oDispatcher IsNot Nothing Then

@@ -6,7 +6,6 @@ Imports KHCommonControls.CommonClasses
 
 Imports System.IO.Compression
 Imports System.Security.Cryptography
-Imports KHCommonControls.Encryption
 
 
 Partial Public Class NetworkSecurity
@@ -54,11 +53,11 @@ Partial Public Class NetworkSecurity
             Case Else
                 Dim objConverterResult As LanneVan.ConverterResult = Nothing
                 Try
-                    ' Any converter failure, a null result or a response other than NoError leaves
+                    ' Any converter failure, a null result or a response other than ok leaves
                     ' the text empty, which can then trigger the prompt below.
                     objConverterResult = LanneVan.Pose.ConvertToText(sSource)
                     If Not objConverterResult Is Nothing Then
-                        If objConverterResult.Response = LanneVan.Pose.ConverterResponse.NoError Then
+                        If objConverterResult.Response = LanneVan.Pose.ConverterResponse.ok Then
                             sFileText = objConverterResult.Data
                         End If
                     End If
@@ -208,7 +207,7 @@ Partial Public Class NetworkSecurity
                         Else
                             objAzureResult = KHAzureFunctions.AzureFunctions.DownloadDocumentFromAzureIfNewer(sAzureBlobStorageClientFolder, Globals.AzureBlobStorageClientFolder, sFolder, sTempFile)
                         End If
-                        If objAzureResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.NoError Then
+                        If objAzureResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.Success Then
                             Return FileText(Path.Combine(sFolder, sTempFile), bWithPrompt)
                         End If
                     Else
@@ -265,7 +264,7 @@ Partial Public Class NetworkSecurity
                             End If
                             ' The upload result is overwritten here, so only the download result
                             ' decides whether text is extracted.
-                            If objAzureResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.NoError Then
+                            If objAzureResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.Success Then
                                 Return FileText(Path.Combine(sFolder, sTempFile), bWithPrompt)
                             End If
                         End If

@@ -11,7 +11,7 @@ Partial Public Class NetworkSecurity
     ''' sPath under impersonation. Network errors are rethrown, and logged only when bLogError is
     ''' set.
     ''' </summary>
-    Public Shared Sub DeleteFileHard(nOriginalMatterID As Integer, nTrackReference As Integer, nVersion As Integer, sPath As String, bLogError As Boolean)
+    Public Overloads Shared Sub DeleteFileHard(nOriginalMatterID As Integer, nTrackReference As Integer, nVersion As Integer, sPath As String, bLogError As Boolean)
         Dim bWasAzure As Boolean = False
         Dim sAzureFile As String = String.Empty
         Dim sOriginalAzureFile As String = String.Empty

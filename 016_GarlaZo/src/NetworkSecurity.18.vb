@@ -495,9 +495,9 @@ Partial Public Class NetworkSecurity
                     Dim oError As KHAzureFunctions.AzureResult = Nothing
                     Dim dDate As DateTime
                     If bPreviousVersion Then
-                        dDate = KHAzureFunctions.AzureFunctions.GetDocumentFileTime(sSourceName, Globals.AzureBlobStorageClientVersionsFolder, KHAzureFunctions.AzureFunctions.FileTimeValue.Creation, oError)
+                        dDate = KHAzureFunctions.AzureFunctions.GetDocumentFileTime(sSourceName, Globals.AzureBlobStorageClientVersionsFolder, KHAzureFunctions.AzureFunctions.FileTimeValue.CreationTime, oError)
                     Else
-                        dDate = KHAzureFunctions.AzureFunctions.GetDocumentFileTime(sSourceName, Globals.AzureBlobStorageClientFolder, KHAzureFunctions.AzureFunctions.FileTimeValue.Creation, oError)
+                        dDate = KHAzureFunctions.AzureFunctions.GetDocumentFileTime(sSourceName, Globals.AzureBlobStorageClientFolder, KHAzureFunctions.AzureFunctions.FileTimeValue.CreationTime, oError)
                     End If
 
 

@@ -438,7 +438,7 @@ Partial Public Class NetworkSecurity
                             ' upload further down overwrites sAzureOriginalLocation, so the
                             ' previous content survives as the numbered version.
                             If Not (AzureFunctions.UploadDocumentToAzure(sLocalStoreTmp, sNewVersionRelativeLocation,
-                                                                         Globals.AzureBlobStorageClientVersionsFolder).ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.NoError) Then
+                                                                         Globals.AzureBlobStorageClientVersionsFolder).ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.Success) Then
                                 bCopied = False
                                 oEx = New Exception("Unable to upload File to Azure")
                             End If
@@ -498,7 +498,7 @@ Partial Public Class NetworkSecurity
                                 ' The modified file overwrites the main blob and carries the
                                 ' updated metadata.
                                 If Not (AzureFunctions.UploadDocumentToAzure(sModifiedLocation, sAzureOriginalLocation,
-                                                                             Globals.AzureBlobStorageClientFolder, oAzureData).ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.NoError) Then
+                                                                             Globals.AzureBlobStorageClientFolder, oAzureData).ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.Success) Then
                                     bCopied = False
                                     oEx = New Exception("Unable to upload File to Azure")
                                 End If

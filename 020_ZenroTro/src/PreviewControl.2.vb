@@ -22,15 +22,6 @@ Partial Public Class PreviewControl
 
     Private moCopyDocThread As System.Threading.Thread
 
-    Friend WithEvents gPreview As System.Windows.Controls.Grid
-    Friend WithEvents oEvlavelViewer As KHWPFPDFViewer.KHPDFViewer
-    Friend WithEvents gNotFound As System.Windows.Controls.Grid
-    Friend WithEvents gTimedOut As System.Windows.Controls.Grid
-    Friend WithEvents vlcPlayer As Vlc.DotNet.Wpf.VlcControl
-    Friend WithEvents gPreviewNotPossible As System.Windows.Controls.Grid
-    Friend WithEvents rpvWarning As System.Windows.Controls.TextBlock
-    Friend WithEvents rpvText As System.Windows.Controls.TextBlock
-    Friend WithEvents rpvImage As System.Windows.Controls.Image
 
     ''' <summary>
     ''' Runs on the background copy thread. It finds its own request data by its own Thread object,

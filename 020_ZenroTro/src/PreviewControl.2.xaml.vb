@@ -50,7 +50,6 @@ Partial Public Class PreviewControl
 
 #Region "Properties & Options"
 
-    Public Shared Property HTML5Supported As Boolean
     Public Shared Property CanHTML5Dispose As Boolean
         Get
             ' 0 means no answer is cached, and handlers of CanDispose are asked. Their answer is

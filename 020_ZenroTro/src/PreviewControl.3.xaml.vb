@@ -47,7 +47,7 @@ Partial Public Class PreviewControl
                         oPoseResult = LanneVan.Pose.ConvertToPDF(sPreviewDoc, sTempPath)
                     End If
 
-                    If oPoseResult.Response = LanneVan.Pose.ConverterResponse.NoError Then
+                    If oPoseResult.Response = LanneVan.Pose.ConverterResponse.ok Then
                         sPreviewDoc = oPoseResult.ConvertedFile
                         sPreviewDocType = "PDF"
                     End If

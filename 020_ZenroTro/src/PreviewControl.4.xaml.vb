@@ -86,7 +86,7 @@ Partial Public Class PreviewControl
                     sDocument = NetworkSecurity.FileCopyToFolder2(oWorkerInfo.nPreviewTrackReference, 0, sDocument)
                     If (System.IO.File.Exists(sDocument) = True) Then
                         Dim oResult As LanneVan.ConverterResult = LanneVan.Pose.ConvertToPDFForQuickPreview(sDocument, System.IO.Path.GetDirectoryName(sDocument), "Preview", True)
-                        If (oResult.Response = LanneVan.Pose.ConverterResponse.VeryHighCompatibility) Then
+                        If (oResult.Response = LanneVan.Pose.ConverterResponse.ok) Then
                             Dim oPDFURI As New Uri(oResult.ConvertedFile)
                             oWorkerInfo.oURI = oPDFURI
                             ' Reference 0 and type "PDF" tell AzureMirrorFetched to preview the
@@ -179,6 +179,7 @@ Partial Public Class PreviewControl
 
         ' This call is required by the designer.
         InitializeComponent()
+        moDispatcher = Me.Dispatcher
 
         AddHandler PreviewWorkerHelper.RemoveWorker, AddressOf RemoveWorker
         ' Hyperlink navigation is a routed event that bubbles up from links inside the document to
@@ -196,7 +197,6 @@ Partial Public Class PreviewControl
         End Try
 
     End Sub
-    Private Property moDispatcher As Dispatcher = Me.Dispatcher
     Private Sub MirrorCreated()
         If (moThreadPreview IsNot Nothing) Then
             mtMirrorCreated.Interval = TimeSpan.FromMilliseconds(100)
@@ -254,7 +254,7 @@ Partial Public Class PreviewControl
             Exit Sub
         End If
         Try
-            Diagnostics.Process.Start(e.Uri.AbsoluteUri)
+            System.Diagnostics.Process.Start(e.Uri.AbsoluteUri)
         Catch ex As Exception
 
         End Try

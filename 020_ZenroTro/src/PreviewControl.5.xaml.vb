@@ -52,13 +52,13 @@ Partial Public Class PreviewControl
 
                     Dim oRes As LanneVan.ConverterResult = LanneVan.Pose.ConvertToPDF(sDocument, Path.GetDirectoryName(sDocument))
 
-                    If oRes.Response = LanneVan.Pose.ConverterResponse.Success Then
+                    If oRes.Response = LanneVan.Pose.ConverterResponse.ok Then
                         PreviewFile(msPreviewDocName, oRes.ConvertedFile, "PDF", "", 0)
                         Return
                     Else
                         oRes = LanneVan.Pose.ConvertToText(sDocument)
 
-                        If oRes.Response = LanneVan.Pose.ConverterResponse.Success Then
+                        If oRes.Response = LanneVan.Pose.ConverterResponse.ok Then
                             Try
                                 Dim sTextFile As String = Path.Combine(Path.GetDirectoryName(sDocument), Path.GetFileNameWithoutExtension(sDocument) & ".txt")
 
@@ -84,7 +84,7 @@ Partial Public Class PreviewControl
 
                                 oRes = LanneVan.Pose.ConvertToXPS(sTextFile, Path.GetDirectoryName(sDocument))
 
-                                If oRes.Response = LanneVan.Pose.ConverterResponse.Success Then
+                                If oRes.Response = LanneVan.Pose.ConverterResponse.ok Then
                                     ' This reopens the original path, not the converter's output
                                     ' name.
                                     oDoc = New XpsDocument(sDocument, IO.FileAccess.Read)

@@ -39,6 +39,12 @@ Friend Class PreviewValues
 #Region "Declarations"
 
     Public Shared oCurrentThread As Thread
+    ''' <summary>The copy thread started last; a thread whose entry reads another one is superseded.</summary>
+    Public ReadOnly Property mtThread As Thread
+        Get
+            Return oCurrentThread
+        End Get
+    End Property
     ''' <summary>
     ''' Shared by every instance; maps each preview thread to the document values it is loading.
     ''' </summary>

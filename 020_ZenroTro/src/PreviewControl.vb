@@ -37,16 +37,6 @@ Partial Public Class PreviewControl
 
     Private disposedValue As Boolean
 
-    Friend WithEvents gPreviewHeader As System.Windows.Controls.Grid
-    Friend WithEvents iDockOut As System.Windows.Controls.Image
-    Friend WithEvents iDockRight As System.Windows.Controls.Image
-    Friend WithEvents gNextImage As System.Windows.Controls.Grid
-    Friend WithEvents gPrevImage As System.Windows.Controls.Grid
-    Friend WithEvents gSearch As System.Windows.Controls.Grid
-    Friend WithEvents txtSearchInDoc As System.Windows.Controls.TextBox
-    Friend WithEvents spToggleCtrl As System.Windows.Controls.Grid
-    Friend WithEvents ChkPreviewDocument As System.Windows.Controls.CheckBox
-    Friend WithEvents bPreviewBorder As System.Windows.Controls.Border
 
     Protected Overridable Sub Dispose(disposing As Boolean)
         ' Each timer step has its own Try so a failure still reaches Clear(). disposedValue is set

@@ -2,7 +2,6 @@ Imports System.Collections.Generic
 Imports System.Web
 Imports System.Windows
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated>
 Partial Public Class PreviewControl
     Inherits System.Windows.Controls.UserControl
     Implements System.IDisposable
@@ -16,21 +15,12 @@ Partial Public Class PreviewControl
     Public Event Refocus As RefocusEventHandler
     Public Event GetIManageDocument As GetIManageDocumentEventHandler
 
-    Public Property AutoShowNavigationButtons As Boolean
-    Public Property ShowActionDetails As Boolean
-    Public Property showCheckPreviewDocument As Boolean
-
     ''' <summary>
     ''' No initializer, so it stays Nothing until the host assigns a list.
     ''' </summary>
     Public Property SearchText As List(Of String)
 
     Private mbShowSearchBox As Boolean
-
-    ''' <summary>
-    ''' Also Nothing until the host sets it.
-    ''' </summary>
-    Public Property PreviewTempSubfolder As String
 
     ''' <summary>
     ''' Each index from 0 to 15 maps to its uppercase hex digit, so index 10 gives "A" and index 15
@@ -51,25 +41,6 @@ Partial Public Class PreviewControl
     ''' </summary>
     Private WithEvents mtMirrorCreated As System.Windows.Threading.DispatcherTimer
 
-    Friend WithEvents gBackground As System.Windows.Controls.Grid
-    Friend WithEvents mnuShowSearch As System.Windows.Controls.MenuItem
-    Friend WithEvents gOpenDoc As System.Windows.Controls.Grid
-    Friend WithEvents iOpenDoc As System.Windows.Controls.Image
-    Friend WithEvents tbDocumentName As System.Windows.Controls.TextBlock
-    Friend WithEvents gDock As System.Windows.Controls.Grid
-    Friend WithEvents iNext As System.Windows.Controls.Image
-    Friend WithEvents iPrev As System.Windows.Controls.Image
-    Friend WithEvents gPin As System.Windows.Controls.Grid
-    Friend WithEvents iPinSet As System.Windows.Controls.Image
-    Friend WithEvents iUnPin As System.Windows.Controls.Image
-    Friend WithEvents btnSearchInDoc As System.Windows.Controls.Button
-    Friend WithEvents oDocViewer As System.Windows.Controls.DocumentViewer
-    Friend WithEvents rDocName As System.Windows.Documents.Run
-    Friend WithEvents rDocName2 As System.Windows.Documents.Run
-    Friend WithEvents gMultiMedia As System.Windows.Controls.Grid
-    Friend WithEvents vlcAudio As System.Windows.Controls.TextBlock
-
-    Private _contentLoaded As Boolean
 
     ''' <summary>
     ''' Shared fields hold one value for every PreviewControl instance in the process, so a change

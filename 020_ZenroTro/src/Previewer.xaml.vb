@@ -19,7 +19,7 @@ Partial Public Class PreviewControl
     Private Sub mdtPreviewTimer_Tick(sender As Object, e As EventArgs) Handles mdtPreviewTimer.Tick
         'check to see if the file resides locally, if not: copy it to the temp folder from client NAS location
         Dim preview_doc_exists As Boolean
-        Dim mobjBrowser As Browser = Nothing
+        Dim mobjBrowser As WPFBrowser = Nothing
         Dim oIEPreview As Object = Nothing
         Dim preview_file_downloaded As Boolean = False
         ' Stopping, disabling and dropping the timer makes each preview request run this handler

@@ -28,7 +28,7 @@ Partial Public Class DocManager
                     ' MergeXMLRuns returns Nothing on every path, so its failures arrive here as
                     ' exceptions caught below.
                     oException = MergeXMLRuns(sDoc, sTempFolder, "", "", "docx")
-                    oZipFile.UpdateFile(IO.Path.GetDirectoryName(sDoc), "word", "document.xml")
+                    oZipFile.UpdateFile(sTempFolder, "word", "document.xml")
                 End If
             Catch ex As Exception
                 oException = ex

@@ -586,11 +586,11 @@ Public Class DocText
                                         ' OCR text replaces the box content without asking, unlike
                                         ' Fetch.
                                         tbDocumentText.Text = xAttr.Value
-                                    Case OCRResponse.TooLarge.ToString
+                                    Case OCRResponse.filetoolarge.ToString
                                         MsgBox("The file is too large, it cannot be processed", MsgBoxStyle.Exclamation, "Cannot OCR this file")
-                                    Case OCRResponse.NotFound.ToString
+                                    Case OCRResponse.filenotfound.ToString
                                         MsgBox("The file could not be found", MsgBoxStyle.Exclamation, "Cannot OCR this file")
-                                    Case OCRResponse.Oops.ToString
+                                    Case OCRResponse.unknownerror.ToString
                                         'get the action - friendly name - generically
                                         Dim sAction As String = String.Empty
                                         Dim sDetailsFoundInXml As String = String.Empty

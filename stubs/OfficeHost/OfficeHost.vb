@@ -123,7 +123,11 @@ Module OfficeHost
                 Continue For
             End Try
             For Each t In types
-                If Not GetType(ADXAddinModule).IsAssignableFrom(t) OrElse t.IsAbstract Then Continue For
+                Try
+                    If Not GetType(ADXAddinModule).IsAssignableFrom(t) OrElse t.IsAbstract Then Continue For
+                Catch ex As TypeLoadException
+                    Continue For ' a type this runtime can't load (WPF under Mono) is no add-in module
+                End Try
                 If String.Equals(ProgIdOf(t), sProgId, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(t.FullName, sProgId, StringComparison.OrdinalIgnoreCase) Then Return t
             Next
         Next

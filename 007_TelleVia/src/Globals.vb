@@ -6,7 +6,7 @@ Imports GalvoNix
 ''' <summary>
 ''' Holds process-wide helpers: the one shared data connection and the window-style calls.
 ''' </summary>
-Friend Class Globals
+Partial Friend Class Globals
 
 
     Private Const WS_MAXIMIZEBOX = 65536 ' &H10000

@@ -41,7 +41,7 @@ Class CaseAssociate
         Dim oDS As DataSet = Nothing
 
         Try
-            oDS = GalvoNix.DBCode.FillDataSet("SelectCaseAssociateForDocGen", {sCaseCode, sConType})
+            oDS = DBCode.FillDataSet("SelectCaseAssociateForDocGen", {sCaseCode, sConType})
         Catch
         End Try
         If oDS IsNot Nothing AndAlso oDS.Tables IsNot Nothing AndAlso oDS.Tables.Count <> 0 AndAlso oDS.Tables(0).Rows IsNot Nothing AndAlso oDS.Tables(0).Rows.Count <> 0 Then
@@ -84,7 +84,7 @@ Class CaseAssociate
         ' cannot be read.
         Dim sDesc As String = sConType
         Try
-            oDS = GalvoNix.DBCode.FillDataSetWithoutTransaction("FetchCaseAssociateTypeOnCode", {sConType})
+            oDS = DBCode.FillDataSetWithoutTransaction("FetchCaseAssociateTypeOnCode", {sConType})
         Catch
         End Try
         If oDS IsNot Nothing AndAlso oDS.Tables IsNot Nothing AndAlso oDS.Tables.Count <> 0 AndAlso oDS.Tables(0).Rows IsNot Nothing AndAlso oDS.Tables(0).Rows.Count <> 0 Then

@@ -12,7 +12,7 @@ Imports GarlaZo
 ''' Shared settings cached in static fields. A Nothing field means the value has not been read yet,
 ''' and each getter loads it once on first use.
 ''' </summary>
-Friend Class Globals
+Partial Friend Class Globals
 #Region "Properties"
 	Private Shared msPrecedentFolder As String = Nothing
 	Private Shared msPrecedentFolderUNC As String = Nothing

@@ -15,7 +15,7 @@ Partial Class MultiSelectClientContacts
     End Sub
 
     ''' <summary>Cancel flag is used to see if the user cancelled the dialog</summary>
-    Public Property Cancelled As Boolean
+    Public Property Cancelled As Boolean Implements IDialog.Cancelled
 
     ''' <summary>Set the Cancelled flag to false and close the dialog</summary>
     Public Sub HandleAccepted() Implements IDialog.HandleAccepted

@@ -85,7 +85,7 @@ Friend Class SelectClientContactsWindow
 
         ' This call is required by the designer.
 
-        ZenroTro.PreviewControl.AdobePreviewer = GetAdobeViewer()
+        ZenroTro.PreviewControl.AdobePreviewer = Globals.GetAdobeViewer()
 
         InitializeComponent()
 

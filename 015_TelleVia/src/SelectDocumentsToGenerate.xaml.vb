@@ -18,7 +18,7 @@ Partial Friend Class SelectDocumentsWindow
     WithEvents dtReFocus As System.Windows.Forms.Timer
     Friend LogProgress As String
 
-    Public ReadOnly Property DocumentsToGenerate As List(Of DocumentToGenerate) Implements IDialog.DocumentsToGenerate
+    Public ReadOnly Property DocumentsToGenerate As List(Of DocumentToGenerate)
         Get
             ' A Nothing LogProgress means no logging. An empty one starts the log without leading
             ' blank lines.

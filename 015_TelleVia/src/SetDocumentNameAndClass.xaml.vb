@@ -97,7 +97,7 @@ Partial Friend Class SetDocumentNameAndClassDialog
     Public Sub New(ByVal oDTG As DocumentToGenerate, ByVal sCaseCode As String, ByVal sMatterDescription As String, ByVal sClientName As String)
 
         ' Set before InitializeComponent creates pvPreview.
-        ZenroTro.PreviewControl.AdobePreviewer = GetAdobeViewer()
+        ZenroTro.PreviewControl.AdobePreviewer = Globals.GetAdobeViewer()
 
         ' This call is required by the designer.
         InitializeComponent()

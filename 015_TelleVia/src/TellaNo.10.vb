@@ -148,7 +148,7 @@ Partial Public Class TellaNo
                 Try
                     ' A failed lookup leaves dAzureFilestamp at the default Date, so the
                     ' newer-than check below never fires.
-                    dAzureFilestamp = AzureFunctions.GetDocumentFileTime(sFilePathRelative, Globals.AzureBlobStorageTemplatesFolder, AzureFunctions.FileTimeValue.LastModifiedtime, oAzureResult)
+                    dAzureFilestamp = AzureFunctions.GetDocumentFileTime(sFilePathRelative, Globals.AzureBlobStorageTemplatesFolder, AzureFunctions.FileTimeValue.LastWriteTime, oAzureResult)
                 Catch
                 End Try
                 oAzureResult = Nothing

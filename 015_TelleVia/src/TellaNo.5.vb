@@ -655,7 +655,7 @@ Partial Public Class TellaNo
             oResult = Pose.ConvertToText(sPath)
             ' Any other response, or an exception from the converter, falls through to reading
             ' word\document.xml directly.
-            If oResult.Response = Pose.ConverterResponse.LANNEVAN_CONVERTED Then
+            If oResult.Response = Pose.ConverterResponse.ok Then
                 sResult = oResult.Data
                 ReadPlainTextDocX = oReturnException
                 Exit Function

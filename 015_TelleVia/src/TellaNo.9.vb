@@ -419,9 +419,9 @@ Partial Public Class TellaNo
     ''' </summary>
     Friend Shared Sub GetCaseDetails(sMatter As String, ByRef sClientName As String, ByRef sMatterDescription As String)
 
-        Dim oXML As New Xml.XmlDocument
-        Dim oSearch As Xml.XmlElement
-        Dim oAttribute As Xml.XmlAttribute
+        Dim oXML As New System.Xml.XmlDocument
+        Dim oSearch As System.Xml.XmlElement
+        Dim oAttribute As System.Xml.XmlAttribute
 
         oSearch = oXML.CreateElement("search")
         oXML.AppendChild(oSearch)
@@ -432,7 +432,7 @@ Partial Public Class TellaNo
         oAttribute.Value = "ADM"
         oSearch.Attributes.SetNamedItem(oAttribute)
 
-        Dim oField As Xml.XmlElement
+        Dim oField As System.Xml.XmlElement
         oField = oXML.CreateElement("Field")
         oSearch.AppendChild(oField)
         oAttribute = oXML.CreateAttribute("ID")

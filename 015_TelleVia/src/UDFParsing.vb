@@ -272,7 +272,7 @@ Friend Class UDFParsing
             Dim oResultDS As DataSet = Nothing
             Try
                 ' A failing query is swallowed and treated as no missing items.
-                oResultDS = GalvoNix.DBCode.FillDataSetWithoutTransaction("XMLGetMissingCaseItems", {xdoc.OuterXml})
+                oResultDS = DBCode.FillDataSetWithoutTransaction("XMLGetMissingCaseItems", {xdoc.OuterXml})
             Catch
 
             End Try
@@ -405,7 +405,7 @@ Friend Class UDFParsing
 
             Dim oResultDS2 As DataSet = Nothing
             Try
-                oResultDS2 = GalvoNix.DBCode.FillDataSetWithoutTransaction("XMLGetCaseFields", {xdoc.OuterXml})
+                oResultDS2 = DBCode.FillDataSetWithoutTransaction("XMLGetCaseFields", {xdoc.OuterXml})
             Catch
 
             End Try

@@ -630,11 +630,11 @@ SELECT TOP 1
 			End If
 		Next
 
-		Dim sResult As String = Nothing
+		Dim sResult As KHDocumentSelector.DSDocumentListItem = Nothing
 
 		Try
 			' Invoke runs on the DispatcherHost's dispatcher thread and blocks until it returns.
-			oDH.Dispatcher.Invoke(Sub() OpenWordDocumentFromListItem(sResult))
+			oDH.Dispatcher.Invoke(Sub() sResult = KHDocumentSelector.DocumentSelector.SelectDocument(nWordHandle, KHDocumentSelector.DocumentSelector.DocumentType.Word))
 			OpenWordDocumentFromListItem(sResult)
 		Catch ex As Exception
 

@@ -271,7 +271,7 @@ Partial Public Class AddinModule
             Try
                 ' Invoke blocks until the selector returns on the dispatcher's thread, so
                 ' oDocument is already set when the next line runs.
-                oDH.Dispatcher.Invoke(Sub() oDocument = DSDocumentSelector.SelectOneDocument(handle))
+                oDH.Dispatcher.Invoke(Sub() oDocument = KHDocumentSelector.DocumentSelector.SelectDocument(handle, KHDocumentSelector.DocumentSelector.DocumentType.Excel))
 
                 OpenExcelDocumentFromListItem(oDocument)
             Catch ex As Exception

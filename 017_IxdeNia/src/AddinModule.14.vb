@@ -18,7 +18,6 @@ Imports Microsoft.Office.Interop.Excel
 Partial Public Class AddinModule
     Inherits AddinExpress.MSO.ADXAddinModule
 
-    Dim moCaseDoc As KHCaseDocs.CaseDoc
 
     Private WithEvents tpExcelQuit As System.Windows.Forms.Timer
 

@@ -29,7 +29,6 @@ Partial Public Class AddinModule
 #Region "Private Shared mdtLastBeforeClose As Date"
 #End Region
 #Region "Private Property tpExcelQuit As Timer"
-    Private Property tpExcelQuit As System.Windows.Forms.Timer
 #End Region
 
 #Region "Private Sub AdxExcelAppEvents1_WorkbookBeforeClose(ByVal sender As Object, ByVal e As AddinExpress.MSO.ADXHostBeforeActionEventArgs)"

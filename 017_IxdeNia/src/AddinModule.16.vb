@@ -55,7 +55,7 @@ Partial Public Class AddinModule
             ' A temporary presentation is used to allow the full setup of the add-in in instances when there is no
             ' currently open file, in which case PowerPoint does not itself create a presentation.
             Try
-                If osPresentation IsNot CObj(osPresentation.Application).ActiveDocument Then
+                If osPresentation IsNot CObj(osPresentation.Application).ActivePresentation Then
                     e.Cancel = True
                     Return
                 End If

@@ -566,7 +566,7 @@ Partial Public Class AddinModule
 
                             If IsReadOnlyDoc Then
                                 sTempPath = System.IO.Path.GetTempPath
-                                TryCast(HostApplication.ActiveWorkbook, Excel.Workbook).SaveAs(System.IO.Path.Combine(sTempPath, System.IO.Path.GetFileName(TryCast(HostApplication.ActiveDocument, Word.Document).FullName)))
+                                TryCast(HostApplication.ActiveWorkbook, Excel.Workbook).SaveAs(System.IO.Path.Combine(sTempPath, System.IO.Path.GetFileName(TryCast(HostApplication.ActiveWorkbook, Excel.Workbook).FullName)))
                             End If
 
                             Dim oCustDocProps As DocumentProperties = Nothing

@@ -341,8 +341,7 @@ Partial Public Class AddinModule
         Try
             Dim oDocument As KHDocumentSelector.DSDocumentListItem = Nothing
             Try
-                oDH.Dispatcher.Invoke(Sub()
-                                      End Sub)
+                oDH.Dispatcher.Invoke(Sub() oDocument = KHDocumentSelector.DocumentSelector.SelectDocument(hWndMainWindow, KHDocumentSelector.DocumentSelector.DocumentType.Powerpoint))
                 OpenPowerpointDocumentFromListItem(oDocument)
             Catch ex As Exception
             End Try

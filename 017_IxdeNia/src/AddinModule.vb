@@ -20,12 +20,10 @@ Partial Public Class AddinModule
     Friend Shared oDH As KHCaseDocs.DispatcherHost
     Private moCaseDoc As KHCaseDocs.CaseDoc
     Friend Shared WithEvents mtAutoSaveTimer As Timer
-    Friend WithEvents tpExcelQuit As Timer
 
     Private Shared mbConnectionChecked As Boolean = False
-    Private Shared mdtLastBeforeClose As Date = Date.MinValue
 
-    Private Shared moDocumentSaves As Dictionary(Of String, Byte())
+    Private Shared moDocumentSaves As New Dictionary(Of String, Byte())
     Private Shared mnHasSPGetDocumentFileData As Integer = 0
 
     Private Shared sHexDigits As String() = {"0", "1", "2", "3", "4", "5", "6", "7", "8", "9", "A", "B", "C", "D", "E", "F"}

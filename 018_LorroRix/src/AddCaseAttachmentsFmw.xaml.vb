@@ -525,7 +525,7 @@ Public Class AddCaseAttachmentsFmw
 
     Private WithEvents tCloseMe As System.Windows.Threading.DispatcherTimer
 
-    Private Sub AttachDocuments()
+    Protected Overridable Sub AttachDocuments()
         Dim oAttachDoc As CaseAttachment
         Try
             If tmrSelectionChanged IsNot Nothing Then

@@ -7,14 +7,6 @@ Partial Public Class AddinModule
     Inherits AddinExpress.MSO.ADXAddinModule
 
 
-    ''' <summary>
-    ''' SendMessage is synchronous, so the callers below return only after the target window has
-    ''' handled the message. The callers pass &amp;HF5, which is BM_CLICK, so the button runs its
-    ''' own click handler.
-    ''' </summary>
-    <DllImport("user32.dll", EntryPoint:="SendMessage", CharSet:=CharSet.Auto, SetLastError:=True)> _
-    Public Shared Function SM(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr 'IntPtr
-    End Function
 
 #Region "navigation down"
 
@@ -312,7 +304,7 @@ Partial Public Class AddinModule
         Try
             ' Any copy left in the temp folder from an earlier step is deleted first. This makes
             ' sure the shared item opens the file just copied and the name cannot clash.
-            Dim strPath As String = CreateATempFolder(String.Empty)
+            Dim strPath As String = CreateATempFolder(String.Empty, 0)
             strPath = System.IO.Path.Combine(strPath, System.IO.Path.GetFileName(strFilePath))
             If System.IO.File.Exists(strPath) = True Then
                 Try

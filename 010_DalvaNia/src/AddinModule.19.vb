@@ -231,7 +231,7 @@ Partial Public Class AddinModule
             Try
                 ' If the active window cannot be resolved, hWnd stays zero and the search window
                 ' opens with no Outlook owner.
-                hWnd = GetHwnd(OutlookCode.objOutlookApp.ActiveWindow)
+                hWnd = OLEWindow.GetHwnd(OutlookCode.objOutlookApp.ActiveWindow)
             Catch
             End Try
 
@@ -358,7 +358,7 @@ Partial Public Class AddinModule
                                       ' We used to try and open the files in place, but some files do not handle it at all well.
                                       Dim Temp_Dir As String = Globals.CreateATempFolder("", BL.LogLevel.DebugLevErr)
                                       EventHandler.m_fOpenCaseAtt = New LorroRix.OpenCaseAttachmentsFmw(KHWPFMatSearch.Globals.CaseLabel, FileSharingGlobals.FileSharingEnabled)
-                                      Dim hWnd As IntPtr = LorroRix.OLEWindow.GetHwnd(OutlookCode.objOutlookApp.ActiveWindow)
+                                      Dim hWnd As IntPtr = OLEWindow.GetHwnd(OutlookCode.objOutlookApp.ActiveWindow)
                                       ' Owning the WPF dialog with the Outlook window keeps it
                                       ' above Outlook, tied to that window.
                                       Dim wih As New WindowInteropHelper(CType(EventHandler.m_fOpenCaseAtt, System.Windows.Window)) With {

@@ -149,7 +149,7 @@ Partial Public Class AddinModule
             ' The timer starts before the reply test. It therefore runs for every new unsaved,
             ' unsent mail, including ones that leave at the subject check below. A Windows Forms
             ' timer ticks through the message loop of the thread that created it.
-            AddHandler oDrillTimer.Tick, New EventHandler(AddressOf mtComposer_Tick)
+            AddHandler oDrillTimer.Tick, New System.EventHandler(AddressOf mtComposer_Tick)
             ' monitor the item once every two seconds
             oDrillTimer.Interval = 2000
             oDrillTimer.Start()

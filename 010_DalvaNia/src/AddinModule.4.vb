@@ -13,9 +13,6 @@ Imports KHDocumentClassControls
 
 Partial Public Class AddinModule
     Inherits AddinExpress.MSO.ADXAddinModule
-    <DllImport("kernel32.dll", EntryPoint:="WritePrivateProfileString", SetLastError:=True)> _
-    Private Shared Function WritePrivateProfileString(ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Boolean
-    End Function
     Private SW_RESTORE As Integer = 9
     Private WithEvents dtRecheckSentItems As System.Windows.Forms.Timer = Nothing
     Private mbExplorerFunctionalityStarted As Boolean = False

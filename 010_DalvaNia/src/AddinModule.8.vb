@@ -470,7 +470,7 @@ Partial Public Class AddinModule
         Dim sSql As String
         Dim oKHData As KHData = DBManager.GetGalvoNixObject
         If Not oKHData Is Nothing Then
-            sSql = GetSQLStatement("AddSuggestedCaseAssociate", {CaseCode, oSug.Code, oSug.KEYID, oSug.Type})
+            sSql = GetSQLStatement("AddSuggestedCaseAssociate", {CaseCode, oSug.Code, oSug.KEYID.ToString, oSug.Type})
             Try
 
                 Call oKHData.ExecuteStatement(sSql, True)

@@ -369,7 +369,7 @@ Partial Public Class AddinModule
 
                 Try
 
-                    Dim sFolder As String = CreateATempFolder()
+                    Dim sFolder As String = CreateATempFolder("", 0)
                     ' Only the stored file's name is kept, placed inside a fresh temporary folder.
                     sFolder = Path.Combine(sFolder, Path.GetFileName(thisFilename))
 

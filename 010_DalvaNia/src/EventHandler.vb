@@ -445,7 +445,7 @@ Partial Public Class EventHandler
         End If
     End Sub
 
-    Private Sub oAI_Close() Handles oAI.Close
+    Private Sub oAI_Close() Handles oAI.InspectorClose
         Dim hilightedAppt As Outlook.AppointmentItem = Nothing
         Try
             hilightedAppt = TryCast(OutlookCode.objOutlookApp.ActiveInspector.CurrentItem, Outlook.AppointmentItem)
@@ -1523,7 +1523,7 @@ Partial Public Class EventHandler
                                 'Convert to pdf to output the pdf in the same directory as the document
                                 Try
                                     Dim oConverterResult As LanneVan.ConverterResult = LanneVan.Pose.ConvertToPDF(strFile, System.IO.Path.GetDirectoryName(strFile), bIncludeTrackChanges)
-                                    If oConverterResult.Response = LanneVan.Pose.ConverterResponse.NoError Then
+                                    If oConverterResult.Response = LanneVan.Pose.ConverterResponse.ok Then
                                         strFile = oConverterResult.ConvertedFile
                                         strExt = System.IO.Path.GetExtension(oConverterResult.ConvertedFile)
                                     Else
@@ -1661,7 +1661,7 @@ Partial Public Class EventHandler
                             End Try
 
                             Dim oResult As LanneVan.ConverterResult = LanneVan.Pose.ConvertToMSG(sTempFldr, System.IO.Path.GetDirectoryName(sTempFldr))
-                            If oResult.Response = LanneVan.Pose.ConverterResponse.NoError Then
+                            If oResult.Response = LanneVan.Pose.ConverterResponse.ok Then
                                 sTempFldr = oResult.ConvertedFile
                             End If
                         End If

@@ -270,4 +270,11 @@ Module RedemptionCode
     Public Const PR_ID_EXCH As Integer = &H66700102
     Public Const PR_ID_PST As Integer = &HFFF0102
 
+    ''' <summary>The account kinds EventHandler tells apart, as OutlookCode.AccountType (OlAccountType) values.</summary>
+    Friend Enum rdoStoreType
+        olExchange = Microsoft.Office.Interop.Outlook.OlAccountType.olExchange
+        olSmtp = Microsoft.Office.Interop.Outlook.OlAccountType.olPop3
+        olUnknown = Microsoft.Office.Interop.Outlook.OlAccountType.olOtherAccount
+    End Enum
+
 End Module

@@ -1158,7 +1158,7 @@ Public Class frmSendTop
     ''' </summary>
     Private Sub DoSelectAssociates()
         Dim strMatterNo As String
-        Dim myAssociateList As DataTable
+        Dim myAssociateList As List(Of LorroRix.CaseAssociate)
         Dim frmSCA As LorroRix.SelectCaseAssociates
         Dim moCurrentRecList As LorroRix.MailRecipientList
         Dim sAddr As String
@@ -1325,7 +1325,7 @@ Public Class frmSendTop
             End If
             If bDoWarning AndAlso Not Me.moLinksAdded Is Nothing AndAlso Me.moLinksAdded.LinksAdded Then
 
-                Dim oRPW As New LorroRix.RecipientLinkWarning()
+                Dim oRPW As New LorroRix.RecipientLinkWarningDialog()
                 ' Skipped when the user has chosen not to see this warning again.
                 If Not oRPW.DoNotShowAgain Then
                     Dim hwnd As IntPtr = OLEWindow.GetHwnd(Me.InspectorObj)

@@ -185,6 +185,13 @@ Namespace Microsoft.Office.Interop.Outlook
             Explorers.Add(Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox))
         End Sub
 
+        ''' <summary>The application itself (Outlook's Application.Application).</summary>
+        Public ReadOnly Property Application As Application
+            Get
+                Return Me
+            End Get
+        End Property
+
         Public Function GetNamespace(Type As String) As [NameSpace]
             If Not String.Equals(Type, "MAPI", StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("Unknown namespace " & Type)
             Return Session
@@ -313,6 +320,11 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Function GetAddressEntryFromID(ID As String) As AddressEntry
             Return CType(GetItemFromID(ID), AddressEntry)
+        End Function
+
+        ''' <summary>The session's address book: every address entry the session holds.</summary>
+        Public Function GetGlobalAddressList() As AddressList
+            Return New AddressList(moById.Values.OfType(Of AddressEntry)().ToList())
         End Function
 
         Public Function CreateRecipient(RecipientName As String) As Recipient
@@ -805,6 +817,45 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Function GetExchangeUser() As ExchangeUser
             If AddressEntryUserType <> OlAddressEntryUserType.olExchangeUserAddressEntry AndAlso AddressEntryUserType <> OlAddressEntryUserType.olExchangeRemoteUserAddressEntry Then Return Nothing
             Return New ExchangeUser With {.Name = Name, .PrimarySmtpAddress = Address}
+        End Function
+    End Class
+
+    Public Class AddressList
+        Public ReadOnly Property AddressEntries As AddressEntries
+
+        Friend Sub New(entries As List(Of AddressEntry))
+            AddressEntries = New AddressEntries(entries)
+        End Sub
+    End Class
+
+    ''' <summary>Address entries by 1-based position or by name.</summary>
+    Public Class AddressEntries
+        Implements IEnumerable
+        Private ReadOnly moList As List(Of AddressEntry)
+
+        Friend Sub New(entries As List(Of AddressEntry))
+            moList = entries
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return moList.Count
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(Index As Object) As AddressEntry
+            Get
+                If TypeOf Index Is String Then
+                    Dim e As AddressEntry = moList.FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
+                    If e Is Nothing Then Throw New COMException("The address entry could not be found")
+                    Return e
+                End If
+                Return moList(CInt(Index) - 1)
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return moList.GetEnumerator()
         End Function
     End Class
 

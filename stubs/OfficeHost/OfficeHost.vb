@@ -126,7 +126,9 @@ Module OfficeHost
                 Try
                     If Not GetType(ADXAddinModule).IsAssignableFrom(t) OrElse t.IsAbstract Then Continue For
                 Catch ex As TypeLoadException
-                    Continue For ' a type this runtime can't load (WPF under Mono) is no add-in module
+                    ' A type this runtime can't load (WPF under Mono) is no add-in module, unless it is the one asked for.
+                    If String.Equals(t.FullName, sProgId, StringComparison.OrdinalIgnoreCase) Then Console.WriteLine("host: " & sProgId & " can't be loaded here: " & ex.Message)
+                    Continue For
                 End Try
                 If String.Equals(ProgIdOf(t), sProgId, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(t.FullName, sProgId, StringComparison.OrdinalIgnoreCase) Then Return t
             Next

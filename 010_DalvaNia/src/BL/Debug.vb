@@ -1,7 +1,7 @@
 Imports GarlaZo
 
 Namespace BL
-Friend Class Debug
+Partial Friend Class Debug
     ''' <summary>
     ''' This class handles the debugging info, output trace to log file
     ''' </summary>
@@ -21,7 +21,7 @@ Friend Class Debug
     '3 = programmer asserts
     '4 = programmer asserts all through code
     '
-    Private Shared DebugLevel As Integer = 2
+    Private Shared nDebugLevel As Integer = 2
 
     ''' <summary>
     ''' Whether the trace object has been initialised or not
@@ -110,15 +110,15 @@ Friend Class Debug
                     Case 1 ' Low level 
                         oListener.WriteLine(System.DateTime.Now & " -1- " & dbMessage)
                     Case 2 ' Intermediate level - errors and warnings
-                        If DebugLevel >= 2 Then
+                        If nDebugLevel >= 2 Then
                             oListener.WriteLine(System.DateTime.Now & " -2- " & dbMessage)
                         End If
                     Case 3 ' Highest level - non fatal asserts
-                        If DebugLevel >= 3 Then
+                        If nDebugLevel >= 3 Then
                             oListener.WriteLine(System.DateTime.Now & " -3- " & dbMessage)
                         End If
                     Case 4 ' All asserts
-                        If DebugLevel >= 4 Then
+                        If nDebugLevel >= 4 Then
                             oListener.WriteLine(System.DateTime.Now & " -4- " & dbMessage)
                         End If
                 End Select
@@ -162,15 +162,15 @@ Friend Class Debug
                     Case 1 ' Low level 
                         oListener.WriteLine(System.DateTime.Now & " -1- " & sErrorMsg)
                     Case 2 ' Intermediate level - errors and warnings
-                        If DebugLevel >= 2 Then
+                        If nDebugLevel >= 2 Then
                             oListener.WriteLine(System.DateTime.Now & " -2- " & sErrorMsg)
                         End If
                     Case 3 ' Highest level - non fatal asserts
-                        If DebugLevel >= 3 Then
+                        If nDebugLevel >= 3 Then
                             oListener.WriteLine(System.DateTime.Now & " -3- " & sErrorMsg)
                         End If
                     Case 4 ' All asserts
-                        If DebugLevel >= 4 Then
+                        If nDebugLevel >= 4 Then
                             oListener.WriteLine(System.DateTime.Now & " -4- " & sErrorMsg)
                         End If
                 End Select
@@ -246,11 +246,11 @@ Friend Class Debug
         Try
             ' An empty setting falls back to level 2.
             If RedemptionCode.CheckString(DavSettings.GetDavValue("DEBUGLEVEL")) = "" Then
-                DebugLevel = 2
+                nDebugLevel = 2
             Else
                 ' A non-numeric value makes Parse throw, so DebugLevel keeps its previous value
                 ' and the error is logged at level 2.
-                DebugLevel = Integer.Parse(DavSettings.GetDavValue("DEBUGLEVEL"))
+                nDebugLevel = Integer.Parse(DavSettings.GetDavValue("DEBUGLEVEL"))
             End If
 
         Catch ex As Exception

@@ -1771,7 +1771,7 @@ Namespace BL
                         bChainStripped = True
                         If strOriginalSubject.IndexOf("RE:", 0, StringComparison.InvariantCultureIgnoreCase) > -1 Or strOriginalSubject.IndexOf("FW:", 0, StringComparison.InvariantCultureIgnoreCase) > -1 Or strOriginalSubject.IndexOf("fwd:", 0, StringComparison.InvariantCultureIgnoreCase) > -1 Or sNewBody.IndexOf("<div class=""gmail", 0, StringComparison.InvariantCultureIgnoreCase) > -1 Then
                             Dim thisMsg As LanneVan.ConverterResult = LanneVan.Pose.FixEmailIssues(sSavePath, False, True)
-                            If thisMsg.Response = LanneVan.Pose.ConverterResponse.Success Then sEmailBody = thisMsg.Data
+                            If thisMsg.Response = LanneVan.Pose.ConverterResponse.ok Then sEmailBody = thisMsg.Data
                         End If
                         Try
                             If oRDOMail Is Nothing Then
@@ -2468,7 +2468,7 @@ Namespace BL
                         If Q1.DoNotAskAgain = False Then
                             SaveQuestion = New frmSaveEmailQuestion(KHWPFMatSearch.Globals.CaseLabel)
                             EventHandler.PauseReprocessing = True
-                            SaveQuestion.oQ = Q1
+                            SaveQuestion.Answers = Q1
                             If SaveQuestion.ShowDialog() = False Then
                                 EventHandler.PauseReprocessing = False
                                 DBManager.KillKHDataObject(oKHData)
@@ -2484,7 +2484,7 @@ Namespace BL
                                 Return False
                             End If
                             EventHandler.PauseReprocessing = False
-                            Q1 = SaveQuestion.oQ
+                            Q1 = SaveQuestion.Answers
 
                             DavSettings.ProcessQuestion(Q1, bForSend)
 
@@ -2550,7 +2550,7 @@ Namespace BL
                             bChainStripped = True
                             If strOriginalSubject.IndexOf("RE:", 0, StringComparison.InvariantCultureIgnoreCase) > -1 Or strOriginalSubject.IndexOf("FW:", 0, StringComparison.InvariantCultureIgnoreCase) > -1 Or strOriginalSubject.IndexOf("Fwd:", 0, StringComparison.InvariantCultureIgnoreCase) > -1 Or sNewBody2.IndexOf("<div class=""gmail", 0, StringComparison.InvariantCultureIgnoreCase) > -1 Then
                                 Dim thisMsg As LanneVan.ConverterResult = LanneVan.Pose.FixEmailIssues(sSavePath, False, True)
-                                If thisMsg.Response = LanneVan.Pose.ConverterResponse.Success Then sEmailBody = thisMsg.Data
+                                If thisMsg.Response = LanneVan.Pose.ConverterResponse.ok Then sEmailBody = thisMsg.Data
                             End If
                             Try
                                 If oRDOMail Is Nothing Then
@@ -3400,7 +3400,7 @@ Namespace BL
 
                         If Q1.DoNotAskAgain = False Then
                             SaveQuestion = New frmSaveEmailQuestion(KHWPFMatSearch.Globals.CaseLabel)
-                            SaveQuestion.oQ = Q1
+                            SaveQuestion.Answers = Q1
                             EventHandler.PauseReprocessing = True
                             If SaveQuestion.ShowDialog() = False Then
                                 EventHandler.PauseReprocessing = False
@@ -3417,7 +3417,7 @@ Namespace BL
                                 Return False
                             End If
                             EventHandler.PauseReprocessing = False
-                            Q1 = SaveQuestion.oQ
+                            Q1 = SaveQuestion.Answers
                             DavSettings.ProcessQuestion(Q1, bForSend)
                         End If
 

@@ -2,7 +2,7 @@ Imports LorroRix
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
 Namespace BL
-Partial Module OutlookCode
+Partial Friend Class OutlookCode
 
 #Region "AppointmentImport"
 
@@ -12,7 +12,7 @@ Partial Module OutlookCode
     ''' the caller's list first. If sSelectedMatter is empty, the user is asked for a matter.
     ''' Returns False on any setup failure or when nothing is left to file, and True after the loop.
     ''' </summary>
-    Public Function DoAssignAppointments(oItems As List(Of Microsoft.Office.Interop.Outlook.AppointmentItem), sSelectedMatter As String, bUseAutoSaveSentOptions As Boolean) As Boolean
+    Public Shared Function DoAssignAppointments(oItems As List(Of Microsoft.Office.Interop.Outlook.AppointmentItem), sSelectedMatter As String, bUseAutoSaveSentOptions As Boolean) As Boolean
         Dim oGalvoNix As GalvoNix.KHData = DBManager.GetGalvoNixObject
         Dim sMatter As String = ""
         Dim sClientName As String = ""
@@ -676,5 +676,5 @@ Partial Module OutlookCode
 
 #End Region
 
-End Module
+End Class
 End Namespace

@@ -63,7 +63,7 @@ Namespace BL
 
             Else
 
-                oKH = GalvoNix.DBManager.GetGalvoNixObject()
+                oKH = BL.DBManager.GetGalvoNixObject()
 
                 ' The already-filed check only runs when the first entry is the main mail file.
                 ' Importing attachments alone skips the warning.
@@ -184,7 +184,7 @@ Namespace BL
                     ' and the function can still return True.
                     For Each oAttachment In colAttachments
                         Try
-                            Dim oKHEmail As New GalvoNix.KHEmail
+                            Dim oKHEmail As New KHEmail
 
                             oKHEmail.CaseRef = oAttachment.CaseCode
                             If bRegisterAsCompleted Then
@@ -573,7 +573,7 @@ Namespace BL
                     ' Auto-navigation needs the setting on and a main-mail diary ID. It opens the
                     ' entry on a separate STA thread, which the import does not wait for.
                     If bAutoNav And iAutoNavDiaryID <> 0 Then
-                        Dim DiaryThread As New Thread(Sub() OpenDiaryEntryInOutlook(iAutoNavDiaryID))
+                        Dim DiaryThread As New Thread(Sub() Globals.OpenFrameworkDiaryID(iAutoNavDiaryID))
                         DiaryThread.SetApartmentState(ApartmentState.STA)
                         DiaryThread.Start()
                     End If

@@ -301,7 +301,7 @@ Partial Class OutlookCode
                     Try
                         ' The result comes back through blnFileCopied and networkException. An
                         ' exception thrown here is treated the same as a reported failure.
-                        GarlaZo.NetworkSecurity.FileCopy(oAttach.FilePath, oDiary.TrackReference, GarlaZo.NetworkSecurity.Options.None, blnFileCopied, networkException)
+                        GarlaZo.NetworkSecurity.FileCopy(oAttach.FilePath, oDiary.TrackReference, 0, blnFileCopied, networkException)
 
                     Catch ex As Exception
                         blnFileCopied = False

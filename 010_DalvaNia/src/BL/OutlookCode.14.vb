@@ -408,7 +408,7 @@ Partial Friend Class OutlookCode
                 ' The thread is only built and queued here; this method never starts it. Its
                 ' apartment state must be set before Start, because it cannot be changed
                 ' afterwards.
-                objThread = New System.Threading.Thread(AddressOf objCollect.SaveCollectionTheLongWay)
+                objThread = New System.Threading.Thread(Sub() SaveTheCollectionThread(objCollect))
                 objThread.SetApartmentState(System.Threading.ApartmentState.STA)
 
                 ' The timer is created once and kept in the shared field, with a 100 ms interval.
@@ -777,7 +777,7 @@ Partial Friend Class OutlookCode
             If bAutoNavigateToCaseDiary AndAlso nDiaryID <> 0 Then
                 Dim ObjThread2 As System.Threading.Thread
 
-                ObjThread2 = New System.Threading.Thread(Sub() SetCaseDiaryWaitable(nDiaryID))
+                ObjThread2 = New System.Threading.Thread(Sub() Globals.OpenFrameworkDiaryID(nDiaryID))
                 ObjThread2.SetApartmentState(System.Threading.ApartmentState.STA)
                 ObjThread2.Start()
 

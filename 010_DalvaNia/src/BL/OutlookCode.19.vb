@@ -168,7 +168,7 @@ Partial Friend Class OutlookCode
                                 Dim msgConvert As LanneVan.ConverterResult = LanneVan.Pose.ConvertToMSG(oEItem.FilePath, Path.GetDirectoryName(oEItem.FilePath))
                                 ' If conversion fails or throws, the item keeps its .eml path and
                                 ' is copied in that form.
-                                If msgConvert.Response = LanneVan.Pose.ConverterResponse.Success Then
+                                If msgConvert.Response = LanneVan.Pose.ConverterResponse.ok Then
                                     oEItem.FilePath = msgConvert.ConvertedFile
                                     sItemExt = ".msg"
                                 End If
@@ -382,7 +382,7 @@ Partial Friend Class OutlookCode
                     If oEvlavel Is Nothing Then
                         oEvlavel = BL.DBManager.GetGalvoNixObject
                     End If
-                    Dim sSQL As String = BL.Globals.GetSQLStatement("DeleteDiaryStep", _
+                    Dim sSQL As String = Globals.GetSQLStatement("DeleteDiaryStep", _
                                                                     oAttachmentCollection.diaryID.ToString())
                     oEvlavel.FillDataSetFromStatementWithoutTransaction(sSQL)
                 Catch ex As Exception
@@ -606,7 +606,7 @@ Partial Friend Class OutlookCode
                                 If oEvlavel Is Nothing Then
                                     oEvlavel = BL.DBManager.GetGalvoNixObject
                                 End If
-                                sSQL = BL.Globals.GetSQLStatement("DeleteDiaryStep", _
+                                sSQL = Globals.GetSQLStatement("DeleteDiaryStep", _
                                                                   oAttachmentCollection.diaryID.ToString())
                                 oEvlavel.FillDataSetFromStatementWithoutTransaction(sSQL)
                             Catch ex As Exception

@@ -200,7 +200,7 @@ Namespace BL
                 ' Run procedure to check for matter and retrieve details
                 Try
 
-                    ds = cnt.FillDataSetFromStatementWithoutTransaction(ssMessage, StoredProcedureType.SailsSP, True)
+                    ds = cnt.FillDataSetFromStatementWithoutTransaction(ssMessage, True)
                 Catch ex As Exception
 
                 End Try
@@ -209,7 +209,7 @@ Namespace BL
                     'no existing matter
                     ssMessage = GetSQLStatement("NETSPCheckExistingCasesVersion1", New String() {Format(dateSent, "yyyyMMdd HH:mm:ss"), sHash, sCaseRef, "", "0"})
                     Try
-                        ds = cnt.FillDataSetFromStatementWithoutTransaction(ssMessage, StoredProcedureType.SailsSP, True)
+                        ds = cnt.FillDataSetFromStatementWithoutTransaction(ssMessage, True)
                     Catch ex As Exception
 
                     End Try

@@ -198,7 +198,7 @@ IF EXISTS
                 ' Each cleanup step has its own Try, so a failed kill still lets Dispose run.
                 Try
 
-                    GarlaZo.DBManager.KillKHDataObject(oKHData)
+                    BL.DBManager.KillKHDataObject(oKHData)
 
                 Catch
                     ' Silent E&OE
@@ -251,7 +251,7 @@ IF EXISTS
                     IO.File.Delete(sSentItem & ".old")
                 End If
 
-                If LanneVan.Pose.ConvertToEML(sSentItem, Path.GetDirectoryName(sSentItem)).Response = LanneVan.Pose.ConverterResponse.Success Then
+                If LanneVan.Pose.ConvertToEML(sSentItem, Path.GetDirectoryName(sSentItem)).Response = LanneVan.Pose.ConverterResponse.ok Then
                     ' The original is moved aside so ConvertToMSG can recreate the .msg under the
                     ' same path. Errors anywhere in this block are swallowed, and the open below
                     ' uses whatever file is then at sSentItem.
@@ -261,7 +261,7 @@ IF EXISTS
 
                         ' On failure the backup is moved back, so sSentItem still exists for
                         ' OpenSharedItem.
-                        If convertResponse.Response <> LanneVan.Pose.ConverterResponse.Success Then
+                        If convertResponse.Response <> LanneVan.Pose.ConverterResponse.ok Then
                             ' so we do not have the msg and the backup is still there
                             IO.File.Move(sSentItem & ".old", sSentItem)
                         Else

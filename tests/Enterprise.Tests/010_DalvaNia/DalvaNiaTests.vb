@@ -1,0 +1,53 @@
+Imports LorroRix
+Imports Xunit
+Imports Outlook = Microsoft.Office.Interop.Outlook
+
+Namespace DalvaNiaTests
+    ' 010's own classes that hold no WPF type: the Find in Case list (Windows Forms, under Xvfb) and the sender lookup through Redemption on the Outlook stand-in.
+    Public Class DalvaNiaTests
+
+        <Fact>
+        Public Sub CaseSearchForm_ListsEveryCaseTheMailIsIn()
+            Dim oCases As New List(Of AssignedMatter) From {
+                New AssignedMatter With {.MatterCode = "C-1", .ClientName = "Acme", .MatterDescription = "Lease", .Subject = "RE: Lease", .ActionID = 11},
+                New AssignedMatter With {.MatterCode = "C-2", .ClientName = "Birch", .MatterDescription = "Sale", .Subject = "FW: Sale", .ActionID = 12}}
+            Using oForm As New DalvaNia.CaseSearchForm()
+                oForm.vCaseData = oCases
+                oForm.Show()
+                Assert.Equal(2, oForm.lvCases.Items.Count)
+                Assert.Equal({"C-2", "Birch", "Sale", "FW: Sale"}, oForm.lvCases.Items(1).SubItems.Cast(Of System.Windows.Forms.ListViewItem.ListViewSubItem).Select(Function(s) s.Text).ToArray())
+                Assert.Same(oCases(0), oForm.SelectedMatter)
+                oForm.lvCases.Items(1).Selected = True
+                Assert.Same(oCases(1), oForm.SelectedMatter)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub AppointmentTop_OfflineShowsCaseNumberWithoutLookup()
+            Dim bWas As Boolean = DalvaNia.Globals.gbOffline
+            DalvaNia.Globals.gbOffline = True
+            Try
+                Using oForm As New DalvaNia.frmAppointmentTop()
+                    oForm.SetClientNameAndDescription("C-9")
+                    Assert.Equal("C-9", oForm.Controls.Find("lblCaseNumber", True)(0).Text)
+                End Using
+            Finally
+                DalvaNia.Globals.gbOffline = bWas
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub GetSenderAddressFromItem_ReadsSentMailsSenderThroughRedemption()
+            Dim oApp As New Outlook.Application()
+            DalvaNia.BL.OutlookCode.SetOutlookApp(oApp)
+            Dim oMail As Outlook.MailItem = CType(oApp.CreateItem(Outlook.OlItemType.olMailItem), Outlook.MailItem)
+            oMail.Subject = "Lease"
+            oMail.Recipients.Add("ann@x.ie")
+            oMail.Send()
+            Assert.Equal(oApp.Session.CurrentUser.Address, DalvaNia.RedemptionCode.GetSenderAddressFromItem(CObj(oMail)))
+            ' A draft is not in the session yet: Redemption cannot find it and the item's own sender address (none) is used.
+            Dim oDraft As Object = oApp.CreateItem(Outlook.OlItemType.olMailItem)
+            Assert.Equal("", DalvaNia.RedemptionCode.GetSenderAddressFromItem(oDraft))
+        End Sub
+    End Class
+End Namespace

@@ -75,14 +75,14 @@ Partial Public Class KHData
         ' SQL server connection
         msConnectionString = "Provider=" + msProvider + ";" +
           "Server=" + msEvlavelServer
-        If Not String.IsNullOrEmpty(msDBType) AndAlso (
-                msDBType = "SQL") Then
-          msConnectionString += msPersistSecurityInfo
-        End If
 
         ' The port is joined to the server with a comma, SQL Server's host,port form.
         If Not String.IsNullOrEmpty(msEvlavelPort) Then
           msConnectionString += "," + msEvlavelPort
+        End If
+        If Not String.IsNullOrEmpty(msDBType) AndAlso (
+                msDBType = "SQL") Then
+          msConnectionString += msPersistSecurityInfo
         End If
 
         msConnectionString +=

@@ -7,7 +7,7 @@ Partial Public Class Pose
     ''' <summary>
     ''' Checks the source, prepares the target folder and builds the full target path into
     ''' sToFileName. An empty sFile skips all source checks, and an empty sToFolder leaves
-    ''' sToFileName unchanged. Callers treat ConverterResponse.complete as success.
+    ''' sToFileName unchanged. Callers treat ConverterResponse.ok as success.
     ''' </summary>
     Private Shared Function PrepareConverter(sFile As String, sToFolder As String, ByRef sToFileName As String, bOverWriteIfExists As Boolean, sTargetExtension As String) As ConverterResult
 

@@ -21,7 +21,7 @@ namespace SelvoVan
             failure = 1,
             passwordprotected = 2,
             open_success = success,
-            open_failure = failure
+            open_failure = passwordprotected
         }
 
         /// <summary>

@@ -62,19 +62,20 @@ Namespace SelvoVanTests
             Dim sFile As String = Path.GetTempFileName()
             Try
                 File.WriteAllText(sFile, sContent)
-                Assert.Equal(MUPDFWrapper.openfileresult.open_failure, MUPDFWrapper.openfile(sFile))
+                Assert.Equal(MUPDFWrapper.openfileresult.failure, MUPDFWrapper.openfile(sFile))
                 Assert.Equal(0, MUPDFWrapper.PageCount())
             Finally
                 File.Delete(sFile)
             End Try
         End Sub
 
-        ' A file the empty password cannot open is reported as password-protected and closed.
+        ' A file the empty password cannot open is reported as password-protected and closed: the
+        ' result the viewer reads as open_failure and answers with its password notice.
         <Fact>
         Public Sub EncryptedPdfIsPasswordProtected()
             Dim sPdf As String = MakePdf(True)
             Try
-                Assert.Equal(MUPDFWrapper.openfileresult.passwordprotected, MUPDFWrapper.openfile(sPdf))
+                Assert.Equal(MUPDFWrapper.openfileresult.open_failure, MUPDFWrapper.openfile(sPdf))
                 Assert.Equal(0, MUPDFWrapper.PageCount())
             Finally
                 File.Delete(sPdf)

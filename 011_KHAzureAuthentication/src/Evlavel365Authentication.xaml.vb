@@ -996,6 +996,7 @@ Partial Public Class Evlavel365Authentication
                 If String.IsNullOrEmpty(oAzureLogonDTOResponse.result.OTPAccessToken) Then
                     AzureAuthenticationFailed()
                     AzureAuthentication.RaiseCatastrophicFailure()
+                    Return
                 End If
                 oAzureLogonDTOResponse.result.Username = tbEmailAddress.Text
 
@@ -1195,10 +1196,12 @@ Partial Public Class Evlavel365Authentication
                 If oAzureLogonDTOSentResponse Is Nothing Then
                     AzureAuthenticationFailed()
                     AzureAuthentication.RaiseCatastrophicFailure()
+                    Return
                 End If
                 If oAzureLogonDTOSentResponse.result Is Nothing Then
                     AzureAuthenticationFailed()
                     AzureAuthentication.RaiseCatastrophicFailure()
+                    Return
                 End If
                 Dim oEvlavel365OTP As Evlavel365OTP = Nothing
                 Try
@@ -1220,6 +1223,7 @@ Partial Public Class Evlavel365Authentication
             Else
                 AzureAuthenticationFailed()
                 AzureAuthentication.RaiseCatastrophicFailure()
+                Return
             End If
 
         End If

@@ -45,6 +45,7 @@ Partial Public Class AddinModule
                         ' The file is fetched by track reference and current version. FilePath
                         ' only supplies the local file name.
                         NetworkSecurity.FileCopy(oDocument.TrackReference, oDocument.CurrentVersion, sLocalFile)
+                        Process.Start(sLocalFile)
                     End If
 
                 End If

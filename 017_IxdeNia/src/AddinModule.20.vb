@@ -63,7 +63,7 @@ Partial Public Class AddinModule
                 ' A matching hash means this saved file is unchanged since it was last tracked, so
                 ' there is nothing to upload.
                 If CheckPathHash(sPath, yHash) Then
-                    If CaseDoc.AutoSave = CaseDoc.AutoSaveSettings.SaveCurrent Then
+                    If CaseDoc.AutoSave = CaseDoc.AutoSaveSettings.PromptOnAllDocuments Then
                         oEDoc.Saved = bCurrentSavedState
                     End If
 
@@ -95,9 +95,9 @@ Partial Public Class AddinModule
                 Return
             End If
 
-            ' In SaveCurrent mode the backup is made but nothing is uploaded, and the workbook
+            ' In PromptOnAllDocuments mode the backup is made but nothing is uploaded, and the workbook
             ' stays marked unsaved.
-            If CaseDoc.AutoSave = CaseDoc.AutoSaveSettings.SaveCurrent Then
+            If CaseDoc.AutoSave = CaseDoc.AutoSaveSettings.PromptOnAllDocuments Then
                 Try
                     oEDoc.Saved = False
                 Catch

@@ -279,6 +279,7 @@ Partial Public Class AddinModule
     AddHandler CaseDoc.OpenWordDocumentFromTrackReference, AddressOf OpenWordDocumentFromTrackReference
     AddHandler CaseDoc.OpenExcelDocumentFromTrackReference, AddressOf OpenExcelDocumentFromTrackReference
     AddHandler CaseDoc.CheckConnection, AddressOf CheckConnection
+    AddHandler GarlaZo.NetworkSecurity.GetDocumentText, Sub(sFile As String, ByRef sDocumentText As String) KHDocTextHandler.DocText.GetDocumentText(sFile, True, sDocumentText)
 
     ' Must run before any form is created for the styles to apply.
     Application.EnableVisualStyles()

@@ -30,7 +30,7 @@ Friend Class Globals
                 '
                 If String.IsNullOrEmpty(ComponentLogon.LogonHandler.sHandler) Then
                     Try
-                        ComponentLogon.LogonHandler.LogonToEvlavel("KHFramework", "KHDesktop_OutlookAddin", AddinModule.AzureEmailAddress)
+                        ComponentLogon.LogonHandler.LogonToEvlavel("KHFramework", "KHDesktop_OfficeAddin", AddinModule.AzureEmailAddress)
                     Catch
                     End Try
                 End If

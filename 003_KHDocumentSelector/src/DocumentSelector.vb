@@ -32,6 +32,7 @@ Public Class DocumentSelector
                 Dim ds As DataSet = Nothing
                 Dim aParam(0) As OleDb.OleDbParameter
                 aParam(0) = New OleDb.OleDbParameter("@HandlerCode", OleDb.OleDbType.VarChar, 10)
+                aParam(0).Value = msLastHandlerRetrieved
 
                 Try
                     ds = objKHData.FillDataSetWithoutTransaction("[dbo].[ky_NETGetHandlerLogon]", aParam)

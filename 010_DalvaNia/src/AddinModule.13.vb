@@ -138,7 +138,7 @@ Partial Public Class AddinModule
             Dim oReprocessThread As Thread = Nothing
             Try
 
-                oReprocessThread = New Thread(Sub() ProcessMailFolderEntries(Nothing, sEntryIDs, bSaveCaseCode, bSaveClientName, bSaveCaseDescription))
+                oReprocessThread = New Thread(Sub() ProcessMailFolderEntries(TryCast(Me.HostApplication, Outlook.Application), sEntryIDs, bSaveCaseCode, bSaveClientName, bSaveCaseDescription))
 
                 ' Set thread state to ApartmentState.STA which is required for the clipboard-related
                 ' methods to work.

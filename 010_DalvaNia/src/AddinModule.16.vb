@@ -220,6 +220,7 @@ Partial Public Class AddinModule
             elpc.sCurrentAction = ""
             elpc.bSentItems = False
             elpc.hWnd = IntPtr.Zero
+            elpc.nControlTag = iEnumCount
 
             Try
                 Try

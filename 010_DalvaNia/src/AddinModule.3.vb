@@ -251,7 +251,7 @@ Partial Public Class AddinModule
         Me.AdxRibbonGroup3.Controls.Add(Me.AdxMailDown)
         Me.AdxRibbonGroup3.Id = "adxRibbonGroup_70ad6f2f1049416880b908e28dd5a354"
         Me.AdxRibbonGroup3.ImageTransparentColor = System.Drawing.Color.Transparent
-        Me.AdxRibbonGroup3.InsertAfterId = "GroupZoom"
+        Me.AdxRibbonGroup3.InsertAfterIdMso = "GroupZoom"
         Me.AdxRibbonGroup3.Ribbons = AddinExpress.MSO.ADXRibbons.msrOutlookMailRead
         '
         'rbInspAssignAttachmentsNew

@@ -257,7 +257,7 @@ Partial Public Class AddinModule
 
                         End Try
 
-                        Dim frm2 As New region.t_Class.fDoWork(oInsp, Nothing, False, oAttachmentListNewRDOSend, oAttachmentListExistingMsgSend, oOwner)
+                        Dim frm2 As New region.t_Class.fDoWork(oInsp, Nothing, False, oAttachmentListNewRDOSend, oAttachmentListExistingMsgSend, oOwner, nControlTag)
 
 
                         If frm2.ShowDialog() = True Then

@@ -7,6 +7,7 @@ Public Class EnumListProgressCount
     Public Property sCurrentAction As String = ""
     Public Property bSentItems As Boolean
     Public Property hWnd As IntPtr
+    Public Property nControlTag As Integer
 End Class
 
 ''' <summary>
@@ -24,7 +25,7 @@ Public Class BackgroundThread
         Dim bDeleteMail As Boolean = False
         Dim sAction As String = elpc.sCurrentAction
         bSuccess = OutlookCode.DoAssignAttachments(Nothing, elpc.hWnd, String.Empty, Nothing, elpc.colEnumList, elpc.colReportItemEnumList,
-                                                   String.Empty, String.Empty, elpc.bSentItems, False, 0, sAction, bDeleteMail)
+                                                   String.Empty, String.Empty, elpc.bSentItems, False, elpc.nControlTag, sAction, bDeleteMail)
         elpc.sCurrentAction = sAction
         oResult = bDeleteMail
         bNoCaseRef = bSuccess

@@ -16,13 +16,15 @@ Namespace region
             Private ReadOnly mbForSend As Boolean
             Private ReadOnly moItems As List(Of AttachmentObject)
             Private ReadOnly moMailItems As List(Of AttachmentObject)
+            Private ReadOnly mnControlTag As Integer
 
-            Public Sub New(oInspector As Object, sSelectedMatter As String, bForSend As Boolean, oItems As List(Of AttachmentObject), oMailItems As List(Of AttachmentObject), oOwner As Window)
+            Public Sub New(oInspector As Object, sSelectedMatter As String, bForSend As Boolean, oItems As List(Of AttachmentObject), oMailItems As List(Of AttachmentObject), oOwner As Window, Optional nControlTag As Integer = 0)
                 moInspector = oInspector
                 msSelectedMatter = If(sSelectedMatter, String.Empty)
                 mbForSend = bForSend
                 moItems = If(oItems, New List(Of AttachmentObject))
                 moMailItems = oMailItems
+                mnControlTag = nControlTag
                 If oOwner IsNot Nothing Then Owner = oOwner
                 Title = Globals.ApplicationName
                 Width = 320
@@ -42,7 +44,7 @@ Namespace region
                 Catch
                 End Try
                 Dim bDone As Boolean = OutlookCode.DoAssignAttachments(Me, hWnd, String.Empty, moMailItems, moItems, New List(Of AttachmentObject),
-                                                                      msSelectedMatter, String.Empty, False, mbForSend, 0, sAction, bDeleteMail)
+                                                                      msSelectedMatter, String.Empty, False, mbForSend, mnControlTag, sAction, bDeleteMail)
                 DialogResult = bDone
             End Sub
         End Class

@@ -11,6 +11,7 @@ Partial Public Class frmReadTop
     ''' </summary>
     Private Sub dtLoadTimer_Tick(sender As Object, e As EventArgs) Handles dtLoadTimer.Tick
         KillLoadTimer()
+        moInspector = TryCast(Me.InspectorObj, Outlook.InspectorEvents_10_Event)
         Dim oItem As Object = Nothing
         Try
             oItem = CType(Me.InspectorObj, Outlook.Inspector).CurrentItem

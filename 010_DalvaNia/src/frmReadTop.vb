@@ -24,6 +24,7 @@ Public Class frmReadTop
     ''' recreates the control if it is gone.
     ''' </summary>
     Private mbInspectorUnloaded As Boolean = False
+    Private WithEvents moInspector As Outlook.InspectorEvents_10_Event
 
     Private mnLogonAttempts As Integer = 0
 
@@ -986,7 +987,7 @@ Public Class frmReadTop
     ''' This only marks the panel for reload. The actual reload waits for the next
     ''' ADXInspectorActivate.
     ''' </summary>
-    Private Sub moInspector_Close()
+    Private Sub moInspector_Close() Handles moInspector.Close
         mbInspectorUnloaded = True
     End Sub
 

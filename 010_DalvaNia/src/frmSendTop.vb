@@ -50,6 +50,7 @@ Public Class frmSendTop
     ''' Semicolon-joined recipient addresses from the last MailPropertyChange check.
     ''' </summary>
     Private msLastRecipients As String = String.Empty
+    Private WithEvents moMailItem As Outlook.MailItem
     Private WithEvents moSTC2 As LorroRix.SendTopControl = Nothing
 
     ''' <summary>
@@ -667,7 +668,7 @@ Public Class frmSendTop
                         bDoneLogon = True
                     Else
                         Try
-                            LogonHandler.LogonToEvlavel("KHFramework", "KHDesktop_OutlookAddin", Me.AddinModule.AzureEmailAddress)
+                            LogonHandler.LogonToEvlavel("KHFramework", "KHDesktop_OutlookAddin", DalvaNia.AddinModule.AzureEmailAddress)
                             If Not String.IsNullOrEmpty(LogonHandler.sHandler) Then
                                 bDoneLogon = True
                             End If
@@ -761,7 +762,7 @@ Public Class frmSendTop
                         bDoneLogon = True
                     Else
                         Try
-                            LogonHandler.LogonToEvlavel("KHFramework", "KHDesktop_OutlookAddin", Me.AddinModule.AzureEmailAddress)
+                            LogonHandler.LogonToEvlavel("KHFramework", "KHDesktop_OutlookAddin", DalvaNia.AddinModule.AzureEmailAddress)
                             If Not String.IsNullOrEmpty(LogonHandler.sHandler) Then
                                 bDoneLogon = True
                             End If
@@ -887,6 +888,7 @@ Public Class frmSendTop
                                 ' attachments temporarily
                                 msTempFolder = Globals.CreateATempFolder("", 0)
 
+                                moMailItem = TryCast(TryCast(Me.InspectorObj, Microsoft.Office.Interop.Outlook.Inspector).CurrentItem, Microsoft.Office.Interop.Outlook.MailItem)
                                 oDH = DalvaNia.AddinModule.oDH
                                 ' The attachments dialog is a WPF window that belongs to the
                                 ' dispatcher thread of oDH, so every read or write of
@@ -1121,7 +1123,7 @@ Public Class frmSendTop
                         bDoneLogon = True
                     Else
                         Try
-                            LogonHandler.LogonToEvlavel("KHFramework", "KHDesktop_OutlookAddin", Me.AddinModule.AzureEmailAddress)
+                            LogonHandler.LogonToEvlavel("KHFramework", "KHDesktop_OutlookAddin", DalvaNia.AddinModule.AzureEmailAddress)
                             If Not String.IsNullOrEmpty(LogonHandler.sHandler) Then
                                 bDoneLogon = True
                             End If
@@ -1290,7 +1292,7 @@ Public Class frmSendTop
     ''' warning shows only when this string differs from msLastRecipients, which is then updated. An
     ''' empty recipient list changes nothing.
     ''' </summary>
-    Private Sub MailPropertyChange(ByVal Name As String)
+    Private Sub MailPropertyChange(ByVal Name As String) Handles moMailItem.PropertyChange
         Dim bDoWarning As Boolean = False
         Dim oMailItem As Outlook.MailItem
         Dim strAddresses As String

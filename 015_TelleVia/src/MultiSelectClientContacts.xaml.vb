@@ -28,7 +28,7 @@ Partial Class MultiSelectClientContacts
 
     ''' <summary>Set the Cancelled flag to true</summary>
     Public Sub HandleCancel() Implements IDialog.HandleCancel
-        ' This only sets the flag; it does not close the window.
+        ' This only sets the flag; the IsCancel button closes the window.
         Me.Cancelled = True
     End Sub
 

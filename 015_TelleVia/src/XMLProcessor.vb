@@ -551,7 +551,7 @@ Friend Class XMLProcessor
     ''' </summary>
     Private Sub AddFieldNodeIfMissing(ByVal oFields As XmlDocument, ByVal sField As String)
         Dim oNodeLevel2 As XmlElement
-        oNodeLevel2 = oFields.SelectSingleNode("Fields/Field[@id=""" & sField.Replace("&", "&amp;").Replace("""", "&quot").Replace("'", "&apos;").ToLower & """]")
+        oNodeLevel2 = oFields.SelectSingleNode("Fields/Field[@id=""" & sField.Replace("""", "&quot").ToLower & """]")
         If oNodeLevel2 Is Nothing Then
             oNodeLevel2 = oFields.CreateElement("Field")
             oFields.SelectSingleNode("Fields").AppendChild(oNodeLevel2)

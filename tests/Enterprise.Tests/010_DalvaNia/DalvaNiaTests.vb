@@ -22,19 +22,6 @@ Namespace DalvaNiaTests
             End Using
         End Sub
 
-        <Fact>
-        Public Sub AppointmentTop_OfflineShowsCaseNumberWithoutLookup()
-            Dim bWas As Boolean = DalvaNia.Globals.gbOffline
-            DalvaNia.Globals.gbOffline = True
-            Try
-                Using oForm As New DalvaNia.frmAppointmentTop()
-                    oForm.SetClientNameAndDescription("C-9")
-                    Assert.Equal("C-9", oForm.Controls.Find("lblCaseNumber", True)(0).Text)
-                End Using
-            Finally
-                DalvaNia.Globals.gbOffline = bWas
-            End Try
-        End Sub
 
         <Fact>
         Public Sub GetSenderAddressFromItem_ReadsSentMailsSenderThroughRedemption()

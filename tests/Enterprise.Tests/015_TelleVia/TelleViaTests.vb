@@ -65,6 +65,22 @@ Public Class TelleViaTests
         End Try
     End Sub
 
+    ' A multi-select contact field ("#@&?") is met as the field and again as its LCN: part, here twice:
+    ' the collect pass finds the Field already added and keeps one, so its contacts are asked for once.
+    <Fact>
+    Public Sub CollectAddsAFieldWithAmpersandOnce()
+        Dim sPath As String = Path.Combine(Path.GetTempPath(), "tv_" & Guid.NewGuid.ToString("N") & ".xml")
+        File.WriteAllText(sPath, "<w:document xmlns:w=""" & W & """><w:body><w:p><w:r><w:t>[lcn:name#@&amp;?] and [lcn:name#@&amp;?]</w:t></w:r></w:p></w:body></w:document>")
+        Try
+            Dim oDTG = NewDoc("<Fields/>")
+            Dim oCollect As New TelleVia.XMLProcessor With {.oDTG = oDTG, .sPath = sPath}
+            oCollect.ProcessXMLFields()
+            Assert.Equal(New String() {"lcn:name#@&?"}, oDTG.Fields.SelectNodes("Fields/Field").Cast(Of XmlElement).Select(Function(e) e.GetAttribute("id")).ToArray())
+        Finally
+            File.Delete(sPath)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AggregateFieldsAddSubFieldsFirstAndEachIdOnce()
         Dim sAgg As String = "<Field id=""agg""><SubFields><Field id=""can:a.name#01 ""/><Field id=""mat:code""/></SubFields></Field>"

@@ -6,9 +6,13 @@ export MONO_IOMAP=all DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
 need=()
 command -v mono >/dev/null || need+=(mono-complete)
 command -v xvfb-run >/dev/null || need+=(xvfb xauth)
-command -v soffice >/dev/null || need+=(libreoffice-writer libreoffice-calc libreoffice-impress)
-if [ ${#need[@]} -gt 0 ]; then
-  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq --no-install-recommends "${need[@]}" >/dev/null || { echo "0 passed, 1 failed"; exit 1; }
+office=()
+command -v soffice >/dev/null || office+=(libreoffice-writer libreoffice-calc libreoffice-impress)
+if [ ${#need[@]} -gt 0 ] || [ ${#office[@]} -gt 0 ]; then
+  export DEBIAN_FRONTEND=noninteractive
+  apt-get update -qq || { echo "0 passed, 1 failed"; exit 1; }
+  if [ ${#need[@]} -gt 0 ]; then apt-get install -y -qq "${need[@]}" >/dev/null || { echo "0 passed, 1 failed"; exit 1; }; fi
+  if [ ${#office[@]} -gt 0 ]; then apt-get install -y -qq --no-install-recommends "${office[@]}" >/dev/null || { echo "0 passed, 1 failed"; exit 1; }; fi
 fi
 # Azurite, the Azure Storage emulator from npm, for KHAzureFunctions' tests (installed outside the repo).
 AZ=/tmp/enterprise-azurite

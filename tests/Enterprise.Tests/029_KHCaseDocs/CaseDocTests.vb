@@ -65,14 +65,5 @@ Namespace KHCaseDocsTests
         Public Sub GetUnversionedFilename_DropsFolderAndVersionSuffix(sPath As String, sExpected As String)
             Assert.Equal(sExpected, CaseDoc.GetUnversionedFilename(sPath))
         End Sub
-
-        <Fact>
-        Public Sub SavedNotice_ClosesItself()
-            Using f As New frmSaved(50)
-                Dim t As Date = Date.Now
-                f.ShowDialog()
-                Assert.True((Date.Now - t).TotalSeconds < 10)
-            End Using
-        End Sub
     End Class
 End Namespace

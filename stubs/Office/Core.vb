@@ -42,17 +42,10 @@ Namespace Microsoft.Office.Core
 
     ''' <summary>The custom (or built-in) properties of a document, found by name or by 1-based index.</summary>
     Public Class DocumentProperties
-        Implements IEnumerable
+        Inherits Core.OfficeCollection(Of DocumentProperty)
 
-        Private ReadOnly moList As New List(Of DocumentProperty)
         ''' <summary>Raised whenever a property is added, changed through Add or deleted, so the owning document counts as changed.</summary>
         Friend Event Changed()
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(Index As Object) As DocumentProperty
             Get
@@ -81,9 +74,6 @@ Namespace Microsoft.Office.Core
             If moList.Remove(p) Then RaiseEvent Changed()
         End Sub
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>The host's commands by their IdMso; ExecuteMso runs the command the host registered under that id.</summary>

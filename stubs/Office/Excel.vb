@@ -121,9 +121,8 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Workbooks
-        Implements IEnumerable
+        Inherits Core.OfficeCollection(Of Workbook)
         Private ReadOnly moApp As Application
-        Private ReadOnly moList As New List(Of Workbook)
         Private mnNew As Integer
         Friend Property Active As Workbook
 
@@ -168,12 +167,6 @@ Namespace Microsoft.Office.Interop.Excel
             Return moList.ToArray()
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As Workbook
             Get
                 If TypeOf Index Is String Then Return moList.Find(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
@@ -181,9 +174,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
     End Class
 
     Public Class _Workbook

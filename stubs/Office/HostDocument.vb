@@ -6,6 +6,22 @@ Imports System.Text
 Imports System.Xml.Linq
 
 Namespace Microsoft.Office.Core
+    ''' <summary>Stand-in helper, not part of Office's model: the Count and For Each that the hosts' 1-based collections share.</summary>
+    Public MustInherit Class OfficeCollection(Of T)
+        Implements System.Collections.IEnumerable
+        Protected ReadOnly moList As New List(Of T)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return moList.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
+            Return moList.ToArray().GetEnumerator()
+        End Function
+    End Class
+
 
     ''' <summary>
     ''' What the stand-in documents share: the file name, the bytes read from disk, the text typed in,

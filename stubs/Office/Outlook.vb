@@ -479,10 +479,9 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Folders
-        Implements IEnumerable
+        Inherits Core.OfficeCollection(Of MAPIFolder)
         Private ReadOnly moNs As [NameSpace]
         Private ReadOnly moParent As MAPIFolder
-        Private ReadOnly moList As New List(Of MAPIFolder)
 
         Friend Sub New(ns As [NameSpace], parent As MAPIFolder)
             moNs = ns
@@ -495,12 +494,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Return f
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As MAPIFolder
             Get
                 If TypeOf Index Is String Then
@@ -512,9 +505,6 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>The items of a folder, 1-based; ItemAdd fires when one is filed here.</summary>
@@ -739,15 +729,8 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class UserProperties
-        Implements IEnumerable
-        Private ReadOnly moList As New List(Of UserProperty)
+        Inherits Core.OfficeCollection(Of UserProperty)
         Friend Event Changed(sName As String)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(Index As Object) As UserProperty
             Get
@@ -781,9 +764,6 @@ Namespace Microsoft.Office.Interop.Outlook
             RaiseEvent Changed(sName)
         End Sub
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
     End Class
 #End Region
 
@@ -886,9 +866,8 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Recipients
-        Implements IEnumerable
+        Inherits Core.OfficeCollection(Of Recipient)
         Private ReadOnly moNs As [NameSpace]
-        Private ReadOnly moList As New List(Of Recipient)
 
         Friend Sub New(ns As [NameSpace])
             moNs = ns
@@ -906,12 +885,6 @@ Namespace Microsoft.Office.Interop.Outlook
             moList.Add(r)
             Return r
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(Index As Object) As Recipient
             Get
@@ -935,9 +908,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Return String.Join("; ", moList.FindAll(Function(r) r.Type = oType).ConvertAll(Function(r) r.Name))
         End Function
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
     End Class
 #End Region
 
@@ -976,8 +946,7 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Attachments
-        Implements IEnumerable
-        Private ReadOnly moList As New List(Of Attachment)
+        Inherits Core.OfficeCollection(Of Attachment)
         Friend Event Changed()
 
         ''' <summary>Attaches a file (by path) or an item (its saved message text).</summary>
@@ -1000,12 +969,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Return a
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As Attachment
             Get
                 Return moList(CInt(Index) - 1)
@@ -1024,9 +987,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Return moList.IndexOf(a) + 1
         End Function
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
     End Class
 #End Region
 
@@ -1540,9 +1500,8 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Explorers
-        Implements IEnumerable
+        Inherits Core.OfficeCollection(Of Explorer)
         Private ReadOnly moApp As Application
-        Private ReadOnly moList As New List(Of Explorer)
         Friend Property Active As Explorer
 
         Friend Sub New(app As Application)
@@ -1556,21 +1515,12 @@ Namespace Microsoft.Office.Interop.Outlook
             Return e
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As Explorer
             Get
                 Return moList(CInt(Index) - 1)
             End Get
         End Property
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
     End Class
 
     Public Class _Inspector
@@ -1645,9 +1595,8 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Inspectors
-        Implements IEnumerable
+        Inherits Core.OfficeCollection(Of Inspector)
         Private ReadOnly moApp As Application
-        Private ReadOnly moList As New List(Of Inspector)
         Friend Property Active As Inspector
 
         Public Event NewInspector As InspectorsEvents_NewInspectorEventHandler
@@ -1689,37 +1638,21 @@ Namespace Microsoft.Office.Interop.Outlook
             Return moList.ToArray()
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As Inspector
             Get
                 Return moList(CInt(Index) - 1)
             End Get
         End Property
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
     End Class
 
     Public Class Reminders
-        Implements IEnumerable
-        Private ReadOnly moList As New List(Of Object)
+        Inherits Core.OfficeCollection(Of Object)
         Public Event ReminderRemove As ReminderCollectionEvents_ReminderRemoveEventHandler
 
         Friend Sub AddReminder(item As Object)
             moList.Add(item)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
 
         ''' <summary>Dismisses a reminder (1-based) and raises ReminderRemove.</summary>
         Public Sub Remove(Index As Integer)
@@ -1727,9 +1660,6 @@ Namespace Microsoft.Office.Interop.Outlook
             RaiseEvent ReminderRemove()
         End Sub
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
     End Class
 #End Region
 

@@ -100,9 +100,8 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Class
 
     Public Class Presentations
-        Implements IEnumerable
+        Inherits Core.OfficeCollection(Of Presentation)
         Private ReadOnly moApp As Application
-        Private ReadOnly moList As New List(Of Presentation)
         Private mnNew As Integer
         Friend Property Active As Presentation
 
@@ -138,12 +137,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
             Return moList.ToArray()
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As Presentation
             Get
                 If TypeOf Index Is String Then Return moList.Find(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
@@ -151,9 +144,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
     End Class
 
     Public Class _Presentation

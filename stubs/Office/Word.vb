@@ -196,9 +196,8 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Documents
-        Implements IEnumerable
+        Inherits Core.OfficeCollection(Of Document)
         Private ReadOnly moApp As Application
-        Private ReadOnly moList As New List(Of Document)
         Private mnNew As Integer
         Friend Property Active As Document
 
@@ -243,22 +242,12 @@ Namespace Microsoft.Office.Interop.Word
             Return moList.ToArray()
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Object) As Document
             Get
                 If TypeOf Index Is String Then Return moList.Find(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) OrElse String.Equals(x.FullName, CStr(Index), StringComparison.OrdinalIgnoreCase))
                 Return moList(CInt(Index) - 1)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToArray().GetEnumerator()
-        End Function
 
         Friend Shared Function IsTrue(o As Object) As Boolean
             If o Is Nothing OrElse TypeOf o Is System.Reflection.Missing Then Return False

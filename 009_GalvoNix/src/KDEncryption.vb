@@ -31,15 +31,19 @@ Namespace KDCommon
             Return Decrypt(sText, DefaultKey, DefaultSalt)
         End Function
 
-        ''' <summary>Reverses Encrypt with the same key and salt; "" gives "". Text that is not such cipher text throws.</summary>
+        ''' <summary>Reverses Encrypt with the same key and salt; "" gives "", and so does text that is not such cipher text.</summary>
         Public Shared Function Decrypt(sText As String, sKey As String, sSalt As String) As String
             If String.IsNullOrEmpty(sText) Then Return String.Empty
-            Dim aCipher() As Byte = Convert.FromBase64String(sText)
-            Using oAes As Aes = CreateAes(sKey, sSalt), oIn As New MemoryStream(aCipher)
-                Using oCrypt As New CryptoStream(oIn, oAes.CreateDecryptor(), CryptoStreamMode.Read), oReader As New StreamReader(oCrypt, Encoding.UTF8)
-                    Return oReader.ReadToEnd()
+            Try
+                Dim aCipher() As Byte = Convert.FromBase64String(sText)
+                Using oAes As Aes = CreateAes(sKey, sSalt), oIn As New MemoryStream(aCipher)
+                    Using oCrypt As New CryptoStream(oIn, oAes.CreateDecryptor(), CryptoStreamMode.Read), oReader As New StreamReader(oCrypt, Encoding.UTF8)
+                        Return oReader.ReadToEnd()
+                    End Using
                 End Using
-            End Using
+            Catch
+                Return String.Empty
+            End Try
         End Function
 
         Private Shared Function CreateAes(sKey As String, sSalt As String) As Aes

@@ -25,6 +25,15 @@ Public Class GalvoNixTests
         Assert.Equal("", KDEncryption.Decrypt(KDEncryption.Encrypt(Nothing)))
     End Sub
 
+    ' New KHData hands sam.ini's tdf, or without one the default in the code, to Decrypt and goes on with what it
+    ' answers. (With a sam.ini KHData reads it through kernel32, which Mono lacks, so the constructor can't be run
+    ' here.) Text that is not Base64, and Base64 that is no cipher text, both answer "".
+    <Fact>
+    Public Sub KDEncryption_AnswersTextItCannotDecryptWithEmpty()
+        Assert.Equal("", KDEncryption.Decrypt("<ENCRYPTED_DEFAULT_PASSWORD>"))
+        Assert.Equal("", KDEncryption.Decrypt("QUJDRA=="))
+    End Sub
+
     <Fact>
     Public Sub RoamingValues_CancelBlanksAndDefaultsSaveOnlyWhenAsked()
         KHData.CancelAzureLogin()

@@ -113,4 +113,50 @@ Public Class TelleViaTests
         Assert.Equal("C:\a:b", oRuns(3).Parameters)
     End Sub
 
+    ' ResCode and TellaNo hold WPF-typed fields that Mono cannot load, so the statements and the debt breakdown
+    ' template are read here the way those two read them: base name "<assembly>.SQL", and the manifest resource
+    ' whose name holds "revenuedebtbreakdown.xml".
+    Private Shared ReadOnly TelleViaAssembly As Reflection.Assembly = GetType(TelleVia.XMLProcessor).Assembly
+
+    ' KHData runs what DBCode hands it as a stored procedure ("{ CALL name( ?, ? ) }"), so each statement is a name.
+    <Fact>
+    Public Sub EveryIdDBCodeRunsHasAProcedure()
+        Dim sRoot As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(sRoot, "Enterprise.sln"))
+            sRoot = Path.GetDirectoryName(sRoot.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Dim oIds As New SortedSet(Of String)
+        For Each sDir In {"015_TelleVia", "007_TelleVia"}
+            For Each sFile In Directory.GetFiles(Path.Combine(sRoot, sDir, "src"), "*.vb")
+                For Each oMatch As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(File.ReadAllText(sFile), "DBCode\.\w+\(""(\w+)""")
+                    oIds.Add(oMatch.Groups(1).Value)
+                Next
+            Next
+        Next
+        Assert.Contains("XMLGetCaseFields", oIds)
+        Dim oRes As New Resources.ResourceManager(TelleViaAssembly.GetName().Name & ".SQL", TelleViaAssembly)
+        For Each sId In oIds
+            Assert.Matches("^\[dbo\]\.\[ky_\w+\]$", If(oRes.GetString(sId), sId & ": none"))
+        Next
+    End Sub
+
+    ' The cells ProcessRevenueDebtBreakdown fills, reached as it reaches them: the table of the second child's body,
+    ' rows 3 (per tax) and 4 (total), cell -> second child (w:p) -> second child (w:r) -> w:t text.
+    <Fact>
+    Public Sub DebtBreakdownTemplateHoldsTheCellsTheFillReads()
+        Dim sName As String = TelleViaAssembly.GetManifestResourceNames().First(Function(s) s.IndexOf("revenuedebtbreakdown.xml") > -1)
+        Dim oDoc As New XmlDocument
+        Using oReader As New StreamReader(TelleViaAssembly.GetManifestResourceStream(sName))
+            oDoc.LoadXml(oReader.ReadToEnd())
+        End Using
+        Dim oMgr As New XmlNamespaceManager(oDoc.NameTable)
+        oMgr.AddNamespace("w", W)
+        Dim oTable As XmlNode = oDoc.ChildNodes.Item(1).SelectSingleNode("w:body", oMgr).SelectSingleNode("w:tbl", oMgr)
+        Dim fCell = Function(nRow As Integer, nCell As Integer) oTable.ChildNodes.Item(nRow).ChildNodes.Item(nCell).ChildNodes.Item(1).ChildNodes.Item(1).SelectSingleNode("w:t", oMgr).ChildNodes.Item(0).InnerText
+        For Each nRow In {3, 4}
+            Assert.Equal(New String() {"@amountplusminus@amount", "@interestplusminus@interest", "@totalplusminus@total"}, {fCell(nRow, 3), fCell(nRow, 4), fCell(nRow, 5)})
+        Next
+        Assert.All({0, 1, 2}, Sub(n) Assert.NotEmpty(fCell(3, n)))
+    End Sub
+
 End Class

@@ -115,11 +115,52 @@ Partial Public Class AddinModule
         If mtAutoSaveTimer IsNot Nothing Then mtAutoSaveTimer.Start()
     End Sub
 
-    ''' <summary>Word's Save To Case button: files the active document and stamps the track reference it gets.</summary>
+    ''' <summary>Word's Save To Case button: after the same reset and logon gate as Excel's, files the active document and stamps the track reference it gets.</summary>
     Private Sub btnWordSaveToCase_OnClick(ByVal sender As Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As Boolean)
         If IsActiveItemReadOnly() Then
             MsgBox("Your file is Read Only. In order to save it to Evlavel you must first save it locally to your PC.", MsgBoxStyle.Exclamation, "Cannot Proceed")
             Exit Sub
+        End If
+        If MustReset() Then
+            AzureEmailAddress = String.Empty
+            GalvoNix.KHData.FullReset(True)
+            ComponentLogon.LogonHandler.Reset()
+            KHCommonControls.SharedProc.ResetSettings()
+            GarlaZo.NetworkSecurity.ResetSettings()
+            If Not CheckAzureBlobStorage() Then Return
+            Dim bAuthenticated As Boolean = False
+            CheckAzureAuthentication(moCaseDoc, HostApplication, bAuthenticated)
+            If Not bAuthenticated Then Return
+            If String.IsNullOrEmpty(ComponentLogon.LogonHandler.sHandler) Then
+                Dim oKHData As GalvoNix.KHData = Nothing
+                Dim bOK As Boolean = False
+                Try
+                    oKHData = GetGalvoNixObject()
+                    If Not String.IsNullOrEmpty(oKHData.CurrentHandlerCode) Then
+                        ComponentLogon.LogonHandler.sHandler = oKHData.CurrentHandlerCode
+                        bOK = True
+                    Else
+                        Try
+                            ComponentLogon.LogonHandler.LogonToEvlavel("KHFramework", "KHDesktop_OfficeAddin")
+                        Catch
+                        End Try
+                        bOK = Not String.IsNullOrEmpty(ComponentLogon.LogonHandler.sHandler)
+                    End If
+                Catch
+                Finally
+                    If oKHData IsNot Nothing Then
+                        Try
+                            oKHData.Dispose()
+                        Catch
+                        End Try
+                    End If
+                End Try
+                If Not bOK Then
+                    MsgBox("You need to be logged in to Evlavel to use this functionality", MsgBoxStyle.Information, "Cannot Proceed")
+                    Exit Sub
+                End If
+            End If
+            If Not CheckConnectionValid(moCaseDoc, HostApplication) Then Return
         End If
         Dim nTrackReference As Integer = 0
         If CheckConnectionValid(moCaseDoc, HostApplication) AndAlso SaveToCase(False, nTrackReference) = 0 Then SetNewDocAzureProps(nTrackReference, 1)

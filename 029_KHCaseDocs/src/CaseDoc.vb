@@ -252,29 +252,124 @@ Public Class CaseDoc
     End Function
 
     ''' <summary>
-    ''' Saves the active document and files it to its case as a new version (bAsPDF: a PDF export of it).
-    ''' 0 = saved; 1 = not logged in; -3999 = no document; -3998 = the document is in no case; -3997 = not saved to disk yet; -3996 = PDF export failed; 2 = the store refused the version (sKHDErrorString says why).
+    ''' Saves the active document and files it (bAsPDF: a PDF export of it) as a new document of its case; nNewTrackReference receives the new document's track reference.
+    ''' 0 = filed; 1 = not logged in; -3999 = no document; -3998 = no case picked; -3997 = not saved to disk yet; -3996 = PDF export failed; 2 = the case or the store refused it (sKHDErrorString says why).
     ''' </summary>
     Public Function SaveToCase(bAsPDF As Boolean, ByRef nNewTrackReference As Integer) As Integer
         If String.IsNullOrEmpty(ComponentLogon.LogonHandler.sHandler) Then Return 1
         Dim oDoc As Object = ActiveDocument()
         If oDoc Is Nothing Then Return -3999
-        Dim nTrackReference As Integer = GetIntProperty(oDoc, TrackReferenceProperty)
-        If nTrackReference <= 0 Then
-            MsgBox("This document is not part of a case yet. Open it from a case in Evlavel, or file it from Evlavel, to save it to the case.", MsgBoxStyle.Information, "Save To Case")
-            Return -3998
-        End If
         RaiseEvent CheckConnection()
         Dim sFile As String = CStr(oDoc.FullName)
         If Not File.Exists(sFile) Then Return -3997
         oDoc.Save()
+        ' The diary step of the case document this file came from; else the user picks a case document to file it beside.
+        Dim nActionID As Integer = CaseActionOf(oDoc, sFile)
+        If nActionID <= 0 Then
+            Try
+                nActionID = ActionFromDocumentSelector()
+            Catch ex As Exception
+                sKHDErrorString = ex.Message
+                Return 2
+            End Try
+        End If
+        If nActionID <= 0 Then Return -3998
         If bAsPDF Then
             sFile = ExportPdf(oDoc)
             If sFile = String.Empty Then Return -3996
         End If
-        If Not SaveVersion(nTrackReference, GetProperty(oDoc, FileLocationProperty), sFile, "Saved from Office") Then Return 2
+        Dim nTrackReference As Integer = FileToCase(nActionID, sFile)
+        If nTrackReference <= 0 Then Return 2
         nNewTrackReference = nTrackReference
         Return 0
+    End Function
+
+    ''' <summary>The diary step of the case document behind sFile: by its track reference, or (when the add-in stripped that) by its record found by path; 0 when none.</summary>
+    Private Function CaseActionOf(oDoc As Object, sFile As String) As Integer
+        Dim nTrackReference As Integer = GetIntProperty(oDoc, TrackReferenceProperty)
+        If nTrackReference <= 0 Then
+            Dim oRow As DataRow = DocumentFileData(sFile, 0)
+            If oRow IsNot Nothing Then Integer.TryParse(oRow.Item("EvlavelTrackReference").ToString(), nTrackReference)
+        End If
+        If nTrackReference <= 0 Then Return 0
+        Dim sMatter As String = String.Empty
+        Dim nActionID As Integer = 0
+        NSDocItem.GetDocumentContext(nTrackReference, sMatter, nActionID)
+        Return nActionID
+    End Function
+
+    ''' <summary>Opens the document selector (case search, then the case's documents) on a dispatcher of its own; the diary step of the document picked, or 0 when cancelled.</summary>
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Function ActionFromDocumentSelector() As Integer
+        Dim nType As KHDocumentSelector.DocumentSelector.DocumentType = KHDocumentSelector.DocumentSelector.DocumentType.Word
+        Dim hOwner As IntPtr = IntPtr.Zero
+        If moExcelApp IsNot Nothing Then
+            nType = KHDocumentSelector.DocumentSelector.DocumentType.Excel
+            Try
+                hOwner = New IntPtr(moExcelApp.Hwnd)
+            Catch
+            End Try
+        ElseIf moPowerPointApp IsNot Nothing Then
+            nType = KHDocumentSelector.DocumentSelector.DocumentType.Powerpoint
+        End If
+        Dim nActionID As Integer = 0
+        Dim oHost As New DispatcherHost()
+        Try
+            oHost.Dispatcher.Invoke(Sub()
+                                        Dim oItem As KHDocumentSelector.DSDocumentListItem = KHDocumentSelector.DocumentSelector.SelectDocument(hOwner, nType)
+                                        If oItem IsNot Nothing Then nActionID = oItem.ActionID
+                                    End Sub)
+        Finally
+            oHost.Dispatcher.InvokeShutdown()
+        End Try
+        Return nActionID
+    End Function
+
+    ''' <summary>
+    ''' Files sFile on diary step nActionID as a new document, as the Outlook add-in files an attachment: ky_NETSPCreateDiaryAttachmentXML records it and
+    ''' gives its track reference, then NetworkSecurity copies the file to the store. 0 when either fails (sKHDErrorString says why).
+    ''' </summary>
+    Private Function FileToCase(nActionID As Integer, sFile As String) As Integer
+        Dim sName As String = Path.GetFileNameWithoutExtension(sFile).Trim()
+        Dim sNow As String = Date.UtcNow.ToString("yyyyMMdd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+        Dim sHandler As String = ComponentLogon.LogonHandler.sHandler
+        Dim oXML As New Xml.XmlDocument()
+        Dim oRoot As Xml.XmlElement = oXML.CreateElement("CreateDiaryAttachment")
+        oXML.AppendChild(oRoot)
+        Dim sAttributes(,) As String = {{"diaryid", nActionID.ToString()}, {"name", " "}, {"docname", sName}, {"document", If(sName = String.Empty, "(no name)", sName)},
+                                        {"type", Path.GetExtension(sFile).TrimStart("."c)}, {"docclass", "GEN"}, {"dateentered", sNow}, {"enterby", sHandler},
+                                        {"lastaccessed", sNow}, {"lastaccessedby", sHandler}, {"system", "N"}, {"dictationfile", String.Empty}, {"source", String.Empty}}
+        For i As Integer = 0 To sAttributes.GetUpperBound(0)
+            oRoot.SetAttribute(sAttributes(i, 0), sAttributes(i, 1))
+        Next
+        Dim nTrackReference As Integer = 0
+        Using oData As New KHData(True, True)
+            Dim pXML As New OleDbParameter("pXML", OleDbType.VarWChar, -1) With {.Value = oXML.OuterXml}
+            Dim oDS As DataSet = oData.FillDataSet("[dbo].[ky_NETSPCreateDiaryAttachmentXML]", {pXML})
+            If oDS Is Nothing OrElse oDS.Tables.Count = 0 OrElse oDS.Tables(0).Rows.Count = 0 Then
+                sKHDErrorString = oData.KHError()
+                Return 0
+            End If
+            With oDS.Tables(0).Rows(0)
+                If .Item("ErrorCode").ToString() <> "0" OrElse IsDBNull(.Item("NewTrackReference")) Then
+                    sKHDErrorString = "The case did not accept the document (error " & .Item("ErrorCode").ToString() & ")."
+                    Return 0
+                End If
+                nTrackReference = CInt(.Item("NewTrackReference"))
+            End With
+        End Using
+        Dim bOK As Boolean = False
+        Dim oEx As Exception = Nothing
+        NetworkSecurity.FileCopy(sFile, nTrackReference, 0, bOK, oEx)
+        If Not bOK Then
+            sKHDErrorString = If(oEx Is Nothing, "The document store did not accept the document.", oEx.Message)
+            Return 0
+        End If
+        Try
+            If NSIManageHandler.bImanageActive Then NSIManageHandler.StoreFile(nTrackReference.ToString())
+        Catch
+        End Try
+        Return nTrackReference
     End Function
 
     Private Function ExportPdf(oDoc As Object) As String
@@ -302,32 +397,42 @@ Public Class CaseDoc
         Return bOK
     End Function
 
-    ''' <summary>Finds the active document's case record and opens the case copy (Word, Excel or PDF) in the host.</summary>
+    ''' <summary>Finds the active document's case record (by its track reference, or by its path when it has none) and opens the case copy (Word, Excel or PDF) in the host.</summary>
     Public Function FindInCase() As FindInCaseReturnCodes
         If moPowerPointApp IsNot Nothing Then Return FindInCaseReturnCodes.ApplicationNotSupported
         Dim oDoc As Object = ActiveDocument()
         If oDoc Is Nothing Then Return FindInCaseReturnCodes.NoActiveDocument
         Dim nTrackReference As Integer = GetIntProperty(oDoc, TrackReferenceProperty)
-        If nTrackReference <= 0 Then Return FindInCaseReturnCodes.NotFound
         If String.IsNullOrEmpty(ComponentLogon.LogonHandler.sHandler) Then Return FindInCaseReturnCodes.NotLoggedIn
         RaiseEvent CheckConnection()
-        Dim sFile As String = String.Empty
-        Using oData As New KHData(True, True)
-            Dim pTR As New OleDbParameter("TrackReference", OleDbType.Integer) With {.Value = nTrackReference}
-            Dim oDS As DataSet = oData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetDocumentFileData]", {pTR})
-            If oData.KHErrorCode() <> 0 Then
-                sKHDErrorString = oData.KHError()
-                Return FindInCaseReturnCodes.DatabaseError
-            End If
-            If oDS Is Nothing OrElse oDS.Tables.Count = 0 OrElse oDS.Tables(0).Rows.Count = 0 Then Return FindInCaseReturnCodes.NotFound
-            sFile = CStr(oDS.Tables(0).Rows(0).Item(0))
-        End Using
-        Select Case Path.GetExtension(sFile).ToLowerInvariant()
-            Case ".pdf" : RaiseEvent OpenPDFFromTrackReference(nTrackReference)
-            Case ".xls", ".xlsx", ".xlsm", ".csv" : RaiseEvent OpenExcelDocumentFromTrackReference(nTrackReference)
-            Case Else : RaiseEvent OpenWordDocumentFromTrackReference(nTrackReference)
+        sKHDErrorString = String.Empty
+        Dim oRow As DataRow = DocumentFileData(CStr(oDoc.FullName), nTrackReference)
+        If oRow Is Nothing Then Return If(sKHDErrorString = String.Empty, FindInCaseReturnCodes.NotFound, FindInCaseReturnCodes.DatabaseError)
+        Dim nFound As Integer
+        Integer.TryParse(oRow.Item("EvlavelTrackReference").ToString(), nFound)
+        ' As the add-in reads the record: a known track reference must be the one found.
+        If nFound <= 0 OrElse (nTrackReference > 0 AndAlso nFound <> nTrackReference) Then Return FindInCaseReturnCodes.NotFound
+        Select Case Path.GetExtension(oRow.Item("EvlavelFileLocation").ToString()).ToLowerInvariant()
+            Case ".pdf" : RaiseEvent OpenPDFFromTrackReference(nFound)
+            Case ".xls", ".xlsx", ".xlsm", ".csv" : RaiseEvent OpenExcelDocumentFromTrackReference(nFound)
+            Case Else : RaiseEvent OpenWordDocumentFromTrackReference(nFound)
         End Select
         Return FindInCaseReturnCodes.Found
+    End Function
+
+    ''' <summary>The case record of a file as ky_NETSPGetDocumentFileData gives it (EvlavelTrackReference, CurrentVersion, EvlavelFileLocation…), by track reference or, when that is 0, by path; Nothing when none (sKHDErrorString then holds any database error).</summary>
+    Private Function DocumentFileData(sFullName As String, nTrackReference As Integer) As DataRow
+        Using oData As New KHData(True, True)
+            Dim pFP As New OleDbParameter("FilePath", OleDbType.VarChar, 500) With {.Value = sFullName}
+            Dim pTR As New OleDbParameter("TrackReference", OleDbType.Integer) With {.Value = nTrackReference}
+            Dim oDS As DataSet = oData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetDocumentFileData]", {pFP, pTR})
+            If oData.KHErrorCode() <> 0 Then
+                sKHDErrorString = oData.KHError()
+                Return Nothing
+            End If
+            If oDS Is Nothing OrElse oDS.Tables.Count = 0 OrElse oDS.Tables(0).Rows.Count = 0 Then Return Nothing
+            Return oDS.Tables(0).Rows(0)
+        End Using
     End Function
 
     ''' <summary>Takes the next version number for the active document's case record and stamps it on the document (the file itself is not saved).</summary>

@@ -264,7 +264,9 @@ Public Class CaseDoc
         If Not File.Exists(sFile) Then Return -3997
         oDoc.Save()
         ' The diary step of the case document this file came from; else the user picks a case document to file it beside.
+        sKHDErrorString = String.Empty
         Dim nActionID As Integer = CaseActionOf(oDoc, sFile)
+        If sKHDErrorString <> String.Empty Then Return 2
         If nActionID <= 0 Then
             Try
                 nActionID = ActionFromDocumentSelector()

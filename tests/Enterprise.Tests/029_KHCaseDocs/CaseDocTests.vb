@@ -34,10 +34,17 @@ Namespace KHCaseDocsTests
         End Sub
 
         <Fact>
-        Public Sub FindInCase_PowerPointUnsupported_DocumentWithoutReferenceNotFound()
-            Assert.Equal(CaseDoc.FindInCaseReturnCodes.ApplicationNotSupported, New CaseDoc With {.moPowerPointApp = New Microsoft.Office.Interop.PowerPoint.Application()}.FindInCase())
-            Assert.Equal(CaseDoc.FindInCaseReturnCodes.NotFound, New CaseDoc With {.moWordApp = WordWithCaseDocument(Nothing, Nothing)}.FindInCase())
-            Assert.Equal(CaseDoc.FindInCaseReturnCodes.NoActiveDocument, New CaseDoc With {.moWordApp = New Word.Application()}.FindInCase())
+        Public Sub FindInCase_PowerPointUnsupported_NeedsDocumentThenLogon()
+            Dim sHandler As String = ComponentLogon.LogonHandler.sHandler
+            Try
+                ComponentLogon.LogonHandler.sHandler = ""
+                Assert.Equal(CaseDoc.FindInCaseReturnCodes.ApplicationNotSupported, New CaseDoc With {.moPowerPointApp = New Microsoft.Office.Interop.PowerPoint.Application()}.FindInCase())
+                Assert.Equal(CaseDoc.FindInCaseReturnCodes.NoActiveDocument, New CaseDoc With {.moWordApp = New Word.Application()}.FindInCase())
+                ' A document without a track reference is still looked up (by its path), so only the logon stops it here.
+                Assert.Equal(CaseDoc.FindInCaseReturnCodes.NotLoggedIn, New CaseDoc With {.moWordApp = WordWithCaseDocument(Nothing, Nothing)}.FindInCase())
+            Finally
+                ComponentLogon.LogonHandler.sHandler = sHandler
+            End Try
         End Sub
 
         <Fact>
@@ -49,6 +56,8 @@ Namespace KHCaseDocsTests
                 Assert.Equal(1, New CaseDoc With {.moWordApp = WordWithCaseDocument("1234", "1")}.SaveToCase(False, nTrackReference))
                 ComponentLogon.LogonHandler.sHandler = "ABC"
                 Assert.Equal(-3999, New CaseDoc With {.moWordApp = New Word.Application()}.SaveToCase(False, nTrackReference))
+                ' A case document never saved to disk is not filed.
+                Assert.Equal(-3997, New CaseDoc With {.moWordApp = WordWithCaseDocument("1234", "1")}.SaveToCase(True, nTrackReference))
                 Assert.False(New CaseDoc With {.moWordApp = WordWithCaseDocument(Nothing, Nothing)}.SaveDocument(nTrackReference, ""))
                 Assert.Equal(0, nTrackReference)
             Finally

@@ -295,7 +295,7 @@ Partial Public Class AddinModule
         End Try
         ' The current message is closed with olDiscard, so any unsaved edits to it are dropped
         ' before the earlier message opens.
-        objIns.Close(Outlook.OlInspectorClose.olDiscard)
+        CType(objIns, Outlook._Inspector).Close(Outlook.OlInspectorClose.olDiscard)
         objIns = Nothing
 
         'and open new one...

@@ -43,7 +43,7 @@ Partial Public Class EventHandler
     Public WithEvents moSentItems As Microsoft.Office.Interop.Outlook.Items
     Public WithEvents moDeletedItems As Microsoft.Office.Interop.Outlook.Items
     Public WithEvents moInbox As Microsoft.Office.Interop.Outlook.Items
-    Public WithEvents oAI As Microsoft.Office.Interop.Outlook.Inspector
+    Public WithEvents oAI As Microsoft.Office.Interop.Outlook.InspectorEvents_10_Event
     Public WithEvents CurrentAppt As Microsoft.Office.Interop.Outlook.AppointmentItem
 
     Public Shared WithEvents m_fAddCaseAtt As LorroRix.AddCaseAttachmentsFmw = Nothing
@@ -445,7 +445,7 @@ Partial Public Class EventHandler
         End If
     End Sub
 
-    Private Sub oAI_Close() Handles oAI.InspectorClose
+    Private Sub oAI_Close() Handles oAI.Close
         Dim hilightedAppt As Outlook.AppointmentItem = Nothing
         Try
             hilightedAppt = TryCast(OutlookCode.objOutlookApp.ActiveInspector.CurrentItem, Outlook.AppointmentItem)

@@ -224,7 +224,7 @@ Namespace Microsoft.Office.Interop.Outlook
         ''' <summary>Closes every inspector and raises Quit.</summary>
         Public Sub Quit()
             If mbQuit Then Return
-            For Each insp In Inspectors.ToArray()
+            For Each insp As _Inspector In Inspectors.ToArray()
                 insp.Close(OlInspectorClose.olDiscard)
             Next
             mbQuit = True
@@ -237,7 +237,7 @@ Namespace Microsoft.Office.Interop.Outlook
             RaiseEvent ItemSend(item, bCancel)
             If bCancel Then Return False
             item.MarkSent()
-            Dim insp As Inspector = Inspectors.Find(item)
+            Dim insp As _Inspector = Inspectors.Find(item)
             If insp IsNot Nothing Then insp.Close(OlInspectorClose.olDiscard)
             If item.Parent IsNot Nothing Then item.Parent.Items.RemoveItem(item)
             If Not item.DeleteAfterSubmit Then Session.GetDefaultFolder(OlDefaultFolders.olFolderSentMail).Items.AddItem(item)
@@ -1106,7 +1106,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Sub Close(SaveMode As OlInspectorClose)
             If SaveMode = OlInspectorClose.olSave Then Save()
-            Dim insp = moApp.Inspectors.Find(Me)
+            Dim insp As _Inspector = moApp.Inspectors.Find(Me)
             If insp IsNot Nothing Then insp.Close(SaveMode)
         End Sub
 
@@ -1523,25 +1523,61 @@ Namespace Microsoft.Office.Interop.Outlook
 
     End Class
 
-    Public Class _Inspector
+    ''' <summary>An inspector's methods and properties; its events are InspectorEvents_10_Event's.</summary>
+    Public Interface _Inspector
+        ReadOnly Property Application As Application
+        ReadOnly Property Caption As String
+        ReadOnly Property CurrentItem As Object
+        ReadOnly Property WordEditor As Object
+        Function IsWordMail() As Boolean
+        Sub Activate()
+        Sub Close(SaveMode As OlInspectorClose)
+        Sub Display(Optional Modal As Object = Nothing)
+    End Interface
+
+    ''' <summary>A window showing one item: as in the interop, an interface with _Inspector's members and InspectorEvents_10_Event's events (Close, Activate).</summary>
+    Public Interface Inspector
+        Inherits _Inspector, InspectorEvents_10_Event
+    End Interface
+
+    ''' <summary>The inspector window. Close(SaveMode) raises the Close event.</summary>
+    Public Class InspectorClass
         Inherits Window
-        Friend ReadOnly moApp As Application
-        Public ReadOnly Property CurrentItem As Object
+        Implements Inspector
+
+        Private ReadOnly moApp As Application
+        Private ReadOnly moItem As Object
+        Private mbClosed As Boolean
+
+        Public Event InspectorEvents_10_Event_Close As InspectorEvents_10_CloseEventHandler Implements InspectorEvents_10_Event.Close
+        Public Event InspectorEvents_10_Event_Activate As InspectorEvents_10_ActivateEventHandler Implements InspectorEvents_10_Event.Activate
 
         Friend Sub New(app As Application, item As Object)
             moApp = app
-            CurrentItem = item
+            moItem = item
             Caption = Convert.ToString(CallByName(item, "Subject", CallType.Get))
         End Sub
 
-        Public ReadOnly Property Application As Application
+        Public ReadOnly Property Application As Application Implements _Inspector.Application
             Get
                 Return moApp
             End Get
         End Property
 
+        Private ReadOnly Property InspectorCaption As String Implements _Inspector.Caption
+            Get
+                Return Caption
+            End Get
+        End Property
+
+        Public ReadOnly Property CurrentItem As Object Implements _Inspector.CurrentItem
+            Get
+                Return moItem
+            End Get
+        End Property
+
         ''' <summary>The editor of the item's body: a Word document holding the body text.</summary>
-        Public ReadOnly Property WordEditor As Object
+        Public ReadOnly Property WordEditor As Object Implements _Inspector.WordEditor
             Get
                 Dim d As New Microsoft.Office.Interop.Word.Document(Nothing, Nothing, False, "WordMail")
                 d.Content.Text = Convert.ToString(CallByName(CurrentItem, "Body", CallType.Get))
@@ -1549,48 +1585,27 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public Function IsWordMail() As Boolean
+        Public Function IsWordMail() As Boolean Implements _Inspector.IsWordMail
             Return True
         End Function
 
-        Private mbClosed As Boolean
+        Public Sub Activate() Implements _Inspector.Activate
+            moApp.Inspectors.Active = Me
+            RaiseEvent InspectorEvents_10_Event_Activate()
+        End Sub
+
+        Public Sub Display(Optional Modal As Object = Nothing) Implements _Inspector.Display
+            Activate()
+        End Sub
 
         ''' <summary>Closes the window (saving the item when asked) and raises the inspector's Close event.</summary>
-        Public Sub Close(SaveMode As OlInspectorClose)
+        Public Sub Close(SaveMode As OlInspectorClose) Implements _Inspector.Close
             If mbClosed Then Return
             mbClosed = True
             Dim it As OutlookItem = TryCast(CurrentItem, OutlookItem)
             If it IsNot Nothing AndAlso SaveMode = OlInspectorClose.olSave Then it.Save()
-            OnClosed()
-            moApp.Inspectors.RemoveInspector(CType(Me, Inspector))
-        End Sub
-
-        Protected Overridable Sub OnClosed()
-        End Sub
-    End Class
-
-    ''' <summary>A window showing one item. Close(SaveMode) raises the Close event (InspectorEvents_10_Event.Close).</summary>
-    Public Class Inspector
-        Inherits _Inspector
-        Implements InspectorEvents_10_Event
-
-        Public Event InspectorClose As InspectorEvents_10_CloseEventHandler Implements InspectorEvents_10_Event.Close
-        Public Event InspectorActivate As InspectorEvents_10_ActivateEventHandler Implements InspectorEvents_10_Event.Activate
-        Friend Sub New(app As Application, item As Object)
-            MyBase.New(app, item)
-        End Sub
-
-        Public Sub Activate()
-            moApp.Inspectors.Active = Me
-            RaiseEvent InspectorActivate()
-        End Sub
-
-        Public Sub Display(Optional Modal As Object = Nothing)
-            Activate()
-        End Sub
-
-        Protected Overrides Sub OnClosed()
-            RaiseEvent InspectorClose()
+            RaiseEvent InspectorEvents_10_Event_Close()
+            moApp.Inspectors.RemoveInspector(Me)
         End Sub
     End Class
 
@@ -1612,7 +1627,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Friend Function GetOrCreate(item As Object) As Inspector
             Dim insp = Find(item)
             If insp Is Nothing Then
-                insp = New Inspector(moApp, item)
+                insp = New InspectorClass(moApp, item)
                 moList.Add(insp)
                 RaiseEvent NewInspector(insp)
             End If
@@ -1621,7 +1636,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Friend Function Show(item As Object) As Inspector
             Dim insp = GetOrCreate(item)
-            insp.Activate()
+            CType(insp, _Inspector).Activate()
             Return insp
         End Function
 

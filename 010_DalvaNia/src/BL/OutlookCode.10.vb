@@ -2741,7 +2741,7 @@ Namespace BL
                                         oAtt.AlreadyClosed = True
                                         If objOutlookApp IsNot Nothing Then
                                             If objOutlookApp.ActiveInspector IsNot Nothing Then
-                                                objOutlookApp.ActiveInspector.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
+                                                CType(objOutlookApp.ActiveInspector, Microsoft.Office.Interop.Outlook._Inspector).Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
                                             End If
                                         End If
                                     End If

@@ -540,7 +540,7 @@ Partial Class OutlookCode
                         If IManageHandler.bIManageActive Then
                             IManageHandler.SetHandlerCode(sHandlerCode)
 
-                            GarlaZo.NSIManageHandler.StoreFile(oAttachmentEntry.TrackReference.ToString)
+                            IManageHandler.StoreFile(oAttachmentEntry.TrackReference.ToString)
                         End If
                     Catch ex As Exception
                         bCopied = False

@@ -102,6 +102,23 @@ Partial Public Class AddinModule
    End Sub
 
    Private Sub adxOutlookEvents_Reminder(ByVal sender As Object, ByVal item As Object)
+      ' A reminded appointment gets its reminder window and is tracked, so DoProcReminders and
+      ' ReminderRemove find it.
+      Dim oAppointment As Outlook.AppointmentItem = TryCast(item, Outlook.AppointmentItem)
+      If oAppointment IsNot Nothing Then
+         Try
+            If oReminderAppointments Is Nothing Then
+               oReminderAppointments = New Dictionary(Of String, Outlook.AppointmentItem)
+            End If
+            Dim sKey As String = OutlookCode.GetAppointmentKHEntryID(oAppointment)
+            If Not oReminderAppointments.ContainsKey(sKey) Then oReminderAppointments.Add(sKey, oAppointment)
+            Dim oWindow As New LorroRix.frmReminder With {.Appointment = oAppointment}
+            oWindow.Show()
+         Catch ex As Exception
+
+         End Try
+      End If
+
       If oProcReminders IsNot Nothing Then
 
          Try

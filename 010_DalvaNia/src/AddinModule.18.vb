@@ -182,6 +182,8 @@ Partial Public Class AddinModule
                     e.Cancel = True
                     Dim tInspTimer As New System.Windows.Forms.Timer
                     AddHandler tInspTimer.Tick, AddressOf Me.mtComposer_Tick
+                    ' The tick sends the held item again once its SendTop form exists.
+                    tInspTimer.Tag = Message
                     tInspTimer.Interval = 100
                     tInspTimer.Start()
                     Exit Sub

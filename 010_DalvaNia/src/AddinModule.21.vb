@@ -150,6 +150,8 @@ Partial Public Class AddinModule
             ' unsent mail, including ones that leave at the subject check below. A Windows Forms
             ' timer ticks through the message loop of the thread that created it.
             AddHandler oDrillTimer.Tick, New System.EventHandler(AddressOf mtComposer_Tick)
+            ' Tagged with the inspector, the tick keeps it running while a composer is open.
+            oDrillTimer.Tag = inspector
             ' monitor the item once every two seconds
             oDrillTimer.Interval = 2000
             oDrillTimer.Start()

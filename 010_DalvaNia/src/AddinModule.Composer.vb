@@ -23,36 +23,56 @@ Public Delegate Sub Del_LaunchNextReprocessThread()
 Partial Public Class AddinModule
 
     ''' <summary>
-    ''' Waits for the active composer's SendTop form: once it is there, hands it any XML the timer
-    ''' carries (SendTopSetter) and stops the timer. With no composer left the timer stops too.
+    ''' The composer timers' tick; the timer's Tag says what it waits for. A SendTopSetter
+    ''' (SetSendTop): once the active composer's SendTop form exists, hands it the XML and stops. A
+    ''' MailItem (ItemSend): a send held back for want of a SendTop form; once that item's SendTop
+    ''' exists, stops and sends the item again. An Inspector (NewInspector): monitors the composer
+    ''' and keeps ticking while a composer is open. Nothing (GetADXForm): stops once the active
+    ''' composer's SendTop exists. With no composer left the timer stops too.
     ''' </summary>
     Public Shared Sub mtComposer_Tick(ByVal sender As Object, ByVal e As EventArgs)
         Dim oTimer As System.Windows.Forms.Timer = TryCast(sender, System.Windows.Forms.Timer)
-        Dim oInspector As Outlook.Inspector = Nothing
-        Try
-            oInspector = BL.OutlookCode.objOutlookApp.ActiveInspector
-        Catch
-        End Try
-        Dim oSendTop As frmSendTop = Nothing
-        If oInspector IsNot Nothing Then
+        Dim oTag As Object = If(oTimer Is Nothing, Nothing, oTimer.Tag)
+        Dim oHeldItem As Outlook.MailItem = TryCast(oTag, Outlook.MailItem)
+        If TypeOf oTag Is Outlook.Inspector Then
+            If BL.OutlookCode.IsComposing() Then Exit Sub
+        Else
+            Dim oInspector As Outlook.Inspector = Nothing
             Try
-                For Each oItem As ADXOlFormsCollectionItem In CurrentInstance.AdxOlFormsManagerKH.Items
-                    If oItem.FormClassName.IndexOf(".frmSendTop") > -1 Then
-                        oSendTop = TryCast(oItem.GetForm(oInspector), frmSendTop)
-                        If oSendTop IsNot Nothing Then Exit For
-                    End If
-                Next
+                oInspector = If(oHeldItem IsNot Nothing, oHeldItem.GetInspector, BL.OutlookCode.objOutlookApp.ActiveInspector)
             Catch
             End Try
-            ' The composer has no SendTop yet: keep waiting.
-            If oSendTop Is Nothing Then Exit Sub
-            Dim oSetter As SendTopSetter = If(oTimer Is Nothing, Nothing, TryCast(oTimer.Tag, SendTopSetter))
-            If oSetter IsNot Nothing Then oSendTop.SetDataFromXML(oSetter.sXML)
+            Dim oSendTop As frmSendTop = Nothing
+            If oInspector IsNot Nothing Then
+                Try
+                    For Each oItem As ADXOlFormsCollectionItem In CurrentInstance.AdxOlFormsManagerKH.Items
+                        If oItem.FormClassName.IndexOf(".frmSendTop") > -1 Then
+                            oSendTop = TryCast(oItem.GetForm(oInspector), frmSendTop)
+                            If oSendTop IsNot Nothing Then Exit For
+                        End If
+                    Next
+                Catch
+                End Try
+                ' The composer has no SendTop yet: keep waiting.
+                If oSendTop Is Nothing Then Exit Sub
+                Dim oSetter As SendTopSetter = TryCast(oTag, SendTopSetter)
+                If oSetter IsNot Nothing Then oSendTop.SetDataFromXML(oSetter.sXML)
+            Else
+                oHeldItem = Nothing
+            End If
         End If
         If oTimer IsNot Nothing Then
             oTimer.Stop()
             RemoveHandler oTimer.Tick, AddressOf mtComposer_Tick
             oTimer.Dispose()
+        End If
+        If oHeldItem IsNot Nothing Then
+            Try
+                ' ItemSend runs again and now finds the SendTop form.
+                CType(oHeldItem, Outlook._MailItem).Send()
+            Catch ex As Exception
+                BL.Debug.DebugMessage(BL.LogLevel.DebugLev, "mtComposer_Tick could not send the held item again", ex)
+            End Try
         End If
     End Sub
 

@@ -618,10 +618,12 @@ Namespace Microsoft.Office.Interop.Outlook
             Return FindNext()
         End Function
 
+        ''' <summary>Files the item here; every item a folder holds is found by its EntryID (GetItemFromID).</summary>
         Friend Sub AddItem(o As OutlookItem)
             If moList.Contains(o) Then Return
             moList.Add(o)
             o.SetParent(moFolder)
+            moFolder.moNs.Register(o.EntryID, o)
             RaiseEvent ItemAdd(o)
         End Sub
 

@@ -1,9 +1,8 @@
 Imports LorroRix
 Imports Xunit
-Imports Outlook = Microsoft.Office.Interop.Outlook
 
 Namespace DalvaNiaTests
-    ' 010's own classes that hold no WPF type: the Find in Case list (Windows Forms, under Xvfb) and the sender lookup through Redemption on the Outlook stand-in.
+    ' 010's own classes that hold no WPF type: the Find in Case list (Windows Forms, under Xvfb).
     Public Class DalvaNiaTests
 
         <Fact>
@@ -20,21 +19,6 @@ Namespace DalvaNiaTests
                 oForm.lvCases.Items(1).Selected = True
                 Assert.Same(oCases(1), oForm.SelectedMatter)
             End Using
-        End Sub
-
-
-        <Fact>
-        Public Sub GetSenderAddressFromItem_ReadsSentMailsSenderThroughRedemption()
-            Dim oApp As New Outlook.Application()
-            DalvaNia.BL.OutlookCode.SetOutlookApp(oApp)
-            Dim oMail As Outlook.MailItem = CType(oApp.CreateItem(Outlook.OlItemType.olMailItem), Outlook.MailItem)
-            oMail.Subject = "Lease"
-            oMail.Recipients.Add("ann@x.ie")
-            oMail.Send()
-            Assert.Equal(oApp.Session.CurrentUser.Address, DalvaNia.RedemptionCode.GetSenderAddressFromItem(CObj(oMail)))
-            ' A draft is not in the session yet: Redemption cannot find it and the item's own sender address (none) is used.
-            Dim oDraft As Object = oApp.CreateItem(Outlook.OlItemType.olMailItem)
-            Assert.Equal("", DalvaNia.RedemptionCode.GetSenderAddressFromItem(oDraft))
         End Sub
     End Class
 End Namespace

@@ -8,6 +8,8 @@ command -v mono >/dev/null || need+=(mono-complete)
 command -v xvfb-run >/dev/null || need+=(xvfb xauth)
 office=()
 command -v soffice >/dev/null || office+=(libreoffice-writer libreoffice-calc libreoffice-impress)
+# tesseract with its English data, which the KHOCR stand-in hands recognition on to.
+tesseract --list-langs 2>/dev/null | grep -qx eng || office+=(tesseract-ocr tesseract-ocr-eng)
 if [ ${#need[@]} -gt 0 ] || [ ${#office[@]} -gt 0 ]; then
   export DEBIAN_FRONTEND=noninteractive
   apt-get update -qq || { echo "0 passed, 1 failed"; exit 1; }

@@ -26,9 +26,24 @@ Public Class DiskStore
         End Get
     End Property
 
-    ''' <summary>Makes a workspace directory under the root and returns its id.</summary>
-    Public Function AddWorkspace(sName As String) As String
-        Return IdOfDir(Directory.CreateDirectory(Path.Combine(msRoot, sName)).FullName)
+    ''' <summary>
+    ''' Makes a workspace directory under the root and returns its id. A matter's workspace keeps its
+    ''' client and matter number (custom1 and custom2) in its ".matter" file, one a line.
+    ''' </summary>
+    Public Function AddWorkspace(sName As String, Optional sClient As String = Nothing, Optional sMatterNo As String = Nothing) As String
+        Dim sDir As String = Directory.CreateDirectory(Path.Combine(msRoot, sName)).FullName
+        If sClient IsNot Nothing Then File.WriteAllLines(Path.Combine(sDir, ".matter"), {sClient, sMatterNo})
+        Return IdOfDir(sDir)
+    End Function
+
+    ''' <summary>The workspaces whose custom1 and custom2 are the ones given (Nothing matches any).</summary>
+    Public Function FindWorkspaces(sCustom1 As String, sCustom2 As String, sOwner As String) As List(Of Dictionary(Of String, Object))
+        Dim oList As New List(Of Dictionary(Of String, Object))
+        For Each sDir As String In Directory.GetDirectories(msRoot)
+            Dim o As Dictionary(Of String, Object) = ContainerProfile(sDir, sOwner)
+            If (sCustom1 Is Nothing OrElse sCustom1 = CStr(o("custom1"))) AndAlso (sCustom2 Is Nothing OrElse sCustom2 = CStr(o("custom2"))) Then oList.Add(o)
+        Next
+        Return oList
     End Function
 
     ''' <summary>Makes a folder inside a workspace or folder and returns its id.</summary>
@@ -100,6 +115,10 @@ Public Class DiskStore
         o("workspace_id") = IdOfDir(oWorkspace)
         o("workspace_name") = Path.GetFileName(oWorkspace)
         o("wstype") = If(IsWorkspace(sDir), "workspace", "folder")
+        Dim sMatter As String = Path.Combine(oWorkspace, ".matter")
+        Dim oCustom As String() = If(File.Exists(sMatter), File.ReadAllLines(sMatter), {"", ""})
+        o("custom1") = oCustom(0)
+        o("custom2") = oCustom(1)
         Return o
     End Function
 

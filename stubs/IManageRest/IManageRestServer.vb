@@ -20,7 +20,7 @@ End Class
 
 ''' <summary>
 ''' Serves /api/v1/session/network-login, /auth/oauth2/token, /api and, under /api/v1 or
-''' /api/v2/customers/{id}/libraries/{db}: documents/search, documents/{id}, documents/{id}/checkout,
+''' /api/v2/customers/{id}/libraries/{db}: workspaces/search (by custom1 and custom2), documents/search, documents/{id}, documents/{id}/checkout,
 ''' documents/{id}/download, folders/{id}/documents, folders/{id}/subfolders and
 ''' workspaces/{id}/children. Answers are JSON without whitespace, wrapped as {"data":...}.
 ''' </summary>
@@ -123,6 +123,9 @@ Public Class IManageRestServer
         Select Case True
             Case oParts.Count = 2 AndAlso oParts(0) = "documents" AndAlso oParts(1) = "search"
                 Search(c, bBody)
+            Case oParts.Count = 2 AndAlso oParts(0) = "workspaces" AndAlso oParts(1) = "search" AndAlso sMethod = "GET"
+                Dim oFound As List(Of Dictionary(Of String, Object)) = Store.FindWorkspaces(c.Request.QueryString("custom1"), c.Request.QueryString("custom2"), moSettings.UserId)
+                SendJson(c, 200, New Dictionary(Of String, Object) From {{"data", oFound}, {"total_count", oFound.Count}})
             Case oParts.Count = 2 AndAlso oParts(0) = "documents" AndAlso sMethod = "GET"
                 GetDocument(c, oParts(1))
             Case oParts.Count = 3 AndAlso oParts(0) = "documents" AndAlso oParts(2) = "checkout"

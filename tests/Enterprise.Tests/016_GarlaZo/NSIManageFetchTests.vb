@@ -21,13 +21,17 @@ Namespace GarlaZoTests
             Dim oProfile As New Dictionary(Of String, Object) From {{"name", "Lease " & Guid.NewGuid.ToString("N").Substring(0, 6)}, {"extension", "pdf"}}
             msDocId = CStr(F.Server.Store.AddDocument(sFolder, oProfile, mbContent)("id"))
             msTo = Directory.CreateDirectory(Path.Combine(F.Folder, "to", Guid.NewGuid.ToString("N"))).FullName
-            ' As the add-ins set them from their iManage configuration and the handler's settings.
+            ' Through its public properties, as a caller sets them (010's IManageHandler reads the same
+            ' values from the iManage configuration and the handler's settings).
             NSIManageHandler.IManageServer = F.Server.Address
             NSIManageHandler.IManageUser = "jdoe"
             NSIManageHandler.IManagePassword = "s3cret"
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            ' Globals.S32BitPath makes a KHData, which leaves a connection string that later tests
+            ' would try to open (Mono's OleDbConnection then fails in its finalizer).
+            GalvoNix.KHData.FullReset(False)
             NSIManageHandler.IManageServer = String.Empty
             NSIManageHandler.IManageUser = Nothing
             NSIManageHandler.IManagePassword = Nothing

@@ -198,7 +198,7 @@ Namespace Aspose.Email
             For Each a In m.Cc.Mailboxes : o.CC.Add(New MailAddress(a.Address, a.Name)) : Next
             For Each a In m.Bcc.Mailboxes : o.Bcc.Add(New MailAddress(a.Address, a.Name)) : Next
             o.Date = m.Date.LocalDateTime
-            o.Body = If(m.TextBody, String.Empty)
+            o.Body = If(m.TextBody, HtmlText(m.HtmlBody))
             o.HtmlBody = If(m.HtmlBody, String.Empty)
             o.IsBodyHtml = m.HtmlBody IsNot Nothing
             o.MessageId = m.MessageId
@@ -219,6 +219,31 @@ Namespace Aspose.Email
                 End Using
             Next
             Return o
+        End Function
+
+        ''' <summary>The text of an HTML body, for a mail with no text part: its words, a line break for each line or block tag; head, script and style left out.</summary>
+        Friend Shared Function HtmlText(html As String) As String
+            If String.IsNullOrEmpty(html) Then Return String.Empty
+            Dim sb As New Text.StringBuilder
+            Dim oTokenizer As New MimeKit.Text.HtmlTokenizer(New IO.StringReader(html))
+            Dim t As MimeKit.Text.HtmlToken = Nothing
+            Dim nHidden As Integer = 0
+            While oTokenizer.ReadNextToken(t)
+                Dim oTag As MimeKit.Text.HtmlTagToken = TryCast(t, MimeKit.Text.HtmlTagToken)
+                If oTag Is Nothing Then
+                    If nHidden = 0 AndAlso TypeOf t Is MimeKit.Text.HtmlDataToken Then sb.Append(Text.RegularExpressions.Regex.Replace(DirectCast(t, MimeKit.Text.HtmlDataToken).Data, "\s+", " "))
+                    Continue While
+                End If
+                Select Case oTag.Id
+                    Case MimeKit.Text.HtmlTagId.Head, MimeKit.Text.HtmlTagId.Script, MimeKit.Text.HtmlTagId.Style
+                        If Not oTag.IsEmptyElement Then nHidden = Math.Max(0, nHidden + If(oTag.IsEndTag, -1, 1))
+                    Case MimeKit.Text.HtmlTagId.Br, MimeKit.Text.HtmlTagId.P, MimeKit.Text.HtmlTagId.Div, MimeKit.Text.HtmlTagId.Tr, MimeKit.Text.HtmlTagId.Li,
+                         MimeKit.Text.HtmlTagId.H1, MimeKit.Text.HtmlTagId.H2, MimeKit.Text.HtmlTagId.H3, MimeKit.Text.HtmlTagId.H4, MimeKit.Text.HtmlTagId.H5, MimeKit.Text.HtmlTagId.H6
+                        sb.Append(vbCrLf)
+                End Select
+            End While
+            Dim sText As String = String.Join(vbCrLf, sb.ToString.Split({vbCrLf}, StringSplitOptions.None).Select(Function(l) l.Trim))
+            Return Text.RegularExpressions.Regex.Replace(sText, "(\r\n){3,}", vbCrLf & vbCrLf).Trim
         End Function
 
         Friend Function ToMime() As MimeKit.MimeMessage
@@ -478,7 +503,7 @@ Namespace Aspose.Email.Mapi
         Friend Function ToMailMessage() As MailMessage
             Dim o As New MailMessage With {.LoadedAsMsg = True}
             o.Subject = Subject
-            o.Body = Body
+            o.Body = If(String.IsNullOrEmpty(Body), MailMessage.HtmlText(BodyHtml), Body)
             o.HtmlBody = BodyHtml
             o.IsBodyHtml = Not String.IsNullOrEmpty(BodyHtml)
             o.BodyRtf = BodyRtf
@@ -502,7 +527,7 @@ Namespace Aspose.Email.Mapi
             Return o
         End Function
 
-        Private Shared Function RtfFromText(s As String) As String
+        Friend Shared Function RtfFromText(s As String) As String
             Dim sb As New Text.StringBuilder("{\rtf1\ansi\deff0{\fonttbl{\f0 Calibri;}}\f0 ")
             For Each ch As Char In If(s, String.Empty)
                 Select Case ch

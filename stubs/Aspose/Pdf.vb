@@ -181,7 +181,7 @@ Namespace Aspose.Pdf
 
         Private Shared Function Converted(filename As String, options As LoadOptions) As Byte()
             If TypeOf options Is HtmlLoadOptions Then
-                Return Aspose.Office.ConvertToBytes(filename, "pdf:writer_web_pdf_Export")
+                Return Aspose.Office.ConvertToBytes(filename, "pdf:writer_pdf_Export", "HTML (StarWriter)")
             ElseIf TypeOf options Is XpsLoadOptions Then
                 Return Aspose.Office.ConvertToBytes(filename, "pdf:draw_pdf_Export")
             End If

@@ -1,6 +1,9 @@
 ' Stands in for the shared plumbing of the Aspose libraries: LibreOffice (soffice --headless --convert-to) for office formats and a font resolver for PDFsharp.
 Imports PdfSharp.Fonts
 
+' The Office stand-in runs LibreOffice the same way, for its hosts' PDF export and SaveAs to another format.
+<Assembly: Runtime.CompilerServices.InternalsVisibleTo("Office")>
+
 Namespace Aspose
 
     ''' <summary>Runs LibreOffice headless to convert one file into another format.</summary>

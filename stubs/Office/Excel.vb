@@ -24,10 +24,12 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlFileFormat
+        xlCSV = 6
         xlWorkbookNormal = -4143
         xlOpenXMLWorkbook = 51
         xlOpenXMLWorkbookMacroEnabled = 52
         xlWorkbookDefault = 51
+        xlOpenDocumentSpreadsheet = 60
     End Enum
 
     Public Enum XlCorruptLoad
@@ -182,11 +184,16 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Windows As Windows
         Private moFormat As XlFileFormat = XlFileFormat.xlOpenXMLWorkbook
 
+        ''' <summary>The formats a file is read in, by extension; its FileFormat, and the format SaveAs converts to.</summary>
+        Private Shared ReadOnly moFormats As New Dictionary(Of String, XlFileFormat)(StringComparer.OrdinalIgnoreCase) From {
+            {"xlsx", XlFileFormat.xlOpenXMLWorkbook}, {"xlsm", XlFileFormat.xlOpenXMLWorkbookMacroEnabled}, {"xls", XlFileFormat.xlWorkbookNormal},
+            {"csv", XlFileFormat.xlCSV}, {"ods", XlFileFormat.xlOpenDocumentSpreadsheet}}
+
         Friend Sub New(app As Application, sFile As String, bReadOnly As Boolean, Optional sNewName As String = "")
             MyBase.New(sFile, sNewName, bReadOnly)
             moApp = app
             Windows = New Windows(Me)
-            If sFile IsNot Nothing AndAlso sFile.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then moFormat = XlFileFormat.xlWorkbookNormal
+            If sFile IsNot Nothing AndAlso moFormats.ContainsKey(System.IO.Path.GetExtension(sFile).TrimStart("."c)) Then moFormat = moFormats(System.IO.Path.GetExtension(sFile).TrimStart("."c))
         End Sub
 
         Public ReadOnly Property Application As Application
@@ -236,7 +243,15 @@ Namespace Microsoft.Office.Interop.Excel
                           Optional ConflictResolution As Object = Nothing, Optional AddToMru As Object = Nothing, Optional TextCodepage As Object = Nothing,
                           Optional TextVisualLayout As Object = Nothing, Optional Local As Object = Nothing)
             If moApp.OnBeforeSave(CType(Me, Workbook), True) Then Return
-            If FileFormat IsNot Nothing AndAlso Not TypeOf FileFormat Is System.Reflection.Missing Then moFormat = CType(CInt(FileFormat), XlFileFormat)
+            If FileFormat IsNot Nothing AndAlso Not TypeOf FileFormat Is System.Reflection.Missing AndAlso CInt(FileFormat) <> moFormat Then
+                ' Another format than the workbook's own is converted to.
+                moFormat = CType(CInt(FileFormat), XlFileFormat)
+                Dim sExt As String = moFormats.FirstOrDefault(Function(kv) kv.Value = moFormat).Key
+                If sExt IsNot Nothing Then
+                    SaveDocumentAs(CStr(Filename), sExt)
+                    Return
+                End If
+            End If
             SaveDocumentAs(CStr(Filename))
         End Sub
 
@@ -264,6 +279,10 @@ Namespace Microsoft.Office.Interop.Excel
             mbClosed = True
             moApp.Workbooks.RemoveWorkbook(CType(Me, Workbook))
         End Sub
+
+        Protected Overrides Function PackageExtension() As String
+            Return "xlsx"
+        End Function
 
         Protected Overrides Function NewPackage() As Byte()
             Return Package(New Dictionary(Of String, String) From {

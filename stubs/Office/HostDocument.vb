@@ -1,4 +1,4 @@
-' Stand-in helper for the Office document hosts (Word, Excel, PowerPoint): a file held in memory with its custom document properties, saved back to disk; not part of Office's own model.
+' Stand-in helper for the Office document hosts (Word, Excel, PowerPoint): a file held in memory with its custom document properties, saved back to disk, and converted by LibreOffice to PDF or another format; not part of Office's own model.
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.IO.Compression
@@ -143,15 +143,60 @@ Namespace Microsoft.Office.Core
             mbSaved = True
         End Sub
 
+        ''' <summary>Writes the document under another name in the format sExt names ("docx", "xlsx", "xls", "csv"): as it is when
+        ''' it is in that format already, else converted by LibreOffice. The document then has that name and format.</summary>
+        Protected Sub SaveDocumentAs(sFile As String, sExt As String)
+            If mbClosed Then Throw New InvalidOperationException("The document is closed")
+            Dim b As Byte() = CurrentBytes()
+            If Not String.Equals(CurrentExtension(b), sExt, StringComparison.OrdinalIgnoreCase) AndAlso Not (IsZip(b) AndAlso sExt = PackageExtension()) Then
+                mbData = Converted(sExt)
+                mbTextChanged = False
+                msbText.Clear()
+                If IsZip(mbData) Then
+                    Using z As New ZipArchive(New MemoryStream(mbData), ZipArchiveMode.Read)
+                        msbText.Append(ReadText(z))
+                    End Using
+                End If
+            End If
+            SaveDocumentAs(sFile)
+        End Sub
+
         Private Sub WriteTo(sTarget As String)
-            Dim b As Byte() = mbData
-            If b Is Nothing OrElse Not IsZip(b) AndAlso msbText.Length > 0 Then b = NewPackage()
-            If IsZip(b) AndAlso mbTextChanged AndAlso b Is mbData Then b = WithText(b)
-            If IsZip(b) Then b = WithCustomProperties(b)
+            Dim b As Byte() = CurrentBytes()
             File.WriteAllBytes(sTarget, b)
             mbData = b
             mbTextChanged = False
         End Sub
+
+        ''' <summary>The document's bytes as they stand: the typed text and the custom properties written in.</summary>
+        Private Function CurrentBytes() As Byte()
+            Dim b As Byte() = mbData
+            If b Is Nothing OrElse Not IsZip(b) AndAlso msbText.Length > 0 Then b = NewPackage()
+            If IsZip(b) AndAlso mbTextChanged AndAlso b Is mbData Then b = WithText(b)
+            If IsZip(b) Then b = WithCustomProperties(b)
+            Return b
+        End Function
+
+        ''' <summary>The extension of the format the bytes are in: the file's own, or the format's package for a new document.</summary>
+        Private Function CurrentExtension(b As Byte()) As String
+            If IsZip(b) AndAlso Not IsZip(mbData) Then Return PackageExtension()
+            Return System.IO.Path.GetExtension(msFullName).TrimStart("."c)
+        End Function
+
+        ''' <summary>The document as it stands, converted by LibreOffice (run as the Aspose stand-in runs it) to the format sFilter names.</summary>
+        Private Function Converted(sFilter As String) As Byte()
+            Dim b As Byte() = CurrentBytes()
+            Dim sTemp As String = Global.Aspose.Office.TempName(CurrentExtension(b))
+            File.WriteAllBytes(sTemp, b)
+            Try
+                Return Global.Aspose.Office.ConvertToBytes(sTemp, sFilter)
+            Finally
+                Global.Aspose.Office.DeleteQuietly(sTemp)
+            End Try
+        End Function
+
+        ''' <summary>The extension of the format's package (docx, xlsx, pptx).</summary>
+        Protected MustOverride Function PackageExtension() As String
 
         ''' <summary>A new file: the format's minimal package, holding the typed text.</summary>
         Protected MustOverride Function NewPackage() As Byte()
@@ -270,44 +315,9 @@ Namespace Microsoft.Office.Core
             End Using
         End Sub
 
-        ''' <summary>Writes the document as a one-page-per-60-lines PDF of its name and text (Helvetica).</summary>
+        ''' <summary>Writes the PDF of the document as it stands, converted by LibreOffice.</summary>
         Protected Sub WritePdf(sFile As String)
-            Dim lines As New List(Of String) From {Name, ""}
-            lines.AddRange(Text.Replace(vbCr & vbLf, vbLf).Split(ChrW(10), ChrW(13), ChrW(11)))
-            Dim pages As New List(Of List(Of String))
-            For i As Integer = 0 To lines.Count - 1 Step 60
-                pages.Add(lines.GetRange(i, Math.Min(60, lines.Count - i)))
-            Next
-            Dim objs As New List(Of String)
-            objs.Add("<< /Type /Catalog /Pages 2 0 R >>")
-            Dim kids As New StringBuilder()
-            For p As Integer = 0 To pages.Count - 1
-                kids.Append(4 + p * 2).Append(" 0 R ")
-            Next
-            objs.Add("<< /Type /Pages /Kids [" & kids.ToString() & "] /Count " & pages.Count & " >>")
-            objs.Add("<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>")
-            For Each pg In pages
-                Dim sb As New StringBuilder("BT /F1 11 Tf 50 790 Td 13 TL ")
-                For Each l In pg
-                    sb.Append("(").Append(l.Replace("\", "\\").Replace("(", "\(").Replace(")", "\)")).Append(") Tj T* ")
-                Next
-                sb.Append("ET")
-                objs.Add("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 595 842] /Resources << /Font << /F1 3 0 R >> >> /Contents " & (objs.Count + 2) & " 0 R >>")
-                objs.Add("<< /Length " & Encoding.ASCII.GetByteCount(sb.ToString()) & " >>" & vbLf & "stream" & vbLf & sb.ToString() & vbLf & "endstream")
-            Next
-            Dim outp As New StringBuilder("%PDF-1.4" & vbLf)
-            Dim offs As New List(Of Integer)
-            For i As Integer = 0 To objs.Count - 1
-                offs.Add(Encoding.ASCII.GetByteCount(outp.ToString()))
-                outp.Append(i + 1).Append(" 0 obj").Append(vbLf).Append(objs(i)).Append(vbLf).Append("endobj").Append(vbLf)
-            Next
-            Dim xref As Integer = Encoding.ASCII.GetByteCount(outp.ToString())
-            outp.Append("xref").Append(vbLf).Append("0 ").Append(objs.Count + 1).Append(vbLf).Append("0000000000 65535 f ").Append(vbLf)
-            For Each o In offs
-                outp.Append(o.ToString("D10")).Append(" 00000 n ").Append(vbLf)
-            Next
-            outp.Append("trailer << /Size ").Append(objs.Count + 1).Append(" /Root 1 0 R >>").Append(vbLf).Append("startxref").Append(vbLf).Append(xref).Append(vbLf).Append("%%EOF")
-            File.WriteAllBytes(sFile, Encoding.ASCII.GetBytes(outp.ToString()))
+            File.WriteAllBytes(sFile, Converted("pdf"))
         End Sub
     End Class
 

@@ -331,9 +331,38 @@ Namespace Microsoft.Office.Interop.Outlook
             Return New Recipient(Me, RecipientName, RecipientName, OlMailRecipientType.olTo)
         End Function
 
-        ''' <summary>Opens a saved message file (RFC 822 text as SaveAs writes it) as a mail item outside any folder.</summary>
+        ''' <summary>Opens a saved message file as a mail item outside any folder: an Outlook .msg (read with MsgReader), or RFC 822 text as SaveAs writes it.</summary>
         Public Function OpenSharedItem(Path As String) As Object
-            Return MailItem.FromMimeFile(moApp, Path)
+            Dim ab As Byte() = File.ReadAllBytes(Path)
+            If ab.Length < 4 OrElse ab(0) <> &HD0 OrElse ab(1) <> &HCF OrElse ab(2) <> &H11 OrElse ab(3) <> &HE0 Then Return MailItem.FromMimeFile(moApp, Path)
+            Dim m As New MailItem(moApp, Nothing)
+            Using msg As New Global.MsgReader.Outlook.Storage.Message(New MemoryStream(ab))
+                m.Subject = If(msg.Subject, "")
+                If Not String.IsNullOrEmpty(msg.BodyHtml) Then m.HTMLBody = msg.BodyHtml
+                If Not String.IsNullOrEmpty(msg.BodyText) Then m.Body = msg.BodyText
+                m.BodyFormat = If(String.IsNullOrEmpty(msg.BodyHtml), OlBodyFormat.olFormatPlain, OlBodyFormat.olFormatHTML)
+                If msg.Sender IsNot Nothing Then
+                    m.SenderName = If(msg.Sender.DisplayName, "")
+                    m.SenderEmailAddress = If(msg.Sender.Email, "")
+                End If
+                m.Sent = msg.SentOn.HasValue
+                If msg.SentOn.HasValue Then m.SentOn = msg.SentOn.Value.LocalDateTime
+                If msg.ReceivedOn.HasValue Then m.ReceivedTime = msg.ReceivedOn.Value.LocalDateTime
+                For Each r In msg.Recipients
+                    Dim oType As OlMailRecipientType = OlMailRecipientType.olTo
+                    If r.Type.HasValue AndAlso r.Type.Value = Global.MsgReader.Outlook.RecipientType.Cc Then oType = OlMailRecipientType.olCC
+                    If r.Type.HasValue AndAlso r.Type.Value = Global.MsgReader.Outlook.RecipientType.Bcc Then oType = OlMailRecipientType.olBCC
+                    m.Recipients.Add(If(r.DisplayName, "") & " <" & If(r.Email, "") & ">").Type = oType
+                Next
+                For Each a In msg.Attachments.OfType(Of Global.MsgReader.Outlook.Storage.Attachment)()
+                    Dim sTemp As String = System.IO.Path.GetTempFileName()
+                    File.WriteAllBytes(sTemp, a.Data)
+                    m.Attachments.Add(sTemp, DisplayName:=a.FileName).FileName = a.FileName
+                    File.Delete(sTemp)
+                Next
+            End Using
+            m.Saved = True
+            Return m
         End Function
 
         Friend Function NewEntryID() As String
@@ -1114,6 +1143,18 @@ Namespace Microsoft.Office.Interop.Outlook
             Dim oType As OlSaveAsType = If(Type Is Nothing OrElse TypeOf Type Is System.Reflection.Missing, OlSaveAsType.olMSG, CType(CInt(Type), OlSaveAsType))
             If oType = OlSaveAsType.olTXT Then
                 File.WriteAllText(Path, Subject & vbCrLf & vbCrLf & Body)
+            ElseIf oType = OlSaveAsType.olRTF Then
+                ' The header lines Outlook prints above the body, then the body, as RTF.
+                Dim sb As New StringBuilder()
+                Dim m As _MailItem = TryCast(Me, _MailItem)
+                If m IsNot Nothing Then
+                    If m.SenderEmailAddress <> "" Then sb.Append("From:" & vbTab & m.SenderName & " <" & m.SenderEmailAddress & ">" & vbLf)
+                    If m.Sent Then sb.Append("Sent:" & vbTab & m.SentOn.ToString("f") & vbLf)
+                    If m.To <> "" Then sb.Append("To:" & vbTab & m.To & vbLf)
+                    If m.CC <> "" Then sb.Append("Cc:" & vbTab & m.CC & vbLf)
+                End If
+                sb.Append("Subject:" & vbTab & Subject & vbLf & vbLf & Body)
+                File.WriteAllText(Path, Global.Aspose.Email.Mapi.MapiMessage.RtfFromText(sb.ToString()))
             Else
                 File.WriteAllText(Path, ToMime())
             End If

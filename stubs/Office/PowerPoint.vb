@@ -216,6 +216,10 @@ Namespace Microsoft.Office.Interop.PowerPoint
             moApp.Presentations.RemovePresentation(CType(Me, Presentation))
         End Sub
 
+        Protected Overrides Function PackageExtension() As String
+            Return "pptx"
+        End Function
+
         Protected Overrides Function NewPackage() As Byte()
             Return Package(New Dictionary(Of String, String) From {
                 {"[Content_Types].xml", "<?xml version=""1.0"" encoding=""UTF-8""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/ppt/presentation.xml"" ContentType=""application/vnd.openxmlformats-officedocument.presentationml.presentation.main+xml""/></Types>"},

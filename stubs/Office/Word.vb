@@ -1,4 +1,4 @@
-' Stand-in for Microsoft.Office.Interop.Word: Word with its open documents (text, custom properties, save, close, PDF export) and the events it raises.
+' Stand-in for Microsoft.Office.Interop.Word: Word with its open documents (text, find, custom properties, save in other formats, close, PDF export) and the events it raises.
 Imports System.Collections
 Imports System.Collections.Generic
 Imports System.IO
@@ -29,9 +29,12 @@ Namespace Microsoft.Office.Interop.Word
     Public Enum WdSaveFormat
         wdFormatDocument = 0
         wdFormatText = 2
+        wdFormatRTF = 6
+        wdFormatHTML = 8
         wdFormatXMLDocument = 12
         wdFormatDocumentDefault = 16
         wdFormatPDF = 17
+        wdFormatOpenDocumentText = 23
     End Enum
 
     Public Enum WdExportFormat
@@ -153,6 +156,13 @@ Namespace Microsoft.Office.Interop.Word
             mbQuit = True
             CType(Me, Application).OnQuit()
         End Sub
+
+        ''' <summary>Forgets the words ignored in spelling checks, so every open document is to be checked again.</summary>
+        Public Sub ResetIgnoreAll()
+            For Each d In moDocs.ToArray()
+                d.SpellingChecked = False
+            Next
+        End Sub
     End Class
 
     ''' <summary>Word. CreateObject("Word.Application") gives a new, empty instance.</summary>
@@ -266,6 +276,18 @@ Namespace Microsoft.Office.Interop.Word
         Friend ReadOnly Property Selection As Selection
         Public Property SaveFormat As Integer = WdSaveFormat.wdFormatDocumentDefault
         Public Property CompatibilityMode As Integer = WdCompatibilityMode.wdCurrent
+        Public ReadOnly Property Paragraphs As Paragraphs
+        Public Property ShowSpellingErrors As Boolean = True
+        Public Property ShowGrammaticalErrors As Boolean = True
+        Public Property SpellingChecked As Boolean
+        Public Property GrammarChecked As Boolean
+        Friend mnNoProofing As Integer
+        Private ReadOnly moCompatibility As New Dictionary(Of Integer, Boolean)
+
+        ''' <summary>The formats a file is read in, by extension; its SaveFormat, and the format SaveAs2 converts to.</summary>
+        Private Shared ReadOnly moFormats As New Dictionary(Of String, WdSaveFormat)(StringComparer.OrdinalIgnoreCase) From {
+            {"docx", WdSaveFormat.wdFormatDocumentDefault}, {"doc", WdSaveFormat.wdFormatDocument}, {"rtf", WdSaveFormat.wdFormatRTF},
+            {"txt", WdSaveFormat.wdFormatText}, {"htm", WdSaveFormat.wdFormatHTML}, {"html", WdSaveFormat.wdFormatHTML}, {"odt", WdSaveFormat.wdFormatOpenDocumentText}}
 
         Friend Sub New(app As Application, sFile As String, bReadOnly As Boolean, Optional sNewName As String = "")
             MyBase.New(sFile, sNewName, bReadOnly)
@@ -275,6 +297,31 @@ Namespace Microsoft.Office.Interop.Word
             StoryRanges = New StoryRanges(Me)
             Hyperlinks = New Hyperlinks(Me)
             Selection = New Selection(Me)
+            Paragraphs = New Paragraphs(Me)
+            Dim f As WdSaveFormat
+            If sFile IsNot Nothing AndAlso moFormats.TryGetValue(System.IO.Path.GetExtension(sFile).TrimStart("."c), f) Then SaveFormat = f
+        End Sub
+
+        ''' <summary>The whole text, or the stretch from Start to End.</summary>
+        Public Function Range(Optional Start As Object = Nothing, Optional [End] As Object = Nothing) As Range
+            If Start Is Nothing OrElse TypeOf Start Is System.Reflection.Missing Then Return New Range(Me)
+            Return New Range(Me, CInt(Start), If([End] Is Nothing OrElse TypeOf [End] Is System.Reflection.Missing, Text.Length, CInt([End])))
+        End Function
+
+        ''' <summary>A compatibility option (WdCompatibility), off until set.</summary>
+        Public Property Compatibility(Type As Integer) As Boolean
+            Get
+                Return moCompatibility.ContainsKey(Type) AndAlso moCompatibility(Type)
+            End Get
+            Set(v As Boolean)
+                moCompatibility(Type) = v
+                mbSaved = False
+            End Set
+        End Property
+
+        Public Sub SetCompatibilityMode(Mode As Integer)
+            CompatibilityMode = Mode
+            mbSaved = False
         End Sub
 
         Public ReadOnly Property Application As Application
@@ -329,7 +376,15 @@ Namespace Microsoft.Office.Interop.Word
                     WritePdf(CStr(FileName))
                     Return
                 End If
+                ' Another format than the document's own is converted to (docx for both Word formats).
+                Dim nAsked As Integer = If(CInt(FileFormat) = WdSaveFormat.wdFormatXMLDocument, WdSaveFormat.wdFormatDocumentDefault, CInt(FileFormat))
+                Dim sExt As String = moFormats.FirstOrDefault(Function(kv) kv.Value = nAsked).Key
+                Dim bConvert As Boolean = sExt IsNot Nothing AndAlso nAsked <> If(SaveFormat = WdSaveFormat.wdFormatXMLDocument, WdSaveFormat.wdFormatDocumentDefault, SaveFormat)
                 SaveFormat = CInt(FileFormat)
+                If bConvert Then
+                    SaveDocumentAs(CStr(FileName), sExt)
+                    Return
+                End If
             End If
             SaveDocumentAs(CStr(FileName))
         End Sub
@@ -401,6 +456,10 @@ Namespace Microsoft.Office.Interop.Word
             End Using
         End Function
 
+        Protected Overrides Function PackageExtension() As String
+            Return "docx"
+        End Function
+
         Protected Overrides Function NewPackage() As Byte()
             Dim body As New Text.StringBuilder()
             For Each l In Text.Replace(vbCr & vbLf, vbCr).Split(ChrW(13), ChrW(10))
@@ -433,6 +492,11 @@ Namespace Microsoft.Office.Interop.Word
                 Return CType(moDoc, Document)
             End Get
         End Property
+        Public ReadOnly Property ActivePane As Pane
+            Get
+                Return New Pane(View)
+            End Get
+        End Property
         Public Sub Activate()
             moDoc.Activate()
         End Sub
@@ -441,20 +505,58 @@ Namespace Microsoft.Office.Interop.Word
     Public Class View
         Public Property Type As WdViewType = WdViewType.wdPrintView
         Public Property SeekView As WdSeekView = WdSeekView.wdSeekMainDocument
+        ''' <summary>The pane a split window shows; the stand-in's windows are never split.</summary>
+        Public ReadOnly Property SplitSpecial As WdSpecialPane = WdSpecialPane.wdPaneNone
     End Class
 
-    ''' <summary>The document's text.</summary>
+    ''' <summary>The window's one pane, showing its view.</summary>
+    Public Class Pane
+        Public ReadOnly Property View As View
+        Friend Sub New(v As View)
+            View = v
+        End Sub
+    End Class
+
+    ''' <summary>The document's text, or the stretch of it from nStart to nEnd.</summary>
     Public Class Range
         Private ReadOnly moDoc As _Document
-        Friend Sub New(d As _Document)
+        Private ReadOnly mnStart As Integer
+        Private ReadOnly mnEnd As Integer
+        Friend Sub New(d As _Document, Optional nStart As Integer = -1, Optional nEnd As Integer = -1)
             moDoc = d
+            mnStart = nStart
+            mnEnd = nEnd
         End Sub
         Public Property Text As String
             Get
-                Return moDoc.Text
+                If mnStart < 0 Then Return moDoc.Text
+                Dim n As Integer = Math.Min(mnStart, moDoc.Text.Length)
+                Return moDoc.Text.Substring(n, Math.Min(Math.Max(mnEnd, n), moDoc.Text.Length) - n)
             End Get
             Set(v As String)
-                moDoc.SetText(v)
+                If mnStart < 0 Then
+                    moDoc.SetText(v)
+                Else
+                    Dim n As Integer = Math.Min(mnStart, moDoc.Text.Length)
+                    moDoc.SetText(moDoc.Text.Remove(n, Text.Length).Insert(n, v))
+                End If
+            End Set
+        End Property
+        ''' <summary>Whether spelling and grammar skip the text: True (-1), False (0); kept for the document as a whole.</summary>
+        Public Property NoProofing As Integer
+            Get
+                Return moDoc.mnNoProofing
+            End Get
+            Set(v As Integer)
+                moDoc.mnNoProofing = v
+            End Set
+        End Property
+        Public Property SpellingChecked As Boolean
+            Get
+                Return moDoc.SpellingChecked
+            End Get
+            Set(v As Boolean)
+                moDoc.SpellingChecked = v
             End Set
         End Property
         Public Sub InsertAfter(Text As String)
@@ -484,17 +586,47 @@ Namespace Microsoft.Office.Interop.Word
         End Function
     End Class
 
+    ''' <summary>The document's paragraphs: the lines of its text.</summary>
+    Public Class Paragraphs
+        Private ReadOnly moDoc As _Document
+        Friend Sub New(d As _Document)
+            moDoc = d
+        End Sub
+        Public ReadOnly Property Count As Integer
+            Get
+                Return moDoc.Text.Split(ChrW(13)).Length
+            End Get
+        End Property
+        Default Public ReadOnly Property Item(Index As Integer) As Paragraph
+            Get
+                Dim parts As String() = moDoc.Text.Split(ChrW(13))
+                If Index < 1 OrElse Index > parts.Length Then Throw New COMException("The requested member of the collection does not exist.")
+                Dim n As Integer = parts.Take(Index - 1).Sum(Function(p) p.Length + 1)
+                Return New Paragraph(New Range(moDoc, n, n + parts(Index - 1).Length))
+            End Get
+        End Property
+    End Class
+
+    Public Class Paragraph
+        Public ReadOnly Property Range As Range
+        Friend Sub New(r As Range)
+            Range = r
+        End Sub
+    End Class
+
     ''' <summary>The insertion point at the end of the document's text.</summary>
     Public Class Selection
         Private ReadOnly moDoc As _Document
         Friend Sub New(d As _Document)
             moDoc = d
         End Sub
+        ''' <summary>The selected stretch of the text.</summary>
         Public ReadOnly Property Range As Range
             Get
-                Return moDoc.Content
+                Return New Range(moDoc, Start, Math.Min(Math.Max(mnEnd, Start), moDoc.Text.Length))
             End Get
         End Property
+        Public ReadOnly Property Find As New Find(Me)
         Private mnStart As Integer = -1
         ''' <summary>Position of the insertion point in the text (the end of the text until set).</summary>
         Public Property Start As Integer
@@ -516,6 +648,19 @@ Namespace Microsoft.Office.Interop.Word
             mnStart = 0
             mnEnd = moDoc.Text.Length
         End Sub
+        Public Sub WholeStory()
+            SelectAll()
+        End Sub
+        ''' <summary>Selects the first match within the selection, or after the insertion point (from the start again when bWrap).</summary>
+        Friend Function Search(re As System.Text.RegularExpressions.Regex, bWrap As Boolean) As Boolean
+            Dim n As Integer = Start
+            Dim e As Integer = Math.Min(Math.Max(mnEnd, n), moDoc.Text.Length)
+            If e = n Then e = moDoc.Text.Length
+            Dim m = re.Match(moDoc.Text.Substring(0, e), n)
+            If Not m.Success AndAlso bWrap Then m = re.Match(moDoc.Text.Substring(0, n))
+            If m.Success Then SetRange(m.Index, m.Index + m.Length)
+            Return m.Success
+        End Function
         Public ReadOnly Property Text As String
             Get
                 Dim e As Integer = Math.Min(Math.Max(mnEnd, Start), moDoc.Text.Length)
@@ -533,16 +678,84 @@ Namespace Microsoft.Office.Interop.Word
             mnStart = n + msClipboard.Length
             mnEnd = mnStart
         End Sub
-        ''' <summary>Inserts the text at the insertion point, which moves past it.</summary>
+        ''' <summary>Types the text over the selection (at the insertion point when nothing is selected); the insertion point moves past it. Typing the selected text over itself leaves the document as it is.</summary>
         Public Sub TypeText(Text As String)
             Dim n As Integer = Start
-            moDoc.SetText(moDoc.Text.Insert(n, Text))
+            Dim e As Integer = Math.Min(Math.Max(mnEnd, n), moDoc.Text.Length)
+            If moDoc.Text.Substring(n, e - n) <> Text Then moDoc.SetText(moDoc.Text.Remove(n, e - n).Insert(n, Text))
             mnStart = n + Text.Length
             mnEnd = mnStart
         End Sub
         Public Sub TypeParagraph()
             TypeText(vbCr)
         End Sub
+    End Class
+
+    ''' <summary>Find on the selection: a match is selected. Execute with no arguments repeats the last search from the selection.</summary>
+    Public Class Find
+        Private ReadOnly moSel As Selection
+        Private msText As String = ""
+        Private mbMatchCase As Boolean
+        Private mbWildcards As Boolean
+        Private mnWrap As Integer
+        Public ReadOnly Property Found As Boolean
+            Get
+                Return mbFound
+            End Get
+        End Property
+        Private mbFound As Boolean
+
+        Friend Sub New(s As Selection)
+            moSel = s
+        End Sub
+
+        Public Function Execute(Optional FindText As Object = Nothing, Optional MatchCase As Object = Nothing, Optional MatchWholeWord As Object = Nothing, Optional MatchWildcards As Object = Nothing,
+                                Optional MatchSoundsLike As Object = Nothing, Optional MatchAllWordForms As Object = Nothing, Optional Forward As Object = Nothing, Optional Wrap As Object = Nothing,
+                                Optional Format As Object = Nothing) As Boolean
+            If Given(FindText) Then msText = CStr(FindText)
+            If Given(MatchCase) Then mbMatchCase = CBool(MatchCase)
+            If Given(MatchWildcards) Then mbWildcards = CBool(MatchWildcards)
+            If Given(Wrap) Then mnWrap = CInt(Wrap)
+            Dim sPattern As String = If(mbWildcards, WildcardPattern(msText), System.Text.RegularExpressions.Regex.Escape(msText))
+            Dim eOptions = If(mbWildcards OrElse mbMatchCase, System.Text.RegularExpressions.RegexOptions.None, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            mbFound = msText <> "" AndAlso moSel.Search(New System.Text.RegularExpressions.Regex(sPattern, eOptions), mnWrap = 1)
+            Return mbFound
+        End Function
+
+        Private Shared Function Given(o As Object) As Boolean
+            Return o IsNot Nothing AndAlso Not TypeOf o Is System.Reflection.Missing
+        End Function
+
+        ''' <summary>Word's wildcards as a regular expression: \x a literal x, [..] and [!..] sets, ? one character, * any run, @ one or more of the last, ( ) groups.</summary>
+        Private Shared Function WildcardPattern(s As String) As String
+            Dim sb As New System.Text.StringBuilder()
+            Dim i As Integer = 0
+            While i < s.Length
+                Dim c As Char = s(i)
+                Select Case c
+                    Case "\"c
+                        i += 1
+                        If i < s.Length Then sb.Append(System.Text.RegularExpressions.Regex.Escape(s(i).ToString()))
+                    Case "["c
+                        sb.Append("["c)
+                        i += 1
+                        If i < s.Length AndAlso s(i) = "!"c Then sb.Append("^"c) : i += 1
+                        While i < s.Length AndAlso s(i) <> "]"c
+                            If s(i) = "\"c AndAlso i + 1 < s.Length Then i += 1
+                            sb.Append(If(s(i) = "-"c, "-", System.Text.RegularExpressions.Regex.Escape(s(i).ToString()).Replace("]", "\]")))
+                            i += 1
+                        End While
+                        sb.Append("]"c)
+                    Case "?"c : sb.Append("."c)
+                    Case "*"c : sb.Append(".*?")
+                    Case "@"c : sb.Append("+"c)
+                    Case "("c, ")"c : sb.Append(c)
+                    Case Else : sb.Append(System.Text.RegularExpressions.Regex.Escape(c.ToString()))
+                End Select
+                i += 1
+            End While
+            Return sb.ToString()
+        End Function
     End Class
 
     Public Class Hyperlink

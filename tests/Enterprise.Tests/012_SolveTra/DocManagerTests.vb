@@ -69,6 +69,26 @@ Namespace SolveTraTests
             Assert.Equal("", r.Output)
         End Sub
 
+        ' A .docx with no stamp goes through Word: re-saved as .docx in the temp folder, stamped, and copied to the target.
+        <Fact>
+        Public Sub UnstampedDocxIsConvertedThroughWord()
+            Dim sDoc As String = Path.Combine(msDir, "Memo.docx")
+            Using d = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Create(sDoc, DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
+                d.AddMainDocumentPart().Document = New DocumentFormat.OpenXml.Wordprocessing.Document(New DocumentFormat.OpenXml.Wordprocessing.Body(
+                    New DocumentFormat.OpenXml.Wordprocessing.Paragraph(New DocumentFormat.OpenXml.Wordprocessing.Run(New DocumentFormat.OpenXml.Wordprocessing.Text("Costs [estimate] attached")))))
+            End Using
+            Dim sTarget As String = Path.Combine(msDir, "out")
+            Dim r As DocManagerResult = DocManager.ConvertDocument(sDoc, sTarget)
+            Assert.Null(r.DocManagerException)
+            Assert.Equal(DocManagerResult.AdditionalOutputCode.Info, r.DocManagerAdditionalOutputCode)
+            Assert.Equal(Path.Combine(sTarget, "Memo.docx"), r.Output)
+            Using d = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Open(r.Output, False)
+                Assert.Equal("Costs [estimate] attached", d.MainDocumentPart.Document.Body.InnerText)
+            End Using
+            ' Stamped now, so a second run finds it converted.
+            Assert.Equal(DocManagerResult.AdditionalOutputCode.FileAlreadyConvertedSuccessfully, DocManager.ConvertDocument(r.Output, String.Empty).DocManagerAdditionalOutputCode)
+        End Sub
+
         ' TelleVia copies such files unchanged, so the code must say NoConverterForThisType.
         <Theory>
         <InlineData("Scan.pdf", "of type ""PDF""")>

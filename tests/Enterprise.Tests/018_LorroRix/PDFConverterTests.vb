@@ -63,21 +63,54 @@ Namespace LorroRixTests
         <Fact>
         Public Sub PresentationIsExportedByPowerPointNextToTheFile()
             Dim sFile As String = Path.Combine(msTemp, "deck.pptx")
-            File.WriteAllText(sFile, "slides")
+            MakeDeck(sFile, "Quarterly figures", "Next steps")
             Dim sPdf As String = Convert(sFile)
             Assert.Equal(Path.Combine(msTemp, "deck.PDF"), sPdf)
-            Assert.Contains("deck.pptx", PdfText(sPdf))
+            Using d = UglyToad.PdfPig.PdfDocument.Open(sPdf)
+                Assert.Equal(2, d.NumberOfPages)
+                Assert.Contains("Quarterly figures", d.GetPage(1).Text)
+                Assert.Contains("Next steps", d.GetPage(2).Text)
+            End Using
+        End Sub
+
+        ' A presentation of one text box per slide: the parts PowerPoint's format needs to show them.
+        Private Shared Sub MakeDeck(sFile As String, ParamArray asSlides As String())
+            Const P As String = "xmlns:p=""http://schemas.openxmlformats.org/presentationml/2006/main"" xmlns:a=""http://schemas.openxmlformats.org/drawingml/2006/main"" xmlns:r=""http://schemas.openxmlformats.org/officeDocument/2006/relationships"""
+            Const R As String = "<Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships"">"
+            Dim n As IEnumerable(Of Integer) = Enumerable.Range(1, asSlides.Length)
+            Using z As New LanneVan.ZipFile(sFile)
+                Dim Put = Sub(sName As String, sXml As String) z.UpdateEntry(sName, Text.Encoding.UTF8.GetBytes(sXml))
+                Put("[Content_Types].xml", "<Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/>" &
+                    "<Override PartName=""/ppt/presentation.xml"" ContentType=""application/vnd.openxmlformats-officedocument.presentationml.presentation.main+xml""/>" &
+                    String.Concat(n.Select(Function(i) "<Override PartName=""/ppt/slides/slide" & i & ".xml"" ContentType=""application/vnd.openxmlformats-officedocument.presentationml.slide+xml""/>")) & "</Types>")
+                Put("_rels/.rels", R & "<Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""ppt/presentation.xml""/></Relationships>")
+                Put("ppt/presentation.xml", "<p:presentation " & P & "><p:sldIdLst>" & String.Concat(n.Select(Function(i) "<p:sldId id=""" & (255 + i) & """ r:id=""rId" & i & """/>")) &
+                    "</p:sldIdLst><p:sldSz cx=""9144000"" cy=""6858000""/><p:notesSz cx=""6858000"" cy=""9144000""/></p:presentation>")
+                Put("ppt/_rels/presentation.xml.rels", R & String.Concat(n.Select(Function(i) "<Relationship Id=""rId" & i & """ Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/slide"" Target=""slides/slide" & i & ".xml""/>")) & "</Relationships>")
+                For Each i In n
+                    Put("ppt/slides/slide" & i & ".xml", "<p:sld " & P & "><p:cSld><p:spTree><p:nvGrpSpPr><p:cNvPr id=""1"" name=""""/><p:cNvGrpSpPr/><p:nvPr/></p:nvGrpSpPr><p:grpSpPr/><p:sp><p:nvSpPr><p:cNvPr id=""2"" name=""Text""/><p:cNvSpPr/><p:nvPr/></p:nvSpPr>" &
+                        "<p:spPr><a:xfrm><a:off x=""457200"" y=""457200""/><a:ext cx=""8000000"" cy=""1000000""/></a:xfrm></p:spPr><p:txBody><a:bodyPr/><a:p><a:r><a:t>" & asSlides(i - 1) & "</a:t></a:r></a:p></p:txBody></p:sp></p:spTree></p:cSld></p:sld>")
+                Next
+                z.Save(sFile)
+            End Using
         End Sub
 
         <Fact>
         Public Sub MessageGoesThroughOutlookRtfThenWord()
             Dim sFile As String = Path.Combine(msTemp, "note.msg")
-            File.WriteAllText(sFile, "From: ann@example.com" & vbCrLf & "Subject: Hearing date" & vbCrLf & vbCrLf & "The hearing is listed for Monday.")
+            Using m As New MsgKit.Email(New MsgKit.Sender("ann@example.com", "Ann Lee"), "Hearing date")
+                m.Recipients.AddTo("bob@example.com", "Bob Gray")
+                m.BodyText = "The hearing is listed for Monday."
+                m.Save(sFile)
+            End Using
             Dim sPdf As String = Convert(sFile)
             ' Outlook saves the message as RTF beside it; Word turns that RTF into the PDF named after the message.
-            Assert.Contains("listed for Monday", File.ReadAllText(sFile & ".RTF"))
+            Assert.StartsWith("{\rtf", File.ReadAllText(sFile & ".RTF"))
             Assert.Equal(Path.Combine(msTemp, "note.PDF"), sPdf)
-            Assert.Contains("note.msg.RTF", PdfText(sPdf))
+            Dim sText As String = PdfText(sPdf)
+            Assert.Contains("Ann Lee", sText)
+            Assert.Contains("Hearing date", sText)
+            Assert.Contains("The hearing is listed for Monday.", sText)
         End Sub
 
         <Fact>

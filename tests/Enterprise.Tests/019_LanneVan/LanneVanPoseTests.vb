@@ -73,6 +73,16 @@ Public Class LanneVanPoseTests
     End Sub
 
     <Fact>
+    Public Sub ConvertToPDF_HtmlPageKeepsItsContent()
+        Dim r As ConverterResult = Pose.ConvertToPDF(Make("page.html", "<html><body><h2>Schedule of costs</h2></body></html>"), msDir)
+        Assert.Equal(Pose.ConverterResponse.ok, r.Response)
+        Assert.Equal(1, PageCount(r.ConvertedFile))
+        Using d = UglyToad.PdfPig.PdfDocument.Open(r.ConvertedFile)
+            Assert.Contains("Schedule of costs", d.GetPage(1).Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ProduceBrief_MergesPdfsUnderNestedBookmarks()
         Dim sOut As String = Path.Combine(msDir, "out")
         Directory.CreateDirectory(sOut)
@@ -118,6 +128,18 @@ Public Class LanneVanPoseTests
         Assert.Equal("alice@example.com", oMime.From.Mailboxes.Single.Address)
         Assert.Equal("Alice Smith", oMime.From.Mailboxes.Single.Name)
         Assert.Contains("Hello Bob, see the note.", oMime.TextBody)
+    End Sub
+
+    ' A mail with no text part: its body is the text of its HTML, which 010 takes from FixEmailIssues with the reply chain cut off.
+    <Fact>
+    Public Sub Mail_HtmlOnlyBodyIsItsText()
+        Dim sEml As String = Make("reply.eml", String.Join(vbCrLf, "From: Ann <ann@example.com>", "To: Bob <bob@example.com>", "Subject: Re: Offer", "MIME-Version: 1.0",
+            "Content-Type: text/html; charset=utf-8", "", "<html><head><style>p {color: red}</style></head><body><p>We accept the offer.</p>",
+            "<div class=""gmail_quote""><p>On Mon, 4 Mar 2024, Bob wrote:</p><blockquote>Will you accept &pound;500?</blockquote></div></body></html>"))
+        Assert.Contains("We accept the offer.", Pose.ConvertToText(sEml).Data)
+        Dim r As ConverterResult = Pose.FixEmailIssues(sEml, False, True)
+        Assert.Equal(Pose.ConverterResponse.ok, r.Response)
+        Assert.Equal("We accept the offer." & vbCrLf, r.Data)
     End Sub
 
     <Fact>

@@ -23,6 +23,9 @@ if ! dotnet build "$proj" -nologo -v q > "$log" 2>&1 || [ ! -f "$outdir/$name.dl
   echo "start.sh: it builds only once the parts it depends on build; the host example itself works (stubs/OfficeHost)."
   exit 1
 fi
-command -v xvfb-run > /dev/null || { echo "start.sh: xvfb-run is missing (apt-get install xvfb)"; exit 1; }
 export MONO_IOMAP=all
-exec xvfb-run -a mono stubs/OfficeHost/bin/Debug/OfficeHost.exe "$name.AddinModule" --dir "$outdir" ${host:+--host $host} "$@"
+# On the user's display when there is one, so that the add-in's dialogs can be answered; else under Xvfb.
+run=(mono stubs/OfficeHost/bin/Debug/OfficeHost.exe "$name.AddinModule" --dir "$outdir" ${host:+--host $host} "$@")
+[ -n "$DISPLAY" ] && exec "${run[@]}"
+command -v xvfb-run > /dev/null || { echo "start.sh: xvfb-run is missing (apt-get install xvfb)"; exit 1; }
+exec xvfb-run -a "${run[@]}"

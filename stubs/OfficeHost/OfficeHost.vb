@@ -45,6 +45,7 @@ Module OfficeHost
             Console.WriteLine("host: no add-in with ProgId " & sProgId & " in " & msDir)
             Return 2
         End If
+        If AppDomain.CurrentDomain.IsDefaultAppDomain() Then Return RunInAddinDomain(t, args)
         Console.WriteLine("host: found " & t.FullName & " in " & t.Assembly.Location)
 
         Dim oModule As ADXAddinModule
@@ -134,6 +135,13 @@ Module OfficeHost
             Next
         Next
         Return Nothing
+    End Function
+
+    ''' <summary>As the Office host's add-in loader does: runs the host again in a domain of the add-in's own, based in its folder and configured by its .dll.config.</summary>
+    Private Function RunInAddinDomain(t As Type, args As String()) As Integer
+        Dim sAssembly As String = t.Assembly.Location
+        Dim setup As New AppDomainSetup With {.ApplicationBase = Path.GetDirectoryName(sAssembly), .ConfigurationFile = sAssembly & ".config"}
+        Return AppDomain.CreateDomain(t.FullName, Nothing, setup).ExecuteAssembly(Assembly.GetExecutingAssembly().Location, args)
     End Function
 
     ''' <summary>The ProgId attribute read without creating it (the add-in's attribute data).</summary>

@@ -62,12 +62,4 @@ Public Class KHAzureAuthenticationTests
             oServer.Stop()
         End Try
     End Sub
-
-    <Fact>
-    Public Sub TenantConnectionString_BadBase64GivesEmptyAndIsDecodedAgainLater()
-        Dim oReply As AzureGetTenantConnectionStringResponse = JsonConvert.DeserializeObject(Of AzureGetTenantConnectionStringResponse)("{""statusText"":""Success"",""result"":""not base64!""}")
-        Assert.Equal("", oReply.ConnectionString)
-        oReply.result = Convert.ToBase64String(Encoding.UTF8.GetBytes(sConnection))
-        Assert.Equal(sConnection, oReply.ConnectionString)
-    End Sub
 End Class

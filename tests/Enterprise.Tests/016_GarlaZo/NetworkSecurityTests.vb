@@ -3,8 +3,9 @@ Imports GarlaZo
 Imports Xunit
 
 Namespace GarlaZoTests
-    ' Path-only NetworkSecurity calls. Folder security is switched off first (as the settings screen
-    ' does), so no call looks up settings through a KHData connection, which Mono cannot open.
+    ' Path-only NetworkSecurity calls and NSDocItem's file checks. Folder security is switched off
+    ' first (as the settings screen does), so no call looks up settings through a KHData connection,
+    ' which Mono cannot open.
     Public Class NetworkSecurityTests
         Implements IDisposable
         Private ReadOnly msDir As String
@@ -131,6 +132,31 @@ Namespace GarlaZoTests
             Assert.Equal(dWhen, NetworkSecurity.FileGetLastWriteTime(sPath))
             Assert.Equal(Date.MinValue, NetworkSecurity.FileGetCreationTime(Path.Combine(msDir, "none.txt")))
             Assert.Equal(Date.MinValue, NetworkSecurity.FileGetLastWriteTime(Path.Combine(msDir, "none.txt")))
+        End Sub
+
+        ' Viewer-only types are read-only by extension; others by a missing file or the attribute.
+        <Fact>
+        Public Sub IsReadOnly_ByTypeFileAndAttribute()
+            Dim sDocx As String = Path.Combine(msDir, "letter.docx")
+            Assert.True(New NSDocItem With {.FilePath = Path.Combine(msDir, "scan.pdf")}.IsReadOnly)
+            Assert.True(New NSDocItem With {.FilePath = sDocx}.IsReadOnly)
+            File.WriteAllText(sDocx, "x")
+            Assert.False(New NSDocItem With {.FilePath = sDocx}.IsReadOnly)
+            File.SetAttributes(sDocx, FileAttributes.ReadOnly)
+            Assert.True(New NSDocItem With {.FilePath = sDocx}.IsReadOnly)
+            Assert.True(New NSDocItem().IsReadOnly)
+            Assert.False(New NSDocItem With {.IMDocID = "42", .Type = "DOCX"}.IsReadOnly)
+            Assert.True(New NSDocItem With {.IMDocID = "42", .Type = "MSG"}.IsReadOnly)
+        End Sub
+
+        <Fact>
+        Public Sub DocumentText_ReadsTextWithoutNulsAndSkipsPictures()
+            Dim sTxt As String = Path.Combine(msDir, "note.txt")
+            File.WriteAllText(sTxt, "ab" & ChrW(0) & "c")
+            Assert.Equal("abc", New NSDocItem With {.FilePath = sTxt}.DocumentText)
+            Dim sPng As String = Path.Combine(msDir, "pic.png")
+            File.WriteAllText(sPng, "not text")
+            Assert.Equal("", New NSDocItem With {.FilePath = sPng}.DocumentText)
         End Sub
     End Class
 End Namespace

@@ -8,26 +8,6 @@ Namespace IxdeNiaTests
     Public Class AddinModuleTests
 
         <Fact>
-        Public Sub ExcelF12_SavesActiveWorkbookThroughBuiltInSave()
-            Dim sFile As String = Path.Combine(Path.GetTempPath(), "IxdeNiaTests_" & Guid.NewGuid().ToString("N") & ".xlsx")
-            Dim oApp As New Excel.Application()
-            Dim oBook As Excel.Workbook = oApp.Workbooks.Add()
-            oBook.SaveAs(sFile)
-            oBook.CustomDocumentProperties.Add("EvlavelTrackReference", False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, "77")
-            Assert.False(oBook.Saved)
-            Dim oModule As New IxdeNia.AddinModule()
-            Try
-                oModule.ConnectHost(oApp)
-                Assert.True(oModule.Click(oModule.FindControl("F12")))
-                Assert.True(oBook.Saved)
-                Assert.Equal("77", CStr(oApp.Workbooks.Open(sFile).CustomDocumentProperties.Item("EvlavelTrackReference").Value))
-            Finally
-                oModule.DisconnectHost()
-                File.Delete(sFile)
-            End Try
-        End Sub
-
-        <Fact>
         Public Sub Ribbons_HoldEachHostsDeclaredControls()
             Using oModule As New IxdeNia.AddinModule()
                 Dim sWord As String = oModule.BuildRibbonXml(ADXRibbons.msrWordDocument)

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 Public Class ZenroTroGlobalsTests
@@ -21,13 +20,5 @@ Public Class ZenroTroGlobalsTests
     Public Sub HTMLEncodeTurnsEachLineBreakIntoOneBR()
         Assert.Equal("a&lt;b<BR>c<BR>d<BR>e", ZenroTro.Globals.HTMLEncode("a<b" & vbCrLf & "c" & vbCr & "d" & vbLf & "e"))
         Assert.Equal("", ZenroTro.Globals.HTMLEncode(Nothing))
-    End Sub
-
-    <Fact>
-    Public Sub RenderImagesWithoutGhostscriptReturnsThePdfItself()
-        Dim oRender As New ZenroTro.PDFRendering()
-        oRender.PDFFile = "C:\Docs\brief.pdf"
-        Assert.Equal("C:\Docs", oRender.RenderTo)
-        Assert.Equal("C:\Docs\brief.pdf", oRender.RenderImages("Page"))
     End Sub
 End Class

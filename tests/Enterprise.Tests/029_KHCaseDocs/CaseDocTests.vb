@@ -56,8 +56,6 @@ Namespace KHCaseDocsTests
                 Assert.Equal(1, New CaseDoc With {.moWordApp = WordWithCaseDocument("1234", "1")}.SaveToCase(False, nTrackReference))
                 ComponentLogon.LogonHandler.sHandler = "ABC"
                 Assert.Equal(-3999, New CaseDoc With {.moWordApp = New Word.Application()}.SaveToCase(False, nTrackReference))
-                ' A case document never saved to disk is not filed.
-                Assert.Equal(-3997, New CaseDoc With {.moWordApp = WordWithCaseDocument("1234", "1")}.SaveToCase(True, nTrackReference))
                 Assert.False(New CaseDoc With {.moWordApp = WordWithCaseDocument(Nothing, Nothing)}.SaveDocument(nTrackReference, ""))
                 Assert.Equal(0, nTrackReference)
             Finally

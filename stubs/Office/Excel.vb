@@ -29,7 +29,6 @@ Namespace Microsoft.Office.Interop.Excel
         xlOpenXMLWorkbook = 51
         xlOpenXMLWorkbookMacroEnabled = 52
         xlWorkbookDefault = 51
-        xlOpenDocumentSpreadsheet = 60
     End Enum
 
     Public Enum XlCorruptLoad
@@ -187,7 +186,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>The formats a file is read in, by extension; its FileFormat, and the format SaveAs converts to.</summary>
         Private Shared ReadOnly moFormats As New Dictionary(Of String, XlFileFormat)(StringComparer.OrdinalIgnoreCase) From {
             {"xlsx", XlFileFormat.xlOpenXMLWorkbook}, {"xlsm", XlFileFormat.xlOpenXMLWorkbookMacroEnabled}, {"xls", XlFileFormat.xlWorkbookNormal},
-            {"csv", XlFileFormat.xlCSV}, {"ods", XlFileFormat.xlOpenDocumentSpreadsheet}}
+            {"csv", XlFileFormat.xlCSV}}
 
         Friend Sub New(app As Application, sFile As String, bReadOnly As Boolean, Optional sNewName As String = "")
             MyBase.New(sFile, sNewName, bReadOnly)

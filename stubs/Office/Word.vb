@@ -30,11 +30,9 @@ Namespace Microsoft.Office.Interop.Word
         wdFormatDocument = 0
         wdFormatText = 2
         wdFormatRTF = 6
-        wdFormatHTML = 8
         wdFormatXMLDocument = 12
         wdFormatDocumentDefault = 16
         wdFormatPDF = 17
-        wdFormatOpenDocumentText = 23
     End Enum
 
     Public Enum WdExportFormat
@@ -287,7 +285,7 @@ Namespace Microsoft.Office.Interop.Word
         ''' <summary>The formats a file is read in, by extension; its SaveFormat, and the format SaveAs2 converts to.</summary>
         Private Shared ReadOnly moFormats As New Dictionary(Of String, WdSaveFormat)(StringComparer.OrdinalIgnoreCase) From {
             {"docx", WdSaveFormat.wdFormatDocumentDefault}, {"doc", WdSaveFormat.wdFormatDocument}, {"rtf", WdSaveFormat.wdFormatRTF},
-            {"txt", WdSaveFormat.wdFormatText}, {"htm", WdSaveFormat.wdFormatHTML}, {"html", WdSaveFormat.wdFormatHTML}, {"odt", WdSaveFormat.wdFormatOpenDocumentText}}
+            {"txt", WdSaveFormat.wdFormatText}}
 
         Friend Sub New(app As Application, sFile As String, bReadOnly As Boolean, Optional sNewName As String = "")
             MyBase.New(sFile, sNewName, bReadOnly)

@@ -50,7 +50,7 @@ Public Module Program
             Dim sText As String = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
             If p.ExitCode <> 0 Then Throw New InvalidOperationException("tesseract: " & oError.Result.Trim)
-            Return sText.Trim
+            Return sText.Replace(ChrW(12), vbLf).Trim
         End Using
     End Function
 End Module

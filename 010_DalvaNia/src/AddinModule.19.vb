@@ -597,6 +597,10 @@ Partial Public Class AddinModule
 
         ' The dispatcher host, reconnect handler and timers are set up only after the warning
         ' checks. Any warning dialog has closed before they run.
+        ' Reminder windows are found through Application.Current; an Office host makes none.
+        If System.Windows.Application.Current Is Nothing Then
+            Dim oWPFApp As New System.Windows.Application With {.ShutdownMode = System.Windows.ShutdownMode.OnExplicitShutdown}
+        End If
         oDH = New LorroRix.DispatcherHost
         AddHandler GarlaZo.NetworkSecurity.Reconnect, AddressOf Reconnect
         Try

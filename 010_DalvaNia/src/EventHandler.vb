@@ -499,7 +499,7 @@ Partial Public Class EventHandler
             If oldAppointmentActionID <> 0 Then
                 Dim strSQL As String
 
-                strSQL = Globals.GetSQLStatement("UpdateAppointment", OutlookCode.GetAppointmentKHEntryID(hilightedAppt), Format(Globals.GetUTCTime(hilightedAppt.Start), "yyyyMMdd HH:mm:ss"), Format(Globals.GetUTCTime(hilightedAppt.Start), "yyyyMMdd HH:mm:ss"), SqlStringLiteral(RedemptionCode.CheckString(hilightedAppt.Body)), SqlStringLiteral(hilightedAppt.Organizer), SqlStringLiteral(hilightedAppt.RequiredAttendees), SqlStringLiteral(hilightedAppt.OptionalAttendees), SqlStringLiteral(RedemptionCode.CheckString(hilightedAppt.Subject)), SqlStringLiteral(hilightedAppt.Location), DateAndTime.DateDiff(DateInterval.Minute, hilightedAppt.Start, hilightedAppt.End).ToString, bSetComplete.ToString)
+                strSQL = Globals.GetSQLStatement("UpdateAppointment", OutlookCode.GetAppointmentKHEntryID(hilightedAppt), Format(Globals.GetUTCTime(hilightedAppt.Start), "yyyyMMdd HH:mm:ss"), Format(Globals.GetUTCTime(hilightedAppt.Start), "yyyyMMdd HH:mm:ss"), RedemptionCode.CheckString(hilightedAppt.Body), hilightedAppt.Organizer, hilightedAppt.RequiredAttendees, hilightedAppt.OptionalAttendees, RedemptionCode.CheckString(hilightedAppt.Subject), hilightedAppt.Location, DateAndTime.DateDiff(DateInterval.Minute, hilightedAppt.Start, hilightedAppt.End).ToString, bSetComplete.ToString)
 
                 Try
                     DBManager.ExecuteQuery(strSQL)
@@ -704,7 +704,7 @@ Partial Public Class EventHandler
                 If result = MsgBoxResult.No Then
 
                     Dim strSQL As String
-                    strSQL = Globals.GetSQLStatement("UpdateAppointment", SqlStringLiteral(sOldAppointmentActionEntryID), Format(Globals.GetUTCTime(oAppointment.Start), "yyyyMMdd HH:mm:ss"), Format(Globals.GetUTCTime(oAppointment.Start), "yyyyMMdd HH:mm:ss"), SqlStringLiteral(RedemptionCode.CheckString(oAppointment.Body)), SqlStringLiteral(oAppointment.Organizer), SqlStringLiteral(oAppointment.RequiredAttendees), SqlStringLiteral(oAppointment.OptionalAttendees), SqlStringLiteral(RedemptionCode.CheckString(oAppointment.Subject)), SqlStringLiteral(oAppointment.Location), DateAndTime.DateDiff(DateInterval.Minute, oAppointment.Start, oAppointment.End).ToString, bSetComplete.ToString)
+                    strSQL = Globals.GetSQLStatement("UpdateAppointment", sOldAppointmentActionEntryID, Format(Globals.GetUTCTime(oAppointment.Start), "yyyyMMdd HH:mm:ss"), Format(Globals.GetUTCTime(oAppointment.Start), "yyyyMMdd HH:mm:ss"), RedemptionCode.CheckString(oAppointment.Body), oAppointment.Organizer, oAppointment.RequiredAttendees, oAppointment.OptionalAttendees, RedemptionCode.CheckString(oAppointment.Subject), oAppointment.Location, DateAndTime.DateDiff(DateInterval.Minute, oAppointment.Start, oAppointment.End).ToString, bSetComplete.ToString)
                     Try
                         DBManager.ExecuteQuery(strSQL)
 

@@ -652,6 +652,7 @@ Namespace Microsoft.Office.Interop.Outlook
             If moList.Contains(o) Then Return
             moList.Add(o)
             o.SetParent(moFolder)
+            o.GiveEntryID()
             moFolder.moNs.Register(o.EntryID, o)
             RaiseEvent ItemAdd(o)
         End Sub
@@ -1028,7 +1029,12 @@ Namespace Microsoft.Office.Interop.Outlook
         Private moParent As MAPIFolder
         Private msSubject As String = ""
         Private msBody As String = ""
+        Private msEntryID As String = ""
         Public ReadOnly Property EntryID As String
+            Get
+                Return msEntryID
+            End Get
+        End Property
         Public ReadOnly Property UserProperties As New UserProperties()
         Public ReadOnly Property PropertyAccessor As New PropertyAccessor()
         Public ReadOnly Property Attachments As New Attachments()
@@ -1044,7 +1050,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Protected Sub New(app As Application, folder As MAPIFolder)
             moApp = app
             moParent = folder
-            EntryID = app.Session.NewEntryID()
             AddHandler UserProperties.Changed, AddressOf OnChanged
             AddHandler Attachments.Changed, Sub() OnChanged("Attachments")
         End Sub
@@ -1069,6 +1074,11 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Friend Sub SetParent(f As MAPIFolder)
             moParent = f
+        End Sub
+
+        ''' <summary>Outlook gives an item its EntryID when it is first saved, sent or stored in a folder; a new item has none.</summary>
+        Friend Sub GiveEntryID()
+            If msEntryID = "" Then msEntryID = moApp.Session.NewEntryID()
         End Sub
 
         Public Property Subject As String
@@ -1099,6 +1109,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>Saving files the item in its folder (Drafts for a new mail) and makes it findable by EntryID.</summary>
         Public Sub Save()
+            GiveEntryID()
             moApp.Session.Register(EntryID, Me)
             If moParent IsNot Nothing Then moParent.Items.AddItem(Me)
             Saved = True
@@ -1106,7 +1117,6 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Function Move(DestFldr As MAPIFolder) As Object
             If moParent IsNot Nothing Then moParent.Items.RemoveItem(Me)
-            moApp.Session.Register(EntryID, Me)
             DestFldr.Items.AddItem(Me)
             Return Me
         End Function
@@ -1221,7 +1231,7 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
             Set(v As String)
                 msHtml = v
-                MyBase.Body = System.Text.RegularExpressions.Regex.Replace(v, "<[^>]+>", "")
+                MyBase.Body = Global.Aspose.Email.MailMessage.HtmlText(v)
                 OnChanged("HTMLBody")
             End Set
         End Property
@@ -1272,6 +1282,7 @@ Namespace Microsoft.Office.Interop.Outlook
             SenderName = Sender.Name
             SenderEmailAddress = Sender.Address
             If ConversationTopic = "" Then ConversationTopic = Subject
+            GiveEntryID()
             Saved = True
         End Sub
 

@@ -124,6 +124,21 @@ Namespace Microsoft.Office.Core
             Return b
         End Function
 
+        ''' <summary>Hands the package as it stands (the typed text and the custom properties written in) to fEdit; the package it gives back,
+        ''' when it changed one (Nothing: no change), becomes the document's, unsaved, and its text is read again. Only for a file opened from a package.</summary>
+        Protected Sub EditPackage(fEdit As Func(Of Byte(), Byte()))
+            If Not IsZip(mbData) Then Return
+            Dim b As Byte() = fEdit(CurrentBytes())
+            If b Is Nothing Then Return
+            mbData = b
+            mbTextChanged = False
+            mbSaved = False
+            msbText.Clear()
+            Using z As New ZipArchive(New MemoryStream(mbData), ZipArchiveMode.Read)
+                msbText.Append(ReadText(z))
+            End Using
+        End Sub
+
         ''' <summary>Writes the document to its own file.</summary>
         Protected Sub SaveDocument()
             If mbClosed Then Throw New InvalidOperationException("The document is closed")

@@ -1,4 +1,4 @@
-' Stand-in for Microsoft.Office.Interop.Word: Word with its open documents (text, find, custom properties, save in other formats, close, PDF export) and the events it raises.
+' Stand-in for Microsoft.Office.Interop.Word: Word with its open documents (text, find, fields, custom properties, save in other formats, close, PDF export) and the events it raises.
 Imports System.Collections
 Imports System.Collections.Generic
 Imports System.IO
@@ -72,6 +72,17 @@ Namespace Microsoft.Office.Interop.Word
 
     Public Enum WdStoryType
         wdMainTextStory = 1
+    End Enum
+
+    Public Enum WdFindWrap
+        wdFindStop = 0
+        wdFindContinue = 1
+        wdFindAsk = 2
+    End Enum
+
+    Public Enum WdCollapseDirection
+        wdCollapseEnd = 0
+        wdCollapseStart = 1
     End Enum
 
     Public Enum WdConstants
@@ -426,7 +437,9 @@ Namespace Microsoft.Office.Interop.Word
             Return String.Join(vbCr, x.Descendants(w + "p").Select(Function(p) String.Concat(p.Descendants(w + "t").Select(Function(t) t.Value))))
         End Function
 
-        ''' <summary>Writes the text back as the body's paragraphs (their formatting is not kept; the section settings are).</summary>
+        ''' <summary>Writes the text back into the paragraphs: a line as long as its paragraph's text goes into the paragraph's own runs (its formatting
+        ''' and fields are kept), another replaces the paragraph's runs. When the number of lines changed, the text becomes the body's paragraphs
+        ''' (their formatting is not kept; the section settings are).</summary>
         Protected Overrides Function WithText(b As Byte()) As Byte()
             Dim w As System.Xml.Linq.XNamespace = WNs
             Using ms As New MemoryStream()
@@ -440,11 +453,30 @@ Namespace Microsoft.Office.Interop.Word
                     End Using
                     Dim body = x.Root.Element(w + "body")
                     Dim sect = body.Element(w + "sectPr")
-                    body.RemoveNodes()
-                    For Each l In Text.Replace(vbCr & vbLf, vbCr).Split(ChrW(13), ChrW(10))
-                        body.Add(New System.Xml.Linq.XElement(w + "p", New System.Xml.Linq.XElement(w + "r", New System.Xml.Linq.XElement(w + "t", New System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xml + "space", "preserve"), l))))
-                    Next
-                    If sect IsNot Nothing Then body.Add(sect)
+                    Dim lines As String() = Text.Replace(vbCr & vbLf, vbCr).Split(ChrW(13), ChrW(10))
+                    Dim ps = x.Descendants(w + "p").ToList()
+                    If ps.Count = lines.Length Then
+                        For i As Integer = 0 To ps.Count - 1
+                            Dim ts = ps(i).Descendants(w + "t").ToList()
+                            If String.Concat(ts.Select(Function(t) t.Value)) = lines(i) Then Continue For
+                            If ts.Sum(Function(t) t.Value.Length) = lines(i).Length Then
+                                Dim n As Integer = 0
+                                For Each t In ts
+                                    t.Value = lines(i).Substring(n, t.Value.Length)
+                                    n += t.Value.Length
+                                Next
+                            Else
+                                ps(i).Elements().Where(Function(el) el.Name <> w + "pPr").Remove()
+                                ps(i).Add(New System.Xml.Linq.XElement(w + "r", New System.Xml.Linq.XElement(w + "t", New System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xml + "space", "preserve"), lines(i))))
+                            End If
+                        Next
+                    Else
+                        body.RemoveNodes()
+                        For Each l In lines
+                            body.Add(New System.Xml.Linq.XElement(w + "p", New System.Xml.Linq.XElement(w + "r", New System.Xml.Linq.XElement(w + "t", New System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xml + "space", "preserve"), l))))
+                        Next
+                        If sect IsNot Nothing Then body.Add(sect)
+                    End If
                     e.Delete()
                     Using sw As New StreamWriter(z.CreateEntry("word/document.xml").Open(), New System.Text.UTF8Encoding(False))
                         sw.Write(x.Declaration?.ToString() & x.ToString(System.Xml.Linq.SaveOptions.DisableFormatting))
@@ -452,6 +484,91 @@ Namespace Microsoft.Office.Interop.Word
                 End Using
                 Return ms.ToArray()
             End Using
+        End Function
+
+        ''' <summary>Brings the result of each DOCPROPERTY field of word/document.xml (simple and complex fields) up to date with the document property
+        ''' it names, in the package itself; 0, or the number of the first field whose property the document lacks.</summary>
+        Friend Function UpdateFields() As Integer
+            Dim nError As Integer = 0
+            EditPackage(Function(b) WithFieldsUpdated(b, nError))
+            Return nError
+        End Function
+
+        ''' <summary>A field being read: its code, and the result's text elements once its separator is passed.</summary>
+        Private Class FieldCode
+            Public Number As Integer
+            Public ReadOnly Code As New Text.StringBuilder()
+            Public Separator As System.Xml.Linq.XElement
+            Public ReadOnly Result As New List(Of System.Xml.Linq.XElement)
+        End Class
+
+        Private Function WithFieldsUpdated(b As Byte(), ByRef nError As Integer) As Byte()
+            Dim w As System.Xml.Linq.XNamespace = WNs
+            Using ms As New MemoryStream()
+                ms.Write(b, 0, b.Length)
+                Using z As New System.IO.Compression.ZipArchive(ms, System.IO.Compression.ZipArchiveMode.Update, True)
+                    Dim e = z.GetEntry("word/document.xml")
+                    If e Is Nothing Then Return Nothing
+                    Dim x As System.Xml.Linq.XDocument
+                    Using st = e.Open()
+                        x = System.Xml.Linq.XDocument.Load(st)
+                    End Using
+                    Dim sOld As String = x.ToString()
+                    Dim nField As Integer = 0
+                    Dim oOpen As New Stack(Of FieldCode)
+                    For Each el In x.Descendants().ToList()
+                        If el.Name = w + "fldSimple" Then
+                            nField += 1
+                            Dim f As New FieldCode With {.Number = nField}
+                            f.Code.Append(CStr(el.Attribute(w + "instr")))
+                            f.Result.AddRange(el.Descendants(w + "t"))
+                            If Not SetFieldResult(f, Sub(r) el.Add(r)) AndAlso nError = 0 Then nError = nField
+                        ElseIf el.Name = w + "fldChar" Then
+                            Select Case CStr(el.Attribute(w + "fldCharType"))
+                                Case "begin"
+                                    nField += 1
+                                    oOpen.Push(New FieldCode With {.Number = nField})
+                                Case "separate"
+                                    If oOpen.Count > 0 Then oOpen.Peek().Separator = el.Parent
+                                Case "end"
+                                    If oOpen.Count = 0 Then Continue For
+                                    Dim f As FieldCode = oOpen.Pop()
+                                    If f.Separator IsNot Nothing AndAlso Not SetFieldResult(f, Sub(r) f.Separator.AddAfterSelf(r)) AndAlso nError = 0 Then nError = f.Number
+                            End Select
+                        ElseIf el.Name = w + "instrText" AndAlso oOpen.Count > 0 AndAlso oOpen.Peek().Separator Is Nothing Then
+                            oOpen.Peek().Code.Append(el.Value)
+                        ElseIf el.Name = w + "t" AndAlso oOpen.Count > 0 AndAlso oOpen.Peek().Separator IsNot Nothing Then
+                            oOpen.Peek().Result.Add(el)
+                        End If
+                    Next
+                    If x.ToString() = sOld Then Return Nothing
+                    e.Delete()
+                    Using sw As New StreamWriter(z.CreateEntry("word/document.xml").Open(), New System.Text.UTF8Encoding(False))
+                        sw.Write(x.Declaration?.ToString() & x.ToString(System.Xml.Linq.SaveOptions.DisableFormatting))
+                    End Using
+                End Using
+                Return ms.ToArray()
+            End Using
+        End Function
+
+        ''' <summary>Writes a DOCPROPERTY field's property value as its result (into its first result text; fAddRun adds a run when it has none), or
+        ''' Word's error text when the document has no such property (False). Other fields are left as they are.</summary>
+        Private Function SetFieldResult(f As FieldCode, fAddRun As Action(Of System.Xml.Linq.XElement)) As Boolean
+            Dim m = System.Text.RegularExpressions.Regex.Match(f.Code.ToString(), "^\s*DOCPROPERTY\s+(?:""([^""]*)""|(\S+))", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            If Not m.Success Then Return True
+            Dim sName As String = m.Groups(1).Value & m.Groups(2).Value
+            Dim p As DocumentProperty = {BuiltInDocumentProperties, CustomDocumentProperties}.SelectMany(Function(o) CType(o, DocumentProperties).Cast(Of DocumentProperty)()).FirstOrDefault(Function(q) String.Equals(q.Name, sName, StringComparison.OrdinalIgnoreCase))
+            Dim w As System.Xml.Linq.XNamespace = WNs
+            If f.Result.Count = 0 Then
+                f.Result.Add(New System.Xml.Linq.XElement(w + "t"))
+                fAddRun(New System.Xml.Linq.XElement(w + "r", f.Result(0)))
+            End If
+            f.Result(0).Value = If(p Is Nothing, "Error! Unknown document property name.", Convert.ToString(p.Value))
+            If f.Result(0).Value <> f.Result(0).Value.Trim() Then f.Result(0).SetAttributeValue(System.Xml.Linq.XNamespace.Xml + "space", "preserve")
+            For Each t In f.Result.Skip(1)
+                t.Value = ""
+            Next
+            Return p IsNot Nothing
         End Function
 
         Protected Overrides Function PackageExtension() As String
@@ -515,16 +632,43 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
     End Class
 
-    ''' <summary>The document's text, or the stretch of it from nStart to nEnd.</summary>
+    ''' <summary>The document's text, or the stretch of it from nStart to nEnd (which a Find redefines and Collapse narrows).</summary>
     Public Class Range
         Private ReadOnly moDoc As _Document
-        Private ReadOnly mnStart As Integer
-        Private ReadOnly mnEnd As Integer
+        Private mnStart As Integer
+        Private mnEnd As Integer
+        Public ReadOnly Property Find As New Find(Me)
         Friend Sub New(d As _Document, Optional nStart As Integer = -1, Optional nEnd As Integer = -1)
             moDoc = d
             mnStart = nStart
             mnEnd = nEnd
         End Sub
+        Public ReadOnly Property Fields As Fields
+            Get
+                Return New Fields(moDoc)
+            End Get
+        End Property
+        ''' <summary>Narrows the range to its start or its end.</summary>
+        Public Sub Collapse(Optional Direction As Object = Nothing)
+            If mnStart < 0 Then
+                mnStart = 0
+                mnEnd = moDoc.Text.Length
+            End If
+            If Direction IsNot Nothing AndAlso Not TypeOf Direction Is System.Reflection.Missing AndAlso CInt(Direction) = WdCollapseDirection.wdCollapseEnd Then mnStart = mnEnd Else mnEnd = mnStart
+        End Sub
+        ''' <summary>Redefines the range as the first match within it (after it when it is collapsed; from the start again when bWrap).</summary>
+        Friend Function Search(re As System.Text.RegularExpressions.Regex, bWrap As Boolean) As Boolean
+            Dim n As Integer = If(mnStart < 0, 0, Math.Min(mnStart, moDoc.Text.Length))
+            Dim e As Integer = If(mnStart < 0, moDoc.Text.Length, Math.Min(Math.Max(mnEnd, n), moDoc.Text.Length))
+            If e = n Then e = moDoc.Text.Length
+            Dim m = re.Match(moDoc.Text.Substring(0, e), n)
+            If Not m.Success AndAlso bWrap Then m = re.Match(moDoc.Text.Substring(0, n))
+            If m.Success Then
+                mnStart = m.Index
+                mnEnd = m.Index + m.Length
+            End If
+            Return m.Success
+        End Function
         Public Property Text As String
             Get
                 If mnStart < 0 Then Return moDoc.Text
@@ -537,6 +681,7 @@ Namespace Microsoft.Office.Interop.Word
                 Else
                     Dim n As Integer = Math.Min(mnStart, moDoc.Text.Length)
                     moDoc.SetText(moDoc.Text.Remove(n, Text.Length).Insert(n, v))
+                    mnEnd = n + v.Length
                 End If
             End Set
         End Property
@@ -562,16 +707,17 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
     End Class
 
+    ''' <summary>The document's one story, the main text: a new Range of it each time.</summary>
     Public Class StoryRanges
         Implements IEnumerable
-        Private ReadOnly moMain As Range
+        Private ReadOnly moDoc As _Document
         Friend Sub New(d As _Document)
-            moMain = New Range(d)
+            moDoc = d
         End Sub
         Default Public ReadOnly Property Item(Index As WdStoryType) As Range
             Get
                 If Index <> WdStoryType.wdMainTextStory Then Throw New COMException("The requested member of the collection does not exist.")
-                Return moMain
+                Return New Range(moDoc)
             End Get
         End Property
         Public ReadOnly Property Count As Integer
@@ -580,7 +726,7 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return New Range() {moMain}.GetEnumerator()
+            Return New Range() {New Range(moDoc)}.GetEnumerator()
         End Function
     End Class
 
@@ -689,9 +835,10 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
     End Class
 
-    ''' <summary>Find on the selection: a match is selected. Execute with no arguments repeats the last search from the selection.</summary>
+    ''' <summary>Find on the selection (a match is selected) or on a range (the range is redefined as the match). Execute with no arguments repeats the last search from there.</summary>
     Public Class Find
         Private ReadOnly moSel As Selection
+        Private ReadOnly moRange As Range
         Private msText As String = ""
         Private mbMatchCase As Boolean
         Private mbWildcards As Boolean
@@ -707,6 +854,10 @@ Namespace Microsoft.Office.Interop.Word
             moSel = s
         End Sub
 
+        Friend Sub New(r As Range)
+            moRange = r
+        End Sub
+
         Public Function Execute(Optional FindText As Object = Nothing, Optional MatchCase As Object = Nothing, Optional MatchWholeWord As Object = Nothing, Optional MatchWildcards As Object = Nothing,
                                 Optional MatchSoundsLike As Object = Nothing, Optional MatchAllWordForms As Object = Nothing, Optional Forward As Object = Nothing, Optional Wrap As Object = Nothing,
                                 Optional Format As Object = Nothing) As Boolean
@@ -716,7 +867,8 @@ Namespace Microsoft.Office.Interop.Word
             If Given(Wrap) Then mnWrap = CInt(Wrap)
             Dim sPattern As String = If(mbWildcards, WildcardPattern(msText), System.Text.RegularExpressions.Regex.Escape(msText))
             Dim eOptions = If(mbWildcards OrElse mbMatchCase, System.Text.RegularExpressions.RegexOptions.None, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-            mbFound = msText <> "" AndAlso moSel.Search(New System.Text.RegularExpressions.Regex(sPattern, eOptions), mnWrap = 1)
+            Dim re As New System.Text.RegularExpressions.Regex(sPattern, eOptions)
+            mbFound = msText <> "" AndAlso If(moRange Is Nothing, moSel.Search(re, mnWrap = 1), moRange.Search(re, mnWrap = 1))
             Return mbFound
         End Function
 
@@ -753,6 +905,18 @@ Namespace Microsoft.Office.Interop.Word
                 i += 1
             End While
             Return sb.ToString()
+        End Function
+    End Class
+
+    ''' <summary>The fields of a range. The ranges that ask for them here are whole stories, so they are the main text's fields.</summary>
+    Public Class Fields
+        Private ReadOnly moDoc As _Document
+        Friend Sub New(d As _Document)
+            moDoc = d
+        End Sub
+        ''' <summary>Brings each DOCPROPERTY field's result up to date with the document's property; 0, or the number of the first field whose property is missing.</summary>
+        Public Function Update() As Integer
+            Return moDoc.UpdateFields()
         End Function
     End Class
 

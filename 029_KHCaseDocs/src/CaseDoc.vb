@@ -111,9 +111,21 @@ Public Class CaseDoc
         End Using
     End Sub
 
-    ''' <summary>Updates every field of every story of a Word document (the document's tags).</summary>
+    ''' <summary>
+    ''' Turns the typographic quote marks (‘ ’ “ ”) inside the document's tags ([…] and {…}, as TelleVia reads them) back into plain ones, then updates every field of every story.
+    ''' Old-format tags (#BuyerName#) are not renamed to the new format ({CLIENT1NAME}): the suite holds no table of their new names.
+    ''' </summary>
     Public Shared Sub UpdateWordTags(oDoc As Microsoft.Office.Interop.Word.Document)
         If oDoc Is Nothing Then Return
+        For Each sTag As String In {"\[*\]", "\{*\}"}
+            For Each oRange As Microsoft.Office.Interop.Word.Range In oDoc.StoryRanges
+                Do While oRange.Find.Execute(FindText:=sTag, MatchWildcards:=True, Wrap:=Microsoft.Office.Interop.Word.WdFindWrap.wdFindStop)
+                    Dim sPlain As String = oRange.Text.Replace("‘", "'").Replace("’", "'").Replace(ChrW(&H201C), """").Replace(ChrW(&H201D), """")
+                    If sPlain <> oRange.Text Then oRange.Text = sPlain
+                    oRange.Collapse(Microsoft.Office.Interop.Word.WdCollapseDirection.wdCollapseEnd)
+                Loop
+            Next
+        Next
         For Each oRange As Object In oDoc.StoryRanges
             Try
                 CObj(oRange).Fields.Update()

@@ -559,8 +559,8 @@ Partial Public Class TellaNo
         ' first replace the fancy quotes with plain ones.
         sTmp = sTmp.Replace("‘", "'")
         sTmp = sTmp.Replace("’", "'")
-        sTmp = sTmp.Replace("“", """")
-        sTmp = sTmp.Replace("”", """")
+        sTmp = sTmp.Replace(ChrW(&H201C), """")
+        sTmp = sTmp.Replace(ChrW(&H201D), """")
 
         If String.IsNullOrEmpty(sTmp) Then
             Return Nothing

@@ -441,42 +441,53 @@ Namespace Microsoft.Office.Interop.Word
         ''' and fields are kept), another replaces the paragraph's runs. When the number of lines changed, the text becomes the body's paragraphs
         ''' (their formatting is not kept; the section settings are).</summary>
         Protected Overrides Function WithText(b As Byte()) As Byte()
+            Return If(WithDocumentXml(b, AddressOf WriteText), b)
+        End Function
+
+        Private Function WriteText(x As System.Xml.Linq.XDocument) As Boolean
             Dim w As System.Xml.Linq.XNamespace = WNs
+            Dim body = x.Root.Element(w + "body")
+            Dim sect = body.Element(w + "sectPr")
+            Dim lines As String() = Text.Replace(vbCr & vbLf, vbCr).Split(ChrW(13), ChrW(10))
+            Dim ps = x.Descendants(w + "p").ToList()
+            If ps.Count = lines.Length Then
+                For i As Integer = 0 To ps.Count - 1
+                    Dim ts = ps(i).Descendants(w + "t").ToList()
+                    If String.Concat(ts.Select(Function(t) t.Value)) = lines(i) Then Continue For
+                    If ts.Sum(Function(t) t.Value.Length) = lines(i).Length Then
+                        Dim n As Integer = 0
+                        For Each t In ts
+                            t.Value = lines(i).Substring(n, t.Value.Length)
+                            n += t.Value.Length
+                        Next
+                    Else
+                        ps(i).Elements().Where(Function(el) el.Name <> w + "pPr").Remove()
+                        ps(i).Add(New System.Xml.Linq.XElement(w + "r", New System.Xml.Linq.XElement(w + "t", New System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xml + "space", "preserve"), lines(i))))
+                    End If
+                Next
+            Else
+                body.RemoveNodes()
+                For Each l In lines
+                    body.Add(New System.Xml.Linq.XElement(w + "p", New System.Xml.Linq.XElement(w + "r", New System.Xml.Linq.XElement(w + "t", New System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xml + "space", "preserve"), l))))
+                Next
+                If sect IsNot Nothing Then body.Add(sect)
+            End If
+            Return True
+        End Function
+
+        ''' <summary>Hands the package's word/document.xml to fEdit; the package with the document as fEdit changed it (True), or Nothing
+        ''' when the package has no such part or fEdit changed nothing.</summary>
+        Private Shared Function WithDocumentXml(b As Byte(), fEdit As Func(Of System.Xml.Linq.XDocument, Boolean)) As Byte()
             Using ms As New MemoryStream()
                 ms.Write(b, 0, b.Length)
                 Using z As New System.IO.Compression.ZipArchive(ms, System.IO.Compression.ZipArchiveMode.Update, True)
                     Dim e = z.GetEntry("word/document.xml")
-                    If e Is Nothing Then Return b
+                    If e Is Nothing Then Return Nothing
                     Dim x As System.Xml.Linq.XDocument
                     Using st = e.Open()
                         x = System.Xml.Linq.XDocument.Load(st)
                     End Using
-                    Dim body = x.Root.Element(w + "body")
-                    Dim sect = body.Element(w + "sectPr")
-                    Dim lines As String() = Text.Replace(vbCr & vbLf, vbCr).Split(ChrW(13), ChrW(10))
-                    Dim ps = x.Descendants(w + "p").ToList()
-                    If ps.Count = lines.Length Then
-                        For i As Integer = 0 To ps.Count - 1
-                            Dim ts = ps(i).Descendants(w + "t").ToList()
-                            If String.Concat(ts.Select(Function(t) t.Value)) = lines(i) Then Continue For
-                            If ts.Sum(Function(t) t.Value.Length) = lines(i).Length Then
-                                Dim n As Integer = 0
-                                For Each t In ts
-                                    t.Value = lines(i).Substring(n, t.Value.Length)
-                                    n += t.Value.Length
-                                Next
-                            Else
-                                ps(i).Elements().Where(Function(el) el.Name <> w + "pPr").Remove()
-                                ps(i).Add(New System.Xml.Linq.XElement(w + "r", New System.Xml.Linq.XElement(w + "t", New System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xml + "space", "preserve"), lines(i))))
-                            End If
-                        Next
-                    Else
-                        body.RemoveNodes()
-                        For Each l In lines
-                            body.Add(New System.Xml.Linq.XElement(w + "p", New System.Xml.Linq.XElement(w + "r", New System.Xml.Linq.XElement(w + "t", New System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xml + "space", "preserve"), l))))
-                        Next
-                        If sect IsNot Nothing Then body.Add(sect)
-                    End If
+                    If Not fEdit(x) Then Return Nothing
                     e.Delete()
                     Using sw As New StreamWriter(z.CreateEntry("word/document.xml").Open(), New System.Text.UTF8Encoding(False))
                         sw.Write(x.Declaration?.ToString() & x.ToString(System.Xml.Linq.SaveOptions.DisableFormatting))
@@ -490,7 +501,7 @@ Namespace Microsoft.Office.Interop.Word
         ''' it names, in the package itself; 0, or the number of the first field whose property the document lacks.</summary>
         Friend Function UpdateFields() As Integer
             Dim nError As Integer = 0
-            EditPackage(Function(b) WithFieldsUpdated(b, nError))
+            EditPackage(Function(b) WithDocumentXml(b, Function(x) FieldsUpdated(x, nError)))
             Return nError
         End Function
 
@@ -502,53 +513,37 @@ Namespace Microsoft.Office.Interop.Word
             Public ReadOnly Result As New List(Of System.Xml.Linq.XElement)
         End Class
 
-        Private Function WithFieldsUpdated(b As Byte(), ByRef nError As Integer) As Byte()
+        Private Function FieldsUpdated(x As System.Xml.Linq.XDocument, ByRef nError As Integer) As Boolean
             Dim w As System.Xml.Linq.XNamespace = WNs
-            Using ms As New MemoryStream()
-                ms.Write(b, 0, b.Length)
-                Using z As New System.IO.Compression.ZipArchive(ms, System.IO.Compression.ZipArchiveMode.Update, True)
-                    Dim e = z.GetEntry("word/document.xml")
-                    If e Is Nothing Then Return Nothing
-                    Dim x As System.Xml.Linq.XDocument
-                    Using st = e.Open()
-                        x = System.Xml.Linq.XDocument.Load(st)
-                    End Using
-                    Dim sOld As String = x.ToString()
-                    Dim nField As Integer = 0
-                    Dim oOpen As New Stack(Of FieldCode)
-                    For Each el In x.Descendants().ToList()
-                        If el.Name = w + "fldSimple" Then
+            Dim sOld As String = x.ToString()
+            Dim nField As Integer = 0
+            Dim oOpen As New Stack(Of FieldCode)
+            For Each el In x.Descendants().ToList()
+                If el.Name = w + "fldSimple" Then
+                    nField += 1
+                    Dim f As New FieldCode With {.Number = nField}
+                    f.Code.Append(CStr(el.Attribute(w + "instr")))
+                    f.Result.AddRange(el.Descendants(w + "t"))
+                    If Not SetFieldResult(f, Sub(r) el.Add(r)) AndAlso nError = 0 Then nError = nField
+                ElseIf el.Name = w + "fldChar" Then
+                    Select Case CStr(el.Attribute(w + "fldCharType"))
+                        Case "begin"
                             nField += 1
-                            Dim f As New FieldCode With {.Number = nField}
-                            f.Code.Append(CStr(el.Attribute(w + "instr")))
-                            f.Result.AddRange(el.Descendants(w + "t"))
-                            If Not SetFieldResult(f, Sub(r) el.Add(r)) AndAlso nError = 0 Then nError = nField
-                        ElseIf el.Name = w + "fldChar" Then
-                            Select Case CStr(el.Attribute(w + "fldCharType"))
-                                Case "begin"
-                                    nField += 1
-                                    oOpen.Push(New FieldCode With {.Number = nField})
-                                Case "separate"
-                                    If oOpen.Count > 0 Then oOpen.Peek().Separator = el.Parent
-                                Case "end"
-                                    If oOpen.Count = 0 Then Continue For
-                                    Dim f As FieldCode = oOpen.Pop()
-                                    If f.Separator IsNot Nothing AndAlso Not SetFieldResult(f, Sub(r) f.Separator.AddAfterSelf(r)) AndAlso nError = 0 Then nError = f.Number
-                            End Select
-                        ElseIf el.Name = w + "instrText" AndAlso oOpen.Count > 0 AndAlso oOpen.Peek().Separator Is Nothing Then
-                            oOpen.Peek().Code.Append(el.Value)
-                        ElseIf el.Name = w + "t" AndAlso oOpen.Count > 0 AndAlso oOpen.Peek().Separator IsNot Nothing Then
-                            oOpen.Peek().Result.Add(el)
-                        End If
-                    Next
-                    If x.ToString() = sOld Then Return Nothing
-                    e.Delete()
-                    Using sw As New StreamWriter(z.CreateEntry("word/document.xml").Open(), New System.Text.UTF8Encoding(False))
-                        sw.Write(x.Declaration?.ToString() & x.ToString(System.Xml.Linq.SaveOptions.DisableFormatting))
-                    End Using
-                End Using
-                Return ms.ToArray()
-            End Using
+                            oOpen.Push(New FieldCode With {.Number = nField})
+                        Case "separate"
+                            If oOpen.Count > 0 Then oOpen.Peek().Separator = el.Parent
+                        Case "end"
+                            If oOpen.Count = 0 Then Continue For
+                            Dim f As FieldCode = oOpen.Pop()
+                            If f.Separator IsNot Nothing AndAlso Not SetFieldResult(f, Sub(r) f.Separator.AddAfterSelf(r)) AndAlso nError = 0 Then nError = f.Number
+                    End Select
+                ElseIf el.Name = w + "instrText" AndAlso oOpen.Count > 0 AndAlso oOpen.Peek().Separator Is Nothing Then
+                    oOpen.Peek().Code.Append(el.Value)
+                ElseIf el.Name = w + "t" AndAlso oOpen.Count > 0 AndAlso oOpen.Peek().Separator IsNot Nothing Then
+                    oOpen.Peek().Result.Add(el)
+                End If
+            Next
+            Return x.ToString() <> sOld
         End Function
 
         ''' <summary>Writes a DOCPROPERTY field's property value as its result (into its first result text; fAddRun adds a run when it has none), or

@@ -1029,7 +1029,8 @@ Namespace Microsoft.Office.Interop.Outlook
         Private moParent As MAPIFolder
         Private msSubject As String = ""
         Private msBody As String = ""
-        Private msEntryID As String = ""
+        Private msEntryID As String
+        ''' <summary>Nothing until the item is first saved, sent or stored in a folder.</summary>
         Public ReadOnly Property EntryID As String
             Get
                 Return msEntryID
@@ -1078,7 +1079,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>Outlook gives an item its EntryID when it is first saved, sent or stored in a folder; a new item has none.</summary>
         Friend Sub GiveEntryID()
-            If msEntryID = "" Then msEntryID = moApp.Session.NewEntryID()
+            If msEntryID Is Nothing Then msEntryID = moApp.Session.NewEntryID()
         End Sub
 
         Public Property Subject As String

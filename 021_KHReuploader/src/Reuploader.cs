@@ -291,7 +291,7 @@ namespace KHReuploader
                     // The last 14 characters of the name without extension must be a
                     // yyyyMMddHHmmss stamp. A name shorter than 14 characters or a stamp that does
                     // not parse throws, and the outer catch deletes the file. Example:
-                    // "Letter_1234_20240105093000.docx" gives reference 1234 and download name
+                    // "Letter_123420240105093000.docx" gives reference 1234 and download name
                     // "Letter_1234.docx".
                     DateTime odtModified = DateTime.ParseExact(sFile.Substring(sFile.Length - 14), "yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture);
                     sFile                = sFile.Substring(0, sFile.Length - 14);

@@ -11,7 +11,7 @@ Public Class EnumListProgressCount
 End Class
 
 ''' <summary>
-''' Files the explorer selection into a case on the dispatcher's thread (AddinModule.16): the
+''' Files the explorer selection into a case on the dispatcher's thread (AddinModule.ExplorerAssign): the
 ''' assign dialog and the filing are OutlookCode.DoAssignAttachments. bNoCaseRef tells the caller
 ''' that the items were filed and it still has to stamp their case reference on the selection.
 ''' </summary>

@@ -1,7 +1,7 @@
 Imports LorroRix
 
 ''' <summary>
-''' Find in Case (AddinModule.6): lists the cases a selected mail is filed in. Opening a row
+''' Find in Case (AddinModule.FindAndSelect): lists the cases a selected mail is filed in. Opening a row
 ''' (double-click or Open) takes the case diary of the framework to that entry.
 ''' </summary>
 Public Class CaseSearchForm

@@ -4,7 +4,7 @@ Imports DalvaNia.BL
 Namespace region
     Public Class t_Class
         ''' <summary>
-        ''' The read inspector's assign window (AddinModule.7): once shown it files the open mail
+        ''' The read inspector's assign window (AddinModule.InspectorAssign): once shown it files the open mail
         ''' through OutlookCode.DoAssignAttachments, which asks for the case, and closes with
         ''' DialogResult True when the mail was filed.
         ''' </summary>

@@ -23,7 +23,6 @@ Partial Public Class AddinModule
     Private WithEvents AdxRibbonCommandReplyEx As AddinExpress.MSO.ADXRibbonCommand
     Private WithEvents AdxRibbonCommandReplyAllEx As AddinExpress.MSO.ADXRibbonCommand
 
-    'Issue#456
     Private WithEvents AdxRibbonCommandDeleteAppt As AddinExpress.MSO.ADXRibbonCommand
 
     ''' <summary>
@@ -34,7 +33,6 @@ Partial Public Class AddinModule
         Dim oNextThread As Thread = Nothing
 
         Try
-            'Issue#599
             If moReprocessThreads.Count > 0 Then
                 Try
                     oNextThread = moReprocessThreads.Item(0)

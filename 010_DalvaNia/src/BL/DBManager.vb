@@ -811,7 +811,6 @@ Public Class DBManager
   ''' Always returns a list, empty when the data object is missing or anything fails, never Nothing.
   ''' </summary>
   Public Shared Function GetAssociates(ByVal caseRef As String) As List(Of LorroRix.CaseAssociate)
-    ' Jira: OL-191
     Dim oDS As DataSet = Nothing
     Dim oKHData As GalvoNix.KHData = Nothing
     Try

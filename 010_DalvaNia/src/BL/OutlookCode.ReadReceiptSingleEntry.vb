@@ -635,7 +635,6 @@ Partial Class OutlookCode
 
     Public Shared Function GetItemDirection(ByVal sSenderName As String, ByVal sSenderAddress As String) As String
         'This will return O or I
-        ' bug 9955
         If (sSenderName Is Nothing) OrElse (String.IsNullOrEmpty(sSenderName) OrElse (olUsername Is Nothing)) OrElse (String.IsNullOrEmpty(olUsername)) Then
             Return "O"
         Else
@@ -652,13 +651,13 @@ Partial Class OutlookCode
                         Return "O"
                     End If
                 End If
-                ' Bug 7965 - compare mailbox or domain and not whole email address 
+                ' compare mailbox or domain and not whole email address 
                 If sSenderAddress.IndexOf("@") > -1 Then
                     sSenderMailBox = sSenderAddress.Substring(sSenderAddress.IndexOf("@") + 1)
                     If sSenderMailBox.IndexOf(".") > -1 Then
                         sSenderMailBox = sSenderMailBox.Substring(0, sSenderMailBox.IndexOf("."))
                     End If
-                    ' Bug 20071 - make sure comparison works for all mail accounts
+                    ' make sure comparison works for all mail accounts
                     sSenderMailBox = sSenderMailBox.ToLower
                 Else
                     sSenderMailBox = sSenderAddress.ToLower()
@@ -711,14 +710,14 @@ Partial Class OutlookCode
                     End If
                 End If
 
-                ' Bug 7965 - compare mailbox or domain and not whole email address 
+                ' compare mailbox or domain and not whole email address 
                 Dim sUserMailBox As String
                 If sSenderAddress.IndexOf("@") > -1 Then
                     sUserMailBox = sSenderAddress.Substring(sSenderAddress.IndexOf("@") + 1)
                     If sUserMailBox.IndexOf(".") > -1 Then
                         sUserMailBox = sUserMailBox.Substring(0, sUserMailBox.IndexOf("."))
                     End If
-                    ' Bug 20071 - make sure comparison works for all mail accounts
+                    ' make sure comparison works for all mail accounts
                     sUserMailBox = sUserMailBox.ToLower
                 Else
                     sUserMailBox = sSenderAddress.ToLower()

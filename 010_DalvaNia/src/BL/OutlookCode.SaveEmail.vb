@@ -12,7 +12,6 @@ Namespace BL
 
 #Region "Utility Methods"
 
-        '2020-01-29 - TKT#4180
         '   Code added to get a property at type Object from RDO(Outlook) object.
         Public Shared Function GetOProp(ByRef oProps As Outlook.UserProperties, ByVal strPropName As String) As String
             'Get the specified field
@@ -318,7 +317,6 @@ Namespace BL
         '              ReturnActionId = True-> ActionId/False-> No Need
         '              PostTime       = True-> on server time Post
         ' ===================================================================
-        'TKT#2792 - 12/04/2013 removed refernces to No longer used CATBackColour/Text
         Public Shared Function SaveEmail(ByVal mailObj As KHEmail, ByVal isAttachment As Boolean, ByVal PostTime As Boolean, ByVal TimeToPost As Integer) As Integer
             Dim data As GalvoNix.KHData = DBManager.GetGalvoNixObject
             Try
@@ -333,7 +331,7 @@ Namespace BL
                 Dim AcTeamS As String = ""
                 Dim AcPub As String = ""
 
-                'TKT#36: getting Post Specified details from the ActionCode
+                'getting Post Specified details from the ActionCode
                 'cant load the AcK from template due to some Actions being combinations
                 'correct AcK from the WBAction is in the appointment object
 

@@ -351,7 +351,6 @@ Public Class Globals
             nHoldZero = strHold.IndexOf(vbNullChar)
         Loop
 
-        Dim baBuffer As Byte()
         Dim baBufferIn As Byte()
         Dim baBufferOut As Byte()
 
@@ -359,8 +358,7 @@ Public Class Globals
         ' Characters outside ASCII are not kept; the ASCII encoder substitutes "?" for each of
         ' them.
         baBufferOut = Encoding.Convert(Encoding.Unicode, Encoding.ASCII, baBufferIn)
-        baBuffer = baBufferOut
-        strHold = Encoding.ASCII.GetString(baBuffer)
+        strHold = Encoding.ASCII.GetString(baBufferOut)
         Return strHold
 
     End Function
@@ -388,7 +386,6 @@ Public Class Globals
             ' The euro sign travels through the conversion as an ASCII token and is put back
             ' afterwards, so it is not passed through code page 850.
             strHold = Replace(strHold, "€", "**EURO**")
-            Dim baBuffer As Byte()
             Dim baBufferIn As Byte()
             Dim baBufferOut As Byte()
 
@@ -396,8 +393,7 @@ Public Class Globals
             ' Round-trips through code page 850, so only characters that page can hold come back.
             ' Any failure returns an empty string.
             baBufferOut = Encoding.Convert(Encoding.Unicode, Encoding.GetEncoding(850), baBufferIn)
-            baBuffer = baBufferOut
-            strHold = Encoding.GetEncoding(850).GetString(baBuffer)
+            strHold = Encoding.GetEncoding(850).GetString(baBufferOut)
             strHold = Replace(strHold, "**EURO**", "€")
         Catch
             strHold = String.Empty

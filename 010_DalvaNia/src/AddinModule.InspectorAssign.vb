@@ -224,7 +224,7 @@ Partial Public Class AddinModule
                 Dim hWnd As IntPtr = IntPtr.Zero
 
                 Try
-                    hWnd = OLEWindow.GetHwnd(CType(oInsp, Outlook.Inspector))
+                    hWnd = OLEWindow.GetHwnd(oInsp)
                 Catch ex As Exception
                     hWnd = IntPtr.Zero
                 End Try

@@ -39,7 +39,7 @@ Partial Public Class AddinModule
                 Dim nRows As DataRowCollection = DBManager.GetFirstRowSetFromDS(dsMain)
                 If Not nRows Is Nothing Then
                     For ptr As Integer = 0 To nRows.Count - 1
-                        Dim nRow As DataRow = CType(nRows(ptr), DataRow)
+                        Dim nRow As DataRow = nRows(ptr)
                         ATType = New LorroRix.AssociateType
                         ' ToString turns a DBNull code or description into an empty string.
                         ATType.TypeCode = nRow("Code").ToString
@@ -309,7 +309,7 @@ Partial Public Class AddinModule
 
                 ' if i'm here, we're fine to proceed
 
-                PreviousActionID = CType(lThreadCase(0), AssignedMatter).ActionID
+                PreviousActionID = lThreadCase(0).ActionID
 
                 Dim cDecData As GalvoNix.KHData = DBManager.GetGalvoNixObject
                 If Not cDecData Is Nothing Then
@@ -328,7 +328,7 @@ Partial Public Class AddinModule
                             Dim mRows As DataRowCollection = DBManager.GetFirstRowSetFromDS(dsGet)
                             If Not mRows Is Nothing Then
                                 If mRows.Count > 0 Then
-                                    Dim mRow As DataRow = CType(mRows(0), DataRow)
+                                    Dim mRow As DataRow = mRows(0)
                                     lTrackReference = CInt(mRow("NEXTTRACKREFERENCE"))
                                     PreviousActionID = CInt(mRow("NEXTACTIONID"))
                                     thisFilename = CStr(mRow("NEXTMESSAGE"))

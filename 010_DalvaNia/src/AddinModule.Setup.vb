@@ -397,7 +397,7 @@ Partial Public Class AddinModule
             If moReprocessThreads.Count = 1 Then
                 Dim oThread2 As Thread = Nothing
                 Try
-                    oThread2 = CType(moReprocessThreads.Item(0), Thread)
+                    oThread2 = moReprocessThreads.Item(0)
                 Catch
                 End Try
                 Try
@@ -446,7 +446,7 @@ Partial Public Class AddinModule
             If moReprocessThreads.Count = 1 Then
                 Dim oThread2 As Thread = Nothing
                 Try
-                    oThread2 = CType(moReprocessThreads.Item(0), Thread)
+                    oThread2 = moReprocessThreads.Item(0)
                 Catch
                 End Try
                 Try

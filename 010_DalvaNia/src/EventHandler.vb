@@ -942,7 +942,7 @@ Partial Public Class EventHandler
             'first we need to find out whether this message was sent today, this week or this month.   If it was not sent today then ignore
             Dim dtSentOn As Date = Date.MinValue
             Try
-                dtSentOn = CDate(Item.SentOn)
+                dtSentOn = Item.SentOn
             Catch
                 dtSentOn = Date.MinValue
             End Try
@@ -1040,7 +1040,7 @@ Partial Public Class EventHandler
     Public Function GetSentItemReady(Item As Outlook.MailItem, bJustSentOnly As Boolean) As Boolean
         Dim sEntryID As String = String.Empty
         Try
-            sEntryID = CStr(Item.EntryID)
+            sEntryID = Item.EntryID
         Catch
 
         End Try
@@ -1819,20 +1819,20 @@ Partial Public Class EventHandler
                             Select Case oMail.BodyFormat
                                 Case Outlook.OlBodyFormat.olFormatUnspecified, Outlook.OlBodyFormat.olFormatPlain
                                     If String.IsNullOrEmpty(sDocLink) Then
-                                        CType(oWD.Application.Selection, Word.Selection).TypeText(vbCrLf & Trim(strDocument) & ": " & strFileUNCPath & vbCrLf)
+                                        oWD.Application.Selection.TypeText(vbCrLf & Trim(strDocument) & ": " & strFileUNCPath & vbCrLf)
                                     Else
-                                        CType(oWD.Application.Selection, Word.Selection).TypeText(vbCrLf & Trim(strDocument) & ": " & sDocLink & vbCrLf)
+                                        oWD.Application.Selection.TypeText(vbCrLf & Trim(strDocument) & ": " & sDocLink & vbCrLf)
                                     End If
                                 Case Else
                                     'When we are here we are HTML (i.e. not rich text *and* not plain text
-                                    CType(oWD.Application.Selection, Word.Selection).TypeText(" ")
+                                    oWD.Application.Selection.TypeText(" ")
                                     If String.IsNullOrEmpty(sDocLink) Then
-                                        oWD.Hyperlinks.Add(DirectCast(oWD.Application.Selection, Word.Selection).Range, Address:=strFileUNCPath, TextToDisplay:=strDocument)
+                                        oWD.Hyperlinks.Add(oWD.Application.Selection.Range, Address:=strFileUNCPath, TextToDisplay:=strDocument)
                                     Else
-                                        oWD.Hyperlinks.Add(DirectCast(oWD.Application.Selection, Word.Selection).Range, Address:=sDocLink, TextToDisplay:=strDocument)
+                                        oWD.Hyperlinks.Add(oWD.Application.Selection.Range, Address:=sDocLink, TextToDisplay:=strDocument)
                                     End If
 
-                                    CType(oWD.Application.Selection, Word.Selection).TypeText(" ")
+                                    oWD.Application.Selection.TypeText(" ")
                             End Select
                         Catch ex As Exception
                             Try
@@ -2112,8 +2112,8 @@ Partial Public Class EventHandler
                         If oFileSharingLinks Is Nothing Then
                             oCA.IsShared = False
                             colAttachments.Add(oCA)
-                        ElseIf oFileSharingLinks.ContainsKey(CInt(oCA.TrackReference)) Then
-                            oCA.IsShared = oFileSharingLinks.Item(CInt(oCA.TrackReference))
+                        ElseIf oFileSharingLinks.ContainsKey(oCA.TrackReference) Then
+                            oCA.IsShared = oFileSharingLinks.Item(oCA.TrackReference)
                             colAttachments.Add(oCA)
                         End If
                     Next
@@ -2602,7 +2602,7 @@ Partial Public Class EventHandler
                         Dim dtReceivedDate As Date
 
                         Try
-                            dtReceivedDate = CType(oProcessItem.SentOn, Date)
+                            dtReceivedDate = oProcessItem.SentOn
                             sStamp = dtReceivedDate.ToString("yyyyMMdd HH:mm:ss")
                         Catch
 

@@ -173,7 +173,7 @@ Public Class frmAppointmentTop
             Dim ATStart As New fATStartInfo
             ATStart.StartedAt = DateTime.Now
             dtDoLoad = New System.Windows.Forms.Timer()
-            dtDoLoad.Tag = TryCast(ATStart, Object)
+            dtDoLoad.Tag = ATStart
             dtDoLoad.Interval = 200
             dtDoLoad.Start()
         Else
@@ -191,7 +191,7 @@ Public Class frmAppointmentTop
             Dim ATStart As New fATStartInfo
             ATStart.StartedAt = DateTime.Now
             dtDoLoad = New System.Windows.Forms.Timer()
-            dtDoLoad.Tag = TryCast(ATStart, Object)
+            dtDoLoad.Tag = ATStart
             dtDoLoad.Interval = 200
             dtDoLoad.Start()
         Else

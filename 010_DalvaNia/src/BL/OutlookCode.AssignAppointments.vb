@@ -213,7 +213,7 @@ Partial Friend Class OutlookCode
                 ' Val reads only the leading number, so "12.5px" gives 12.5, rounded away from
                 ' zero to 13. Text with no leading number gives 0; an overflow is caught and
                 ' leaves 0.
-                iMinWidthPixels = CType(Math.Round(CDbl(Val(DavSettings.GetDavValue("IIMINWIDTH"))), 0, MidpointRounding.AwayFromZero), Integer)
+                iMinWidthPixels = CType(Math.Round(Val(DavSettings.GetDavValue("IIMINWIDTH")), 0, MidpointRounding.AwayFromZero), Integer)
             Catch ex As Exception
 
             End Try
@@ -222,7 +222,7 @@ Partial Friend Class OutlookCode
         Dim iMinHeightPixels As Integer
         If Not String.IsNullOrEmpty(DavSettings.GetDavValue("IIMINHEIGHT")) Then
             Try
-                iMinHeightPixels = CType(Math.Round(CDbl(Val(DavSettings.GetDavValue("IIMINHEIGHT"))), 0, MidpointRounding.AwayFromZero), Integer)
+                iMinHeightPixels = CType(Math.Round(Val(DavSettings.GetDavValue("IIMINHEIGHT")), 0, MidpointRounding.AwayFromZero), Integer)
             Catch ex As Exception
 
             End Try

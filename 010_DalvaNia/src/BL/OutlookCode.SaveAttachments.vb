@@ -532,7 +532,7 @@ Partial Friend Class OutlookCode
                     ' previous value, and no hash is saved.
                     If Not IsDBNull(oDataRow("NewTrackReference")) Then
                         nTR = oDataRow("NewTrackReference")
-                        oMail.TrackReference = CInt(nTR)
+                        oMail.TrackReference = nTR
                     End If
                     If oDataSet IsNot Nothing Then
                         Try

@@ -675,11 +675,11 @@ Namespace BL
 
                         Dim spparam3 As New System.Data.OleDb.OleDbParameter("@TIME", _
                                         System.Data.OleDb.OleDbType.Integer)
-                        spparam3.Value = CType(TimeToPost, Integer)
+                        spparam3.Value = TimeToPost
 
                         Dim spparam4 As New System.Data.OleDb.OleDbParameter("@ActionID", _
                                         System.Data.OleDb.OleDbType.Integer)
-                        spparam4.Value = CType(nActionId, Integer)
+                        spparam4.Value = nActionId
 
                         Dim params3() As System.Data.OleDb.OleDbParameter = _
                                     {spparam1, spparam2, spparam3, spparam4}

@@ -1208,19 +1208,19 @@ Public Class frmSendTop
                 ' lookup throws is left out of these lists, so it is not put back when the
                 ' recipients are rebuilt below.
                 For Each oRec As Microsoft.Office.Interop.Outlook.Recipient In oMsg.Recipients
-                    If oRec.Type = 1 Then
+                    If oRec.Type = Outlook.OlMailRecipientType.olTo Then
                         Try
                             moCurrentRecList.ToList.Add(BL.OutlookCode.GetRecipientSMTPAddress(oRec))
                         Catch ex As Exception
                         End Try
                     End If
-                    If oRec.Type = 2 Then
+                    If oRec.Type = Outlook.OlMailRecipientType.olCC Then
                         Try
                             moCurrentRecList.CCList.Add(BL.OutlookCode.GetRecipientSMTPAddress(oRec))
                         Catch ex As Exception
                         End Try
                     End If
-                    If oRec.Type = 3 Then
+                    If oRec.Type = Outlook.OlMailRecipientType.olBCC Then
                         Try
                             moCurrentRecList.BCCList.Add(BL.OutlookCode.GetRecipientSMTPAddress(oRec))
                         Catch ex As Exception
@@ -1253,13 +1253,13 @@ Public Class frmSendTop
                 Loop
 
                 For Each sAddr In moCurrentRecList.ToList
-                    oMsg.Recipients.Add(sAddr).Type = 1
+                    oMsg.Recipients.Add(sAddr).Type = Outlook.OlMailRecipientType.olTo
                 Next
                 For Each sAddr In moCurrentRecList.CCList
-                    oMsg.Recipients.Add(sAddr).Type = 2
+                    oMsg.Recipients.Add(sAddr).Type = Outlook.OlMailRecipientType.olCC
                 Next
                 For Each sAddr In moCurrentRecList.BCCList
-                    oMsg.Recipients.Add(sAddr).Type = 3
+                    oMsg.Recipients.Add(sAddr).Type = Outlook.OlMailRecipientType.olBCC
                 Next
 
                 'need to run through and make sure all the addresses are valid

@@ -24,59 +24,59 @@ Partial Public Class AddinModule
         Try
             If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Word.Application Then
                 If (CType(CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument, Microsoft.Office.Interop.Word._Document).ReadOnly = True) Then
-                    Dim calledFiled As String = String.Empty
-                    Dim wait As Boolean = True
+                    Dim sFullName As String = String.Empty
+                    Dim bReadOnly As Boolean = True
                     ' If FullName fails, the name stays empty, the path checks below do not match,
                     ' and the file still counts as read-only.
                     Try
-                        calledFiled = CType(CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument, Microsoft.Office.Interop.Word._Document).FullName
+                        sFullName = CType(CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument, Microsoft.Office.Interop.Word._Document).FullName
                     Catch
                     End Try
                     ' Both tests are case-sensitive. The name must begin with the local
                     ' application data folder and also contain Content.Outlook.
-                    If calledFiled.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)) = 0 Then
-                        If calledFiled.IndexOf("Content.Outlook") > -1 Then
-                            wait = False
+                    If sFullName.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)) = 0 Then
+                        If sFullName.IndexOf("Content.Outlook") > -1 Then
+                            bReadOnly = False
                         End If
                     End If
 
-                    Return wait
+                    Return bReadOnly
 
                 End If
             ElseIf TypeOf Me.HostApplication Is Microsoft.Office.Interop.Excel.Application Then
                 If (CType(CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).ReadOnly = True) Then
-                    Dim calledFiled As String = String.Empty
-                    Dim wait As Boolean = True
+                    Dim sFullName As String = String.Empty
+                    Dim bReadOnly As Boolean = True
                     Try
-                        calledFiled = CType(CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).FullName
+                        sFullName = CType(CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).FullName
                     Catch
                     End Try
-                    If calledFiled.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)) = 0 Then
-                        If calledFiled.IndexOf("Content.Outlook") > -1 Then
-                            wait = False
+                    If sFullName.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)) = 0 Then
+                        If sFullName.IndexOf("Content.Outlook") > -1 Then
+                            bReadOnly = False
                         End If
                     End If
 
-                    Return wait
+                    Return bReadOnly
 
                 End If
             ElseIf TypeOf Me.HostApplication Is Microsoft.Office.Interop.PowerPoint.Application Then
                 ' PowerPoint reports ReadOnly as an MsoTriState, so any value other than msoFalse
                 ' counts as read-only.
                 If (CType(CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation, Microsoft.Office.Interop.PowerPoint._Presentation).ReadOnly <> MsoTriState.msoFalse) Then
-                    Dim calledFiled As String = String.Empty
-                    Dim wait As Boolean = True
+                    Dim sFullName As String = String.Empty
+                    Dim bReadOnly As Boolean = True
                     Try
-                        calledFiled = CType(CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation, Microsoft.Office.Interop.PowerPoint._Presentation).FullName
+                        sFullName = CType(CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation, Microsoft.Office.Interop.PowerPoint._Presentation).FullName
                     Catch
                     End Try
-                    If calledFiled.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)) = 0 Then
-                        If calledFiled.IndexOf("Content.Outlook") > -1 Then
-                            wait = False
+                    If sFullName.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)) = 0 Then
+                        If sFullName.IndexOf("Content.Outlook") > -1 Then
+                            bReadOnly = False
                         End If
                     End If
 
-                    Return wait
+                    Return bReadOnly
 
                 End If
 

@@ -103,7 +103,7 @@ Partial Public Class AddinModule
         End If
 
         ' create dic to temporary store doc props values
-        Dim dictionnary1 As New Dictionary(Of String, String)
+        Dim oSavedProperties As New Dictionary(Of String, String)
         Dim savedState As Boolean = False
         Dim savedState2 As Boolean = False
 
@@ -134,50 +134,50 @@ Partial Public Class AddinModule
             End If
 
             ' enumerates and stores doc props values
-            Dim docProperties2 As Microsoft.Office.Core.DocumentProperties = Nothing
+            Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
             Try
-                docProperties2 = DirectCast(CType(Me.HostApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
+                oDocProps = DirectCast(CType(Me.HostApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
 
                 ' Always take Item(1): each Delete shifts the remaining properties down, so the
                 ' loop ends only when Count reaches 0. If any step throws, including
                 ' Dictionary.Add on a name already stored, the loop stops before deleting that
                 ' property, so it and all later ones stay in the document.
-                While docProperties2.Count > 0
-                    Dim docProps1 As Microsoft.Office.Core.DocumentProperty = Nothing
+                While oDocProps.Count > 0
+                    Dim oDocProp As Microsoft.Office.Core.DocumentProperty = Nothing
                     Try
-                        docProps1 = docProperties2.Item(1)
+                        oDocProp = oDocProps.Item(1)
                         Dim value As String = String.Empty
                         Try
-                            value = docProps1.Value
+                            value = oDocProp.Value
                         Catch
                         End Try
 
                         ' A property whose value is empty, or whose Value read threw, is still
                         ' deleted but not kept, so a failed upload will not bring it back.
                         If Not String.IsNullOrEmpty(value) Then
-                            dictionnary1.Add(docProps1.Name, value)
+                            oSavedProperties.Add(oDocProp.Name, value)
                         End If
-                        docProps1.Delete()
+                        oDocProp.Delete()
                     Catch
                         Exit While
                     Finally
-                        If docProps1 IsNot Nothing Then
+                        If oDocProp IsNot Nothing Then
                             Try
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(docProps1)
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProp)
                             Catch ex As Exception
                             End Try
-                            docProps1 = Nothing
+                            oDocProp = Nothing
                         End If
                     End Try
                 End While
             Catch
             Finally
-                If docProperties2 IsNot Nothing Then
+                If oDocProps IsNot Nothing Then
                     Try
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(docProperties2)
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProps)
                     Catch
                     End Try
-                    docProperties2 = Nothing
+                    oDocProps = Nothing
                 End If
             End Try
 
@@ -209,47 +209,47 @@ Partial Public Class AddinModule
             End If
 
             ' enumerates and stores doc props values
-            Dim docProperties2 As Microsoft.Office.Core.DocumentProperties = Nothing
+            Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
             Try
-                docProperties2 = DirectCast(CType(Me.HostApplication.ActiveDocument, Microsoft.Office.Interop.Word.Document).CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
+                oDocProps = DirectCast(CType(Me.HostApplication.ActiveDocument, Microsoft.Office.Interop.Word.Document).CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
 
                 ' Same loop as the Excel branch. Item(1) is taken each time because Delete
                 ' renumbers the rest, and any exception stops the loop with the remaining
                 ' properties left in place.
-                While docProperties2.Count > 0
-                    Dim docProps1 As Microsoft.Office.Core.DocumentProperty = Nothing
+                While oDocProps.Count > 0
+                    Dim oDocProp As Microsoft.Office.Core.DocumentProperty = Nothing
                     Try
-                        docProps1 = docProperties2.Item(1)
+                        oDocProp = oDocProps.Item(1)
                         Dim value As String = String.Empty
                         Try
-                            value = docProps1.Value
+                            value = oDocProp.Value
                         Catch
                         End Try
 
                         If Not String.IsNullOrEmpty(value) Then
-                            dictionnary1.Add(docProps1.Name, value)
+                            oSavedProperties.Add(oDocProp.Name, value)
                         End If
-                        docProps1.Delete()
+                        oDocProp.Delete()
                     Catch
                         Exit While
                     Finally
-                        If docProps1 IsNot Nothing Then
+                        If oDocProp IsNot Nothing Then
                             Try
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(docProps1)
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProp)
                             Catch ex As Exception
                             End Try
-                            docProps1 = Nothing
+                            oDocProp = Nothing
                         End If
                     End Try
                 End While
             Catch
             Finally
-                If docProperties2 IsNot Nothing Then
+                If oDocProps IsNot Nothing Then
                     Try
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(docProperties2)
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProps)
                     Catch
                     End Try
-                    docProperties2 = Nothing
+                    oDocProps = Nothing
                 End If
             End Try
 
@@ -286,47 +286,47 @@ Partial Public Class AddinModule
             End If
 
             ' enumerates and stores doc props values
-            Dim docProperties2 As Microsoft.Office.Core.DocumentProperties = Nothing
+            Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
             Try
-                docProperties2 = DirectCast(CType(Me.HostApplication.ActivePresentation, Microsoft.Office.Interop.PowerPoint.Presentation).CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
+                oDocProps = DirectCast(CType(Me.HostApplication.ActivePresentation, Microsoft.Office.Interop.PowerPoint.Presentation).CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
 
                 ' Same loop as the Excel branch. Item(1) is taken each time because Delete
                 ' renumbers the rest, and any exception stops the loop with the remaining
                 ' properties left in place.
-                While docProperties2.Count > 0
-                    Dim docProps1 As Microsoft.Office.Core.DocumentProperty = Nothing
+                While oDocProps.Count > 0
+                    Dim oDocProp As Microsoft.Office.Core.DocumentProperty = Nothing
                     Try
-                        docProps1 = docProperties2.Item(1)
+                        oDocProp = oDocProps.Item(1)
                         Dim value As String = String.Empty
                         Try
-                            value = docProps1.Value
+                            value = oDocProp.Value
                         Catch
                         End Try
 
                         If Not String.IsNullOrEmpty(value) Then
-                            dictionnary1.Add(docProps1.Name, value)
+                            oSavedProperties.Add(oDocProp.Name, value)
                         End If
-                        docProps1.Delete()
+                        oDocProp.Delete()
                     Catch
                         Exit While
                     Finally
-                        If docProps1 IsNot Nothing Then
+                        If oDocProp IsNot Nothing Then
                             Try
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(docProps1)
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProp)
                             Catch ex As Exception
                             End Try
-                            docProps1 = Nothing
+                            oDocProp = Nothing
                         End If
                     End Try
                 End While
             Catch
             Finally
-                If docProperties2 IsNot Nothing Then
+                If oDocProps IsNot Nothing Then
                     Try
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(docProperties2)
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProps)
                     Catch
                     End Try
-                    docProperties2 = Nothing
+                    oDocProps = Nothing
                 End If
             End Try
 
@@ -363,38 +363,38 @@ Partial Public Class AddinModule
                         CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved = savedState2
 
                         ' replace doc props values
-                        Dim docProperties2 As Microsoft.Office.Core.DocumentProperties = Nothing
+                        Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
                         Try
-                            docProperties2 = CType(CType(Me.HostApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
+                            oDocProps = CType(CType(Me.HostApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
 
-                            Dim docProps1 As Microsoft.Office.Core.DocumentProperty = Nothing
-                            For Each key As String In dictionnary1.Keys
+                            Dim oDocProp As Microsoft.Office.Core.DocumentProperty = Nothing
+                            For Each key As String In oSavedProperties.Keys
                                 Try
                                     ' Every value is re-added as a string with no link to content.
                                     ' Under Option Strict Off, Value was read into a String, so a
                                     ' date, number or yes/no property comes back as text. The
                                     ' properties are only added in memory, and nothing saves them,
                                     ' so the file on disk stays stripped until the user saves.
-                                    docProps1 = docProperties2.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=dictionnary1.Item(key))
+                                    oDocProp = oDocProps.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=oSavedProperties.Item(key))
                                 Catch
                                 Finally
-                                    If docProps1 IsNot Nothing Then
+                                    If oDocProp IsNot Nothing Then
                                         Try
-                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(docProps1)
+                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProp)
                                         Catch ex As Exception
                                         End Try
-                                        docProps1 = Nothing
+                                        oDocProp = Nothing
                                     End If
                                 End Try
                             Next
                         Catch
                         Finally
-                            If docProperties2 IsNot Nothing Then
+                            If oDocProps IsNot Nothing Then
                                 Try
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(docProperties2)
+                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProps)
                                 Catch
                                 End Try
-                                docProperties2 = Nothing
+                                oDocProps = Nothing
                             End If
                         End Try
                     End If
@@ -407,33 +407,33 @@ Partial Public Class AddinModule
                         CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved = savedState2
 
                         ' replace doc props values
-                        Dim docProperties2 As Microsoft.Office.Core.DocumentProperties = Nothing
+                        Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
                         Try
-                            docProperties2 = CType(CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
+                            oDocProps = CType(CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
 
-                            Dim docProps1 As Microsoft.Office.Core.DocumentProperty = Nothing
-                            For Each key As String In dictionnary1.Keys
+                            Dim oDocProp As Microsoft.Office.Core.DocumentProperty = Nothing
+                            For Each key As String In oSavedProperties.Keys
                                 Try
-                                    docProps1 = docProperties2.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=dictionnary1.Item(key))
+                                    oDocProp = oDocProps.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=oSavedProperties.Item(key))
                                 Catch
                                 Finally
-                                    If docProps1 IsNot Nothing Then
+                                    If oDocProp IsNot Nothing Then
                                         Try
-                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(docProps1)
+                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProp)
                                         Catch ex As Exception
                                         End Try
-                                        docProps1 = Nothing
+                                        oDocProp = Nothing
                                     End If
                                 End Try
                             Next
                         Catch
                         Finally
-                            If docProperties2 IsNot Nothing Then
+                            If oDocProps IsNot Nothing Then
                                 Try
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(docProperties2)
+                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProps)
                                 Catch
                                 End Try
-                                docProperties2 = Nothing
+                                oDocProps = Nothing
                             End If
                         End Try
                     End If
@@ -447,33 +447,33 @@ Partial Public Class AddinModule
                     CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Saved = If(savedState2 = True, Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse)
 
                     ' replace doc props values
-                    Dim docProperties2 As Microsoft.Office.Core.DocumentProperties = Nothing
+                    Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
                     Try
-                        docProperties2 = CType(CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
+                        oDocProps = CType(CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
 
-                        Dim docProps1 As Microsoft.Office.Core.DocumentProperty = Nothing
-                        For Each key As String In dictionnary1.Keys
+                        Dim oDocProp As Microsoft.Office.Core.DocumentProperty = Nothing
+                        For Each key As String In oSavedProperties.Keys
                             Try
-                                docProps1 = docProperties2.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=dictionnary1.Item(key))
+                                oDocProp = oDocProps.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=oSavedProperties.Item(key))
                             Catch
                             Finally
-                                If docProps1 IsNot Nothing Then
+                                If oDocProp IsNot Nothing Then
                                     Try
-                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(docProps1)
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProp)
                                     Catch ex As Exception
                                     End Try
-                                    docProps1 = Nothing
+                                    oDocProp = Nothing
                                 End If
                             End Try
                         Next
                     Catch
                     Finally
-                        If docProperties2 IsNot Nothing Then
+                        If oDocProps IsNot Nothing Then
                             Try
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(docProperties2)
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProps)
                             Catch
                             End Try
-                            docProperties2 = Nothing
+                            oDocProps = Nothing
                         End If
                     End Try
                 End If
@@ -494,33 +494,33 @@ Partial Public Class AddinModule
                     CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved = savedState2
 
                     ' replace doc props values
-                    Dim docProperties2 As Microsoft.Office.Core.DocumentProperties = Nothing
+                    Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
                     Try
-                        docProperties2 = CType(CType(Me.HostApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
+                        oDocProps = CType(CType(Me.HostApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
 
-                        Dim docProps1 As Microsoft.Office.Core.DocumentProperty = Nothing
-                        For Each key As String In dictionnary1.Keys
+                        Dim oDocProp As Microsoft.Office.Core.DocumentProperty = Nothing
+                        For Each key As String In oSavedProperties.Keys
                             Try
-                                docProps1 = docProperties2.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=dictionnary1.Item(key))
+                                oDocProp = oDocProps.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=oSavedProperties.Item(key))
                             Catch
                             Finally
-                                If docProps1 IsNot Nothing Then
+                                If oDocProp IsNot Nothing Then
                                     Try
-                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(docProps1)
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProp)
                                     Catch ex As Exception
                                     End Try
-                                    docProps1 = Nothing
+                                    oDocProp = Nothing
                                 End If
                             End Try
                         Next
                     Catch
                     Finally
-                        If docProperties2 IsNot Nothing Then
+                        If oDocProps IsNot Nothing Then
                             Try
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(docProperties2)
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProps)
                             Catch
                             End Try
-                            docProperties2 = Nothing
+                            oDocProps = Nothing
                         End If
                     End Try
                 End If
@@ -532,33 +532,33 @@ Partial Public Class AddinModule
                     CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved = savedState2
 
                     ' replace doc props values
-                    Dim docProperties2 As Microsoft.Office.Core.DocumentProperties = Nothing
+                    Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
                     Try
-                        docProperties2 = CType(CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
+                        oDocProps = CType(CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
 
-                        Dim docProps1 As Microsoft.Office.Core.DocumentProperty = Nothing
-                        For Each key As String In dictionnary1.Keys
+                        Dim oDocProp As Microsoft.Office.Core.DocumentProperty = Nothing
+                        For Each key As String In oSavedProperties.Keys
                             Try
-                                docProps1 = docProperties2.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=dictionnary1.Item(key))
+                                oDocProp = oDocProps.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=oSavedProperties.Item(key))
                             Catch
                             Finally
-                                If docProps1 IsNot Nothing Then
+                                If oDocProp IsNot Nothing Then
                                     Try
-                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(docProps1)
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProp)
                                     Catch ex As Exception
                                     End Try
-                                    docProps1 = Nothing
+                                    oDocProp = Nothing
                                 End If
                             End Try
                         Next
                     Catch
                     Finally
-                        If docProperties2 IsNot Nothing Then
+                        If oDocProps IsNot Nothing Then
                             Try
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(docProperties2)
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProps)
                             Catch
                             End Try
-                            docProperties2 = Nothing
+                            oDocProps = Nothing
                         End If
                     End Try
                 End If
@@ -570,33 +570,33 @@ Partial Public Class AddinModule
                     CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Saved = If(savedState2 = True, Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse)
 
                     ' replace doc props values
-                    Dim docProperties2 As Microsoft.Office.Core.DocumentProperties = Nothing
+                    Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
                     Try
-                        docProperties2 = CType(CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
+                        oDocProps = CType(CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
 
-                        Dim docProps1 As Microsoft.Office.Core.DocumentProperty = Nothing
-                        For Each key As String In dictionnary1.Keys
+                        Dim oDocProp As Microsoft.Office.Core.DocumentProperty = Nothing
+                        For Each key As String In oSavedProperties.Keys
                             Try
-                                docProps1 = docProperties2.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=dictionnary1.Item(key))
+                                oDocProp = oDocProps.Add(key, False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, Value:=oSavedProperties.Item(key))
                             Catch
                             Finally
-                                If docProps1 IsNot Nothing Then
+                                If oDocProp IsNot Nothing Then
                                     Try
-                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(docProps1)
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProp)
                                     Catch ex As Exception
                                     End Try
-                                    docProps1 = Nothing
+                                    oDocProp = Nothing
                                 End If
                             End Try
                         Next
                     Catch
                     Finally
-                        If docProperties2 IsNot Nothing Then
+                        If oDocProps IsNot Nothing Then
                             Try
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(docProperties2)
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocProps)
                             Catch
                             End Try
-                            docProperties2 = Nothing
+                            oDocProps = Nothing
                         End If
                     End Try
                 End If

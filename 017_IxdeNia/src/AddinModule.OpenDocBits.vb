@@ -80,7 +80,7 @@ Partial Public Class AddinModule
 
                         ' DefaultButton2 makes No the default, so pressing Enter does not open a
                         ' file someone else holds.
-                        If MsgBox(sMessage, CType(MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, MsgBoxStyle), "Cannot open spreadsheet from Evlavel") = MsgBoxResult.No Then
+                        If MsgBox(sMessage, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, "Cannot open spreadsheet from Evlavel") = MsgBoxResult.No Then
                             Exit Sub
                         End If
 
@@ -89,7 +89,7 @@ Partial Public Class AddinModule
 
                         ' DefaultButton3 makes Cancel the default. Yes opens read-only and No
                         ' overrides the other checkout.
-                        Select Case MsgBox(sMessage, CType(MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton3, MsgBoxStyle), "How do you wish to open the spreadsheet?")
+                        Select Case MsgBox(sMessage, MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton3, "How do you wish to open the spreadsheet?")
                             Case MsgBoxResult.Yes
                                 ' Read-only copies go to their own folder, apart from the editable
                                 ' copy in MoveActionTemp. If that folder cannot be created, the
@@ -131,14 +131,14 @@ Partial Public Class AddinModule
                     Else
                         sMessage = "You already Checked Out this spreadsheet on " & oCheckoutStatus.sCheckedOutLocalHost & ControlChars.CrLf & ControlChars.CrLf & "Do you want to open the spreadsheet anyway?"
 
-                        If MsgBox(sMessage, CType(MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, MsgBoxStyle), "Cannot open spreadsheet from Evlavel") = MsgBoxResult.No Then
+                        If MsgBox(sMessage, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, "Cannot open spreadsheet from Evlavel") = MsgBoxResult.No Then
                             Exit Sub
                         End If
 
                         sMessage = "You can open the spreadsheet as Read Only or you can Override the checkout, which may lead to %01 losing the changes they are currently making to the spreadsheet." & ControlChars.CrLf & ControlChars.CrLf & "To open the spreadsheet as Read Only, click Yes" & ControlChars.CrLf & ControlChars.CrLf & "To Override the checkout, click No" & ControlChars.CrLf & ControlChars.CrLf & "Click Cancel if you do not wish to open the spreadsheet at all"
                         sMessage = sMessage.Replace("%01", oCheckoutStatus.sCheckedOutBy)
 
-                        Select Case MsgBox(sMessage, CType(MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton3, MsgBoxStyle), "How do you wish to open the spreadsheet?")
+                        Select Case MsgBox(sMessage, MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton3, "How do you wish to open the spreadsheet?")
                             Case MsgBoxResult.Yes
                                 bIsReadonly = True
                                 sLocalDir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", "KHFramework", "Temp", "ReadOnlyTemp")

@@ -366,7 +366,7 @@ Partial Public Class AddinModule
         If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Excel.Application Then
             MsgBox("You cannot work on multiple versions of the same Evlavel Excel Workbook at the same time", MsgBoxStyle.Exclamation, "Must close this workbook")
             ' This closes whichever workbook is active when the tick fires, without saving.
-            CType(TryCast(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Close(Microsoft.Office.Interop.Excel.XlSaveAction.xlDoNotSaveChanges)
+            TryCast(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Close(Microsoft.Office.Interop.Excel.XlSaveAction.xlDoNotSaveChanges)
         End If
 
     End Sub

@@ -284,16 +284,16 @@ Partial Public Class AddinModule
                         ' The arguments are ReadOnly = false, Untitled = false and WithWindow =
                         ' true. The calls that follow rely on ActivePresentation being the file
                         ' just opened.
-                        CType(TryCast(Me.HostApplication, PowerPoint.Application), PowerPoint.Application).Presentations.Open(sTargetFile, Office.MsoTriState.msoFalse, Office.MsoTriState.msoFalse, Office.MsoTriState.msoTrue)
+                        TryCast(Me.HostApplication, PowerPoint.Application).Presentations.Open(sTargetFile, Office.MsoTriState.msoFalse, Office.MsoTriState.msoFalse, Office.MsoTriState.msoTrue)
 
                         ' now mark the file as being from Evlavel
-                        SetDocPropsTrackReferenceAndFileLocation(CType(TryCast(Me.HostApplication, PowerPoint.Application).ActivePresentation, PowerPoint.Presentation), NetworkSecurity.SiteGuid, oDocument.TrackReference, oDocument.CurrentVersion, oDocument.FilePath)
+                        SetDocPropsTrackReferenceAndFileLocation(TryCast(Me.HostApplication, PowerPoint.Application).ActivePresentation, NetworkSecurity.SiteGuid, oDocument.TrackReference, oDocument.CurrentVersion, oDocument.FilePath)
 
                         ' If the properties cannot be read yet, retries run from a one-second
                         ' WinForms timer. The original network path and an attempt count of 5
                         ' travel to the tick handler through Tag. Case document properties are
                         ' written directly only on the success branch.
-                        If RetrieveEvlavelDocProperties((CType(TryCast(Me.HostApplication, PowerPoint.Application).ActivePresentation, PowerPoint.Presentation)), sOrgFullFileName) = False Then
+                        If RetrieveEvlavelDocProperties((TryCast(Me.HostApplication, PowerPoint.Application).ActivePresentation), sOrgFullFileName) = False Then
                             Dim objTimer As New RetrieveEvlavelPropertiesClass
                             objTimer.FullName = sOrgFullFileName
                             objTimer.Attempt = 5
@@ -311,7 +311,7 @@ Partial Public Class AddinModule
                             Dim oDocProps As Office.DocumentProperties = Nothing
                             Try
                                 Try
-                                    oDocProps = TryCast(CType(TryCast(Me.HostApplication, PowerPoint.Application).ActivePresentation, PowerPoint.Presentation).CustomDocumentProperties, Office.DocumentProperties)
+                                    oDocProps = TryCast(TryCast(Me.HostApplication, PowerPoint.Application).ActivePresentation.CustomDocumentProperties, Office.DocumentProperties)
                                     SetCaseDocProps(oDocProps, oDocument.TrackReference, oDocument.CurrentVersion)
                                 Catch
 

@@ -209,7 +209,7 @@ Partial Public Class AddinModule
             End Try
 
             ' Just in case the active presentation has changed since we started preparation.
-            If Not osPresentation Is CType(osPresentation.Application, PowerPoint.Application).ActivePresentation Then
+            If Not osPresentation Is osPresentation.Application.ActivePresentation Then
                 e.Cancel = True
                 Return
             End If
@@ -323,7 +323,7 @@ Partial Public Class AddinModule
             Dim objExcel As Excel.Application = TryCast(Me.HostApplication, Excel.Application)
             ' When the host is not Excel, objExcel is Nothing and the call throws into the empty
             ' Catch, so the shortcut does nothing.
-            CType(objExcel, Excel.Application).CommandBars.ExecuteMso("FileSave")
+            objExcel.CommandBars.ExecuteMso("FileSave")
 
         Catch ex As Exception
 
@@ -490,12 +490,10 @@ Partial Public Class AddinModule
                         ' the copy. Other formats are re-saved to the new path by Word, so the
                         ' open document moves there.
                         If System.IO.Path.GetExtension(msPath).ToLower <> ".doc" Then
-                            Dim objDoc As Word.Document = CType(hostObj, Word.Document)
-                            CType(objDoc, Word.Document).SaveAs2(msNewFile)
+                            CType(hostObj, Word.Document).SaveAs2(msNewFile)
                         Else
                             Try
-                                Dim objDoc As Word.Document = CType(hostObj, Word.Document)
-                                CType(objDoc, Word.Document).Close(Word.WdSaveOptions.wdDoNotSaveChanges)
+                                CType(hostObj, Word.Document).Close(Word.WdSaveOptions.wdDoNotSaveChanges)
                             Catch
                             End Try
                             Marshal.ReleaseComObject(hostObj)

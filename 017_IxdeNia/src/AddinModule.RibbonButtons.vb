@@ -492,13 +492,13 @@ Partial Public Class AddinModule
                         Try
                             ' Clearing Saved marks the workbook as modified. A failure here is
                             ' ignored and does not stop the save.
-                            CType(TryCast(HostApplication, Excel.Application).ActiveWorkbook, Excel.Workbook).Saved = False
+                            TryCast(HostApplication, Excel.Application).ActiveWorkbook.Saved = False
                         Catch
                         End Try
                         Try
                             ' strFullName is captured before any save-as, so the backup cleanup
                             ' after the save uses the workbook's original path.
-                            strFullName = CType(TryCast(HostApplication, Excel.Application).ActiveWorkbook, Excel.Workbook).FullName
+                            strFullName = TryCast(HostApplication, Excel.Application).ActiveWorkbook.FullName
 
                             ' This value is matched later as the "\EXCEL\" path segment.
                             strOldProductVal = "EXCEL"
@@ -554,7 +554,7 @@ Partial Public Class AddinModule
                     End If
 
                     Dim IsReadOnlyDoc As Boolean
-                    IsReadOnlyDoc = CType(TryCast(HostApplication, Excel.Application).ActiveWorkbook, Excel.Workbook).ReadOnly
+                    IsReadOnlyDoc = TryCast(HostApplication, Excel.Application).ActiveWorkbook.ReadOnly
                     ' Preparation runs only when the workbook is read-only or its path needs a
                     ' save-as, and never when the file already sits under SCWPFolder(). It copies
                     ' a read-only workbook to the temp folder and then removes every custom

@@ -58,7 +58,7 @@ Partial Public Class AddinModule
             Try
                 If (oXL IsNot oXL.Application.ActiveWorkbook) Then
                     If (oXL.Saved = False) Then
-                        If (oXL.Application.ActiveWindow.WindowState = -4140) Then
+                        If (oXL.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMinimized) Then
                             oXL.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlNormal
                             oXL.Activate()
                         End If

@@ -638,7 +638,7 @@ LabelSkip2:
                         ' Wildcards match a literal [, then one or more characters other than
                         ' ], then a literal ]. Wrap 0 stops at the end of the story instead of
                         ' wrapping round, which is what lets the loop end.
-                        objFind.Execute(FindText:="\[[!\]]@\]", MatchWildcards:=True, Format:=False, Wrap:=0)
+                        objFind.Execute(FindText:="\[[!\]]@\]", MatchWildcards:=True, Format:=False, Wrap:=Word.WdFindWrap.wdFindStop)
                         ' while we find any characters in square brackets (not another square bracket)...
                         Do While objFind.Found And DateDiff(DateInterval.Minute, iStartTime, DateTime.Now) < 3
                             Dim rngText As Object = Nothing
@@ -728,7 +728,7 @@ LabelSkip2:
                         objSel = oApp.Selection
                         objSel.WholeStory()
                         objFind = objSel.Find
-                        objFind.Execute(FindText:="\[[!\]]@\]", MatchWildcards:=True, Format:=False, Wrap:=0)
+                        objFind.Execute(FindText:="\[[!\]]@\]", MatchWildcards:=True, Format:=False, Wrap:=Word.WdFindWrap.wdFindStop)
                         ' while we find any characters in square brackets (not another square bracket)...
                         Do While objFind.Found And DateDiff(DateInterval.Minute, iStartTime, DateTime.Now) < 3
                             Dim rngText As Object = Nothing
@@ -811,7 +811,7 @@ LabelSkip2:
                         objSel = oApp.Selection
                         objSel.WholeStory()
                         objFind = objSel.Find
-                        objFind.Execute(FindText:="\[[!\]]@\]", MatchWildcards:=True, Format:=False, Wrap:=0)
+                        objFind.Execute(FindText:="\[[!\]]@\]", MatchWildcards:=True, Format:=False, Wrap:=Word.WdFindWrap.wdFindStop)
                         ' while we find any characters in square brackets (not another square bracket)...
                         Do While objFind.Found And DateDiff(DateInterval.Minute, iStartTime, DateTime.Now) < 3
                             Dim rngText As Object = Nothing
@@ -864,7 +864,7 @@ LabelSkip2:
                         objFind = objSel.Find
                         ' Word keeps the last Find settings for the session. A plain one-space
                         ' search leaves wildcards off instead of the bracket pattern.
-                        objFind.Execute(FindText:=" ", MatchWildcards:=False, Format:=False, Wrap:=0)
+                        objFind.Execute(FindText:=" ", MatchWildcards:=False, Format:=False, Wrap:=Word.WdFindWrap.wdFindStop)
                     Catch
 
                     Finally

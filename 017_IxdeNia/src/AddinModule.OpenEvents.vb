@@ -346,7 +346,6 @@ Partial Public Class AddinModule
     End Function
 
 
-    ' Task 15214
     Private Sub mtCannotOpenDuplicatExcel_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
 
         ' The timer is stopped and disposed first, so the message and close happen once per failed

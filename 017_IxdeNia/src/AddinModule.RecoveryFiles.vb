@@ -441,7 +441,7 @@ Partial Public Class AddinModule
     End Sub
     Private Sub AddinModule_AddinStartupComplete(sender As System.Object, e As System.EventArgs) Handles Me.AddinStartupComplete
 
-        ' RENTARA Task getting DH on dispatcher's thread
+        ' getting DH on dispatcher's thread
         oDH = New KHCaseDocs.DispatcherHost()
         ' Starts fast (100 ms) so the handler is attached right after startup. The tick handler
         ' then stretches the interval.

@@ -346,7 +346,6 @@ Partial Public Class AddinModule
     End Function
 
 
-    ' Task 15214
     Private Sub mtCannotOpenDuplicatExcel_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
 
         ' The timer is stopped and disposed first, so the message and close happen once per failed
@@ -366,7 +365,7 @@ Partial Public Class AddinModule
         If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Excel.Application Then
             MsgBox("You cannot work on multiple versions of the same Evlavel Excel Workbook at the same time", MsgBoxStyle.Exclamation, "Must close this workbook")
             ' This closes whichever workbook is active when the tick fires, without saving.
-            CType(TryCast(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Close(Microsoft.Office.Interop.Excel.XlSaveAction.xlDoNotSaveChanges)
+            TryCast(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Close(Microsoft.Office.Interop.Excel.XlSaveAction.xlDoNotSaveChanges)
         End If
 
     End Sub

@@ -23,7 +23,6 @@ Partial Public Class KHData
     Public Function EvlavelServer() As String
         ClearKHError()
 
-        '''' KHD-512 - replace registry with console ini
         If String.IsNullOrEmpty(msEvlavelServer) Then Return String.Empty
         Return msEvlavelServer
     End Function
@@ -31,7 +30,6 @@ Partial Public Class KHData
     Public Function GalvoNixbase() As String
         ClearKHError()
 
-        '''' KHD-512 - replace registry with console ini
         If String.IsNullOrEmpty(msGalvoNixbase) Then Return String.Empty
         Return msGalvoNixbase
     End Function
@@ -73,7 +71,6 @@ Partial Public Class KHData
     Public Function Site() As String
         ClearKHError()
 
-        '''' KHD-510 Use Control table as master source for SITE value.
         If String.IsNullOrEmpty(msSite) Then
             Dim bCloseDataSet As Boolean = False
             Dim ds As DataSet = Nothing
@@ -179,7 +176,6 @@ Partial Public Class KHData
     Public Function EvlavelPort() As String
         ClearKHError()
 
-        '''' KHD-512 - replace registry with console ini
         If String.IsNullOrEmpty(msEvlavelPort) Then Return ""
         Return msEvlavelPort
 
@@ -188,7 +184,6 @@ Partial Public Class KHData
     Public Function DocumentNamingMethod() As String
         ClearKHError()
 
-        '''' KHD-512 - replace registry with console ini
         If String.IsNullOrEmpty(msDocumentNamingMethod) Then Return ""
         Return msDocumentNamingMethod
 
@@ -246,10 +241,6 @@ Partial Public Class KHData
 	Public Function EvlavelExePath() As String
 
         ClearKHError()
-
-        ''''---------------------------------------------------------------------------
-        '''' KHD-512 move 'ExePath' from registry section 'console' to console ini file
-        ''''---------------------------------------------------------------------------
 
         Dim sExePath As String
         ' A cached msExePath is returned as is, without checking that sam.ini still exists there.

@@ -157,7 +157,6 @@ Public Class NSAzureDATInfo
                                 With oRetrievalDS.Tables(0).Rows(0)
                                     mnMatterUniqueID = CInt(.Item("MatterUniqueID"))
                                     Dim bIsCurrent As Boolean = True
-                                    'IIS-980 Check for null value
                                     If Not IsDBNull(.Item("IsCurrent")) Then
                                         bIsCurrent = CBool(.Item("IsCurrent"))
                                     End If

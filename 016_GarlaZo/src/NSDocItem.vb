@@ -2018,7 +2018,6 @@ Public Class NSDocItem
                                                           ByVal sEvlavelMatterReference As String,
                                                           ByVal sEvlavelVersionNumber As String) As Boolean
 
-        '' As per bug 3775 
         '' The logic here will be to create a custom properties part for docx and xlxs native file if it doesn't already exist using contents
         '' from a phantom template.  We also then create a list of the properties used in the document and set a property in that list for
         '' each type we see in a field.  In this way we ensure whichever fields are in the document, when filled with properie, will have

@@ -85,7 +85,7 @@ Partial Public Class NetworkSecurity
                                                 ByVal bUTC As Boolean) As DateTime
 
 
-        ' 26177- if the file is version not current and is stored in Azure Blob Storage - then it is stored with _V# in the file name.
+        ' If the file is version not current and is stored in Azure Blob Storage - then it is stored with _V# in the file name.
         Dim IsVersion As Boolean = False 
 
         'Azure DMS Changes
@@ -136,7 +136,7 @@ Partial Public Class NetworkSecurity
                     Dim DR As DataRow = DS.Tables(0).Rows(0)
                     sStorageLocation = DR("FilePath").ToString.Trim
 
-                    ' 26177- the FileGetLastWriteTime method is called from DMS with sPath = empty
+                    ' The FileGetLastWriteTime method is called from DMS with sPath = empty
                     If String.IsNullOrEmpty(sPath) Then
                         ' An empty sPath is replaced by the stored FilePath. That value is what
                         ' the file-system fallbacks below read.
@@ -199,7 +199,6 @@ Partial Public Class NetworkSecurity
 
                         Dim azRes As KHAzureFunctions.AzureResult = Nothing
                         Dim LastWriteTime As DateTime
-                        ' 26177 FileTimeValue should be LastWriteTime
                         If IsVersion Then
                             LastWriteTime = AzureFunctions.GetDocumentFileTime(sSourcePathTrackRef, Globals.AzureBlobStorageClientVersionsFolder, AzureFunctions.FileTimeValue.LastWriteTime, azRes)
                         Else

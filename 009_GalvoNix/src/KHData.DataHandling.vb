@@ -123,7 +123,7 @@ Partial Public Class KHData
                 End If
                 If String.IsNullOrEmpty(msEvlavelConsole) Then
                     msEvlavelConsole = ""
-                    mnErrorCode = 3
+                    mnErrorCode = KHErrorCodes.NoConsole
                     msError = "Cannot locate Console"
                 End If
             End If

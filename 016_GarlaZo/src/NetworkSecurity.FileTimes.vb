@@ -205,7 +205,7 @@ Partial Public Class NetworkSecurity
                             LastWriteTime = AzureFunctions.GetDocumentFileTime(sSourcePathTrackRef, Globals.AzureBlobStorageClientFolder, AzureFunctions.FileTimeValue.LastWriteTime, azRes)
                         End If
                         ' Any non-zero Azure error code gives MinValue rather than an exception.
-                        If azRes.ErrorCode = 0 Then
+                        If azRes.ErrorCode = AzureResult.AzureResultCode.Success Then
                             If bUTC Then
                                 Return LastWriteTime.ToUniversalTime()
                             Else

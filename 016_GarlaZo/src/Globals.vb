@@ -790,7 +790,7 @@ Friend Class Globals
                 Try
                     For Each sFolder In NetworkSecurity.DirectoryGetDirectories(sCurrent)
                         Try
-                            ClearFolder(sFolder.ToString, True)
+                            ClearFolder(sFolder, True)
                         Catch
                         End Try
                     Next
@@ -806,7 +806,7 @@ Friend Class Globals
                 ' kept.
                 For Each sFolder In NetworkSecurity.DirectoryGetDirectories(sFolderPath)
                     Try
-                        ClearFolder(sFolder.ToString, True)
+                        ClearFolder(sFolder, True)
                     Catch
                     End Try
                 Next

@@ -324,8 +324,7 @@ Partial Public Class NetworkSecurity
         Dim oEx As Exception = Nothing
         Dim oImpersonator As ImpersonationClass = Nothing
         If bWithImpersonation Then
-            Dim oTemposImpersonator As New ImpersonationClass(sPath)
-            oImpersonator = oTemposImpersonator
+            oImpersonator = New ImpersonationClass(sPath)
             'Start the impersonation
             oImpersonator.StartImpersonation()
         End If

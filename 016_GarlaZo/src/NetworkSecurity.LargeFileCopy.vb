@@ -619,8 +619,7 @@ Partial Public Class NetworkSecurity
     ''' Same as FileCopyToFolder2 with the resulting path discarded.
     ''' </summary>
     Public Shared Sub FileCopyToFolder(ByVal nSourceTrackReference As Integer, ByVal nSourceVersion As Integer, ByVal sTargetFolder As String)
-        Dim s As String = String.Empty
-        s = FileCopyToFolder2(nSourceTrackReference, nSourceVersion, sTargetFolder)
+        FileCopyToFolder2(nSourceTrackReference, nSourceVersion, sTargetFolder)
     End Sub
 
 #End Region

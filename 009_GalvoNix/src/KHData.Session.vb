@@ -599,7 +599,7 @@ Partial Public Class KHData
             ' 30 means both stop after 30 seconds.
             If nTimeout = 0 Then
                 If Not oThread Is Nothing Then
-                    bDidTimeout = oThread.Wait(TimeSpan.FromMilliseconds(-1))
+                    bDidTimeout = oThread.Wait(TimeSpan.FromMilliseconds(System.Threading.Timeout.Infinite))
                 End If
             Else
                 If Not oThread Is Nothing Then

@@ -465,7 +465,7 @@ Partial Public Class KHData
 
         Dim oDs As DataSet = Nothing
 
-        Dim bDidTimeout As Boolean = False
+        Dim bFinishedInTime As Boolean = False
 
         If Not bFromThread Then
             Dim oThread As Task = Nothing
@@ -588,7 +588,7 @@ Partial Public Class KHData
             Catch ex As Exception
             End Try
 
-            ' If the Task could not be built, no wait happens, bDidTimeout stays False and Nothing
+            ' If the Task could not be built, no wait happens, bFinishedInTime stays False and Nothing
             ' is returned.
             If Not oThread Is Nothing Then
                 oThread.Start()
@@ -599,18 +599,18 @@ Partial Public Class KHData
             ' 30 means both stop after 30 seconds.
             If nTimeout = 0 Then
                 If Not oThread Is Nothing Then
-                    bDidTimeout = oThread.Wait(TimeSpan.FromMilliseconds(System.Threading.Timeout.Infinite))
+                    bFinishedInTime = oThread.Wait(TimeSpan.FromMilliseconds(System.Threading.Timeout.Infinite))
                 End If
             Else
                 If Not oThread Is Nothing Then
-                    ' Task.Wait returns True when the task finished in time, so bDidTimeout is
+                    ' Task.Wait returns True when the task finished in time, so bFinishedInTime is
                     ' True on completion. When the wait lapses, Nothing is returned while the
                     ' query task may still be running on the passed connection.
-                    bDidTimeout = oThread.Wait(TimeSpan.FromSeconds(nTimeout))
+                    bFinishedInTime = oThread.Wait(TimeSpan.FromSeconds(nTimeout))
                 End If
             End If
 
-            If bDidTimeout Then
+            If bFinishedInTime Then
 
                 ' Only a completed task is disposed, since disposing a running Task throws.
                 If Not oThread Is Nothing AndAlso oThread.IsCompleted Then
@@ -624,14 +624,14 @@ Partial Public Class KHData
         Else
             Try
 
-                Dim sStatement6 As String
+                Dim sStatement As String
                 If String.IsNullOrEmpty(sSQLStatement) Then
-                    sStatement6 = procedureName
+                    sStatement = procedureName
                 Else
-                    sStatement6 = sSQLStatement
+                    sStatement = sSQLStatement
                 End If
 
-                Using oCommand As New System.Data.OleDb.OleDbCommand(sStatement6, oConnection)
+                Using oCommand As New System.Data.OleDb.OleDbCommand(sStatement, oConnection)
 
                     If String.IsNullOrEmpty(sSQLStatement) Then
                         oCommand.CommandType = CommandType.StoredProcedure

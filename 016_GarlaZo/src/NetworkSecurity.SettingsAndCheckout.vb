@@ -64,10 +64,10 @@ Partial Public Class NetworkSecurity
     Private Shared Function CKName() As String
         Dim sTemp As String = "unknown"
         Try
-            sTemp = Environment.UserDomainName.ToString & "-" & Environment.MachineName.ToString
+            sTemp = Environment.UserDomainName & "-" & Environment.MachineName
         Catch
             Try
-                sTemp = Environment.MachineName.ToString
+                sTemp = Environment.MachineName
             Catch
 
             End Try
@@ -445,10 +445,10 @@ Partial Public Class NetworkSecurity
         ' matched on LocalHost.
         Dim sHostname As String = "unknown"
         Try
-            sHostname = Environment.UserDomainName.ToString & "-" & Environment.MachineName.ToString
+            sHostname = Environment.UserDomainName & "-" & Environment.MachineName
         Catch
             Try
-                sHostname = Environment.MachineName.ToString
+                sHostname = Environment.MachineName
             Catch
             End Try
         End Try
@@ -550,10 +550,10 @@ Partial Public Class NetworkSecurity
         ' ReviewCheckouts so its LocalHost lookup finds these rows.
         Dim sHostname As String = "unknown"
         Try
-            sHostname = Environment.UserDomainName.ToString & "-" & Environment.MachineName.ToString
+            sHostname = Environment.UserDomainName & "-" & Environment.MachineName
         Catch
             Try
-                sHostname = Environment.MachineName.ToString
+                sHostname = Environment.MachineName
             Catch
             End Try
         End Try
@@ -649,10 +649,10 @@ Partial Public Class NetworkSecurity
         Dim oDs As DataSet = Nothing
         Dim sHostname As String = "unknown"
         Try
-            sHostname = Environment.UserDomainName.ToString & "-" & Environment.MachineName.ToString
+            sHostname = Environment.UserDomainName & "-" & Environment.MachineName
         Catch
             Try
-                sHostname = Environment.MachineName.ToString
+                sHostname = Environment.MachineName
             Catch
             End Try
         End Try

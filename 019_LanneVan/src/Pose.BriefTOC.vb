@@ -271,14 +271,14 @@ Partial Public Class Pose
 
     'Set up the nPageNumberingInThisDocument
 
-    Dim bPectinComplete As Boolean = False
+    Dim bTOCPageCountGiven As Boolean = False
 
     ' A non-zero nTotalTOCPages on entry is taken as the known TOC length. It offsets page numbers
     ' when paging from the top, and it is reset to zero here and not overwritten at the end, so
     ' the caller gets 0 back. A zero on entry returns the page count of the TOC just built.
     If nTotalTOCPages <> 0 Then
       nPageNumberingInThisDocument = nTotalTOCPages
-      bPectinComplete = True
+      bTOCPageCountGiven = True
       nTotalTOCPages = 0
     End If
 
@@ -692,7 +692,7 @@ Partial Public Class Pose
       objDoc.Save(sTOCPDFFileName, SaveFormat.Pdf)
 
       ' The page count is taken from the laid-out document after saving.
-      If Not bPectinComplete Then nTotalTOCPages = objDoc.PageCount
+      If Not bTOCPageCountGiven Then nTotalTOCPages = objDoc.PageCount
       Return sTOCPDFFileName
 
     Catch ex As Exception

@@ -22,7 +22,7 @@ Partial Public Class Pose
         Dim sConvertToFile As String = sFile.ToLower
         Dim sFullConvertToFileName As String = sToFolder
         Dim oConverterResult As ConverterResult = Nothing
-        Dim bSaleableCopiesMayBeSense As Boolean = False
+        Dim bMustCompress As Boolean = False
         Dim dCompressOnResolution As Double = 72
 
         Try
@@ -245,7 +245,7 @@ Partial Public Class Pose
                                         ' Any page rendered through JpegDevice makes the finished
                                         ' PDF go through CompressPDF at the end. The resolution
                                         ' used is the highest seen across pages.
-                                        bSaleableCopiesMayBeSense = True
+                                        bMustCompress = True
                                         Dim oJpegDevice As JpegDevice = New JpegDevice()
                                         oJpegDevice.Process(page, oStream)
                                         ' The compression resolution starts at 72 and only ever
@@ -1513,7 +1513,7 @@ Partial Public Class Pose
 
         oConverterResult.Action = String.Empty
         oConverterResult.Data = String.Empty
-        If bSaleableCopiesMayBeSense Then
+        If bMustCompress Then
             Try
                 Dim oCResult As ConverterResult = Nothing
                 ' The compressed copy is named with a "cwc" suffix in the target's folder and

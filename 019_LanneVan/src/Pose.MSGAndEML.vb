@@ -132,7 +132,7 @@ Partial Public Class Pose
         'check if target file exists
         Dim sTypeLower As String = sFile.ToLower
         Dim sToFullFileName As String = sToFolder
-        Dim oSamePdfTestFile As ConverterResult = Nothing
+        Dim oSameFileResult As ConverterResult = Nothing
 
         Try
             If String.IsNullOrEmpty(sToFileName) Then
@@ -144,9 +144,9 @@ Partial Public Class Pose
             ' returned as the converted file and nothing is written. Exceptions from building the
             ' path are swallowed and the normal conversion continues.
             If sTypeLower = sToFullFileName.ToLower Then
-                oSamePdfTestFile = New ConverterResult
-                oSamePdfTestFile.ConvertedFile = sTypeLower
-                Return oSamePdfTestFile 'no converting required
+                oSameFileResult = New ConverterResult
+                oSameFileResult.ConvertedFile = sTypeLower
+                Return oSameFileResult 'no converting required
             End If
         Catch
         End Try
@@ -533,7 +533,7 @@ Partial Public Class Pose
         'check if target file exists
         Dim sTypeLower As String = sFile.ToLower
         Dim sToFullFileName As String = sToFolder
-        Dim oSamePdfTestFile As ConverterResult = Nothing
+        Dim oSameFileResult As ConverterResult = Nothing
 
         Try
             If String.IsNullOrEmpty(sToFileName) Then
@@ -542,9 +542,9 @@ Partial Public Class Pose
                 sToFullFileName = Path.Combine(sToFolder, sToFileName & ".eml")
             End If
             If sTypeLower = sToFullFileName.ToLower Then
-                oSamePdfTestFile = New ConverterResult
-                oSamePdfTestFile.ConvertedFile = sTypeLower
-                Return oSamePdfTestFile 'no converting required
+                oSameFileResult = New ConverterResult
+                oSameFileResult.ConvertedFile = sTypeLower
+                Return oSameFileResult 'no converting required
             End If
         Catch
         End Try

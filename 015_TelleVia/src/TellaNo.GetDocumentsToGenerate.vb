@@ -154,10 +154,10 @@ Partial Public Class TellaNo
                 sIntermediateFolder = System.IO.Path.Combine(sIntermediateFolder, "AzurePrecedents")
 
                 Try
-                    Dim sRandomFingers = System.IO.Directory.GetFiles(sIntermediateFolder, "?.*")
-                    For Each sRandomFinger As String In sRandomFingers
+                    Dim sOneCharacterFiles = System.IO.Directory.GetFiles(sIntermediateFolder, "?.*")
+                    For Each sOneCharacterFile As String In sOneCharacterFiles
                         Try
-                            System.IO.File.Delete(sRandomFinger)
+                            System.IO.File.Delete(sOneCharacterFile)
                         Catch
                         End Try
                     Next
@@ -184,10 +184,10 @@ Partial Public Class TellaNo
                         End Try
                     Next
 
-                    Dim sRandomFingers = System.IO.Directory.GetFiles(sIntermediateFolder, "?.*")
-                    For Each sRandomFinger As String In sRandomFingers
+                    Dim sOneCharacterFiles = System.IO.Directory.GetFiles(sIntermediateFolder, "?.*")
+                    For Each sOneCharacterFile As String In sOneCharacterFiles
                         Try
-                            System.IO.File.Delete(sRandomFinger)
+                            System.IO.File.Delete(sOneCharacterFile)
                         Catch
                         End Try
                     Next

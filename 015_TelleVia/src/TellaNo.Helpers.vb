@@ -654,12 +654,12 @@ Partial Public Class TellaNo
         End If
         ' The inline control is only updated while it is visible.
         If pvPreview.Visibility = Visibility.Visible Then
-            Dim sKZIPPath As String
+            Dim sLogProgress As String
             If oDTG Is Nothing Then
                 pvPreview.Clear()
             Else
-                sKZIPPath = Nothing
-                UpdatePrecedent(oDTG, sKZIPPath)
+                sLogProgress = Nothing
+                UpdatePrecedent(oDTG, sLogProgress)
                 pvPreview.PreviewFile(oDTG.Name, oDTG.FilePathUNC, GetFileTypeForPreview(oDTG.FilePathUNC), "", 0)
             End If
         End If

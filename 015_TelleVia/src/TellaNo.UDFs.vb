@@ -363,7 +363,7 @@ Partial Public Class TellaNo
             bRetVal = True
         Else
             Dim bInsideString = False
-            Dim nAccolades As Integer = 0
+            Dim nCurlyBraces As Integer = 0
             Dim nParenthesis As Integer = 0
             Dim nSquareBrackets As Integer = 0
 
@@ -380,9 +380,9 @@ Partial Public Class TellaNo
                 If Not bInsideString Then
                     Select Case oCharToCheck
                         Case "{"c
-                            nAccolades = nAccolades + 1
+                            nCurlyBraces = nCurlyBraces + 1
                         Case "}"c
-                            nAccolades = nAccolades - 1
+                            nCurlyBraces = nCurlyBraces - 1
                         Case "("c
                             nParenthesis = nParenthesis + 1
                         Case ")"c
@@ -395,7 +395,7 @@ Partial Public Class TellaNo
                 End If
 
             Next
-            bRetVal = ((nAccolades + nParenthesis + nSquareBrackets) = 0)
+            bRetVal = ((nCurlyBraces + nParenthesis + nSquareBrackets) = 0)
         End If
 
         Return bRetVal

@@ -22,7 +22,7 @@ Friend Class ResCode
     ''' %02 and so on from the values, in argument order.
     ''' </summary>
     Friend Shared Function GetSQLStatement(ByVal sIdentifier As String, ByVal ParamArray sValues() As String) As String
-        Dim sRet, sBase, sValue, sCode As String
+        Dim sBase, sValue, sCode As String
         Dim rmRes As ResourceManager
         Dim nCount As Integer
         Dim sAssembly As String = ""
@@ -64,8 +64,7 @@ Friend Class ResCode
             sCode = Right("00" & nCount.ToString(), 2)
             sBase = sBase.Replace("%" & sCode, sValue)
         Next
-        sRet = sBase
-        Return sRet
+        Return sBase
     End Function
 
     ''' <summary>
@@ -73,7 +72,7 @@ Friend Class ResCode
     ''' here too.
     ''' </summary>
     Friend Shared Function GetError(ByVal sIdentifier As String, ByVal ParamArray sValues() As String) As String
-        Dim sRet, sBase, sValue, sCode As String
+        Dim sBase, sValue, sCode As String
         Dim rmRes As ResourceManager
         Dim nCount As Integer
         Dim sAssembly As String = ""
@@ -110,8 +109,7 @@ Friend Class ResCode
             sCode = Right("00" & nCount.ToString(), 2)
             sBase = sBase.Replace("%" & sCode, sValue)
         Next
-        sRet = sBase
-        Return sRet
+        Return sBase
     End Function
 
     ''' <summary>
@@ -305,7 +303,7 @@ Friend Class ResCode
     ''' "&lt;assembly&gt;.de-DE". Values are inserted without doubling quotes.
     ''' </summary>
     Public Shared Function GetResourceString(ByVal sIdentifier As String, ByVal ParamArray sValues() As String) As String
-        Dim sRet, sBase, sValue, sCode As String
+        Dim sBase, sValue, sCode As String
         Dim rmRes As ResourceManager
         Dim nCount As Integer
         Dim sAssembly As String = ""
@@ -355,7 +353,6 @@ Friend Class ResCode
             sCode = Right("00" & nCount.ToString(), 2)
             sBase = sBase.Replace("%" & sCode, sValue)
         Next
-        sRet = sBase
-        Return sRet
+        Return sBase
     End Function
 End Class

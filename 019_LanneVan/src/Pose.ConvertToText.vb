@@ -13,7 +13,6 @@ Partial Public Class Pose
 	''' </summary>
 	Public Shared Function ConvertToText(sFile As String) As ConverterResult
 
-		Dim ret As ConverterResult
 		Dim res As New ConverterResult
 
 		res = PrepareConverter(sFile, "", "", False, "")
@@ -554,8 +553,7 @@ Partial Public Class Pose
 
 		End Select
 
-		ret = res
-		Return ret
+		Return res
 
 	End Function
 

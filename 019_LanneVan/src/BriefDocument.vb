@@ -31,7 +31,7 @@ Public Class BriefDocument
             ' "Brief.pdf" becomes "BriefCI". sPath moves to that file only when Response is 0. On
             ' any other response or an exception, sPath keeps pointing at the original file.
             oP = Pose.CompressPDF(sPath, Path.GetDirectoryName(sPath), Path.GetFileNameWithoutExtension(sPath) & "CI", True, False, nMaximumCompressedImageResolution)
-            If oP.Response = 0 Then
+            If oP.Response = Pose.ConverterResponse.ok Then
                 sPath = oP.ConvertedFile
             End If
 

@@ -16,7 +16,7 @@ Partial Public Class Pose
 		Dim res As New ConverterResult
 
 		res = PrepareConverter(sFile, "", "", False, "")
-		If res.Response <> 0 Then
+		If res.Response <> ConverterResponse.ok Then
 			Return res
 		End If
 

@@ -401,7 +401,6 @@ Partial Public Class TellaNo
                     sRet = sRet + sThisChar
 
                 Case Else
-                    'TMP-0135 - underscore people, underscore.
                     sRet = sRet + "_"
             End Select
         Next

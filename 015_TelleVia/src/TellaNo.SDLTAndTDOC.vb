@@ -202,7 +202,6 @@ Partial Public Class TellaNo
         Dim oIncompleteDocumentsWindow As SetDocumentNameAndClassDialog
         Dim oDocsGenerated As List(Of DocumentToGenerate)
 
-        'Doc versioning Changes:CM-1560
         Dim saveAsFolder As String
 
         Do
@@ -296,7 +295,6 @@ Partial Public Class TellaNo
 
         Loop While Redo
 
-        'Doc versioning changes:CM-1560
         'rename files for docs that have a file path, file downloaded from share point and saved successfully To temp.
         For Each oDoc As DocumentToGenerate In oDocsGenerated
             If Not String.IsNullOrEmpty(oDoc.DocNaming) Then

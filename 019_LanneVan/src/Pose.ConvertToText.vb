@@ -13,11 +13,10 @@ Partial Public Class Pose
 	''' </summary>
 	Public Shared Function ConvertToText(sFile As String) As ConverterResult
 
-		Dim ret As ConverterResult
 		Dim res As New ConverterResult
 
 		res = PrepareConverter(sFile, "", "", False, "")
-		If res.Response <> 0 Then
+		If res.Response <> ConverterResponse.ok Then
 			Return res
 		End If
 
@@ -554,8 +553,7 @@ Partial Public Class Pose
 
 		End Select
 
-		ret = res
-		Return ret
+		Return res
 
 	End Function
 

@@ -218,7 +218,7 @@ Public Partial Class RecipientBox
             For i As Integer = 0 To oFirstBlock.Inlines.Count - 1
                 Dim oNewTarget As Object = oFirstBlock.Inlines.ElementAt(i)
                 If TypeOf oNewTarget Is Run Then
-                    Dim sNewRecipientName As String = CStr(CType(oNewTarget, Run).Text.Trim)
+                    Dim sNewRecipientName As String = CType(oNewTarget, Run).Text.Trim
 
                     ' The trimmed text must end in ";" and be longer than one character, so a lone
                     ' ";" is ignored.

@@ -391,8 +391,8 @@ Partial Friend Class DocumentSelectorWindow
     ''' </summary>
     Private Sub lvRecentCases_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lvRecentCases.SelectionChanged
         tiDocuments.IsEnabled = False
-        If lvRecentCases IsNot Nothing AndAlso CType(lvRecentCases, ListView).SelectedItems IsNot Nothing AndAlso CType(lvRecentCases, ListView).SelectedItems.Count = 1 Then
-            Dim oSelectedCase As MatterItem = CType(CType(lvRecentCases, ListView).SelectedItem, MatterItem)
+        If lvRecentCases IsNot Nothing AndAlso lvRecentCases.SelectedItems IsNot Nothing AndAlso lvRecentCases.SelectedItems.Count = 1 Then
+            Dim oSelectedCase As MatterItem = CType(lvRecentCases.SelectedItem, MatterItem)
             If oSelectedCase IsNot Nothing Then
                 msSelectedMatter = oSelectedCase.Code
                 msSelectedDescription = oSelectedCase.Description
@@ -481,7 +481,7 @@ Partial Friend Class DocumentSelectorWindow
         If oTabControl IsNot Nothing Then
             ' Returning to Cases clears the chosen case, so a case must be picked again before
             ' documents can be listed.
-            If CType(tabMain, TabControl).SelectedItem Is tiCases Then
+            If tabMain.SelectedItem Is tiCases Then
                 tiDocuments.IsEnabled = False
                 lvRecentCases.UnselectAll()
                 msSelectedMatter = String.Empty
@@ -754,7 +754,7 @@ Partial Friend Class DocumentSelectorWindow
     ''' Typing lists documents only while the Documents tab is selected, after a 500 ms pause.
     ''' </summary>
     Private Sub tbSearch_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs) Handles tbSearch.TextChanged
-        If CType(tabMain, TabControl).SelectedItem Is tiDocuments Then
+        If tabMain.SelectedItem Is tiDocuments Then
             StartListDocumentsTimer(500)
         End If
     End Sub
@@ -771,7 +771,7 @@ Partial Friend Class DocumentSelectorWindow
         If DocumentSelector.UseDocFolders Then
             Try
                 If dfControl.SelectedFolder IsNot Nothing Then
-                    lngFolderID = CInt(dfControl.SelectedFolder.id)
+                    lngFolderID = dfControl.SelectedFolder.id
                 End If
             Catch ex As Exception
             End Try

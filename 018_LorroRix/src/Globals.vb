@@ -81,7 +81,7 @@ Public Class Globals
         'This function copied from Globals.vb of the Framework , not logged on that
         'we are copying it , just for the record
         Dim sRegistrySubpath As String = "KHFramework"
-        Dim oParentKey As RegistryKey = CType(Nothing, RegistryKey)
+        Dim oParentKey As RegistryKey = Nothing
         Try
             oParentKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As System.Exception
@@ -90,10 +90,10 @@ Public Class Globals
             Try
                 oParentKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As System.Exception
-                Return CType(Nothing, RegistryKey)
+                Return Nothing
             End Try
         End If
-        If oParentKey Is Nothing Then Return CType(Nothing, RegistryKey)
+        If oParentKey Is Nothing Then Return Nothing
 
         Dim oEvlaVelKey As RegistryKey = Nothing
         Try
@@ -104,10 +104,10 @@ Public Class Globals
             Try
                 oEvlaVelKey = oParentKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As System.Exception
-                Return CType(Nothing, RegistryKey)
+                Return Nothing
             End Try
         End If
-        If oEvlaVelKey Is Nothing Then Return CType(Nothing, RegistryKey)
+        If oEvlaVelKey Is Nothing Then Return Nothing
 
         Dim oKey As RegistryKey = Nothing
         Try
@@ -118,10 +118,10 @@ Public Class Globals
             Try
                 oKey = oEvlaVelKey.CreateSubKey(sRegistrySubpath, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As System.Exception
-                Return CType(Nothing, RegistryKey)
+                Return Nothing
             End Try
         End If
-        If oKey Is Nothing Then Return CType(Nothing, RegistryKey)
+        If oKey Is Nothing Then Return Nothing
         Return oKey
     End Function
 
@@ -351,10 +351,10 @@ Public Class Globals
             Try
                 oParentKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As System.Exception
-                Return CType(Nothing, RegistryKey)
+                Return Nothing
             End Try
         End If
-        If oParentKey Is Nothing Then Return CType(Nothing, RegistryKey)
+        If oParentKey Is Nothing Then Return Nothing
 
         Dim oEvlaVelKey As RegistryKey = Nothing
         Try
@@ -365,10 +365,10 @@ Public Class Globals
             Try
                 oEvlaVelKey = oParentKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As System.Exception
-                Return CType(Nothing, RegistryKey)
+                Return Nothing
             End Try
         End If
-        If oEvlaVelKey Is Nothing Then Return CType(Nothing, RegistryKey)
+        If oEvlaVelKey Is Nothing Then Return Nothing
 
         Dim oKey As RegistryKey = Nothing
         Try
@@ -379,10 +379,10 @@ Public Class Globals
             Try
                 oKey = oEvlaVelKey.CreateSubKey("KHOUTL", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As System.Exception
-                Return CType(Nothing, RegistryKey)
+                Return Nothing
             End Try
         End If
-        If oKey Is Nothing Then Return CType(Nothing, RegistryKey)
+        If oKey Is Nothing Then Return Nothing
         Return oKey
     End Function
 

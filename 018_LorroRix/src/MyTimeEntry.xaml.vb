@@ -237,7 +237,7 @@ Public Class MyTimeEntry
 
     Public Shared ReadOnly Property ValueInMinutesProperty As DependencyProperty =
        DependencyProperty.Register("ValueInMinutes", GetType(Integer), GetType(MyTimeEntry),
-       New FrameworkPropertyMetadata(CInt(0), New PropertyChangedCallback(AddressOf OnValueInMinutesChanged)))
+       New FrameworkPropertyMetadata(0, New PropertyChangedCallback(AddressOf OnValueInMinutesChanged)))
 
     ''' <summary>
     ''' The CLR property is not a GetValue/SetValue wrapper, so a bound value reaches the control

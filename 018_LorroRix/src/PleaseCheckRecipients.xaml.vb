@@ -666,7 +666,7 @@ Partial Public Class PleaseCheckRecipients
 
             If oSuspiciousAddress IsNot Nothing Then
                 Dim oClientContact As New TelleVia.KHMaintainClientContact(Me.CaseCode, 0, oSuspiciousAddress.Address) With {.Owner = Window.GetWindow(Me)}
-                CType(oClientContact, Window).ShowDialog()
+                oClientContact.ShowDialog()
                 If Not oClientContact.Cancelled Then
                     ' ItemsSource is the same list as SuspiciousAddresses, so removing here also
                     ' removes from the caller's list.

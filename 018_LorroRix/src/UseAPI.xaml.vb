@@ -35,13 +35,13 @@ Public Class UseAPI
 
     End If
     Dim wh As Window
-    wh = Window.GetWindow(CType(Me, System.Windows.DependencyObject))
+    wh = Window.GetWindow(Me)
     wh.Close()
   End Sub
 
   Private Sub DoCancel(sender As Object, e As RoutedEventArgs)
     Dim wh As Window
-    wh = Window.GetWindow(CType(Me, System.Windows.DependencyObject))
+    wh = Window.GetWindow(Me)
     wh.Close()
   End Sub
 

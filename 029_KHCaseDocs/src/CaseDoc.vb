@@ -128,7 +128,7 @@ Public Class CaseDoc
         Next
         For Each oRange As Object In oDoc.StoryRanges
             Try
-                CObj(oRange).Fields.Update()
+                oRange.Fields.Update()
             Catch
             End Try
         Next

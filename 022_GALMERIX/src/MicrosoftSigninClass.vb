@@ -36,10 +36,9 @@ Friend Class MicrosoftSigninClass
     Public Async Function MsSignInAsync() As Task(Of AuthenticationResult) Implements IMicrosoftSignin.MsSignInAsync
         Try
             ' This setting is process-wide and affects every later connection, not just sign-in.
-            System.Net.ServicePointManager.SecurityProtocol = CType(12288 Or 3072, System.Net.SecurityProtocolType)
+            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls13 Or System.Net.SecurityProtocolType.Tls12
             ' Any exception makes this return Nothing, so callers must check the result.
-            Dim moAuthenticationResult As AuthenticationResult = Await MicrosoftSigninClass.moPublicClientApp.AcquireTokenInteractive(MicrosoftSigninClass.msScopes).ExecuteAsync()
-            Return moAuthenticationResult
+            Return Await MicrosoftSigninClass.moPublicClientApp.AcquireTokenInteractive(MicrosoftSigninClass.msScopes).ExecuteAsync()
         Catch ex As Exception
 
         End Try

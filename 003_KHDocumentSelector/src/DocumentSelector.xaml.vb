@@ -337,8 +337,7 @@ Partial Friend Class DocumentSelectorWindow
         Catch
         End Try
         For Each oScr As System.Windows.Forms.Screen In System.Windows.Forms.Screen.AllScreens
-            Dim oScreen As System.Windows.Forms.Screen = oScr
-            Dim oWorkingArea As System.Drawing.Rectangle = oScreen.WorkingArea
+            Dim oWorkingArea As System.Drawing.Rectangle = oScr.WorkingArea
             If oWorkingArea.Left <= (Me.Left + Me.Width) And (oWorkingArea.Right >= Me.Left) And oWorkingArea.Top <= (Me.Top + Me.Height) And (oWorkingArea.Bottom >= Me.Top) Then
                 oDSW.SetValue("Left", Me.Left.ToString, Microsoft.Win32.RegistryValueKind.String)
                 oDSW.SetValue("Top", Me.Top.ToString, Microsoft.Win32.RegistryValueKind.String)

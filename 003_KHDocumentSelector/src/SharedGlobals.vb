@@ -27,9 +27,7 @@ Friend Class SharedGlobals
                 Catch
 
                 End Try
-                Dim ds As DataSet = objKHData.FillDataSetWithoutTransaction(sProcedure, oParms)
-
-                Return ds
+                Return objKHData.FillDataSetWithoutTransaction(sProcedure, oParms)
             Else
                 Return Nothing
             End If
@@ -80,9 +78,7 @@ Friend Class SharedGlobals
                 ' A failure of this fill is caught here and does not reach the retry below; the
                 ' method then falls through to return Nothing.
                 Try
-                    Dim ds As DataSet = objKHData.FillDataSetFromStatementWithTransaction(sql)
-
-                    Return ds
+                    Return objKHData.FillDataSetFromStatementWithTransaction(sql)
                 Catch
 
                 End Try
@@ -108,9 +104,7 @@ Friend Class SharedGlobals
                 If objKHData.UsableConnection = False Then
                     Return Nothing
                 End If
-                Dim ds As DataSet = objKHData.FillDataSetFromStatementWithTransaction(sql)
-
-                Return ds
+                Return objKHData.FillDataSetFromStatementWithTransaction(sql)
 
             Catch ex2 As Exception
                 Return Nothing

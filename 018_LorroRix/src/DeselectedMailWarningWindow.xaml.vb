@@ -19,8 +19,7 @@ Public Class DeselectedMailWarningWindow
     End Sub
 
     Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click
-        Dim wndWin As Window = Window.GetWindow(Me)
-        wndWin.Close()
+        Window.GetWindow(Me).Close()
     End Sub
 
     ''' <summary>

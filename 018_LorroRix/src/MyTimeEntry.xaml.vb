@@ -111,10 +111,7 @@ Public Class MyTimeEntry
             End If
 
             Dim sTmpString As String
-            With value
-                Dim y As Integer = value
-                sTmpString = nHours.ToString + ":" + (100 + y).ToString.Substring(1)
-            End With
+            sTmpString = nHours.ToString + ":" + (100 + value).ToString.Substring(1)
 
             oText.Text = sTmpString
 

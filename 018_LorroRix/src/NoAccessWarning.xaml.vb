@@ -17,8 +17,7 @@ Public Class NoAccessWarning
     End Sub
 
     Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click
-        Dim owin As Window = Window.GetWindow(Me)
-        owin.Close()
+        Window.GetWindow(Me).Close()
     End Sub
 
     Private Sub NoAccessWarning_Closed(sender As Object, e As EventArgs) Handles Me.Closed

@@ -78,8 +78,7 @@ Namespace Microsoft.Office.Core
 
         Public ReadOnly Property Path As String
             Get
-                Dim s As String = System.IO.Path.GetDirectoryName(msFullName)
-                Return If(s, "")
+                Return If(System.IO.Path.GetDirectoryName(msFullName), "")
             End Get
         End Property
 

@@ -199,7 +199,7 @@ Friend Class PDFConverter
                                 ' eighth argument 7 exports the document with markup so tracked
                                 ' changes show. The other branch passes 0, which exports the
                                 ' content only.
-                                oDoc.ExportAsFixedFormat(strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")) & ".PDF", 17, False, 0, 0, 1, 1, 7, False, True, 0, True, True, False)
+                                oDoc.ExportAsFixedFormat(strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")) & ".PDF", Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF, False, Microsoft.Office.Interop.Word.WdExportOptimizeFor.wdExportOptimizeForPrint, Microsoft.Office.Interop.Word.WdExportRange.wdExportAllDocument, 1, 1, Microsoft.Office.Interop.Word.WdExportItem.wdExportDocumentWithMarkup, False, True, 0, True, True, False)
                                 oDoc.Saved = True
                                 oDoc.Close(SaveChanges:=Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
 
@@ -232,7 +232,7 @@ Friend Class PDFConverter
                             oWord = Nothing
                         Else
                             Try
-                                oWord.Quit(0)
+                                oWord.Quit(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
                                 ' bKillWord is set only after Quit returns without error on an
                                 ' instance this code treats as its own. Callers learn through this
                                 ' ByRef flag that Word was shut down.
@@ -260,7 +260,7 @@ Friend Class PDFConverter
                         If oDoc IsNot Nothing Then
                             Try
 
-                                oDoc.ExportAsFixedFormat(strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")) & ".PDF", 17, False, 0, 0, 1, 1, 0, False, True, 0, True, True, False)
+                                oDoc.ExportAsFixedFormat(strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")) & ".PDF", Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF, False, Microsoft.Office.Interop.Word.WdExportOptimizeFor.wdExportOptimizeForPrint, Microsoft.Office.Interop.Word.WdExportRange.wdExportAllDocument, 1, 1, Microsoft.Office.Interop.Word.WdExportItem.wdExportDocumentContent, False, True, 0, True, True, False)
                                 oDoc.Close(SaveChanges:=Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
 
                             Catch ex As Exception
@@ -289,7 +289,7 @@ Friend Class PDFConverter
                             oWord = Nothing
                         Else
                             Try
-                                oWord.Quit(0)
+                                oWord.Quit(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
                                 bKillWord = True
                             Catch ex As Exception
 
@@ -326,7 +326,7 @@ Friend Class PDFConverter
                     Try
                         If bWordApplicationAlreadyOpen = False Then
                             Try
-                                oWord.Quit(0)
+                                oWord.Quit(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
                                 bKillWord = True
                             Catch ex1 As Exception
 
@@ -395,7 +395,7 @@ Friend Class PDFConverter
                             Try
 
                                 oDoc.Saved = True
-                                oDoc.ExportAsFixedFormat(strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")) & ".PDF", 17, False, 0, 0, 1, 1, 7, False, True, 0, True, True, False)
+                                oDoc.ExportAsFixedFormat(strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")) & ".PDF", Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF, False, Microsoft.Office.Interop.Word.WdExportOptimizeFor.wdExportOptimizeForPrint, Microsoft.Office.Interop.Word.WdExportRange.wdExportAllDocument, 1, 1, Microsoft.Office.Interop.Word.WdExportItem.wdExportDocumentWithMarkup, False, True, 0, True, True, False)
                                 oDoc.Saved = True
                                 oDoc.Close(SaveChanges:=Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
 
@@ -426,7 +426,7 @@ Friend Class PDFConverter
                             oWord = Nothing
                         Else
                             Try
-                                oWord.Quit(0)
+                                oWord.Quit(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
                                 bKillWord = True
                             Catch ex As Exception
 
@@ -452,7 +452,7 @@ Friend Class PDFConverter
                             Try
 
                                 oDoc.Saved = True
-                                oDoc.ExportAsFixedFormat(strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")) & ".PDF", 17, False, 0, 0, 1, 1, 0, False, True, 0, True, True, False)
+                                oDoc.ExportAsFixedFormat(strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")) & ".PDF", Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF, False, Microsoft.Office.Interop.Word.WdExportOptimizeFor.wdExportOptimizeForPrint, Microsoft.Office.Interop.Word.WdExportRange.wdExportAllDocument, 1, 1, Microsoft.Office.Interop.Word.WdExportItem.wdExportDocumentContent, False, True, 0, True, True, False)
                                 oDoc.Saved = True
                                 oDoc.Close(SaveChanges:=Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
 
@@ -482,7 +482,7 @@ Friend Class PDFConverter
                             oWord = Nothing
                         Else
                             Try
-                                oWord.Quit(0)
+                                oWord.Quit(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
                                 bKillWord = True
                             Catch ex As Exception
 
@@ -518,7 +518,7 @@ Friend Class PDFConverter
                         If bWordApplicationAlreadyOpen = False Then
 
                             Try
-                                oWord.Quit(0)
+                                oWord.Quit(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
                                 bKillWord = True
                             Catch ex1 As Exception
 

@@ -50,7 +50,6 @@ Namespace AddinExpress.OL
     Public Class BeforeFormInstanceCreateEventArgs
         Inherits EventArgs
         Public ReadOnly Property InspectorObj As Object
-        Public ReadOnly Property ExplorerObj As Object
         Public ReadOnly Property Item As ADXOlFormsCollectionItem
         Public Property Cancel As Boolean
         Public Sub New(oItem As ADXOlFormsCollectionItem, oInspector As Object)
@@ -305,29 +304,10 @@ Namespace AddinExpress.OL
             End Get
         End Property
 
-        Public ReadOnly Property ExplorerObj As Object
-            Get
-                Return Nothing
-            End Get
-        End Property
-
-        Public ReadOnly Property OutlookAppObj As Object
-            Get
-                Dim insp = TryCast(moInspector, Outlook.Inspector)
-                Return If(insp Is Nothing, Nothing, insp.Application)
-            End Get
-        End Property
-
         ''' <summary>The add-in module that owns the forms manager.</summary>
         Public ReadOnly Property AddinModule As Object
             Get
                 Return moModule
-            End Get
-        End Property
-
-        Public ReadOnly Property FormsManager As ADXOlFormsManager
-            Get
-                Return If(moItem Is Nothing, Nothing, moItem.Manager)
             End Get
         End Property
 

@@ -92,13 +92,11 @@ Namespace AddinExpress.MSO
         Public Property Caption As String = ""
         Public Property Description As String = ""
         Public Property ScreenTip As String = ""
-        Public Property SuperTip As String = ""
         Public Property Tag As Object
         Public Property Visible As Boolean = True
         Public Property Enabled As Boolean = True
         Public Property Glyph As Image
         Public Property Image As Integer = -1
-        Public Property ImageList As Object
         Public Property ImageMso As String = ""
         Public Property ImageTransparentColor As Color = Color.Transparent
         Public Property Size As ADXRibbonXControlSize = ADXRibbonXControlSize.RibbonXControlSizeRegular
@@ -256,7 +254,6 @@ Namespace AddinExpress.MSO
     ''' <summary>Takes over a built-in control (IdMso): OnAction runs before the built-in action, which e.Cancel stops.</summary>
     Public Class ADXRibbonCommand
         Inherits ADXRibbonComponent
-        Public Property ActionTarget As Integer
         Public Event OnAction As ADXRibbonCommandActionEventHandler
         Public Sub New()
         End Sub

@@ -36,11 +36,6 @@ Namespace Aspose.Email
                 Return New MsgSaveOptions(MailMessageSaveType.OutlookMessageFormatUnicode)
             End Get
         End Property
-        Public Shared ReadOnly Property DefaultMsg As MsgSaveOptions
-            Get
-                Return New MsgSaveOptions(MailMessageSaveType.OutlookMessageFormat)
-            End Get
-        End Property
     End Class
 
     Public Class EmlSaveOptions
@@ -126,11 +121,6 @@ Namespace Aspose.Email
         Public Property ContentId As String
         Public Property MediaType As String = "application/octet-stream"
         Friend Data As Byte()
-        Public ReadOnly Property ContentStream As IO.Stream
-            Get
-                Return New IO.MemoryStream(Data, False)
-            End Get
-        End Property
         Public Sub Save(fileName As String)
             IO.File.WriteAllBytes(fileName, Data)
         End Sub

@@ -115,14 +115,6 @@ Namespace Aspose.Imaging.ImageOptions
             End Get
         End Property
     End Class
-    Public Class PngOptions
-        Inherits ImageOptionsBase
-        Friend Overrides ReadOnly Property Format As System.Drawing.Imaging.ImageFormat
-            Get
-                Return System.Drawing.Imaging.ImageFormat.Png
-            End Get
-        End Property
-    End Class
 End Namespace
 
 Namespace Aspose.Imaging.FileFormats.Webp

@@ -52,7 +52,6 @@ Namespace Aspose.Pdf
         Public Property Width As Double = 595
         Public Property Height As Double = 842
         Public Property Margin As New MarginInfo(72, 72, 72, 72)
-        Public Property IsLandscape As Boolean
     End Class
 
     ''' <summary>An RGB colour; two colours are equal when their RGB values are.</summary>

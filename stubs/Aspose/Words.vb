@@ -257,11 +257,6 @@ Namespace Aspose.Words
             Next
         End Sub
 
-        Public Sub Writeln(text As String)
-            Write(text)
-            InsertParagraph()
-        End Sub
-
         Public Sub InsertParagraph()
             CurrentParagraph()
             mParagraph = Nothing

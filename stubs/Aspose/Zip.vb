@@ -88,11 +88,6 @@ Namespace Aspose.Zip
             Me.Data = data
             _ModificationTime = If(time.Year < 1980, New DateTime(1980, 1, 1), time)
         End Sub
-        Public ReadOnly Property UncompressedSize As Long
-            Get
-                Return Data.LongLength
-            End Get
-        End Property
         Public Function Extract(path As String) As IO.FileInfo
             Dim sDir As String = IO.Path.GetDirectoryName(path)
             If Not String.IsNullOrEmpty(sDir) Then IO.Directory.CreateDirectory(sDir)

@@ -90,10 +90,6 @@ Namespace Microsoft.Office.Core
             If Not moCommands.TryGetValue(idMso, a) Then Throw New ArgumentException("Unknown command " & idMso)
             a()
         End Sub
-
-        Public Function GetEnabledMso(idMso As String) As Boolean
-            Return moCommands.ContainsKey(idMso)
-        End Function
     End Class
 
     Public Class CommandBar

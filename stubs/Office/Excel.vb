@@ -64,7 +64,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property AutoRecover As New AutoRecover()
         Public Property Visible As Boolean
         Public Property DisplayAlerts As Boolean = True
-        Public Property ScreenUpdating As Boolean = True
         Public Property Version As String = "16.0"
         Public Property Name As String = "Microsoft Excel"
         Public ReadOnly Property Hwnd As Integer = 0
@@ -252,14 +251,6 @@ Namespace Microsoft.Office.Interop.Excel
                 End If
             End If
             SaveDocumentAs(CStr(Filename))
-        End Sub
-
-        Public Sub SaveCopyAs(Filename As Object)
-            Dim sOld As String = FullName
-            Dim bSaved As Boolean = mbSaved
-            SaveDocumentAs(CStr(Filename))
-            SaveDocumentAs(sOld)
-            mbSaved = bSaved
         End Sub
 
         Public Sub ExportAsFixedFormat(Type As XlFixedFormatType, Optional Filename As Object = Nothing, Optional Quality As Object = Nothing, Optional IncludeDocProperties As Object = Nothing,

@@ -211,16 +211,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Return Explorers.Active
         End Function
 
-        Public Function CreateItem(ItemType As OlItemType) As Object
-            Select Case ItemType
-                Case OlItemType.olMailItem
-                    Return New MailItem(Me, Session.GetDefaultFolder(OlDefaultFolders.olFolderDrafts))
-                Case OlItemType.olAppointmentItem
-                    Return New AppointmentItem(Me, Session.GetDefaultFolder(OlDefaultFolders.olFolderCalendar))
-            End Select
-            Throw New ArgumentException("Unsupported item type")
-        End Function
-
         ''' <summary>Closes every inspector and raises Quit.</summary>
         Public Sub Quit()
             If mbQuit Then Return
@@ -250,12 +240,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox).Items.AddItem(item)
             RaiseEvent NewMail()
             RaiseEvent NewMailEx(item.EntryID)
-        End Sub
-
-        ''' <summary>Host side: a reminder comes due for the item.</summary>
-        Public Sub FireReminder(item As Object)
-            Reminders.AddReminder(item)
-            RaiseEvent Reminder(item)
         End Sub
     End Class
 
@@ -314,10 +298,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Throw New COMException("The item could not be found")
         End Function
 
-        Public Function GetFolderFromID(EntryIDFolder As String, Optional EntryIDStore As Object = Nothing) As MAPIFolder
-            Return CType(GetItemFromID(EntryIDFolder), MAPIFolder)
-        End Function
-
         Public Function GetAddressEntryFromID(ID As String) As AddressEntry
             Return CType(GetItemFromID(ID), AddressEntry)
         End Function
@@ -325,10 +305,6 @@ Namespace Microsoft.Office.Interop.Outlook
         ''' <summary>The session's address book: every address entry the session holds.</summary>
         Public Function GetGlobalAddressList() As AddressList
             Return New AddressList(moById.Values.OfType(Of AddressEntry)().ToList())
-        End Function
-
-        Public Function CreateRecipient(RecipientName As String) As Recipient
-            Return New Recipient(Me, RecipientName, RecipientName, OlMailRecipientType.olTo)
         End Function
 
         ''' <summary>Opens a saved message file as a mail item outside any folder: an Outlook .msg (read with MsgReader), or RFC 822 text as SaveAs writes it.</summary>
@@ -637,16 +613,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Return o
         End Function
 
-        Public Function GetFirst() As Object
-            mnFound = 0
-            moFound = Ordered()
-            Return FindNext()
-        End Function
-
-        Public Function GetNext() As Object
-            Return FindNext()
-        End Function
-
         ''' <summary>Files the item here; every item a folder holds is found by its EntryID (GetItemFromID).</summary>
         Friend Sub AddItem(o As OutlookItem)
             If moList.Contains(o) Then Return
@@ -803,7 +769,6 @@ Namespace Microsoft.Office.Interop.Outlook
     Public Class ExchangeUser
         Public Property Name As String
         Public Property PrimarySmtpAddress As String
-        Public Property Alias_ As String
     End Class
 
     Public Class AddressEntry
@@ -1043,7 +1008,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Property CreationTime As Date = Date.Now
         Public Property LastModificationTime As Date = Date.Now
         Public Property MessageClass As String
-        Public Property Categories As String = ""
 
         Public Event PropertyChange As ItemEvents_10_PropertyChangeEventHandler
         Public Event BeforeDelete As ItemEvents_10_BeforeDeleteEventHandler
@@ -1421,8 +1385,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Property RequiredAttendees As String = ""
         Public Property OptionalAttendees As String = ""
         Public Property ReminderSet As Boolean
-        Public Property AllDayEvent As Boolean
-        Public Property GlobalAppointmentID As String = Guid.NewGuid().ToString("N").ToUpperInvariant()
 
         Friend Sub New(app As Application, folder As MAPIFolder)
             MyBase.New(app, folder)
@@ -1524,12 +1486,6 @@ Namespace Microsoft.Office.Interop.Outlook
             RaiseEvent ExplorerActivate()
         End Sub
 
-        Public Sub AddToSelection(Item As Object)
-            If moSelected.Contains(Item) Then Return
-            moSelected.Add(Item)
-            RaiseEvent SelectionChange()
-        End Sub
-
         Public Sub ClearSelection()
             If moSelected.Count = 0 Then Return
             moSelected.Clear()
@@ -1544,13 +1500,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Dim it As OutlookItem = TryCast(ClipboardContent, OutlookItem)
             If it IsNot Nothing Then it.Move(Target)
             Return True
-        End Function
-
-        ''' <summary>Host side: an inline reply opens in the reading pane.</summary>
-        Public Function StartInlineResponse(Item As MailItem) As MailItem
-            Dim r = Item.Reply()
-            RaiseEvent InlineResponse(r)
-            Return r
         End Function
     End Class
 
@@ -1719,10 +1668,6 @@ Namespace Microsoft.Office.Interop.Outlook
     Public Class Reminders
         Inherits Core.OfficeCollection(Of Object)
         Public Event ReminderRemove As ReminderCollectionEvents_ReminderRemoveEventHandler
-
-        Friend Sub AddReminder(item As Object)
-            moList.Add(item)
-        End Sub
 
         ''' <summary>Dismisses a reminder (1-based) and raises ReminderRemove.</summary>
         Public Sub Remove(Index As Integer)

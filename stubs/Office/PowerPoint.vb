@@ -190,14 +190,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
             SaveDocumentAs(FileName)
         End Sub
 
-        Public Sub SaveCopyAs(FileName As String, Optional FileFormat As PpSaveAsFileType = PpSaveAsFileType.ppSaveAsDefault, Optional EmbedTrueTypeFonts As MsoTriState = MsoTriState.msoTriStateMixed)
-            Dim sOld As String = FullName
-            Dim bSaved As Boolean = mbSaved
-            SaveDocumentAs(FileName)
-            SaveDocumentAs(sOld)
-            mbSaved = bSaved
-        End Sub
-
         Public Sub ExportAsFixedFormat(Path As String, FixedFormatType As PpFixedFormatType, Optional Intent As PpFixedFormatIntent = PpFixedFormatIntent.ppFixedFormatIntentScreen,
                                        Optional FrameSlides As MsoTriState = MsoTriState.msoFalse, Optional HandoutOrder As PpPrintHandoutOrder = PpPrintHandoutOrder.ppPrintHandoutVerticalFirst,
                                        Optional OutputType As PpPrintOutputType = PpPrintOutputType.ppPrintOutputSlides, Optional PrintHiddenSlides As MsoTriState = MsoTriState.msoFalse,

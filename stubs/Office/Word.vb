@@ -94,11 +94,6 @@ Namespace Microsoft.Office.Interop.Word
         wdWord2013 = 15
         wdCurrent = 65535
     End Enum
-
-    Public Enum WdOriginalFormat
-        wdWordDocument = 0
-        wdOriginalDocumentFormat = 1
-    End Enum
 #End Region
 
 #Region "Events"
@@ -124,7 +119,6 @@ Namespace Microsoft.Office.Interop.Word
         Public Property DisplayAlerts As Integer
         Public Property Version As String = "16.0"
         Public Property Name As String = "Microsoft Word"
-        Public Property ScreenUpdating As Boolean = True
         Public ReadOnly Property Options As New Options()
 
         Protected Sub New()
@@ -824,9 +818,6 @@ Namespace Microsoft.Office.Interop.Word
             If moDoc.Text.Substring(n, e - n) <> Text Then moDoc.SetText(moDoc.Text.Remove(n, e - n).Insert(n, Text))
             mnStart = n + Text.Length
             mnEnd = mnStart
-        End Sub
-        Public Sub TypeParagraph()
-            TypeText(vbCr)
         End Sub
     End Class
 

@@ -428,7 +428,7 @@ Public Class SharedProc
                                                    ByVal sDefaultValue As String,
                                                    ByVal bWithEncryption As Boolean) As String
 
-        Dim bReturnValue As String = String.Empty
+        Dim sReturnValue As String = String.Empty
         Dim sConfigSetting As String = String.Empty
 
         ' If it is already stored under the full SAM name then fetch it.
@@ -437,8 +437,8 @@ Public Class SharedProc
             ' is empty is the value looked up through GetSAMValue.
             sConfigSetting = sSAMSection & "_" & sName
 
-            bReturnValue = GetConfigurationSetting(sConfigSetting, String.Empty, bWithEncryption)
-            If Not String.IsNullOrEmpty(bReturnValue) Then Return bReturnValue
+            sReturnValue = GetConfigurationSetting(sConfigSetting, String.Empty, bWithEncryption)
+            If Not String.IsNullOrEmpty(sReturnValue) Then Return sReturnValue
         Catch
         End Try
 
@@ -446,17 +446,17 @@ Public Class SharedProc
         Dim oData As KHData = Nothing
         Try
             oData = New KHData
-            bReturnValue = oData.GetSAMValue(sSAMSection, sName)
+            sReturnValue = oData.GetSAMValue(sSAMSection, sName)
 
             ' An empty SAM value falls back to the default, and only a non-empty value is
             ' decrypted.
-            If String.IsNullOrEmpty(bReturnValue) Then
-                bReturnValue = sDefaultValue
+            If String.IsNullOrEmpty(sReturnValue) Then
+                sReturnValue = sDefaultValue
             Else
-                If bWithEncryption Then bReturnValue = Encryption.Decrypt(bReturnValue)
+                If bWithEncryption Then sReturnValue = Encryption.Decrypt(sReturnValue)
             End If
         Catch
-            bReturnValue = sDefaultValue
+            sReturnValue = sDefaultValue
         Finally
             If oData IsNot Nothing Then
                 Try
@@ -467,13 +467,13 @@ Public Class SharedProc
             End If
         End Try
 
-        If String.IsNullOrEmpty(bReturnValue) Then bReturnValue = sDefaultValue
+        If String.IsNullOrEmpty(sReturnValue) Then sReturnValue = sDefaultValue
         ' Writes the result back under "Section_Name" so later calls are served from the settings
         ' table. This includes a fallback default. The value here is already decrypted, so passing
         ' bWithEncryption encrypts it again for storage.
-        SetConfigurationSetting(sConfigSetting, bReturnValue, bWithEncryption)
+        SetConfigurationSetting(sConfigSetting, sReturnValue, bWithEncryption)
 
-        Return bReturnValue
+        Return sReturnValue
     End Function
 
 

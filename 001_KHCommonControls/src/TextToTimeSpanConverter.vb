@@ -47,15 +47,15 @@ Public Class TextToTimeSpanConverter
         If String.IsNullOrEmpty(strTimeSpan) Then Return False
 
         'Try to match this weird format, if you can. 
-        Dim maInputMatch As Match = Regex.Match(strTimeSpan, "^([0-2]{0,1}[0-9])([\.\-:;]|)([0-9]{2})$")
+        Dim oInputMatch As Match = Regex.Match(strTimeSpan, "^([0-2]{0,1}[0-9])([\.\-:;]|)([0-9]{2})$")
         ' Accepts a one or two digit hour, an optional . - : or ; separator, then exactly two
         ' minute digits. For example, "930" is 9:30 and "123" is 1:23.
-        If Not maInputMatch.Success Then Return False
-        If maInputMatch.Groups.Count < 4 Then Return False
+        If Not oInputMatch.Success Then Return False
+        If oInputMatch.Groups.Count < 4 Then Return False
 
         'Sweet Regex works. 
-        Dim strHour = maInputMatch.Groups(1).Value
-        Dim strMinute = maInputMatch.Groups(3).Value
+        Dim strHour = oInputMatch.Groups(1).Value
+        Dim strMinute = oInputMatch.Groups(3).Value
 
         Dim iHour = 0
         Dim iMinute = 0

@@ -435,14 +435,14 @@ Partial Friend Class DocumentSelectorWindow
                     Catch ex As Exception
                     End Try
                 Else
-                    Dim lngCancel As Boolean = False
+                    Dim bCancel As Boolean = False
                     Dim oMatterTo As KHWPFMatSearch.MatterListEntry = Nothing
                     Dim oButtons As New List(Of KHWPFMatSearch.MatterSearchChoice)
                     Dim mscChoice1 As New KHWPFMatSearch.MatterSearchChoice
                     mscChoice1.ButtonOption = "Select"
                     mscChoice1.DefaultOption = True
                     oButtons.Add(mscChoice1)
-                    oSearch.AdvancedMatterSearchForFramework(System.Windows.Window.GetWindow(Me), Nothing, sHandler, "Select " & KHWPFMatSearch.Globals.CaseLabel, "Select " & KHWPFMatSearch.Globals.CaseLabel, lngCancel, oButtons, oMatterTo, False, False, False, False, String.Empty, Nothing)
+                    oSearch.AdvancedMatterSearchForFramework(System.Windows.Window.GetWindow(Me), Nothing, sHandler, "Select " & KHWPFMatSearch.Globals.CaseLabel, "Select " & KHWPFMatSearch.Globals.CaseLabel, bCancel, oButtons, oMatterTo, False, False, False, False, String.Empty, Nothing)
                     oSearch = Nothing
                     Try
                         odata.Dispose()
@@ -450,7 +450,7 @@ Partial Friend Class DocumentSelectorWindow
                     End Try
                     ' When the search is not cancelled, oMatterTo holds the chosen case. The
                     ' dialog then moves straight to the Documents tab, as a double-click does.
-                    If Not lngCancel Then
+                    If Not bCancel Then
                         msSelectedMatter = oMatterTo.Matter
                         msSelectedDescription = oMatterTo.Description
                         msSelectedClientName = oMatterTo.Name

@@ -239,19 +239,19 @@ Public Class AddCaseAttachmentsFmw
         InitializeComponent()
 
         Dim oKHUtRegKey As RegistryKey = GetKHOUTLRegistryKey()
-        Dim sWidth As Double = 0
-        Dim sHeight As Double = 0
+        Dim dWidth As Double = 0
+        Dim dHeight As Double = 0
         Dim nState As Integer = 0
         Try
             nState = CInt(oKHUtRegKey.GetValue("AddAttachmentsState", "0"))
         Catch
         End Try
         Try
-            sWidth = CDbl(oKHUtRegKey.GetValue("AddAttachmentsWidth", "0"))
+            dWidth = CDbl(oKHUtRegKey.GetValue("AddAttachmentsWidth", "0"))
         Catch
         End Try
         Try
-            sHeight = CDbl(oKHUtRegKey.GetValue("AddAttachmentsHeight", "0"))
+            dHeight = CDbl(oKHUtRegKey.GetValue("AddAttachmentsHeight", "0"))
         Catch
         End Try
 
@@ -261,11 +261,11 @@ Public Class AddCaseAttachmentsFmw
         If nState = 1 Then
             Me.WindowState = Windows.WindowState.Maximized
         Else
-            If sHeight > 500 Then
-                Me.Height = sHeight
+            If dHeight > 500 Then
+                Me.Height = dHeight
             End If
-            If sWidth > 1000 Then
-                Me.Width = sWidth
+            If dWidth > 1000 Then
+                Me.Width = dWidth
             End If
         End If
 
@@ -566,24 +566,24 @@ Public Class AddCaseAttachmentsFmw
                 If cbConvertToPDF.IsChecked Then
                     BusyOrNot.SetBusy()
                     PDFConverter.msTempFolder = Me.msTempFolder
-                    Dim msPDFDocument As String = String.Empty
+                    Dim sPDFDocument As String = String.Empty
                     Try
-                        msPDFDocument = PDFConverter.ConvertToPDF(Dispatcher, oAttachDoc.TrackReference, 0, cbIncludeTrackChanges.IsChecked, mbKillWord)
+                        sPDFDocument = PDFConverter.ConvertToPDF(Dispatcher, oAttachDoc.TrackReference, 0, cbIncludeTrackChanges.IsChecked, mbKillWord)
                     Catch
                         ' A thrown or empty conversion result attaches the original file, and
                         ' bUsedPDFConversion stays False for that document.
-                        msPDFDocument = String.Empty
+                        sPDFDocument = String.Empty
                     End Try
-                    If Not String.IsNullOrEmpty(msPDFDocument) Then
+                    If Not String.IsNullOrEmpty(sPDFDocument) Then
                         ' Conversion overwrites FilePath, UNCFilePath and possibly Extension on
                         ' the list item itself, so the item keeps pointing at the converted file
                         ' for the rest of the dialog.
-                        oAttachDoc.FilePath = msPDFDocument
-                        oAttachDoc.UNCFilePath = msPDFDocument
+                        oAttachDoc.FilePath = sPDFDocument
+                        oAttachDoc.UNCFilePath = sPDFDocument
 
                         ' Extension becomes "pdf" only when the converted file really ends in
                         ' .pdf, in any letter case.
-                        If Path.GetExtension(msPDFDocument).ToLower = ".pdf" Then
+                        If Path.GetExtension(sPDFDocument).ToLower = ".pdf" Then
                             oAttachDoc.Extension = "pdf"
                         End If
                         bUsedPDFConversion = True

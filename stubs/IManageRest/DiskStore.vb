@@ -98,7 +98,7 @@ Public Class DiskStore
     End Function
 
     Public Function ContainerProfile(sDir As String, sOwner As String) As Dictionary(Of String, Object)
-        Dim oWorkspace As String = WorkspaceDir(sDir)
+        Dim sWorkspace As String = WorkspaceDir(sDir)
         Dim o As New Dictionary(Of String, Object)
         o("database") = msDatabase
         o("id") = IdOfDir(sDir)
@@ -112,10 +112,10 @@ Public Class DiskStore
         o("owner") = sOwner
         If Not IsWorkspace(sDir) Then o("parent_id") = IdOfDir(Path.GetDirectoryName(sDir))
         o("view_type") = "document"
-        o("workspace_id") = IdOfDir(oWorkspace)
-        o("workspace_name") = Path.GetFileName(oWorkspace)
+        o("workspace_id") = IdOfDir(sWorkspace)
+        o("workspace_name") = Path.GetFileName(sWorkspace)
         o("wstype") = If(IsWorkspace(sDir), "workspace", "folder")
-        Dim sMatter As String = Path.Combine(oWorkspace, ".matter")
+        Dim sMatter As String = Path.Combine(sWorkspace, ".matter")
         Dim oCustom As String() = If(File.Exists(sMatter), File.ReadAllLines(sMatter), {"", ""})
         o("custom1") = oCustom(0)
         o("custom2") = oCustom(1)

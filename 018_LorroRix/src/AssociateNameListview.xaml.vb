@@ -74,12 +74,12 @@ Public Class AssociateNameListview
         ' Children are used by position: 0 is the grid that receives the blocks, 1 holds the value
         ' text and 2 holds the search text.
         If Not oG.Children Is Nothing AndAlso oG.Children.Count >= 3 Then
-          Dim oW As TextBlock = TryCast(oG.Children(1), TextBlock)
-          Dim oH As TextBlock = TryCast(oG.Children(2), TextBlock)
+          Dim oValue As TextBlock = TryCast(oG.Children(1), TextBlock)
+          Dim oSearch As TextBlock = TryCast(oG.Children(2), TextBlock)
           Dim oBlocks As Grid = TryCast(oG.Children(0), Grid)
 
-          If Not oW Is Nothing And Not oH Is Nothing And Not oBlocks Is Nothing Then
-            SetSearchBlocks(oW, oH, oBlocks)
+          If Not oValue Is Nothing And Not oSearch Is Nothing And Not oBlocks Is Nothing Then
+            SetSearchBlocks(oValue, oSearch, oBlocks)
 
             ' Once a host is handled, its descendants are not searched.
             Return

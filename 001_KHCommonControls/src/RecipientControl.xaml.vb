@@ -77,7 +77,7 @@ Public Class RecipientControl
     ''' Raised on mouse down rather than release, so the parent is told as soon as the mark is
     ''' pressed.
     ''' </summary>
-    Private Sub tbDelete_MouseUp(sender As Object, e As EventArgs) Handles tbDelete.MouseDown
+    Private Sub tbDelete_MouseDown(sender As Object, e As EventArgs) Handles tbDelete.MouseDown
         RaiseEvent DeleteButtonPressed(Me, e)
     End Sub
 
@@ -85,7 +85,7 @@ Public Class RecipientControl
     ''' One handler serves both events and checks the mouse position instead of relying on which
     ''' event fired.
     ''' </summary>
-    Private Sub tbDelete_Test(sender As Object, e As EventArgs) Handles tbDelete.MouseEnter, tbDelete.MouseLeave
+    Private Sub tbDelete_MouseEnterOrLeave(sender As Object, e As EventArgs) Handles tbDelete.MouseEnter, tbDelete.MouseLeave
         'If the Mouse is over the X then change the font to bold so the user is aware of the interaction 
         If tbDelete.IsMouseDirectlyOver Then
             tbDelete.FontWeight = FontWeights.Bold

@@ -110,10 +110,7 @@ Public Class MyTimeEntry
 
             End If
 
-            Dim sTmpString As String
-            sTmpString = nHours.ToString + ":" + (100 + value).ToString.Substring(1)
-
-            oText.Text = sTmpString
+            oText.Text = nHours.ToString + ":" + (100 + value).ToString.Substring(1)
 
         End Set
     End Property
@@ -134,11 +131,9 @@ Public Class MyTimeEntry
             ' The \ operator truncates toward zero, so -30 yields 0 hours and -30 minutes. The "-"
             ' is added by hand because 0 carries no sign, giving "-0:30". -90 yields -1 and 30, so
             ' "-1:30".
-            Dim sTmpString As String =
+            oText.Text =
                     If(value < 0 And value > -60, "-" + nHours.ToString, nHours.ToString) + ":" +
                     (100 + nMins).ToString.Substring(1)
-
-            oText.Text = sTmpString
 
             NotifyPropertyChanged("ValueInMinutes")
             NotifyPropertyChanged("ValueInHours")

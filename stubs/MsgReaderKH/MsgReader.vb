@@ -3,12 +3,10 @@ Imports System
 
 Namespace MsgReader
     Public Class MsgReader
-        Private mbNoLDAP As Boolean
         Private msSenderAddress As String = String.Empty
 
         ''' <summary>True: addresses are taken as the file holds them, never looked up in a directory (none is looked up here either way).</summary>
         Public Sub NoLDAP(ByVal bNoLDAP As Boolean)
-            mbNoLDAP = bNoLDAP
         End Sub
 
         Public Sub LoadFile(ByVal sPath As String)

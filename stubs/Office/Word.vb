@@ -854,7 +854,7 @@ Namespace Microsoft.Office.Interop.Word
             Dim sPattern As String = If(mbWildcards, WildcardPattern(msText), System.Text.RegularExpressions.Regex.Escape(msText))
             Dim eOptions = If(mbWildcards OrElse mbMatchCase, System.Text.RegularExpressions.RegexOptions.None, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             Dim re As New System.Text.RegularExpressions.Regex(sPattern, eOptions)
-            mbFound = msText <> "" AndAlso If(moRange Is Nothing, moSel.Search(re, mnWrap = 1), moRange.Search(re, mnWrap = 1))
+            mbFound = msText <> "" AndAlso If(moRange Is Nothing, moSel.Search(re, mnWrap = WdFindWrap.wdFindContinue), moRange.Search(re, mnWrap = WdFindWrap.wdFindContinue))
             Return mbFound
         End Function
 

@@ -337,8 +337,7 @@ Partial Friend Class DocumentSelectorWindow
         Catch
         End Try
         For Each oScr As System.Windows.Forms.Screen In System.Windows.Forms.Screen.AllScreens
-            Dim oScreen As System.Windows.Forms.Screen = oScr
-            Dim oWorkingArea As System.Drawing.Rectangle = oScreen.WorkingArea
+            Dim oWorkingArea As System.Drawing.Rectangle = oScr.WorkingArea
             If oWorkingArea.Left <= (Me.Left + Me.Width) And (oWorkingArea.Right >= Me.Left) And oWorkingArea.Top <= (Me.Top + Me.Height) And (oWorkingArea.Bottom >= Me.Top) Then
                 oDSW.SetValue("Left", Me.Left.ToString, Microsoft.Win32.RegistryValueKind.String)
                 oDSW.SetValue("Top", Me.Top.ToString, Microsoft.Win32.RegistryValueKind.String)
@@ -391,8 +390,8 @@ Partial Friend Class DocumentSelectorWindow
     ''' </summary>
     Private Sub lvRecentCases_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lvRecentCases.SelectionChanged
         tiDocuments.IsEnabled = False
-        If lvRecentCases IsNot Nothing AndAlso CType(lvRecentCases, ListView).SelectedItems IsNot Nothing AndAlso CType(lvRecentCases, ListView).SelectedItems.Count = 1 Then
-            Dim oSelectedCase As MatterItem = CType(CType(lvRecentCases, ListView).SelectedItem, MatterItem)
+        If lvRecentCases IsNot Nothing AndAlso lvRecentCases.SelectedItems IsNot Nothing AndAlso lvRecentCases.SelectedItems.Count = 1 Then
+            Dim oSelectedCase As MatterItem = CType(lvRecentCases.SelectedItem, MatterItem)
             If oSelectedCase IsNot Nothing Then
                 msSelectedMatter = oSelectedCase.Code
                 msSelectedDescription = oSelectedCase.Description
@@ -436,14 +435,14 @@ Partial Friend Class DocumentSelectorWindow
                     Catch ex As Exception
                     End Try
                 Else
-                    Dim lngCancel As Boolean = False
+                    Dim bCancel As Boolean = False
                     Dim oMatterTo As KHWPFMatSearch.MatterListEntry = Nothing
                     Dim oButtons As New List(Of KHWPFMatSearch.MatterSearchChoice)
                     Dim mscChoice1 As New KHWPFMatSearch.MatterSearchChoice
                     mscChoice1.ButtonOption = "Select"
                     mscChoice1.DefaultOption = True
                     oButtons.Add(mscChoice1)
-                    oSearch.AdvancedMatterSearchForFramework(System.Windows.Window.GetWindow(Me), Nothing, sHandler, "Select " & KHWPFMatSearch.Globals.CaseLabel, "Select " & KHWPFMatSearch.Globals.CaseLabel, lngCancel, oButtons, oMatterTo, False, False, False, False, String.Empty, Nothing)
+                    oSearch.AdvancedMatterSearchForFramework(System.Windows.Window.GetWindow(Me), Nothing, sHandler, "Select " & KHWPFMatSearch.Globals.CaseLabel, "Select " & KHWPFMatSearch.Globals.CaseLabel, bCancel, oButtons, oMatterTo, False, False, False, False, String.Empty, Nothing)
                     oSearch = Nothing
                     Try
                         odata.Dispose()
@@ -451,7 +450,7 @@ Partial Friend Class DocumentSelectorWindow
                     End Try
                     ' When the search is not cancelled, oMatterTo holds the chosen case. The
                     ' dialog then moves straight to the Documents tab, as a double-click does.
-                    If Not lngCancel Then
+                    If Not bCancel Then
                         msSelectedMatter = oMatterTo.Matter
                         msSelectedDescription = oMatterTo.Description
                         msSelectedClientName = oMatterTo.Name
@@ -481,7 +480,7 @@ Partial Friend Class DocumentSelectorWindow
         If oTabControl IsNot Nothing Then
             ' Returning to Cases clears the chosen case, so a case must be picked again before
             ' documents can be listed.
-            If CType(tabMain, TabControl).SelectedItem Is tiCases Then
+            If tabMain.SelectedItem Is tiCases Then
                 tiDocuments.IsEnabled = False
                 lvRecentCases.UnselectAll()
                 msSelectedMatter = String.Empty
@@ -754,7 +753,7 @@ Partial Friend Class DocumentSelectorWindow
     ''' Typing lists documents only while the Documents tab is selected, after a 500 ms pause.
     ''' </summary>
     Private Sub tbSearch_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs) Handles tbSearch.TextChanged
-        If CType(tabMain, TabControl).SelectedItem Is tiDocuments Then
+        If tabMain.SelectedItem Is tiDocuments Then
             StartListDocumentsTimer(500)
         End If
     End Sub
@@ -771,7 +770,7 @@ Partial Friend Class DocumentSelectorWindow
         If DocumentSelector.UseDocFolders Then
             Try
                 If dfControl.SelectedFolder IsNot Nothing Then
-                    lngFolderID = CInt(dfControl.SelectedFolder.id)
+                    lngFolderID = dfControl.SelectedFolder.id
                 End If
             Catch ex As Exception
             End Try

@@ -94,11 +94,6 @@ Namespace Microsoft.Office.Interop.Word
         wdWord2013 = 15
         wdCurrent = 65535
     End Enum
-
-    Public Enum WdOriginalFormat
-        wdWordDocument = 0
-        wdOriginalDocumentFormat = 1
-    End Enum
 #End Region
 
 #Region "Events"
@@ -124,7 +119,6 @@ Namespace Microsoft.Office.Interop.Word
         Public Property DisplayAlerts As Integer
         Public Property Version As String = "16.0"
         Public Property Name As String = "Microsoft Word"
-        Public Property ScreenUpdating As Boolean = True
         Public ReadOnly Property Options As New Options()
 
         Protected Sub New()
@@ -825,9 +819,6 @@ Namespace Microsoft.Office.Interop.Word
             mnStart = n + Text.Length
             mnEnd = mnStart
         End Sub
-        Public Sub TypeParagraph()
-            TypeText(vbCr)
-        End Sub
     End Class
 
     ''' <summary>Find on the selection (a match is selected) or on a range (the range is redefined as the match). Execute with no arguments repeats the last search from there.</summary>
@@ -863,7 +854,7 @@ Namespace Microsoft.Office.Interop.Word
             Dim sPattern As String = If(mbWildcards, WildcardPattern(msText), System.Text.RegularExpressions.Regex.Escape(msText))
             Dim eOptions = If(mbWildcards OrElse mbMatchCase, System.Text.RegularExpressions.RegexOptions.None, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             Dim re As New System.Text.RegularExpressions.Regex(sPattern, eOptions)
-            mbFound = msText <> "" AndAlso If(moRange Is Nothing, moSel.Search(re, mnWrap = 1), moRange.Search(re, mnWrap = 1))
+            mbFound = msText <> "" AndAlso If(moRange Is Nothing, moSel.Search(re, mnWrap = WdFindWrap.wdFindContinue), moRange.Search(re, mnWrap = WdFindWrap.wdFindContinue))
             Return mbFound
         End Function
 

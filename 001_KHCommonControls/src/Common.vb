@@ -112,7 +112,13 @@ Friend NotInheritable Class Encryption
         Dim plainTextBytes As Byte() = New Byte(cipherTextBytes.Length - 1) {}
         Dim decryptedByteCount As Integer = 0
         Try
-            decryptedByteCount = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
+            Dim nTotal As Integer = 0
+            Dim nRead As Integer
+            Do
+                nRead = cryptoStream.Read(plainTextBytes, nTotal, plainTextBytes.Length - nTotal)
+                nTotal += nRead
+            Loop While nRead > 0
+            decryptedByteCount = nTotal
         Catch
         End Try
         Try

@@ -249,7 +249,11 @@ Public Partial Class RecipientBox
 
                         oFirstBlock.Inlines.Add(oNewItem)
                         oFirstBlock.Inlines.Last.BaselineAlignment = BaselineAlignment.Top
-                        rtbTextBox.CaretPosition = rtbTextBox.CaretPosition.GetNextInsertionPosition(LogicalDirection.Forward)
+                        Dim oNextPosition As TextPointer = rtbTextBox.CaretPosition.GetNextInsertionPosition(LogicalDirection.Forward)
+                        If oNextPosition Is Nothing Then
+                            oNextPosition = rtbTextBox.CaretPosition.DocumentEnd
+                        End If
+                        rtbTextBox.CaretPosition = oNextPosition
 
                         While lTemp.Count > 0
                             oFirstBlock.Inlines.Add(lTemp.First)

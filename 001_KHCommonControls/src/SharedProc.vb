@@ -1,5 +1,6 @@
 Imports GalvoNix
 Imports System.Data.OleDb
+Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' Shared settings helper. It caches global settings and per-handler user settings and stores long
@@ -78,8 +79,11 @@ Public Class SharedProc
                             mcolUserSettings.Add(CStr(dRow("Key")), CStr(dRow("Value")))
                         End If
                     Next dRow
+                Else
+                    mcolUserSettings = Nothing
                 End If
             Catch
+                mcolUserSettings = Nothing
             Finally
                 If oDS IsNot Nothing Then
                     Try
@@ -115,8 +119,8 @@ Public Class SharedProc
             If sKey = "SubjectLine" Then
                 sSubjectLine = GetConfigurationSetting("Site_SubjectLine", sDefault)
                 If sSubjectLine <> sDefault Then
-                    mcolUserSettings.Add(sKey, sSubjectLine)
-                    Return mcolUserSettings(sKey)
+                    If mcolUserSettings IsNot Nothing Then mcolUserSettings.Add(sKey, sSubjectLine)
+                    Return sSubjectLine
                 End If
             End If
 
@@ -144,8 +148,8 @@ Public Class SharedProc
         Dim sSQL As String = ("DECLARE @KEY NVARCHAR(100)" & vbNewLine &
                               "DECLARE @VALUE NVARCHAR(MAX)" & vbNewLine &
                               "DECLARE @HANDLER VARCHAR(10)" & vbNewLine & vbNewLine &
-                              "SET @KEY = '%01'" & vbNewLine &
-                              "SET @VALUE = '%02'" & vbNewLine &
+                              "SET @KEY = N'%01'" & vbNewLine &
+                              "SET @VALUE = N'%02'" & vbNewLine &
                               "SET @HANDLER = %03" & vbNewLine & vbNewLine &
                               "IF EXISTS" & vbNewLine &
                               "  (SELECT TOP 1 1" & vbNewLine &
@@ -169,7 +173,9 @@ Public Class SharedProc
                               "    VALUES(@HANDLER," & vbNewLine &
                               "           @KEY," & vbNewLine &
                               "           @VALUE)" & vbNewLine &
-                              "  END").Replace("%01", sKey.Replace("'", "''")).Replace("%02", sValue.Replace("'", "''"))
+                              "  END")
+        Dim sKeySQL As String = sKey.Replace("'", "''")
+        Dim sValueSQL As String = sValue.Replace("'", "''")
 
         Dim oData As KHData = Nothing
         Try
@@ -180,7 +186,7 @@ Public Class SharedProc
             Else
                 sHandlerCode = "'" & sHandlerCode.Replace("'", "''") & "'"
             End If
-            sSQL = sSQL.Replace("%03", sHandlerCode)
+            sSQL = Regex.Replace(sSQL, "%0[123]", Function(m) If(m.Value = "%01", sKeySQL, If(m.Value = "%02", sValueSQL, sHandlerCode)))
 
             oData.ExecuteStatement(sSQL, True)
             ' Clearing the cache makes the next GetUserSetting reload all values for the handler.
@@ -364,10 +370,10 @@ Public Class SharedProc
                             sTmp += mcolSettings(sCount & jCount.ToString)
                             jCount += 1
                         End While
+                        ' A stored base key comes from a later short write, so it wins over
+                        ' chunks left from an earlier long value.
                         If Not mcolSettings.ContainsKey(sCount) Then
                             mcolSettings.Add(sCount, sTmp)
-                        Else
-                            mcolSettings(sCount) = sTmp
                         End If
                     Next sCount
                 Else

@@ -209,6 +209,10 @@ Partial Friend Class DocumentSelectorWindow
             Catch
             End Try
         End If
+        Try
+            oParent.Close()
+        Catch
+        End Try
         Return oDSW
     End Function
 
@@ -279,6 +283,7 @@ Partial Friend Class DocumentSelectorWindow
             End If
             For Each oScr As System.Windows.Forms.Screen In System.Windows.Forms.Screen.AllScreens
                 Dim oScreen As System.Windows.Forms.Screen = oScr
+                oWorkingArea = oScreen.WorkingArea
                 If oWorkingArea.Left <= (lngScrLeft + lngScrWidth) And (oWorkingArea.Right >= lngScrLeft) And oWorkingArea.Top <= (lngScrTop + lngscrHeight) And (oWorkingArea.Bottom >= lngScrTop) Then
                     If lngScrLeft < oWorkingArea.Left Then
                         lngScrLeft = oWorkingArea.Left
@@ -305,8 +310,19 @@ Partial Friend Class DocumentSelectorWindow
                 Me.Width = lngScrWidth
             End If
         End If
-        ' The size handler is attached only after the saved geometry has been applied.
+        Try
+            oDSW.Close()
+        Catch
+        End Try
+        ' The size and location handlers are attached only after the saved geometry has been applied.
+        RemoveHandler Me.SizeChanged, AddressOf DocumentSelectorWindow_SizeChanged
         AddHandler Me.SizeChanged, AddressOf DocumentSelectorWindow_SizeChanged
+        RemoveHandler Me.LocationChanged, AddressOf DocumentSelectorWindow_LocationChanged
+        AddHandler Me.LocationChanged, AddressOf DocumentSelectorWindow_LocationChanged
+    End Sub
+
+    Private Sub DocumentSelectorWindow_LocationChanged(sender As Object, e As EventArgs)
+        DocumentSelectorWindow_SizeChanged(sender, Nothing)
     End Sub
 
     ''' <summary>
@@ -352,6 +368,10 @@ Partial Friend Class DocumentSelectorWindow
                 End If
             End If
         Next
+        Try
+            oDSW.Close()
+        Catch
+        End Try
     End Sub
 
     ''' <summary>
@@ -627,6 +647,11 @@ Partial Friend Class DocumentSelectorWindow
         sqlParam.Value = msSelectedMatter
         Dim oparams As OleDbParameter() = New OleDbParameter() {sqlParam}
         oDS = odata.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetMatterDocFolderTree]", oparams)
+        Try
+            odata.Dispose()
+        Catch
+        End Try
+        odata = Nothing
 
     End Sub
     Private Sub dtReloadDocFolder_Tick(sender As Object, e As EventArgs)
@@ -724,6 +749,10 @@ Partial Friend Class DocumentSelectorWindow
         ' defaults there, 5 and 2, match the 5* in the XAML.
         oWinReg.SetValue("MainListWidth", lngNewListWidth.ToString)
         oWinReg.SetValue("MainPreviewWidth", (gDocInfoData.ActualWidth - lngNewPos + 1).ToString)
+        Try
+            oWinReg.Close()
+        Catch
+        End Try
 
     End Sub
 

@@ -114,8 +114,12 @@ Public Class LogonHandler
         Dim oDataRow As DataRow = Nothing
         Dim sCK As String = ""
         Dim kh As KHData = Nothing
+        Dim m_KHLAPTOP As Microsoft.Win32.RegistryKey = Nothing
+        Dim m_KHLOGIN As Microsoft.Win32.RegistryKey = Nothing
+        Dim m_CURRENTLY As Microsoft.Win32.RegistryKey = Nothing
 
         AddHandler KHData.CheckInternetDown, AddressOf DoCheckInternetDown
+        Try
 
         If Not String.IsNullOrEmpty(sSetApplicationName) Then
             ComponentLogon.DBCode.OpenDBConnection(sSetApplicationName, kh, bIsLauncher)
@@ -149,11 +153,6 @@ Public Class LogonHandler
         Catch ex As Exception
 
         End Try
-
-        Dim m_KHLAPTOP As Microsoft.Win32.RegistryKey = Nothing
-        Dim m_KHLOGIN As Microsoft.Win32.RegistryKey = Nothing
-        Dim m_CURRENTLY As Microsoft.Win32.RegistryKey = Nothing
-
 
         If Not String.IsNullOrEmpty(sSetAzureEmailAddress) Then
             DBCode.msAzureEmailAddress = sSetAzureEmailAddress
@@ -220,7 +219,7 @@ Public Class LogonHandler
             End If
 
             If (String.IsNullOrEmpty(sHandler)) AndAlso Not m_CURRENTLY Is Nothing Then sHandler = m_CURRENTLY.GetValue("KHDesktopHandler", "")
-            If sHandler = "" Then
+            If sHandler = "" AndAlso Not m_KHLOGIN Is Nothing Then
                 sHandler = m_KHLOGIN.GetValue("KHDesktopHandler", "")
                 If sHandler = "" Then
                     sHandler = m_KHLAPTOP.GetValue("KHDesktopHandler", "")
@@ -390,6 +389,13 @@ Public Class LogonHandler
         RemoveHandler KHData.CheckInternetDown, AddressOf DoCheckInternetDown
 
         Return True
+        Finally
+            RemoveHandler KHData.CheckInternetDown, AddressOf DoCheckInternetDown
+            If Not m_CURRENTLY Is Nothing Then m_CURRENTLY.Close()
+            If Not m_KHLOGIN Is Nothing Then m_KHLOGIN.Close()
+            If Not m_KHLAPTOP Is Nothing Then m_KHLAPTOP.Close()
+            If Not m_SYSGEN Is Nothing Then m_SYSGEN.Close()
+        End Try
     End Function
 
 
@@ -449,6 +455,8 @@ Public Class LogonHandler
         If m_SYSGEN Is Nothing Then
             Return Nothing
         End If
+        m_EVLAVEL.Close()
+        m_COMPANY.Close()
         Return m_SYSGEN
     End Function
 

@@ -159,20 +159,6 @@ Partial Public Class DocFolderControl
                     ' reload.
                     If moFolderItems.ContainsKey(oNewFolder.id) Then
                         moFolderContainers.Item(oNewFolder.id).IsSelected = True
-                    Else
-                        ' If it was not indexed, this falls back to the first indexed folder still
-                        ' named "(New Folder)". That folder is handed to the rename handler, which
-                        ' does its own reload, so this path exits without running the dialog
-                        ' below.
-                        Dim nCount As Integer = moFolderItems.Keys.Count
-                        For i As Integer = 0 To nCount - 1
-                            If moFolderItems.Item(moFolderItems.Keys(i)).foldername = "(New Folder)" Then
-                                oNewFolder = moFolderItems.Item(moFolderItems.Keys(i))
-                                moFolderContainers.Item(oNewFolder.id).IsSelected = True
-                                tvRenameClicked(sender, e)
-                                Exit Sub
-                            End If
-                        Next
                     End If
 
                     Dim oNewFolders As New FolderNameWindow(oNewFolder.foldername)
@@ -619,13 +605,7 @@ Partial Public Class DocFolderControl
         Next
 
         Dim oData As DataSet = Nothing
-        Try
-            ' Any exception from a handler is swallowed. oData keeps whatever value it had when
-            ' the exception occurred.
-            RaiseEvent SaveDocFolderTree(oXML.OuterXml, oData)
-        Catch ex As Exception
-
-        End Try
+        RaiseEvent SaveDocFolderTree(oXML.OuterXml, oData)
 
         'we need ID for a NEW top level folder which won't be returned 
         'when sharing an existing top level folder because that id is already known and not returned 

@@ -112,6 +112,7 @@ Public Class cIM2Login
         Dim oRequest As System.Net.HttpWebRequest = Nothing
         Dim oResponse As System.Net.HttpWebResponse = Nothing
         Dim oAuthentication As cIM2Authentication = Nothing
+        msErrorText = Nothing
         ' These are kept so that CurrentAuthentication can repeat this login after expiry.
         msCurrentServer = sServer
         msCurrentDatabase = sDatabase
@@ -154,6 +155,7 @@ Public Class cIM2Login
                 oResponse = oRequest.GetResponse()
             Catch ex As Exception
                 msErrorText = "Error performing request: " & ex.Message
+                If TypeOf ex Is System.Net.WebException AndAlso DirectCast(ex, System.Net.WebException).Response IsNot Nothing Then DirectCast(ex, System.Net.WebException).Response.Close()
             End Try
             If Not oResponse Is Nothing Then
                 Dim reader As New IO.StreamReader(oResponse.GetResponseStream)
@@ -218,6 +220,7 @@ Public Class cIM2Login
     End Sub
     Public Sub LoginOauth(ByVal sServer As String, ByVal sDatabase As String, ByVal sUserName As String, ByVal sUserEmail As String, ByVal sClientID As String, ByVal sClientSecret As String)
 
+        msErrorText = Nothing
         msCurrentServer = sServer
         msCurrentDatabase = sDatabase
         msCurrentUser = user_id
@@ -260,8 +263,8 @@ Public Class cIM2Login
 
             ' This blocks on the async call, so LoginOauth stays synchronous like Login.
             oResponse = oClient.PostAsync(poURI, New System.Net.Http.FormUrlEncodedContent(oDictionary)).GetAwaiter().GetResult()
-            ' A failed status or an exception leaves oAuthentication Nothing, and this method
-            ' records no error text for it.
+            ' A failed status or an exception leaves oAuthentication Nothing. Only an exception
+            ' records error text.
             If oResponse.IsSuccessStatusCode Then
                 oTask = oResponse.Content.ReadAsStringAsync()
                 oTask.Wait()
@@ -282,7 +285,7 @@ Public Class cIM2Login
             End If
 
         Catch ex As Exception
-
+            msErrorText = ex.Message
         Finally
 
             If Not oTask Is Nothing Then
@@ -351,7 +354,7 @@ Public Class cIM2Login
             Try
                 oResponse = oRequest.GetResponse()
             Catch ex As Exception
-
+                If TypeOf ex Is System.Net.WebException AndAlso DirectCast(ex, System.Net.WebException).Response IsNot Nothing Then DirectCast(ex, System.Net.WebException).Response.Close()
                 Return 0
             End Try
             If Not oResponse Is Nothing Then
@@ -365,12 +368,13 @@ Public Class cIM2Login
                     ' the colon. For example, "customer_id":42,"x":1 becomes 42,"x":1, and then
                     ' 42.
                     sResult = sResult.Substring(sResult.IndexOf("customer_id") + 13)
-                    ' Without a following comma, the whole remainder is passed to CInt.
+                    ' Without a following comma, the whole remainder is used. Quotes, spaces and
+                    ' closing brackets are trimmed, and a value that does not parse gives 0.
                     If sResult.IndexOf(",") > -1 Then
                         sResult = sResult.Substring(0, sResult.IndexOf(","))
                     End If
                     If Not String.IsNullOrEmpty(sResult) Then
-                        nCustomerID = CInt(sResult)
+                        Integer.TryParse(sResult.Trim(New Char() {" "c, """"c, "}"c, "]"c, ControlChars.Cr, ControlChars.Lf, ControlChars.Tab}), nCustomerID)
                     End If
                 End If
 

@@ -70,6 +70,17 @@ Public Class CalvoToTests
     End Sub
 
     <Fact>
+    Public Sub LoginAfterFailedLogin_ReportsNoError()
+        cIM2Login.RESTAPIVersion = 1
+        Dim oLogin As New cIM2Login With {.user_id = "jdoe", .password = "wrong"}
+        oLogin.Login(F.Server.Address, "MAIN")
+        Assert.NotEqual("", oLogin.GetErrorText())
+        oLogin.password = "s3cret"
+        oLogin.Login(F.Server.Address, "MAIN")
+        Assert.Equal("", oLogin.GetErrorText())
+    End Sub
+
+    <Fact>
     Public Sub UploadIntoFolder_IsListedInFolderAndWorkspace_AndSearchSorts()
         LogIn()
         Dim oDoc As cIM2Document = Upload("Alpha memo.txt", Text.Encoding.UTF8.GetBytes("first"))

@@ -20,7 +20,7 @@ Friend Class cIM2DocumentComparewstypeasc
         ' The type is appended only when the extension is non-empty, with no separator: workspace
         ' type "ab" with type "c" and workspace type "a" with type "bc" both give "abc" and
         ' compare equal.
-        If Not String.IsNullOrEmpty(x.extension) Then CtrX = CtrX & x.type.ToLower
+        If Not String.IsNullOrEmpty(x.extension) AndAlso Not String.IsNullOrEmpty(x.type) Then CtrX = CtrX & x.type.ToLower
 
         Dim CtrY As String
 
@@ -30,7 +30,7 @@ Friend Class cIM2DocumentComparewstypeasc
             CtrY = y.wstype.ToLower
         End If
 
-        If Not String.IsNullOrEmpty(y.extension) Then CtrY = CtrY & y.type.ToLower
+        If Not String.IsNullOrEmpty(y.extension) AndAlso Not String.IsNullOrEmpty(y.type) Then CtrY = CtrY & y.type.ToLower
 
         ' Equal keys return 0, so their relative order is left to whatever sort calls this
         ' comparer.
@@ -59,7 +59,7 @@ Friend Class cIM2DocumentComparewstypedesc
             CtrX = x.wstype.ToLower
         End If
 
-        If Not String.IsNullOrEmpty(x.extension) Then CtrX = CtrX & x.type.ToLower
+        If Not String.IsNullOrEmpty(x.extension) AndAlso Not String.IsNullOrEmpty(x.type) Then CtrX = CtrX & x.type.ToLower
 
         Dim CtrY As String
 
@@ -69,7 +69,7 @@ Friend Class cIM2DocumentComparewstypedesc
             CtrY = y.wstype.ToLower
         End If
 
-        If Not String.IsNullOrEmpty(y.extension) Then CtrY = CtrY & y.type.ToLower
+        If Not String.IsNullOrEmpty(y.extension) AndAlso Not String.IsNullOrEmpty(y.type) Then CtrY = CtrY & y.type.ToLower
 
         ' The results are swapped, not negated from the ascending class, so each descending
         ' comparer must be kept in step with its ascending pair.

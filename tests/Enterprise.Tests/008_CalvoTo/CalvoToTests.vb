@@ -81,6 +81,15 @@ Public Class CalvoToTests
     End Sub
 
     <Fact>
+    Public Sub SortByType_TakesDocumentWithExtensionButNoType()
+        LogIn()
+        Upload("Typed.txt", {1})
+        F.Server.Store.AddDocument(F.Server.Store.FindContainer(Smith().id), New Dictionary(Of String, Object) From {{"name", "Untyped"}, {"extension", "txt"}}, {2})
+        Dim oSorted As cIM2Documents = cIM2Documents.GetFolderDocuments(Smith(), "", cIM2Documents.lvDocumentSort.typeAsc, 9999, 0)
+        Assert.Contains(oSorted.data, Function(d) d.name = "Untyped" AndAlso d.type Is Nothing)
+    End Sub
+
+    <Fact>
     Public Sub UploadIntoFolder_IsListedInFolderAndWorkspace_AndSearchSorts()
         LogIn()
         Dim oDoc As cIM2Document = Upload("Alpha memo.txt", Text.Encoding.UTF8.GetBytes("first"))

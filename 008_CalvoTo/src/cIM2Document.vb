@@ -622,6 +622,10 @@ Public Class cIM2Document
             End If
         Catch ex As Exception
 
+        Finally
+            If WebResponse IsNot Nothing Then
+                WebResponse.Dispose()
+            End If
         End Try
         ' Returns String.Empty in every case. Callers get the file path only through
         ' LaunchDocument, and any failure is silent.
@@ -1082,6 +1086,7 @@ Public Class cIM2Document
             sError = "Cannot check your machine configuration" & vbCrLf & vbCrLf & ex.Message
             Return False
         End Try
+        Dim BaseKey As Microsoft.Win32.RegistryKey = RegKey
         Try
             ' An "iwl" key under the classes root means a handler for the "iwl:" link scheme
             ' is registered. A missing key returns Nothing rather than throwing.
@@ -1089,6 +1094,8 @@ Public Class cIM2Document
         Catch ex As Exception
             sError = "Cannot check whether your machine is configured for iManage" & vbCrLf & vbCrLf & ex.Message
             Return False
+        Finally
+            BaseKey.Dispose()
         End Try
         ' Nothing here means the link scheme is not registered on this machine, so launching
         ' would fail. The user is told to get the client installed instead.
@@ -1099,6 +1106,7 @@ Public Class cIM2Document
             "Please contact your IT department"
             Return False
         Else
+            RegKey.Dispose()
             Dim iwlVariable As String
 
             iwlVariable = String.Empty

@@ -106,6 +106,13 @@ Public Class cIM2Documents
                 request.Headers.Add("X-Auth-Token", cIM2Login.CurrentAuthentication.XAuthToken)
                 If 2 = cIM2Login.RESTAPIVersion Then
                     request.Method = "POST"
+                    If oWorkspace Is Nothing Then
+                        oDocuments = New cIM2Documents
+                        oDocuments.data = New List(Of cIM2Document)
+                        oDocuments.total_count = 0
+                        oDocuments.SetErrorText("Error performing request: no workspace")
+                        Return oDocuments
+                    End If
                     Dim sProfileRequest As String
                     Dim oMemoryStream As New System.IO.MemoryStream
                     Dim oMemoryWriter As New System.IO.StreamWriter(oMemoryStream)
@@ -164,6 +171,7 @@ Public Class cIM2Documents
 
                 End If
 
+                If 2 = cIM2Login.RESTAPIVersion Then Exit Do
                 If nPageSize < 9999 Then Exit Do
                 If oAllDocuments.data.Count >= oAllDocuments.total_count Then Exit Do
                 nFromItem += nPageSize
@@ -708,6 +716,7 @@ Public Class cIM2Documents
         Dim w As New System.IO.MemoryStream
         With New System.IO.StreamWriter(w)
             .Write(vbCrLf)
+            .Write("--")
             .Write(boundary)
             .Write(vbCrLf)
             .Write("Content-Disposition: form-data; name=""profile""; Content-Type=""application/json""")
@@ -719,6 +728,7 @@ Public Class cIM2Documents
             .Write(vbCrLf)
             .Write(profileJSON)
             .Write(vbCrLf)
+            .Write("--")
             .Write(boundary)
             .Write(vbCrLf)
             Dim content As String = "Content-Disposition: form-data; name=""myFile""; filename=""{0}""" & vbCrLf & "Content-Type: application/octet-stream; charset=ISO-8859-1" + vbCrLf + vbCrLf
@@ -768,8 +778,9 @@ Public Class cIM2Documents
                 sErrorMessage = errorReader.ReadToEnd()
                 errorReader.Dispose()
                 Dim errorJson As New JavaScriptSerializer()
-                Dim oError As Object = errorJson.Deserialize(Of Object)(sErrorMessage)
+                Dim oError As Object = Nothing
                 Try
+                    oError = errorJson.Deserialize(Of Object)(sErrorMessage)
                     sErrorMessage = oError.item("error").item("message")
                 Catch
                 End Try
@@ -813,7 +824,7 @@ Public Class cIM2Documents
                 Return oDocuments
             End Try
             ' The error is cleared only when at least one document came back.
-            oDocuments.total_count = oDocuments.data.Count
+            oDocuments.total_count = If(oDocuments.data Is Nothing, 0, oDocuments.data.Count)
             If oDocuments.total_count > 0 Then oDocuments.ClearError()
         End If
 

@@ -173,6 +173,7 @@ Public Class cIM2Folders
             Try
                 oResponse = CType(oRequest.GetResponse, Net.HttpWebResponse)
             Catch ex As Exception
+                If TypeOf ex Is Net.WebException AndAlso CType(ex, Net.WebException).Response IsNot Nothing Then CType(ex, Net.WebException).Response.Close()
                 oReturnedSearchResult = New cIM2Folders
                 oReturnedSearchResult.data = New List(Of cIM2Folder)
                 oReturnedSearchResult.total_count = 0
@@ -276,6 +277,7 @@ Public Class cIM2Folders
             Try
                 oResponse = CType(oRequest.GetResponse, Net.HttpWebResponse)
             Catch ex As Exception
+                If TypeOf ex Is Net.WebException AndAlso CType(ex, Net.WebException).Response IsNot Nothing Then CType(ex, Net.WebException).Response.Close()
                 oReturnedSearchResult = New cIM2Folders
                 oReturnedSearchResult.data = New List(Of cIM2Folder)
                 oReturnedSearchResult.total_count = 0

@@ -310,14 +310,15 @@ Partial Public Class KHData
         If String.IsNullOrEmpty(msEvlavelServer) Then
             Return True
         End If
+        Static bLastNetworkResult As Boolean = True
         ' Nothing here is Date's default value, meaning no check has run yet on this instance.
         If mdLastNetworkCheck = Nothing Then
             ' Process it
         ElseIf DateDiff(DateInterval.Second, mdLastNetworkCheck, Date.Now) < 30 Then
-            Return True
+            Return bLastNetworkResult
         End If
-        ' The timestamp is taken before the lookup, so a failed check is also followed by 30
-        ' seconds of True results.
+        ' The timestamp is taken before the lookup, and the result of each check, failed or not,
+        ' is returned for the next 30 seconds.
         mdLastNetworkCheck = Date.Now
         Dim sName As String = String.Empty
         If Not String.IsNullOrEmpty(msEvlavelServer) Then
@@ -345,8 +346,10 @@ Partial Public Class KHData
             sName = "." ' shortcut for local machine
         End If
         If Not String.IsNullOrEmpty(sName) Then
+            bLastNetworkResult = True
             Return True
         Else
+            bLastNetworkResult = False
             Return False
         End If
     End Function
@@ -492,8 +495,8 @@ Partial Public Class KHData
             If dsParse.Tables(0).Rows(0) Is Nothing Then Return Nothing
             For Each r As DataRow In dsParse.Tables(0).Rows
                 ' Each column value is converted to String on the way in. A DBNull in any of the
-                ' three columns throws, is caught below, and makes the whole call return Nothing.
-                oRetVal.Add(New ParserOutput(r("RetrievalCode"), r("Prompt"), r("VALUE")))
+                ' three columns becomes Nothing.
+                oRetVal.Add(New ParserOutput(If(IsDBNull(r("RetrievalCode")), Nothing, CStr(r("RetrievalCode"))), If(IsDBNull(r("Prompt")), Nothing, CStr(r("Prompt"))), If(IsDBNull(r("VALUE")), Nothing, CStr(r("VALUE")))))
             Next
         Catch ex As Exception
             oRetVal = Nothing

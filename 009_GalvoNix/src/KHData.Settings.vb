@@ -281,7 +281,11 @@ Partial Public Class KHData
             Try
 
                 ' This is the only place the console path is stored in the Shared cache.
-                If String.IsNullOrEmpty(msEvlavelConsole) Then msEvlavelConsole = EvlavelConsole()
+                If String.IsNullOrEmpty(msEvlavelConsole) Then
+                    Dim sSavedError As String = msError
+                    msEvlavelConsole = EvlavelConsole()
+                    If Not String.IsNullOrEmpty(msEvlavelConsole) Then SetKHError(KHErrorCodes.NoSamOnConsoleExePath, sSavedError)
+                End If
 
                 If Not String.IsNullOrEmpty(msEvlavelConsole) Then
 

@@ -77,9 +77,9 @@ Partial Public Class KHData
         SetKHError(KHErrorCodes.ConnectionFailure, "Unable to connect to the database. Have you logged in to Evlavel 365?")
       End If
       oConn = New System.Data.OleDb.OleDbConnection
+      bNoConnObject = True
       oConn.ConnectionString = msConnectionString
       Call ReopenConnection(oConn)
-      bNoConnObject = True
     Catch ex As Exception
       Dim sAzureIP As String = String.Empty
       If (ex.Message IsNot Nothing) AndAlso ex.Message.IndexOf("IP address '") > -1 Then
@@ -278,7 +278,9 @@ END"
             End If
             bExceptionOnOpen = True
           Catch
-            msConnectionGUID = String.Empty
+            If msConnectionGUID Is Nothing Then
+              msConnectionGUID = String.Empty
+            End If
           Finally
             If (oDS2 IsNot Nothing) Then
               If bExceptionOnOpen Then
@@ -461,7 +463,7 @@ END"
   End Function
   ''' <summary>
   ''' With a tenant API, the call is posted to the web service inside a transaction. Web errors are
-  ''' swallowed. If no data set comes back, the code falls through to EvlavelConnection, which
+  ''' recorded with SetKHError. If no data set comes back, the code falls through to EvlavelConnection, which
   ''' returns Nothing while msTenantAPI is set, so the result is Nothing.
   ''' </summary>
   Public Function FillDataSet(procedureName As String, parameters() As System.Data.OleDb.OleDbParameter, bKeepConnectionOpen As Boolean) As DataSet
@@ -519,6 +521,7 @@ END"
           End Using
         Catch ex As Exception
           'For now, we will allow the current system to be used if there is an exception
+          Call SetKHError(KHErrorCodes.CommandFailure, ConvertHResultToHexString(ex.HResult) & vbNewLine & ex.Message)
         Finally
           If oStream IsNot Nothing Then
             Try

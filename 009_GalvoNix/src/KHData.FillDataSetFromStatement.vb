@@ -23,7 +23,7 @@ Partial Public Class KHData
 #Region "Cloud Enabled"
         ' The cloud path runs whenever a tenant API is configured. A failed HTTP exchange records
         ' the error and returns Nothing without trying the database. A response that cannot be
-        ' parsed, or that has no result, falls through to the direct connection below.
+        ' parsed, or that has no result, also returns Nothing without trying the database.
         If String.IsNullOrEmpty(msTenantAPI) = False Then
             Try
                 Dim sTenantAPI As String = msTenantAPI
@@ -120,8 +120,8 @@ Partial Public Class KHData
                 Dim oReturnedData As KHOJWrap.ProcedureReturn2
                 Dim oDS As DataSet = Nothing
                 Try
-                    ' A parse failure is swallowed here. It leaves oDS as Nothing, so control
-                    ' continues to the direct connection.
+                    ' A parse failure records the error and leaves oDS as Nothing. The direct
+                    ' connection is not tried, because the server may already have run it.
                     oReturnedData = KHOJWrap.ParameterHelper.ReturnedData(sResponse)
                     If oReturnedData.result IsNot Nothing Then
                         oReturnedData.result.UpdateParameterList(oPARs)
@@ -130,14 +130,15 @@ Partial Public Class KHData
                     Else
                         oDS = Nothing
                     End If
-                Catch
-
+                Catch ex As Exception
+                    SetKHError(KHErrorCodes.CommandFailure, ConvertHResultToHexString(ex.HResult) & vbNewLine & ex.Message)
                 End Try
-                ' This is reached only when no dataset came back. Falling past it uses the
-                ' database connection instead.
+                ' This is reached only when no dataset came back. The database connection is
+                ' not used, so the statement is not run a second time.
                 If oDS IsNot Nothing Then
                     Return oDS
                 End If
+                Return Nothing
             Catch
 
             End Try
@@ -618,9 +619,6 @@ Partial Public Class KHData
                 End Try
 
                 oResultDS = Nothing
-                ' Clearing the reference here means the Finally block skips both Close and Dispose
-                ' after a failed fill.
-                oConnection = Nothing
 
                 Return Nothing
 

@@ -123,7 +123,12 @@ Partial Public Class KHData
                         End Try
                         Return oRep.result.ReturnValue
                     End If
-                Catch
+                Catch ex As Exception
+                    Try
+                        LogError(ex, procedureName)
+                    Catch
+                    End Try
+                    SetKHError(KHData.KHErrorCodes.CommandFailure, ex.ToString() & vbNewLine & ex.Message)
                 End Try
 
                 ' Reached when the reply has no result or cannot be parsed. The database is not

@@ -354,8 +354,6 @@ Partial Public Class KHData
         Dim cnn As OleDb.OleDbConnection = EvlavelConnection()
         If cnn Is Nothing Then
             Return -1
-        ElseIf cnn.State <> ConnectionState.Open Then
-            Return -1
         End If
 
         oCmd = Nothing
@@ -527,10 +525,11 @@ Partial Public Class KHData
                         objresponse.Close()
                     End Using
                 Catch ex1 As Exception
-                    ' A failure of spInsertErrorLog itself is not logged. LogError is not wrapped
-                    ' in a Try here, so an exception from it escapes to the outer Catch and the
-                    ' call continues on the local OLE DB path.
-                    If procedureName <> "spInsertErrorLog" Then LogError(ex1, procedureName)
+                    ' A failure of spInsertErrorLog itself is not logged.
+                    Try
+                        If procedureName <> "spInsertErrorLog" Then LogError(ex1, procedureName)
+                    Catch
+                    End Try
                     Return -1
                 Finally
                     'Close and Dispose of Stream
@@ -551,9 +550,8 @@ Partial Public Class KHData
                         postreq = Nothing 'Dispose isn't available on the HttpWebRequest object. Simply set the value to Nothing to release it from memory
                     End If
                 End Try
-                ' If the response cannot be parsed, the exception is swallowed here and again by
-                ' the outer Catch. Control then falls through to the local OLE DB path below, and
-                ' the procedure is executed locally as well.
+                ' If the response cannot be parsed, the exception is swallowed here and -1 is
+                ' returned, so the procedure is not executed on the local OLE DB path as well.
                 Try
                     Dim execResult As ProcedureReturn2 = ParameterHelper.ReturnedData(results)
                     If execResult.result IsNot Nothing Then
@@ -563,6 +561,7 @@ Partial Public Class KHData
                     End If
                 Catch
                 End Try
+                Return -1
             Catch
             End Try
         End If

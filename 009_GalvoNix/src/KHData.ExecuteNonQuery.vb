@@ -160,7 +160,7 @@ isnotapi:
                     nRes = cmd.ExecuteNonQuery()
 
                     ' Commit happens only after the procedure returns without error; bOK marks
-                    ' that success for the Finally block.
+                    ' that success.
                     transaction.Commit()
                     bOK = True
 
@@ -187,9 +187,6 @@ isnotapi:
                         End If
                     Catch
                     End Try
-                    cmd = Nothing
-                    ' Release the connection
-                    cn = Nothing
                     Return -3
                 Finally
                     Try
@@ -202,10 +199,9 @@ isnotapi:
                     Catch
                     End Try
                     Try
-                        ' The command and connection are disposed only after a successful commit.
-                        ' On the failure path both references are already cleared before this
-                        ' block runs.
-                        If bOK AndAlso Not cmd Is Nothing Then
+                        ' The command and connection are disposed here after both a successful
+                        ' commit and a failure.
+                        If Not cmd Is Nothing Then
                             cmd.Dispose()
                         End If
                     Catch
@@ -221,7 +217,7 @@ isnotapi:
                         Catch
                         End Try
                         Try
-                            If bOK Then
+                            If Not cn Is Nothing Then
                                 cn.Dispose()
                             End If
                         Catch
@@ -486,6 +482,9 @@ isnotapi:
 
             Dim sStackTrace As New OleDbParameter("@StackTrace", OleDbType.VarChar, -1)
             Dim sStackTraceValue As String = String.Empty
+            If Not String.IsNullOrEmpty(sMethod) Then
+                sStackTraceValue &= "Procedure: " & sMethod
+            End If
             If Not String.IsNullOrEmpty(sCallingAssembly) Then
                 If Not String.IsNullOrEmpty(sStackTraceValue) Then
                     sStackTraceValue &= vbCrLf

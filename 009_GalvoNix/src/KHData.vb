@@ -182,8 +182,9 @@ Partial Public Class KHData
     Get
       If mnUseAPI = 0 Then
         ' bSaveDefault is False, so an absent "RT" setting is not written into the roaming file.
-        ' Any stored value other than "False" turns API mode on.
-        If GetRoamingValue("RT", "False", False) = "False" Then
+        ' Any stored value other than "False" or empty turns API mode on.
+        Dim sRT As String = GetRoamingValue("RT", "False", False)
+        If sRT = "False" OrElse String.IsNullOrEmpty(sRT) Then
           mnUseAPI = 2
         Else
           mnUseAPI = 1
@@ -362,9 +363,11 @@ Partial Public Class KHData
       Try
         regKHFW = reg.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
       Catch ex As Exception
+        Try : reg.Dispose() : Catch : End Try
         Return Nothing
       End Try
     End If
+    Try : reg.Dispose() : Catch : End Try
     If regKHFW Is Nothing Then
       Return Nothing
     End If
@@ -378,9 +381,11 @@ Partial Public Class KHData
       Try
         regProdKeySoftware = regKHFW.CreateSubKey(sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
       Catch ex As Exception
+        Try : regKHFW.Dispose() : Catch : End Try
         Return Nothing
       End Try
     End If
+    Try : regKHFW.Dispose() : Catch : End Try
     If regProdKeySoftware Is Nothing Then
       Return Nothing
     End If

@@ -195,7 +195,7 @@ Partial Public Class AddinModule
 
                                             If oMailItem Is Nothing Then
 
-                                                Exit Sub
+                                                Continue For
 
                                             End If
 
@@ -257,7 +257,11 @@ Partial Public Class AddinModule
                                     End If
 
                                     ' sConversationTopic is always empty when it is passed here.
-                                    oEmailCases = OutlookCode.ListExistingCases(oMessageFromID, oMailItem, False, sConversationTopic, dDate, sTrackReference, sSentStamp, sMessageHash, sCaseReference)
+                                    Try
+                                        oEmailCases = OutlookCode.ListExistingCases(oMessageFromID, oMailItem, False, sConversationTopic, dDate, sTrackReference, sSentStamp, sMessageHash, sCaseReference)
+                                    Catch
+                                        Continue For
+                                    End Try
 
                                 Catch
                                 Finally
@@ -271,7 +275,9 @@ Partial Public Class AddinModule
                                         End Try
 
                                         oMailItem = Nothing
+                                    End If
 
+                                    If oMessageFromID IsNot Nothing Then
                                         Try
 
                                             Marshal.ReleaseComObject(oMessageFromID)

@@ -282,6 +282,7 @@ Partial Public Class AddinModule
                     For Each it In oSelection
                         oMI = TryCast(it, Outlook.MailItem)
                         If oMI IsNot Nothing Then
+                            bGotSentItem = False
                             Dim sEntryID As String = String.Empty
                             Try
                                 sEntryID = oMI.EntryID
@@ -484,7 +485,9 @@ Partial Public Class AddinModule
             ' stamped or saved for that item.
             If Not elpc.colEnumList Is Nothing Then
                 Try
-                    For Each oAttachObj As AttachmentObject In elpc.colEnumList
+                    Dim colStampList As New List(Of AttachmentObject)(elpc.colEnumList)
+                    If elpc.colReportItemEnumList IsNot Nothing Then colStampList.AddRange(elpc.colReportItemEnumList)
+                    For Each oAttachObj As AttachmentObject In colStampList
                         If Not oAttachObj.SaveFailed Then
                             If Not oAttachObj.oOrgMailItem Is Nothing Then
                                 If Not oAttachObj.oRDOItem Is Nothing Then

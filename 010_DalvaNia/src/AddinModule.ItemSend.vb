@@ -370,7 +370,7 @@ Partial Public Class AddinModule
                             MatchFound = True
                         End If
                     Catch ex As Exception
-                        MatchFound = False
+
                     End Try
                 Next
 

@@ -209,12 +209,12 @@ Partial Public Class AddinModule
     Public Function GetMatterNumber(ByRef strSelectedMatterDescription As String) As String
         ' Retrieves a matter number from the user
         Dim bCancel As Boolean
+        Dim oSelDataConn As GalvoNix.KHData = Nothing
 
         Try
             Dim oXMLDoc As System.Xml.XmlDocument = Nothing
             Dim oSelMatter As KHWPFMatSearch.MatterListEntry = Nothing
             Dim sHandlerCode As String = IOManager.GetHandlerCode
-            Dim oSelDataConn As GalvoNix.KHData
             oSelDataConn = New GalvoNix.KHData
             oSelDataConn.ApplicationName("KHFramework")
             oSelDataConn.CurrentHandlerCode = sHandlerCode
@@ -274,6 +274,14 @@ Partial Public Class AddinModule
 
             Return ""
         Catch ex As System.Exception
+            EventHandler.PauseReprocessing = False
+            If oSelDataConn IsNot Nothing Then
+                Try
+                    oSelDataConn.CloseConnection()
+                Catch
+                End Try
+                oSelDataConn = Nothing
+            End If
             Return ""
         End Try
     End Function
@@ -476,8 +484,11 @@ Partial Public Class AddinModule
                                       ' Reprocessing is paused only while the dialog is modal. It
                                       ' resumes before the selected documents are opened.
                                       EventHandler.PauseReprocessing = True
-                                      CType(EventHandler.m_fOpenCaseAtt, System.Windows.Window).ShowDialog()
-                                      EventHandler.PauseReprocessing = False
+                                      Try
+                                          CType(EventHandler.m_fOpenCaseAtt, System.Windows.Window).ShowDialog()
+                                      Finally
+                                          EventHandler.PauseReprocessing = False
+                                      End Try
 
                                       ' The form field is cleared before OpenSelectedDocuments
                                       ' runs, so that call cannot reach the dialog through this
@@ -561,15 +572,23 @@ Partial Public Class AddinModule
             ' The older key is consulted only when no warning was given yet, so the user sees at
             ' most one warning from these checks.
             If Not bWarned Then
+                If oKey IsNot Nothing Then
+                    oKey.Dispose()
+                    oKey = Nothing
+                End If
                 Try
                     oKey = GetCurrentOutlookRegistryKey()
                 Catch
                 End Try
                 If oKey IsNot Nothing Then
+                    Dim oParentKey As Microsoft.Win32.RegistryKey = oKey
                     Try
                         oKey = oKey.OpenSubKey("Message", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
                     Catch
                     End Try
+                    If oKey IsNot oParentKey Then
+                        oParentKey.Dispose()
+                    End If
                     If oKey IsNot Nothing Then
                         Dim iDisable As Integer = 0
                         ' A missing DisableReadingPaneCompose value defaults to "0", so a missing
@@ -585,7 +604,6 @@ Partial Public Class AddinModule
             ' Any failure reading the registry produces the same warning rather than silence.
             MsgBox("Warning: your Outlook is configured to compose Replies and Forwards in the Reading Pane." & vbCrLf & vbCrLf & "This setting is not compatible with the Evlavel Add-in." & vbCrLf & vbCrLf & "To avoid problems when Forwarding or Replying to Evlavel emails, please configure your Outlook to ""Open replies and forwards in a new Window""" & vbCrLf & "(File - Options - Mail - Replies and forwards)", MsgBoxStyle.Exclamation, "Please change your Outlook Options")
         Finally
-            ' Only the key last held in oKey is disposed here.
             If oKey IsNot Nothing Then
                 Try
                     oKey.Dispose()

@@ -378,6 +378,13 @@ Partial Public Class AddinModule
                 If bOKtoRun Then
                     sMyStep = "Fetch Property Accessor"
                     myPropertyAccessor = actingMailItem.PropertyAccessor
+                    If Not myMailItem Is Nothing Then
+                        Try
+                            Marshal.ReleaseComObject(myMailItem)
+                        Catch
+                        End Try
+                        myMailItem = Nothing
+                    End If
                 End If
             End If
 

@@ -93,7 +93,12 @@ Partial Public Class AddinModule
             End If
 
             'Removing action from Diary
-            EventHandler.DeleteAction(ActionID)
+            Try
+                EventHandler.DeleteAction(ActionID)
+            Catch ex As Exception
+                Debug.DebugMessage(2, "AdxRibbonCommandDeleteAppt_OnAction - DeleteAction", ex)
+                MsgBox("An error occurred while removing the action from the Evlavel Diary.", vbExclamation, "Deleting appointment")
+            End Try
 
         Catch
         Finally

@@ -565,9 +565,11 @@ Partial Public Class AddinModule
                 swkEvlavel = swkApp.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 'assume Access Denied
+                swkApp.Close()
                 Return Nothing
             End Try
         End If
+        swkApp.Close()
         If swkEvlavel Is Nothing Then
             'assume Access Denied
             Return Nothing
@@ -583,9 +585,11 @@ Partial Public Class AddinModule
                 swkBackUp = swkEvlavel.CreateSubKey(sApplicationName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 'assume Access Denied
+                swkEvlavel.Close()
                 Return Nothing
             End Try
         End If
+        swkEvlavel.Close()
         If swkBackUp Is Nothing Then
             'assume Access Denied
             Return Nothing

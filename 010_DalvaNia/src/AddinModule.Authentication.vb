@@ -22,23 +22,23 @@ Partial Public Class AddinModule
         oOfficeKey = Nothing
         Try
             ' Keys are opened for writing, so the returned key can be written to. The caller owns
-            ' the returned key. Only the Software key is disposed here.
+            ' the returned key. Every other key opened here is disposed here.
             oOfficeKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
             If oOfficeKey Is Nothing Then
                 Return Nothing
             End If
             oOutlookKey = oOfficeKey.OpenSubKey("Microsoft", RegistryKeyPermissionCheck.ReadWriteSubTree)
             If oOutlookKey IsNot Nothing Then
-                oOutlookKey = oOutlookKey.OpenSubKey("Office", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oOutlookKey = ReleaseParentKey(oOutlookKey, oOutlookKey.OpenSubKey("Office", RegistryKeyPermissionCheck.ReadWriteSubTree))
             End If
             If oOutlookKey IsNot Nothing Then
-                oOutlookKey = oOutlookKey.OpenSubKey("Outlook", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oOutlookKey = ReleaseParentKey(oOutlookKey, oOutlookKey.OpenSubKey("Outlook", RegistryKeyPermissionCheck.ReadWriteSubTree))
             End If
             If oOutlookKey IsNot Nothing Then
-                oOutlookKey = oOutlookKey.OpenSubKey("Settings", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oOutlookKey = ReleaseParentKey(oOutlookKey, oOutlookKey.OpenSubKey("Settings", RegistryKeyPermissionCheck.ReadWriteSubTree))
             End If
             If oOutlookKey IsNot Nothing Then
-                oOutlookKey = oOutlookKey.OpenSubKey("Data", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oOutlookKey = ReleaseParentKey(oOutlookKey, oOutlookKey.OpenSubKey("Data", RegistryKeyPermissionCheck.ReadWriteSubTree))
             End If
 
             ' Nothing means some part of Software\Microsoft\Office\Outlook\Settings\Data is
@@ -56,6 +56,15 @@ Partial Public Class AddinModule
             End If
         End Try
     End Function
+
+    ' Disposes the parent key and returns the child key that was opened from it.
+    Private Shared Function ReleaseParentKey(ByVal oParent As RegistryKey, ByVal oChild As RegistryKey) As RegistryKey
+        Try
+            oParent.Dispose()
+        Catch
+        End Try
+        Return oChild
+    End Function
     ''' <summary>
     ''' Returns the Outlook key under the first numbered Office version key, such as "16.0", that
     ''' has Outlook\Addins. If no version qualifies, the loop ends without Exit For and the Office
@@ -72,7 +81,7 @@ Partial Public Class AddinModule
             End If
             oOutlookKey = oOfficeKey.OpenSubKey("Microsoft", RegistryKeyPermissionCheck.ReadWriteSubTree)
             If oOutlookKey IsNot Nothing Then
-                oOutlookKey = oOutlookKey.OpenSubKey("Office", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oOutlookKey = ReleaseParentKey(oOutlookKey, oOutlookKey.OpenSubKey("Office", RegistryKeyPermissionCheck.ReadWriteSubTree))
             End If
             ' A version key that fails to open or lacks Outlook\Addins is skipped without stopping
             ' the search.
@@ -83,16 +92,23 @@ Partial Public Class AddinModule
                         Dim oVersionKey As RegistryKey = oOutlookKey.OpenSubKey(sSubkey)
                         If oVersionKey IsNot Nothing Then
                             Try
-                                oVersionKey = oVersionKey.OpenSubKey("Outlook")
+                                oVersionKey = ReleaseParentKey(oVersionKey, oVersionKey.OpenSubKey("Outlook"))
                                 If oVersionKey IsNot Nothing Then
-                                    oVersionKey = oVersionKey.OpenSubKey("Addins")
+                                    oVersionKey = ReleaseParentKey(oVersionKey, oVersionKey.OpenSubKey("Addins"))
                                     If oVersionKey IsNot Nothing Then
-                                        oOutlookKey = oOutlookKey.OpenSubKey(sSubkey)
-                                        oOutlookKey = oOutlookKey.OpenSubKey("Outlook")
+                                        oOutlookKey = ReleaseParentKey(oOutlookKey, oOutlookKey.OpenSubKey(sSubkey))
+                                        oOutlookKey = ReleaseParentKey(oOutlookKey, oOutlookKey.OpenSubKey("Outlook"))
                                         Exit For
                                     End If
                                 End If
                             Catch
+                            Finally
+                                If oVersionKey IsNot Nothing Then
+                                    Try
+                                        oVersionKey.Dispose()
+                                    Catch
+                                    End Try
+                                End If
                             End Try
                         End If
                     End If
@@ -228,7 +244,7 @@ Partial Public Class AddinModule
             Try
                 sAzureEmailAddress = Encryption.Decrypt(sAzureEmailAddress)
             Catch ex As Exception
-
+                sAzureEmailAddress = String.Empty
             End Try
         End If
 

@@ -272,6 +272,12 @@ Partial Public Class AddinModule
                 ' reference is written, and the read form is not updated.
                 If Not bOK Then
                     If oAttachmentListNewRDOSend IsNot Nothing Then
+                        For Each oAttach In oAttachmentListNewRDOSend
+                            If oAttach.oRDOItem IsNot Nothing Then
+                                System.Runtime.InteropServices.Marshal.FinalReleaseComObject(oAttach.oRDOItem)
+                                oAttach.oRDOItem = Nothing
+                            End If
+                        Next
                         oAttachmentListNewRDOSend.Clear()
                         oAttachmentListNewRDOSend = Nothing
                     End If
@@ -372,6 +378,10 @@ Partial Public Class AddinModule
                             End If
 
                         Else
+                            If oAttach.oRDOItem IsNot Nothing Then
+                                System.Runtime.InteropServices.Marshal.FinalReleaseComObject(oAttach.oRDOItem)
+                                oAttach.oRDOItem = Nothing
+                            End If
                             If oAttach.oOrgMailItem IsNot Nothing Then
                                 oAttach.oOrgMailItem.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
                             End If

@@ -625,10 +625,10 @@ Partial Public Class AddinModule
             parms = {New OleDb.OleDbParameter("@NAME", sName), New OleDb.OleDbParameter("@FORENAME", sForename), New OleDb.OleDbParameter("@SURNAME", sSurname), New OleDb.OleDbParameter("@ADDRESS", sAddress), New OleDb.OleDbParameter("@CODE", sCode), New OleDb.OleDbParameter("@EMAIL", sEmail), New OleDb.OleDbParameter("@CASECODE", sCaseCode), New OleDb.OleDbParameter("@AssociateType", sType)}
             Try
                 oKHData.ExecuteNonQuery(sSQL, parms, True)
-
+                bSuccess = True
             Catch
+                bSuccess = False
             End Try
-            bSuccess = True
             DBManager.KillKHDataObject(oKHData)
         End If
     End Sub

@@ -242,6 +242,14 @@ Partial Public Class AddinModule
                         Catch
                         End Try
                         If oDecryptedMessage Is Nothing Then
+                            Try
+                                Marshal.FinalReleaseComObject(oCurrentMessage)
+                            Catch
+                            End Try
+                            Try
+                                If Not objMail Is Nothing Then Marshal.FinalReleaseComObject(objMail)
+                            Catch
+                            End Try
                             Exit Sub
                         End If
                     End If
@@ -319,6 +327,7 @@ Partial Public Class AddinModule
 
                         Dim dsGet As DataSet = Nothing
                         sSQL = GetSQLStatement("GetAdjacentMessages", CType(PreviousActionID, String))
+                        PreviousActionID = 0
                         Try
                             dsGet = cDecData.FillDataSetFromStatementWithoutTransaction(sSQL)
                         Catch ex As Exception
@@ -344,6 +353,9 @@ Partial Public Class AddinModule
                     Loop While Not (PreviousActionID = 0 OrElse NetworkSecurity.FileExists(lTrackReference, 0, thisFilename))
                     DBManager.KillKHDataObject(cDecData)
 
+                Else
+                    MsgBox("Unable to connect to Evlavel Case. Check your network connection.", MsgBoxStyle.Exclamation + MsgBoxStyle.ApplicationModal, "Network or connectivity problem")
+                    Exit Sub
                 End If
 
                 ' An action ID of 0 means no more recent message with an existing file was found,

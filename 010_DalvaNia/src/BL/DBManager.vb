@@ -18,6 +18,7 @@ Public Class DBManager
   Private Shared mnRevision As Integer = 0
   Private Shared mnCanAddClientContact As Integer = 0
   Private Shared mnHasDocClassesForMatter3 As Integer = 0
+  Private Shared ReadOnly moQuerySemaphore As New Threading.SemaphoreSlim(1, 1)
 
   Private Shared mbIsEvlavel365 As Boolean = False
 
@@ -118,6 +119,9 @@ Public Class DBManager
             bReturnValue = False
           Else
             ' If not then we should do a check anyway
+            If oKHData IsNot Nothing Then
+              Try : oKHData.Dispose() : Catch : End Try
+            End If
             oKHData = New GalvoNix.KHData
             ' A missing row, or a value CBool reads as False, clears the reset. A value CBool
             ' cannot convert throws to the outer Catch and leaves the result True.
@@ -733,7 +737,7 @@ Public Class DBManager
   ''' </summary>
   Public Shared Function ExecuteQuery(ByVal sql As String) As Boolean
     ' For managing semaphore resources
-    Dim oSemaphore As New Threading.SemaphoreSlim(1, 1)
+    Dim oSemaphore As Threading.SemaphoreSlim = moQuerySemaphore
     oSemaphore.Wait()
 
     Dim oKHData As GalvoNix.KHData = Nothing
@@ -769,6 +773,7 @@ Public Class DBManager
       ' There was a crash first time this block was run
       ' Not resetting. Might get into trouble but will try again
       Try
+        KillKHDataObject(oKHData)
         oKHData = GetGalvoNixObject()
 
         If oKHData Is Nothing = False Then
@@ -804,6 +809,7 @@ Public Class DBManager
     Finally
       KillKHDataObject(oKHData)
       oKHData = Nothing
+      oSemaphore.Release()
     End Try
   End Function
 

@@ -1,7 +1,7 @@
 Namespace BL
 ''' <summary>
 ''' The level names the callers hand to DebugMessage(Short, …). DebugMessage writes level 1
-''' always, 2 (errors and warnings) from DebugLevel 2, 3 (non-fatal asserts) from 3 and 4 (all
+''' from DebugLevel 1, 2 (errors and warnings) from 2, 3 (non-fatal asserts) from 3 and 4 (all
 ''' asserts) from 4.
 ''' </summary>
 Partial Friend Class Debug

@@ -106,9 +106,11 @@ Partial Friend Class Debug
                 End If
                 ' A level outside 1 to 4 writes nothing but still flushes.
                 Select Case Level
-                    ' Level 1 is written whatever DebugLevel is, even at 0.
+                    ' Level 1 is written when DebugLevel is 1 or more.
                     Case 1 ' Low level 
-                        oListener.WriteLine(System.DateTime.Now & " -1- " & dbMessage)
+                        If nDebugLevel >= 1 Then
+                            oListener.WriteLine(System.DateTime.Now & " -1- " & dbMessage)
+                        End If
                     Case 2 ' Intermediate level - errors and warnings
                         If nDebugLevel >= 2 Then
                             oListener.WriteLine(System.DateTime.Now & " -2- " & dbMessage)
@@ -160,7 +162,9 @@ Partial Friend Class Debug
                 End If
                 Select Case Level
                     Case 1 ' Low level 
-                        oListener.WriteLine(System.DateTime.Now & " -1- " & sErrorMsg)
+                        If nDebugLevel >= 1 Then
+                            oListener.WriteLine(System.DateTime.Now & " -1- " & sErrorMsg)
+                        End If
                     Case 2 ' Intermediate level - errors and warnings
                         If nDebugLevel >= 2 Then
                             oListener.WriteLine(System.DateTime.Now & " -2- " & sErrorMsg)

@@ -269,7 +269,8 @@ Namespace BL
             strCurrentAction = "Get Email Action"
 
             ' When either cached value is missing, the action code is seeded before GetEmailAction
-            ' is called. The local copies take the cached values only when it returns True.
+            ' is called, and the local copies take the cached values only when it returns True.
+            ' When both are already cached, the local copies take them directly.
             If msDefaultAttWorktype Is Nothing Or msDefaultAttActionCode Is Nothing Then
 
                 msDefaultAttActionCode = "ADMKD"
@@ -279,6 +280,9 @@ Namespace BL
                     sDefaultWorkTypeAttActionCode = msDefaultAttActionCode
                 End If
 
+            Else
+                sDefaultWorkTypeAttWorkType = msDefaultAttWorktype
+                sDefaultWorkTypeAttActionCode = msDefaultAttActionCode
             End If
 
             If msDefaultWorktype Is Nothing Or msDefaultActionCode Is Nothing Then
@@ -918,6 +922,9 @@ Namespace BL
                 ' SaveFailed is reset for each item. It is set only when a single-entry import
                 ' fails.
                 oAtt.SaveFailed = False
+                If oKHData Is Nothing Then
+                    oKHData = DBManager.GetGalvoNixObject()
+                End If
 
                 Dim oRDOMail As Object = Nothing
                 Dim oOLMail As Outlook.MailItem = Nothing
@@ -2532,6 +2539,8 @@ Namespace BL
                         End If
 
                         If sActualFileName.Length > 80 Then sActualFileName = sActualFileName.Substring(0, 80)
+                        sActualFileName = sActualFileName.Trim
+                        If String.IsNullOrEmpty(sActualFileName) Then sActualFileName = "message"
                         sActualFileName = sActualFileName & ".msg"
                         sSavePath = sEmailId & "\" & sFinalPath & sActualFileName
 
@@ -2573,6 +2582,8 @@ Namespace BL
                             sActualFileName = Globals.MakeFilePathEvenSafer(ClearIllegalChars(CheckString(oOLMail.Subject)))
                         End If
                         If sActualFileName.Length > 80 Then sActualFileName = sActualFileName.Substring(0, 80)
+                        sActualFileName = sActualFileName.Trim
+                        If String.IsNullOrEmpty(sActualFileName) Then sActualFileName = "message"
                         sActualFileName = sActualFileName & ".msg"
                         sSavePath = sEmailId & "\" & sFinalPath & sActualFileName
 
@@ -2633,8 +2644,8 @@ Namespace BL
 
                 Dim tStartImportDiary As Long = DateTime.Now.Ticks
 
-                ' The data object is released before the import and is fetched again only before
-                ' the read receipts.
+                ' The data object is released before the import and is fetched again for the
+                ' next item or before the read receipts.
                 If bSingleAction = True Then
 
                     DBManager.KillKHDataObject(oKHData)
@@ -2887,6 +2898,20 @@ Namespace BL
                     End If
                 Catch ex As Exception
                 End Try
+
+                If oRDO Is Nothing Then
+                    DBManager.KillKHDataObject(oKHData)
+                    oKHData = Nothing
+                    If EventHandler.oSDTA IsNot Nothing Then
+                        Try
+                            EventHandler.oSDTA.KillMyTimers()
+                        Catch
+                        End Try
+                        EventHandler.oSDTA = Nothing
+                    End If
+                    MsgBox("Error in DoAssignAttachments, Iterating Through Items: " & vbNewLine & vbNewLine & "The read receipt could not be opened.")
+                    Return False
+                End If
 
                 Dim sRptAddress As String = String.Empty
                 Dim sRptName As String = String.Empty

@@ -18,6 +18,8 @@ Partial Friend Class OutlookCode
         Dim sClientName As String = ""
         ' A Nothing list means there is nothing to file.
         If oItems Is Nothing Then
+            DBManager.KillKHDataObject(oGalvoNix)
+            oGalvoNix = Nothing
             Return False
         End If
         Globals.SetAddinLocation()
@@ -72,6 +74,8 @@ Partial Friend Class OutlookCode
             ' checked; the same message covers both.
             If oItems.Count = 0 Then
                 MsgBox("You cannot re-assign appointments that are already assigned", MsgBoxStyle.Information, "Cannot proceed")
+                DBManager.KillKHDataObject(oGalvoNix)
+                oGalvoNix = Nothing
                 Return False
             End If
 

@@ -19,7 +19,8 @@ Namespace BL
         ''' <summary>
         ''' Files the mail and each selected attachment as separate diary entries and stores each
         ''' document. It then optionally tags the mail, opens the new entry and deletes the mail.
-        ''' Returns False on an empty list, a cancelled warning or an unhandled error.
+        ''' Returns False on an empty list, a cancelled warning, an entry that failed to save or an
+        ''' unhandled error.
         ''' </summary>
         Private Shared Function ImportAsMultipleDiaryEntries(ByRef orItem As Object, ByRef orDecryptedItem As Object, ByRef ooItem As Outlook.MailItem,
                                      ByVal objMultiSelectDocFolders As XmlDocument, ByVal colAttachments As List(Of AttachmentEntry),
@@ -179,6 +180,7 @@ Namespace BL
 
                 Try
                     Dim oAttachment As AttachmentEntry
+                    Dim bEntryFailed As Boolean = False
 
                     ' Each entry runs in its own Try. A failure is logged and the loop continues,
                     ' and the function can still return True.
@@ -261,7 +263,7 @@ Namespace BL
                             Else
                                 ' For other entries, the body is the trimmed diary description, or
                                 ' the attachment name when there is no description.
-                                If Not sDiaryDescription = "" Then
+                                If Not sDiaryDescription.Trim() = "" Then
                                     oKHEmail.Body = sDiaryDescription.Trim()
                                 Else
                                     oKHEmail.Body = oAttachment.Name
@@ -374,12 +376,13 @@ Namespace BL
                                 End If
                             End If
                         Catch ex As Exception
+                            bEntryFailed = True
                             Debug.DebugMessage(2, "Error in ImportAsMultipleDiaryEntries : " & ex.Message)
                         End Try
                     Next
 
-                    ' UserProperties is fetched only for a plain MailItem. Every path below
-                    ' releases it at most once and then clears it.
+                    ' UserProperties is fetched only for a plain MailItem. Each reference fetched
+                    ' below is released at most once and then cleared.
                     If ooItem IsNot Nothing Then
                         Try
                             oUserProperties = ooItem.UserProperties
@@ -428,8 +431,8 @@ Namespace BL
                                         End Try
                                     End If
                                     ' The UserProperties reference is released and cleared here
-                                    ' before Save. Later calls in this branch that receive
-                                    ' oUserProperties get Nothing.
+                                    ' before Save, and fetched again afterwards for the later
+                                    ' calls in this branch.
                                     Try
                                         If oUserProperties IsNot Nothing Then
                                             Try
@@ -442,6 +445,10 @@ Namespace BL
                                             ' Save writes the property changes made above back to
                                             ' the mail. A failed save is ignored.
                                             ooItem.Save()
+                                        Catch
+                                        End Try
+                                        Try
+                                            oUserProperties = ooItem.UserProperties
                                         Catch
                                         End Try
                                     Catch
@@ -554,6 +561,13 @@ Namespace BL
                                 dsGetCaseDesc = Nothing
                             End If
                         End Try
+
+                        If orItem Is Nothing AndAlso ooItem IsNot Nothing Then
+                            Try
+                                ooItem.Save()
+                            Catch
+                            End Try
+                        End If
                     End If
 
                     If oUserProperties IsNot Nothing Then
@@ -579,10 +593,10 @@ Namespace BL
                     End If
 
                     Try
-                        ' A mail with an EntryID is deleted at once. A sent item without one is
-                        ' marked DeleteAfterSubmit so it goes once sent. Any other mail is left as
-                        ' it is.
-                        If bDeleteMail AndAlso ooItem IsNot Nothing Then
+                        ' When every entry was saved, a mail with an EntryID is deleted at once. A
+                        ' sent item without one is marked DeleteAfterSubmit so it goes once sent.
+                        ' Any other mail is left as it is.
+                        If bDeleteMail AndAlso ooItem IsNot Nothing AndAlso Not bEntryFailed Then
                             If Not String.IsNullOrEmpty(ooItem.EntryID) Then
                                 ooItem.Delete()
                             ElseIf bSentItem Then
@@ -592,9 +606,9 @@ Namespace BL
                     Catch
                     End Try
 
-                    ' True means the loop finished. Individual entries may still have failed and
-                    ' been reported to the user.
-                    ImportAsMultipleDiaryEntries = True
+                    ' True means every entry was saved. A document that failed to copy has been
+                    ' reported to the user and does not count as a failed entry.
+                    ImportAsMultipleDiaryEntries = Not bEntryFailed
 
                 Catch ex As Exception
                     ' This path catches errors outside the per-entry Trys. It releases the data

@@ -137,13 +137,19 @@ Partial Class OutlookCode
 
         End Try
         Dim oRdoMessage As Object
-        If sSubFolderStoreID = "" Then
-            oRdoMessage = g_rdSession.GetMessageFromID(oItem.EntryID)
-        Else
-            oRdoMessage = g_rdSession.GetMessageFromID(oItem.EntryID, sSubFolderStoreID)
-        End If
+        Try
+            If sSubFolderStoreID = "" Then
+                oRdoMessage = g_rdSession.GetMessageFromID(oItem.EntryID)
+            Else
+                oRdoMessage = g_rdSession.GetMessageFromID(oItem.EntryID, sSubFolderStoreID)
+            End If
 
-        sDirection = GetItemDirection(oRdoMessage.SenderName, oRdoMessage.SenderEmailAddress)
+            sDirection = GetItemDirection(oRdoMessage.SenderName, oRdoMessage.SenderEmailAddress)
+        Catch ex As Exception
+            Call KillKHDataObject(kdo)
+            kdo = Nothing
+            Throw
+        End Try
 
         oRdoMessage = Nothing
 

@@ -631,6 +631,8 @@ Partial Friend Class OutlookCode
                                         Catch
                                         End Try
                                         objUserProperty = Nothing
+                                    End If
+                                    If Not objUserProperties Is Nothing Then
                                         Try
                                             Runtime.InteropServices.Marshal.ReleaseComObject(objUserProperties)
                                         Catch

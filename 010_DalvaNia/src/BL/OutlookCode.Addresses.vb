@@ -128,7 +128,7 @@ Namespace BL
                     ' the loop even if it has no SMTP address, so later entries with the same name
                     ' are never checked.
                     If oNamespace.GetGlobalAddressList.AddressEntries.Item(I).Name = sName Then
-                        If Not String.IsNullOrEmpty(oNamespace.GetGlobalAddressList.AddressEntries.Item(I).GetExchangeUser.PrimarySmtpAddress) Then
+                        If oNamespace.GetGlobalAddressList.AddressEntries.Item(I).GetExchangeUser IsNot Nothing AndAlso Not String.IsNullOrEmpty(oNamespace.GetGlobalAddressList.AddressEntries.Item(I).GetExchangeUser.PrimarySmtpAddress) Then
                             sEmailAddress = oNamespace.GetGlobalAddressList.AddressEntries.Item(I).GetExchangeUser.PrimarySmtpAddress
                             Exit For
                         Else

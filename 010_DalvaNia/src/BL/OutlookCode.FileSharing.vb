@@ -479,6 +479,7 @@ Namespace BL
                 End If
 
                 RemoveHandler objFileShare.FileShareConnection.GetAuthorisationKey, AddressOf FileSharingGlobals.GetShareAuthorisationKey
+                objFileShare.Kill()
 
                 Dim strDeleteServer As New Text.StringBuilder(String.Empty)
 

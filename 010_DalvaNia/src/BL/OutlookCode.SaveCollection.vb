@@ -67,9 +67,9 @@ Partial Friend Class OutlookCode
 
                 End Try
                 If Not String.IsNullOrEmpty(sNewPath) Then
-                    ' This copy is outside any Try, so a failure here, such as an existing target
-                    ' file, is not caught in this method.
-                    System.IO.File.Copy(oEItem.FilePath, sNewPath)
+                    ' This copy is outside any Try, so a failure here is not caught in this
+                    ' method. A copy left by an earlier run is overwritten.
+                    System.IO.File.Copy(oEItem.FilePath, sNewPath, True)
                     oEItem.FilePath = sNewPath
                     mailObj.AttachmentType = GetExtension(oEItem.FilePath)
                 End If
@@ -106,8 +106,8 @@ Partial Friend Class OutlookCode
                 End If
             End If
 
-            ' SaveEmailAttachments runs only for items with an extension. Items without one skip
-            ' it, and TrackReference is not copied back to the entry.
+            ' SaveEmailAttachments runs here only for items with an extension. Items without one
+            ' are saved further down, where no file copy is made.
             If Not String.IsNullOrEmpty(mailObj.AttachmentType) Then
                 mailObj.AttachmentLocation = SaveEmailAttachments(oAttachmentCollection.diaryID, _
                                                                             mailObj, _
@@ -200,6 +200,12 @@ Partial Friend Class OutlookCode
                             Call NetworkSecurity.FileCopy(oEItem.FilePath, mailObj.TrackReference, 0, blnCopiedFilesuccessfully, oCopyException)
                         Else
                             'no attachment but save a record in the database tables with a file name of filePath
+                            mailObj.AttachmentLocation = SaveEmailAttachments(oAttachmentCollection.diaryID, _
+                                                                                        mailObj, _
+                                                                                        oAttachmentCollection.objMultiSelectDocFolders, _
+                                                                                        sFileText, _
+                                                                                        filePath)
+                            oEItem.TrackReference = mailObj.TrackReference
                             blnCopiedFilesuccessfully = True
                         End If
                     End If
@@ -415,6 +421,11 @@ Partial Friend Class OutlookCode
             End If
         Next
 
+        If oEvlavel IsNot Nothing Then
+            KillKHDataObject(oEvlavel)
+            oEvlavel = Nothing
+        End If
+
         ' The Outlook email is deleted only when no item failed and deletion was requested.
         ' Removing an item that is already gone is tolerated.
         If bProcessedAll = True AndAlso oAttachmentCollection.bDeleteAfterProcessing = True Then
@@ -572,10 +583,6 @@ Partial Friend Class OutlookCode
                         Try
 
                             Call NetworkSecurity.FileCopy(oEItem.FilePath, mailObj.TrackReference, 0, blnCopiedFilesuccessfully, oCopyException)
-                            ' Any return from FileCopy without an exception counts as success in
-                            ' this path. The flag it reports through its arguments is overwritten
-                            ' here.
-                            blnCopiedFilesuccessfully = True
 
                         Catch ex As Exception
                             'failed to save so need to delete the database entry so it can be collected again
@@ -676,6 +683,11 @@ Partial Friend Class OutlookCode
                             filePath = String.Empty
                         End If
                     Next
+
+                    If oEvlavel IsNot Nothing Then
+                        BL.DBManager.KillKHDataObject(oEvlavel)
+                        oEvlavel = Nothing
+                    End If
 
                     'TT 48376 delete the temporary folder we have created if it exists
                     If Not String.IsNullOrEmpty(oAttachmentCollection.sTempFolder) Then

@@ -125,6 +125,7 @@ Partial Friend Class OutlookCode
         ' Without any recognised field there is nothing to ask for or write, so the value query is
         ' skipped.
         If oSearchNode.ChildNodes.Count = 0 Then
+            DBManager.KillKHDataObject(oKHData)
             Return False
         End If
 
@@ -373,6 +374,7 @@ Partial Friend Class OutlookCode
         End Try
 
         If oSearchNode.ChildNodes.Count = 0 Then
+            DBManager.KillKHDataObject(oKHData)
             Return False
         End If
 

@@ -96,9 +96,10 @@ Public Class WDManager
     Public Shared Sub DoRequestAction(sActionRequest As String) Handles moKHMS.RequestAction
         Dim oActType As New LorroRix.SelectApptActionTypeAndHandler(IOManager.GetHandlerCode())
         ' Reprocessing is paused while the modal dialog is open and resumed after it closes.
+        Dim bWasPaused As Boolean = EventHandler.PauseReprocessing
         EventHandler.PauseReprocessing = True
         oActType.ShowDialog()
-        EventHandler.PauseReprocessing = False
+        EventHandler.PauseReprocessing = bWasPaused
         If oActType.Cancelled = False Then
             msApptActionType = oActType.SelectedActionType
             msApptHandler = oActType.SelectedHandler
@@ -148,8 +149,11 @@ Public Class WDManager
             End If
             EventHandler.PauseReprocessing = True
             sStep = "Show Advanced Matter Search Dialog"
-            oKHAMS.AdvancedMatterSearchForFramework(oOwnerWindow, hOwner, IOManager.GetHandlerCode(), sSubject, String.Empty, bUserCancelled, ocolButtonOptions, oMatter, bShowMatterChoices, False, DBManager.UseDocFolders, False, DBManager.DocFolderDefaultRootName, oMSDocumentFolders)
-            EventHandler.PauseReprocessing = False
+            Try
+                oKHAMS.AdvancedMatterSearchForFramework(oOwnerWindow, hOwner, IOManager.GetHandlerCode(), sSubject, String.Empty, bUserCancelled, ocolButtonOptions, oMatter, bShowMatterChoices, False, DBManager.UseDocFolders, False, DBManager.DocFolderDefaultRootName, oMSDocumentFolders)
+            Finally
+                EventHandler.PauseReprocessing = False
+            End Try
             sStep = String.Empty
             If bUserCancelled = False Then
                 'Store default setting
@@ -202,6 +206,8 @@ Public Class WDManager
         Catch ex As System.Exception
             If Debug.Initialised Then _
                                             Debug.DebugMessage(1, "Error in GetMatterNumber " & sStep & " : " & ex.Message)
+            DBManager.KillKHDataObject(oKHData)
+            oKHData = Nothing
             Return ""
         End Try
 

@@ -145,15 +145,6 @@ Namespace BL
                 objThisProp = oProps.Find(strPropName)
             Catch
                 Return String.Empty
-            Finally
-                'Ensure the object is cleared
-                If objThisProp IsNot Nothing Then
-                    Try
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objThisProp)
-                    Catch
-                    End Try
-                    objThisProp = Nothing
-                End If
             End Try
 
             If objThisProp Is Nothing Then
@@ -162,15 +153,14 @@ Namespace BL
 
             Try
                 If objThisProp.Value Is Nothing Then
+                    Try
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objThisProp)
+                    Catch
+                    End Try
+                    objThisProp = Nothing
                     Return String.Empty
                 End If
             Catch
-            Finally
-                Try
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(objThisProp)
-                Catch
-                End Try
-                objThisProp = Nothing
             End Try
 
             'If we get here then we have found the property
@@ -185,12 +175,6 @@ Namespace BL
                 End If
             Catch
                 'If we got here then the we can't simply cast it (may be overly strict)
-            Finally
-                If objThisProp IsNot Nothing Then
-                    Try
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objThisProp)
-                    Catch : End Try
-                End If
             End Try
 
             If bCouldConvert Then
@@ -301,6 +285,7 @@ Namespace BL
                     Debug.DebugMessage(Debug.OutputType.Action, "Evlavel View Added Successfully")
                 Catch ex As Exception
                     Debug.DebugMessage(Debug.OutputType.Error, " Error Adding View = " & ex.Message)
+                    Return False
                 Finally
                     System.GC.Collect()
                 End Try
@@ -711,6 +696,7 @@ Namespace BL
             End If
 
             Dim data As GalvoNix.KHData = DBManager.GetGalvoNixObject
+            Try
             If data IsNot Nothing Then
                 Dim SQLUpdate As String = Globals.GetSQLStatement("MakeEmailAction", _
                         New String() {nActionID.ToString, CheckString(mailObj.FromName), _
@@ -720,6 +706,10 @@ Namespace BL
                         Format(Globals.GetUTCTime(mailObj.SentDate), "yyyyMMdd HH:mm:ss")})
                 data.ExecuteStatement(SQLUpdate, True)
             End If
+            Finally
+                DBManager.KillKHDataObject(data)
+                data = Nothing
+            End Try
         End Sub
 
 #End Region

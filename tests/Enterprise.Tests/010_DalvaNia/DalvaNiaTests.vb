@@ -2,7 +2,8 @@ Imports LorroRix
 Imports Xunit
 
 Namespace DalvaNiaTests
-    ' 010's own classes that hold no WPF type: the Find in Case list (Windows Forms, under Xvfb).
+    ' 010's own classes that hold no WPF type: the Find in Case list (Windows Forms, under Xvfb) and
+    ' OutlookCode's reading of item properties.
     Public Class DalvaNiaTests
 
         <Fact>
@@ -19,6 +20,13 @@ Namespace DalvaNiaTests
                 oForm.lvCases.Items(1).Selected = True
                 Assert.Same(oCases(1), oForm.SelectedMatter)
             End Using
+        End Sub
+
+        <Fact>
+        Public Sub GetRDOProp_ReturnsTheValueOfAPropertyThatIsThere()
+            Dim oProps As New Microsoft.Office.Interop.Outlook.UserProperties()
+            oProps.Add("CaseReference", Microsoft.Office.Interop.Outlook.OlUserPropertyType.olText).Value = "C-1"
+            Assert.Equal("C-1", DalvaNia.BL.OutlookCode.GetRDOProp(oProps, "CaseReference"))
         End Sub
     End Class
 End Namespace

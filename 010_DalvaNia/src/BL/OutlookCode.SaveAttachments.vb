@@ -366,7 +366,9 @@ Partial Friend Class OutlookCode
 				Catch
 				End Try
 
-                sRecoveryFile = System.IO.Path.Combine(sRecoveryFile, Date.Now.ToString("yyyyMMddHHmmss"))
+                If Not String.IsNullOrEmpty(sRecoveryFile) Then
+                    sRecoveryFile = System.IO.Path.Combine(sRecoveryFile, Date.Now.ToString("yyyyMMddHHmmss"))
+                End If
 
                 ' The dots in the type are removed before adding one, so a type of ".pdf" or "pdf"
                 ' both give "name.pdf".
@@ -407,7 +409,7 @@ Partial Friend Class OutlookCode
                     ' The first call is followed by up to 10 retries, one second apart. A null row
                     ' and a non-zero ErrorCode both use up a retry. When the counter reaches zero
                     ' after a retry, the loop ends without checking that retry's ErrorCode, so
-                    ' sError keeps its previous value.
+                    ' it is read again after the loop.
                     Dim nCount As Integer = 10
                     Dim sError As String = "0"
                     Do While nCount > 0
@@ -490,6 +492,13 @@ Partial Friend Class OutlookCode
                             End If
                         End If
                     Loop
+                    If oDataRow IsNot Nothing Then
+                        Try
+                            sError = oDataRow("ErrorCode").ToString
+                        Catch
+                            sError = "9999"
+                        End Try
+                    End If
 
 
                     ' Disposing the DataSet does not clear its tables, so oDataRow is still read
@@ -558,9 +567,13 @@ Partial Friend Class OutlookCode
                                 dSent = GetUTCTime(dSent)
                                 sHashSet = GetSQLStatement("SaveDATHash", nTR.ToString, oMail.HashCode, Format(dSent, "yyyyMMdd HH:mm:ss"))
                             End Try
-                            ' A failure here is caught below, so the user is warned and "" is
-                            ' returned even though the diary attachment already exists.
-                            oKHData.ExecuteStatement(sHashSet, True)
+                            ' A failure here is only logged, since the diary attachment already
+                            ' exists.
+                            Try
+                                oKHData.ExecuteStatement(sHashSet, True)
+                            Catch ex As Exception
+                                Debug.DebugMessage(SeverityEnum.Warning, "Error in SaveEmailAttachments :" & ex.Message)
+                            End Try
                         End If
 
                     End If

@@ -176,7 +176,7 @@ Partial Friend Class OutlookCode
                             sEmailBody = String.Empty
                         End If
                     Catch ex As Exception
-                        sMessageSubject = String.Empty
+                        sEmailBody = String.Empty
                     End Try
 
                     Dim oAssignedMatters As New List(Of LorroRix.AssignedMatter)
@@ -527,9 +527,9 @@ Partial Friend Class OutlookCode
 
                     End Try
                     ds = Nothing
-
-                    DBManager.KillKHDataObject(oKHData)
                 End If
+
+                DBManager.KillKHDataObject(oKHData)
             End Try
         End If
     End Function

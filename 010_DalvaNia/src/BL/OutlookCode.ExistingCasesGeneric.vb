@@ -271,6 +271,7 @@ Namespace BL
 
                         AddinModule.ShowUserInfo("Cannot connect to Evlavel", "You appear to have lost your network or internet connection. Please correct this issue. You will not be able to use your Evlavel software while this issue persists.")
                     End If
+                    Debug.DebugMessage(2, "Error in CheckExistingCases : " & sError)
 
                 End If
                 Try
@@ -386,7 +387,7 @@ Namespace BL
                 Return l_ObjData
 
             Catch ex As Exception
-
+                Debug.DebugMessage(2, "Error in ListDocumentClassesForMatter : " & ex.Message)
                 Return New List(Of DocumentClass)()
 
             Finally

@@ -714,9 +714,9 @@ IF EXISTS
                             If DoAssignAttachments(wpfParentWindow, OLEWindow.GetHwnd(objOutlookApp.ActiveWindow), String.Empty, Nothing, attachmentObjects, New List(Of AttachmentObject), caseRef, "EMI", True, True, 1, sCurrentAction, bDeleteAfterSubmit) = True Then
 
                                 Try
-                                    ' After a successful filing, the sent copy is always set to be
-                                    ' deleted after sending, whatever bDeleteAfterSubmit holds.
-                                    orItem.DeleteAfterSubmit = True
+                                    ' After a successful filing, the sent copy is deleted after
+                                    ' sending only when bDeleteAfterSubmit is True.
+                                    orItem.DeleteAfterSubmit = bDeleteAfterSubmit
                                 Catch ex As Exception
 
                                 End Try

@@ -100,9 +100,9 @@ Namespace BL
                             Return String.Empty
                         End If
                     End If
-                ElseIf addrEntry Is Nothing Then
-                    ' An item that is not a MailItem is tried as a Recipient. Any other kind of
-                    ' item returns an empty string here.
+                ElseIf TypeOf olITEM Is Outlook.Recipient Then
+                    ' A Recipient item is resolved here. Any other kind of item goes on to the
+                    ' report handling below.
                     Dim recip As Outlook.Recipient = Nothing
                     Try
                         recip = TryCast(olITEM, Outlook.Recipient)
@@ -309,6 +309,9 @@ Namespace BL
                                         Loop
                                     End If
                                 End If
+                                If Not found Then
+                                    recipientAddress = String.Empty
+                                End If
                             End If
 
                             If String.IsNullOrEmpty(recipientAddress) Then
@@ -329,9 +332,9 @@ Namespace BL
                                     startPos = reportBody.IndexOf("to:", 0, StringComparison.CurrentCultureIgnoreCase)
                                     If startPos > -1 Then
                                         endPos = reportBody.IndexOf(" ", startPos + 3)
-                                        If endPos > -1 AndAlso endPos - startPos - 6 > 0 Then
+                                        If endPos > -1 AndAlso endPos - startPos - 4 > 0 Then
                                             Try
-                                                recipientAddress = reportBody.Substring(startPos + 4, endPos - startPos - 6)
+                                                recipientAddress = reportBody.Substring(startPos + 4, endPos - startPos - 4)
                                             Catch
                                             End Try
                                         End If

@@ -280,6 +280,8 @@ Namespace BL
 						If oDS IsNot Nothing Then
 							Try : oDS.Dispose() : Catch : End Try
 							oDS = Nothing
+						End If
+						If oConn IsNot Nothing Then
 							DBManager.KillKHDataObject(oConn) : oConn = Nothing
 						End If
 					End Try

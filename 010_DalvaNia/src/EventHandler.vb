@@ -310,6 +310,11 @@ Partial Public Class EventHandler
 
             End Try
             oTimer = Nothing
+            Try
+                moDelayReceivedItemCheckedTimers.Remove(sEntryID)
+            Catch
+
+            End Try
 
             Dim oItem As Object = Nothing
             Try
@@ -581,6 +586,12 @@ Partial Public Class EventHandler
         Catch ex As Exception
 
         End Try
+        Try
+            oData.Dispose()
+        Catch
+
+        End Try
+        oData = Nothing
 
         If String.IsNullOrEmpty(sOutcome) Then
             Return "Unknown Error"
@@ -762,7 +773,8 @@ Partial Public Class EventHandler
         If Not String.IsNullOrEmpty(sSubject) Then
             Dim oSIF As Outlook.MAPIFolder = OutlookCode.SentItemsFolder
             Dim sFilter As String = "[Subject] = '" + Replace(Replace(sSubject, "'", "''"), """", """""") + "'"
-            Dim oItem As Object = oSIF.Items.Find(sFilter)
+            Dim oSIFItems As Outlook.Items = oSIF.Items
+            Dim oItem As Object = oSIFItems.Find(sFilter)
             Do While oItem IsNot Nothing
                 Dim oMail As Outlook.MailItem = Nothing
                 Try
@@ -773,7 +785,8 @@ Partial Public Class EventHandler
                 If oMail IsNot Nothing Then
                     Try
                         Dim oRDOFolder As Object = RedemptionCode.g_rdSession.GetDefaultFolder(5) 'Selected sent items folder.
-                        Dim oRDOItem As Object = oRDOFolder.Items.Find(sFilter)
+                        Dim oRDOItems As Object = oRDOFolder.Items
+                        Dim oRDOItem As Object = oRDOItems.Find(sFilter)
 
                         Do While oRDOItem IsNot Nothing
                             Dim oDecryptedItem As Object = Nothing
@@ -788,7 +801,7 @@ Partial Public Class EventHandler
                                 OutlookCode.HandleSentRDOItem(oDecryptedItem)
                                 Exit Do
                             Else
-                                oRDOItem = oRDOFolder.Items.FindNext
+                                oRDOItem = oRDOItems.FindNext
                             End If
                         Loop
                     Catch
@@ -796,7 +809,7 @@ Partial Public Class EventHandler
                     End Try
                 End If
                 Try
-                    oItem = oSIF.Items.FindNext
+                    oItem = oSIFItems.FindNext
                 Catch
                     oItem = Nothing
                 End Try
@@ -1443,7 +1456,7 @@ Partial Public Class EventHandler
                                     Try
                                         colFLFS = oFolder.KHFiles
                                     Catch
-
+                                        colFLFS = New List(Of KHFileShare.iKHShareFile)
                                     End Try
                                     For Each oFLFS In colFLFS
                                         If oFLFS.KHFileName = System.IO.Path.GetFileName(strFilePath) Then
@@ -1767,13 +1780,23 @@ Partial Public Class EventHandler
             Else
                 Dim bKHLaunchDocRegistered As Boolean = False
                 Dim oKHLaunchDocRegistered As Microsoft.Win32.RegistryKey = Nothing
+                Dim oClassesRootKey As Microsoft.Win32.RegistryKey = Nothing
                 Try
-                    oKHLaunchDocRegistered = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.ClassesRoot, Microsoft.Win32.RegistryView.Registry64)
-                    If oKHLaunchDocRegistered IsNot Nothing Then
-                        oKHLaunchDocRegistered = oKHLaunchDocRegistered.OpenSubKey("KHLaunchDoc")
+                    oClassesRootKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.ClassesRoot, Microsoft.Win32.RegistryView.Registry64)
+                    If oClassesRootKey IsNot Nothing Then
+                        oKHLaunchDocRegistered = oClassesRootKey.OpenSubKey("KHLaunchDoc")
                     End If
                 Catch
                     oKHLaunchDocRegistered = Nothing
+                Finally
+                    If oClassesRootKey IsNot Nothing Then
+                        Try
+                            oClassesRootKey.Dispose()
+                        Catch
+
+                        End Try
+                        oClassesRootKey = Nothing
+                    End If
                 End Try
                 If oKHLaunchDocRegistered Is Nothing Then
                     Dim sFileName As String = RedemptionCode.CheckString(strFilePath)
@@ -1866,10 +1889,10 @@ Partial Public Class EventHandler
                                 nFirstBodyTagPos = sHTML.IndexOf(">", nFirstBodyTagPos)
                                 If nFirstBodyTagPos > -1 Then
                                     Dim oFileUri As Uri = Nothing
-                                    If String.IsNullOrEmpty(strFileUNCPath) Then
-                                        oFileUri = New Uri(sDocLink)
-                                    Else
+                                    If String.IsNullOrEmpty(sDocLink) Then
                                         oFileUri = New Uri(strFileUNCPath)
+                                    Else
+                                        oFileUri = New Uri(sDocLink)
                                     End If
                                     sHTML = sHTML.Substring(0, nFirstBodyTagPos + 1) + "<a href=""" + oFileUri.AbsoluteUri + """>" + Globals.HTMLEncode(strDocument) + "</a>" + sHTML.Substring(nFirstBodyTagPos + 1)
                                     oMail.HTMLBody = sHTML
@@ -2134,6 +2157,11 @@ Partial Public Class EventHandler
                 Debug.DebugMessage(2, "8. Error in GetCaseAttachments " & ex.Message)
                 Return New List(Of LorroRix.CaseAttachment)
 
+            Finally
+                If oData IsNot Nothing Then
+                    DBManager.KillKHDataObject(oData)
+                    oData = Nothing
+                End If
             End Try
 
         End If

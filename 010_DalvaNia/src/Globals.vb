@@ -216,6 +216,16 @@ Public Class Globals
             oKHD = Nothing
             Return 0
         End If
+        Try
+            oDS.Dispose()
+        Catch
+        End Try
+        oDS = Nothing
+        Try
+            oKHD.Dispose()
+        Catch
+        End Try
+        oKHD = Nothing
         Return nActionID
 
     End Function
@@ -2159,7 +2169,9 @@ Public Class Globals
             Try
                 oImportStream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("DalvaNia.KHCircle56.png")
                 If Not oImportStream Is Nothing Then
-                    oBitmap = New Bitmap(oImportStream)
+                    Using oSource As New Bitmap(oImportStream)
+                        oBitmap = New Bitmap(oSource)
+                    End Using
                 End If
                 oImportStream.Close()
                 oImportStream.Dispose()
@@ -2184,7 +2196,9 @@ Public Class Globals
             Try
                 oImportStream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("DalvaNia.Open32.png")
                 If Not oImportStream Is Nothing Then
-                    oBitmap = New Bitmap(oImportStream)
+                    Using oSource As New Bitmap(oImportStream)
+                        oBitmap = New Bitmap(oSource)
+                    End Using
                 End If
                 oImportStream.Close()
                 oImportStream.Dispose()
@@ -2262,9 +2276,9 @@ Public Class Globals
         Loop
 
         Try
-            ' Directory.Delete with True removes whatever is still below sPath.
+            ' With an age limit, the folder is removed only when nothing is left below it.
             If bDeleteFolderItself Then
-                Directory.Delete(sPath, True)
+                Directory.Delete(sPath, nOnlyIfOlderThanXHours = 0)
             End If
         Catch ex As Exception
         End Try
@@ -2374,10 +2388,16 @@ Public Class Globals
             oOptions.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             If MsgBox(sFMessage, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, "Document appears to be checked out") = MsgBoxResult.No Then
                 bCheckedOut = True
+                If Not oKHD Is Nothing Then
+                    BL.DBManager.KillKHDataObject(oKHD)
+                End If
                 Exit Sub
             End If
         End If
 
+        If Not oKHD Is Nothing Then
+            BL.DBManager.KillKHDataObject(oKHD)
+        End If
         bCheckedOut = False
 
     End Sub

@@ -2,8 +2,8 @@ Imports LorroRix
 Imports Xunit
 
 Namespace DalvaNiaTests
-    ' 010's own classes that hold no WPF type: the Find in Case list (Windows Forms, under Xvfb) and
-    ' OutlookCode's reading of item properties.
+    ' 010's own classes that hold no WPF type: the Find in Case list (Windows Forms, under Xvfb),
+    ' OutlookCode's reading of item properties and the temp folder clean-up.
     Public Class DalvaNiaTests
 
         <Fact>
@@ -27,6 +27,24 @@ Namespace DalvaNiaTests
             Dim oProps As New Microsoft.Office.Interop.Outlook.UserProperties()
             oProps.Add("CaseReference", Microsoft.Office.Interop.Outlook.OlUserPropertyType.olText).Value = "C-1"
             Assert.Equal("C-1", DalvaNia.BL.OutlookCode.GetRDOProp(oProps, "CaseReference"))
+        End Sub
+
+        <Fact>
+        Public Sub ClearFolder_WithAnAgeLimit_KeepsASubfolderThatHoldsARecentFile()
+            Dim sRoot As String = IO.Path.Combine(IO.Path.GetTempPath(), "ClearFolder" & Guid.NewGuid().ToString("N"))
+            Dim sOld As String = IO.Path.Combine(sRoot, "old.txt")
+            Dim sRecent As String = IO.Path.Combine(sRoot, "sub", "recent.txt")
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sRecent))
+            IO.File.WriteAllText(sOld, "old")
+            IO.File.SetLastWriteTime(sOld, Date.Now.AddHours(-3))
+            IO.File.WriteAllText(sRecent, "recent")
+            Try
+                DalvaNia.Globals.ClearFolder(sRoot, True, 2)
+                Assert.False(IO.File.Exists(sOld))
+                Assert.True(IO.File.Exists(sRecent))
+            Finally
+                If IO.Directory.Exists(sRoot) Then IO.Directory.Delete(sRoot, True)
+            End Try
         End Sub
     End Class
 End Namespace

@@ -59,9 +59,10 @@ Friend Class IManageHandler
         End If
         oData = BL.DBManager.GetGalvoNixObject
         IManageHandler.msHandlerCode = sHandlerCode
-        ' Only the user is cleared up front. The password is replaced only when its row is
+        ' The user and password are cleared up front. Each is replaced only when its row is
         ' found or a read fails.
         IManageHandler.IManageUser = String.Empty
+        IManageHandler.IManagePassword = String.Empty
         oHandlerParam = New OleDbParameter("@Handler", OleDbType.VarWChar, 10)
         oHandlerParam.Value = IManageHandler.msHandlerCode
 
@@ -239,9 +240,8 @@ Friend Class IManageHandler
         End Try
         Try
             If (oDataRow IsNot Nothing) Then
-                ' This value is assigned without ToString, and it is read first. If the column
-                ' is null the assignment throws, and server and map-to stay empty.
-                IManageHandler.msIManageDatabase = oDataRow("IManageDatabase")
+                ' Each value is read as text, so a null column gives an empty string.
+                IManageHandler.msIManageDatabase = oDataRow("IManageDatabase").ToString
                 IManageHandler.msIManageServer = oDataRow("IManageInstance").ToString
                 IManageHandler.msIManageMapTo = oDataRow("MatterField").ToString
                 oDataRow = Nothing
@@ -694,10 +694,6 @@ Friend Class IManageHandler
         ' The helper is looked up only in the 32-bit folder. If it is absent, nothing is
         ' attempted.
         oFileName = System.IO.Path.Combine(Globals.S32BitPath, "IMHandler32.exe")
-        ' The start time is taken before waiting on other helper runs, so any Response.xml
-        ' written after this call began, including by a run this call waited for, passes the
-        ' later freshness check.
-        dtStart = Date.Now
         sTempPath = String.Empty
         sTempResponseFile = String.Empty
         Try
@@ -734,6 +730,9 @@ Friend Class IManageHandler
                 oProcess = Nothing
             End If
         End If
+        ' The start time is taken after waiting on other helper runs, so a Response.xml
+        ' written by a run this call waited for fails the later freshness check.
+        dtStart = Date.Now
         Try
             sTempPath = System.IO.Path.GetTempPath
             If (Not System.IO.Directory.Exists(sTempPath)) Then

@@ -48,10 +48,12 @@ Public Class IOManager
                     Try
                         oEvlavelKeyCU = oKeyCU.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
                     Catch ex As Exception
+                        oKeyCU.Close()
                         mnHasFramework = 0
                         Return False
                     End Try
                 End If
+                oKeyCU.Close()
 
                 If oEvlavelKeyCU Is Nothing Then
                     mnHasFramework = 0
@@ -67,11 +69,13 @@ Public Class IOManager
                     oKHFrameworkKeyCU = oEvlavelKeyCU.OpenSubKey("KHFramework", RegistryKeyPermissionCheck.ReadWriteSubTree)
                 Catch ex As Exception
                 End Try
+                oEvlavelKeyCU.Close()
 
                 If oKHFrameworkKeyCU Is Nothing Then
                     mnHasFramework = 0
                     Return False
                 End If
+                oKHFrameworkKeyCU.Close()
 
                 ' If no data object is available, the cache stays at -1. The property returns
                 ' False and the whole check runs again on the next call.
@@ -100,7 +104,7 @@ Public Class IOManager
                             If koDS Is Nothing Then
                                 mnHasFramework = 0
                             Else
-                                mnHasFramework = 1
+                                If mnHasFramework <> 0 Then mnHasFramework = 1
                                 Try
                                     koDS.Dispose()
                                 Catch

@@ -78,6 +78,11 @@ Module RedemptionCode
                 If oSender IsNot Nothing AndAlso oSender.ID IsNot Nothing AndAlso Not String.IsNullOrEmpty(oSender.ID) Then oRDORecipient = g_rdSession.GetAddressEntryFromID(oSender.ID)
             Catch
             End Try
+            Try
+                If oSender IsNot Nothing Then Marshal.ReleaseComObject(oSender)
+            Catch
+            End Try
+            oSender = Nothing
         Else
             Try
                 If oRDOItem.Sender IsNot Nothing Then
@@ -205,10 +210,15 @@ Module RedemptionCode
                                 If oTestStore IsNot Nothing Then
                                     Try
                                         oRDOItem = oTestStore.GetMessageFromID(sEntryID)
-                                        If oRDOItem IsNot Nothing Then Exit For
                                     Catch
                                         oRDOItem = Nothing
                                     End Try
+                                    Try
+                                        Marshal.ReleaseComObject(oTestStore)
+                                    Catch
+                                    End Try
+                                    oTestStore = Nothing
+                                    If oRDOItem IsNot Nothing Then Exit For
                                 End If
                             Next
                         Catch ex2 As Exception

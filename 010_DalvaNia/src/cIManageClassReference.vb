@@ -41,10 +41,10 @@ Class cIManageClassReference
                 For Each lRow As DataRow In lData.Tables(0).Rows
                     Dim lClassReference As New cIManageClassReference
 
-                    lClassReference.EvlavelClass = lRow("EvlavelClass")
-                    lClassReference.EvlavelClassDescription = lRow("EvlavelClassDescription")
-                    lClassReference.IManageClass = lRow("IManageClass")
-                    lClassReference.IManageFolder = lRow("IManageFolder")
+                    lClassReference.EvlavelClass = lRow("EvlavelClass").ToString
+                    lClassReference.EvlavelClassDescription = lRow("EvlavelClassDescription").ToString
+                    lClassReference.IManageClass = lRow("IManageClass").ToString
+                    lClassReference.IManageFolder = lRow("IManageFolder").ToString
 
                     lClassReferences.Add(lClassReference)
                 Next

@@ -26,6 +26,7 @@ Public Class frmAppointmentTop
                     ' Activated does not reset this window.
                     If (DateDiff(DateInterval.Second, ATStrobj.StartedAt, DateTime.Now) > 5) Then
                         KillMyTimers()
+                        Return
                     End If
                 End If
             End If
@@ -110,7 +111,7 @@ Public Class frmAppointmentTop
                         End If
                     End If
                 Catch ex As System.Exception
-
+                    BL.Debug.DebugMessage(2, "Error in frmAppointmentTop_Load : " & ex.Message)
                 End Try
             End If
 
@@ -254,6 +255,8 @@ Public Class frmAppointmentTop
                     dr = dsData.Tables(0).Rows(0)
                     lblClientName.Text = dr("CLNAME").ToString().Trim()
                     lblMatterDescription.Text = dr("Description").ToString().Trim()
+                    BL.DBManager.KillKHDataObject(keyData)
+                Else
                     BL.DBManager.KillKHDataObject(keyData)
                 End If
             Catch ex As System.Exception

@@ -1,9 +1,12 @@
 Public Class CheckingItems
     Private WithEvents mtDoIt As System.Windows.Forms.Timer
+    Private mbTimerStarted As Boolean
 
     Public Event CheckItemsNow()
     Private Sub CheckingItems_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         ' run first timer
+        If Me.mbTimerStarted Then Exit Sub
+        Me.mbTimerStarted = True
         Me.mtDoIt = New System.Windows.Forms.Timer
         ' A 1 ms timer lets the Activated handler return before the check starts, so the form can
         ' paint first.

@@ -2,8 +2,8 @@ Imports LorroRix
 Imports Xunit
 
 Namespace DalvaNiaTests
-    ' 010's own classes that hold no WPF type: the Find in Case list (Windows Forms, under Xvfb),
-    ' OutlookCode's reading of item properties and the temp folder clean-up.
+    ' 010's own classes that hold no WPF type: the Find in Case list and the checking dialog (Windows Forms,
+    ' under Xvfb), OutlookCode's reading of item properties and the temp folder clean-up.
     Public Class DalvaNiaTests
 
         <Fact>
@@ -45,6 +45,39 @@ Namespace DalvaNiaTests
             Finally
                 If IO.Directory.Exists(sRoot) Then IO.Directory.Delete(sRoot, True)
             End Try
+        End Sub
+
+        Private Shared Sub PumpFor(nMilliseconds As Integer)
+            Dim dtUntil As Date = Date.Now.AddMilliseconds(nMilliseconds)
+            Do While Date.Now < dtUntil
+                System.Windows.Forms.Application.DoEvents()
+                System.Threading.Thread.Sleep(10)
+            Loop
+        End Sub
+
+        Private Class ReactivatedCheckingItems
+            Inherits DalvaNia.CheckingItems
+            Public Sub Reactivate()
+                OnActivated(EventArgs.Empty)
+            End Sub
+        End Class
+
+        <Fact>
+        Public Sub CheckingItems_ActivatedAgainWhileTheCheckRuns_ChecksOnce()
+            Dim nChecks As Integer = 0
+            Using oForm As New ReactivatedCheckingItems()
+                AddHandler oForm.CheckItemsNow,
+                    Sub()
+                        nChecks += 1
+                        ' The check shows a dialog; when it closes, the form is activated again.
+                        If nChecks = 1 Then oForm.Reactivate()
+                        PumpFor(300)
+                    End Sub
+                oForm.Show()
+                oForm.Reactivate()
+                PumpFor(500)
+            End Using
+            Assert.Equal(1, nChecks)
         End Sub
     End Class
 End Namespace

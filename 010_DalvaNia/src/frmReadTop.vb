@@ -95,8 +95,6 @@ Public Class frmReadTop
                 Exit Sub
             End If
 
-            oRTC.SetClientAndMatter("*", "*", "*", True, String.Empty)
-
             Try
                 sSQL = ""
                 ' For an Integer, comparing with Nothing tests against 0. A track reference of 0

@@ -389,7 +389,7 @@ Public Class frmSendTop
         Dim bCancelled As Boolean
         Dim oDoc As Xml.XmlDocument = Nothing
         Dim oRow As KHWPFMatSearch.MatterListEntry = Nothing
-        Dim oKHData As GalvoNix.KHData
+        Dim oKHData As GalvoNix.KHData = Nothing
         Dim oList As List(Of KHWPFMatSearch.MatterSearchChoice)
         Dim entry As KHWPFMatSearch.MatterSearchChoice
         Dim strPrefix As String
@@ -462,6 +462,14 @@ Public Class frmSendTop
 
         Catch ex As Exception
             ' Errors return "", so callers treat them the same as a cancel.
+            EventHandler.PauseReprocessing = False
+            If Not oKHData Is Nothing Then
+                Try
+                    oKHData.CloseConnection()
+                Catch
+                End Try
+                oKHData = Nothing
+            End If
             BL.Debug.DebugMessage(2, "Error in GetMatterNumber : " & ex.Message)
             Return ""
         End Try
@@ -816,6 +824,10 @@ Public Class frmSendTop
                         Dim oData As GalvoNix.KHData = DalvaNia.BL.DBManager.GetGalvoNixObject()
                         If oData Is Nothing Then
                             Globals.gbOffline = True
+                        End If
+                        If Globals.gbOffline AndAlso Not oData Is Nothing Then
+                            DalvaNia.BL.DBManager.KillKHDataObject(oData)
+                            oData = Nothing
                         End If
 
                         If Not Globals.gbOffline Then
@@ -1465,7 +1477,7 @@ Public Class frmSendTop
                 If Not String.IsNullOrEmpty(sRef) Then
                     msCaseRef = sRef
                     Try
-                        Me.SetClientNameAndDescription(sRef)
+                        Me.SetClientNameAndDescription(msCaseRef)
                     Catch
                     End Try
                     Try

@@ -92,10 +92,14 @@ Public Class AzureAuthentication
 		msReAuthProvider = sAzureProvider
 		' Only one sign-in runs at a time. A nested call returns with the ByRef outputs untouched.
 		If moAuth IsNot Nothing Then Exit Sub
-		moAuth = New Evlavel365Authentication(sAzureMaster)
-		moAuth.ShowDialog()
+		Dim oAuth As New Evlavel365Authentication(sAzureMaster)
+		moAuth = oAuth
+		oAuth.ShowDialog()
+		' Reauthorize closed this dialog and ran a sign-in of its own, so this call leaves the outputs
+		' untouched and cancels nothing.
+		If moAuth IsNot oAuth Then Exit Sub
 		' On cancel nothing is stored and the outputs keep their passed-in values.
-		If moAuth.Cancelled Then
+		If oAuth.Cancelled Then
 			bCancelled = True
 			GalvoNix.KHData.CancelAzureLogin()
 			RaiseMustEnd()
@@ -103,10 +107,11 @@ Public Class AzureAuthentication
 			Return
 		End If
 		Dim oAppKey As Microsoft.Win32.RegistryKey = RegCode.GetAppRegistryKey()
-		Dim sValue As String = Encryption.Encrypt(moAuth.AccessToken & "rpaz_nfx_bo0?" & Format(Date.Now, "yyyyMMdd"))
+		If oAppKey IsNot Nothing Then oAppKey.Dispose()
+		Dim sValue As String = Encryption.Encrypt(oAuth.AccessToken & "rpaz_nfx_bo0?" & Format(Date.Now, "yyyyMMdd"))
 		Evlavel365Authentication.SetRoamingValue("RP", sValue)
 		Dim sConnection As String = String.Empty
-		sConnection = moAuth.ConnectionString.Trim
+		sConnection = oAuth.ConnectionString.Trim
 		sValue = Encryption.Encrypt(sConnection)
 		Evlavel365Authentication.SetRoamingValue("RQ", sValue)
 		' Keys match by prefix, ignoring case, so "user id" counts as user. Password or pwd may
@@ -187,7 +192,7 @@ Public Class AzureAuthentication
 
 		End Try
 
-		sAzureEmailAddress = moAuth.EmailAddress
+		sAzureEmailAddress = oAuth.EmailAddress
 		sValue = Encryption.Encrypt(sAzureEmailAddress)
 		Evlavel365Authentication.SetRoamingValue("RR", sValue)
 

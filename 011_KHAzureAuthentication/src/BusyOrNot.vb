@@ -11,7 +11,7 @@ Friend Class BusyOrNot
 	Public Shared Sub SetBusy()
 		If StayBusy Then Exit Sub
 		' A call made while already busy keeps the running timer instead of restarting it.
-		If bBusy Then Exit Sub
+		If bBusy AndAlso moDT IsNot Nothing Then Exit Sub
 		If moDT IsNot Nothing Then
 			Try
 				moDT.Stop()

@@ -785,8 +785,8 @@ Partial Public Class Evlavel365Authentication
                 End Try
                 oDataStream = Nothing
                 oWebRequest = Nothing
-                AzureAuthenticationFailed()
             End If
+            AzureAuthenticationFailed()
             Return
         End Try
 
@@ -846,6 +846,11 @@ Partial Public Class Evlavel365Authentication
                         End Try
                         If Not oRegistryKey Is Nothing Then
                             SetRoamingValue("RK", "False")
+                            Try
+                                oRegistryKey.Dispose()
+                            Catch
+                            End Try
+                            oRegistryKey = Nothing
                         End If
                         AzureAuthenticationFailed()
                         GetWindow(Me).Close()
@@ -876,6 +881,11 @@ Partial Public Class Evlavel365Authentication
             End Try
             If Not oRegistryKey Is Nothing Then
                 SetRoamingValue("RK", "False")
+                Try
+                    oRegistryKey.Dispose()
+                Catch
+                End Try
+                oRegistryKey = Nothing
             End If
             oWebRequest = Nothing
             AzureAuthenticationFailed()
@@ -1057,8 +1067,8 @@ Partial Public Class Evlavel365Authentication
                         End Try
                         oDataStream = Nothing
                         oWebRequest = Nothing
-                        AzureAuthenticationFailed()
                     End If
+                    AzureAuthenticationFailed()
 
                     Return
                 End Try

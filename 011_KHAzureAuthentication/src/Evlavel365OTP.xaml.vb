@@ -115,9 +115,17 @@ Public Class Evlavel365OTP
       ' Send this to the server
       Dim response As HttpWebResponse = Nothing
       Try
-        ' A status that isn't a success raises a WebException here, so the dialog returns
-        ' without reading a body and stays open.
+        ' A status that isn't a success raises a WebException here: its response is released,
+        ' the user is told, and the dialog stays open for another try.
         response = TryCast(request.GetResponse, HttpWebResponse)
+      Catch ex As WebException When ex.Response IsNot Nothing
+        Try
+          ex.Response.Close()
+        Catch innerEx As Exception
+        End Try
+        MessageBox.Show(ResCode.GetResourceString("AzureAuthenticationFailure"), ResCode.GetResourceString("CannotProceed"), MessageBoxButton.OK, MessageBoxImage.Error)
+        request = Nothing
+        Return
       Catch ex As Exception
         request = Nothing
         Return

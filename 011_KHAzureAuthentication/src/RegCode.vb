@@ -45,9 +45,11 @@ Friend Class RegCode
       Try
         rkKHSoftware = rkCUSoftware.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
       Catch ex As Exception
+        rkCUSoftware.Close()
         Return Nothing
       End Try
     End If
+    rkCUSoftware.Close()
     If rkKHSoftware Is Nothing Then
       Return Nothing
     End If
@@ -62,9 +64,11 @@ Friend Class RegCode
       Try
         rkAppSoftware = rkKHSoftware.CreateSubKey(sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
       Catch ex As Exception
+        rkKHSoftware.Close()
         Return Nothing
       End Try
     End If
+    rkKHSoftware.Close()
     If rkAppSoftware Is Nothing Then
       Return Nothing
     End If
@@ -98,14 +102,16 @@ Friend Class RegCode
       If String.IsNullOrEmpty(msAzureDeviceID) Then
         ' Still nothing?  Force one through here:
         Dim sTmpID As String = String.Empty
-        ' Loops until encryption, storing and decryption all succeed. If one of them keeps
-        ' throwing, this never returns.
+        ' Loops until encryption, storing and decryption all succeed. If one of them
+        ' throws, the ID stays empty and the next call tries again.
         While String.IsNullOrEmpty(sTmpID)
           Try
             sTmpID = Encryption.Encrypt(System.Guid.NewGuid.ToString)
             Evlavel365Authentication.SetRoamingValue("RO", sTmpID)
             sTmpID = Encryption.Decrypt(sTmpID)
           Catch ex As Exception
+            sTmpID = String.Empty
+            Exit While
           End Try
         End While
         msAzureDeviceID = sTmpID

@@ -54,6 +54,10 @@ Friend Class ResCode
       End Try
     End Try
 
+    If sLoadedString Is Nothing Then
+      Return ""
+    End If
+
     ' Value i replaces "%" plus two digits: the first value replaces "%01" and the twelfth
     ' "%12". A null value is inserted as "".
     For i As Integer = sValues.Length To 1 Step -1

@@ -99,6 +99,7 @@ Partial Public Class DocManager
                         oApp = GetObject("", "Word.Application")
                         If oApp IsNot Nothing Then
                             ex = Nothing
+                            bReleaseOwner = True
                         End If
                     Catch ex1 As Exception
                         If ex Is Nothing Then
@@ -248,6 +249,7 @@ LabelSkip:
                 Catch
 
                 End Try
+                bReleaseOwner = False
 
             End If
 
@@ -262,26 +264,31 @@ LabelSkip:
                 If xDoc IsNot Nothing Then
                     ' Expects a root element named evlavel whose lastevlavelsave attribute
                     ' holds digits in the same yyyyMMddHHmmssfff form, since the value is
-                    ' parsed straight to Int64.
+                    ' parsed back to a date in that form.
                     Dim attrib As XmlAttribute = CType(CType(xDoc.SelectSingleNode("evlavel"), XmlElement).Attributes.GetNamedItem("lastevlavelsave"), XmlAttribute)
                     If bFixEvlavelXML Then
-                        ' Both stamps are compared as yyyyMMddHHmmssfff digit numbers, not as
-                        ' elapsed time. Within one minute a gap of 5000 is five seconds.
-                        ' Across a minute boundary the digits jump: 12:00:59.999 ends in
-                        ' 120059999 and 12:01:00.000 ends in 120100000, a difference of 40001.
-                        Dim ftime As Int64 = Convert.ToInt64(fileLastWrite.ToString("yyyyMMddHHmmssfff"))
-                        Dim xtime As Int64 = Convert.ToInt64(attrib.Value)
-                        If Math.Abs(ftime - xtime) > 5000 Then
+                        ' The stamp and the file time may differ by five seconds.
+                        Dim xtime As Date = Date.ParseExact(attrib.Value, "yyyyMMddHHmmssfff", Globalization.CultureInfo.CurrentCulture)
+                        If Math.Abs((fileLastWrite - xtime).TotalMilliseconds) > 5000 Then
                             fixedlxml = True
-                            SetEvlavelXML(sOriginal, sPathTemp, bUTC)
+                            Dim exevlavelfix As Exception = SetEvlavelXML(sOriginal, sPathTemp, bUTC)
+                            If exevlavelfix IsNot Nothing Then
+                                DocManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError
+                                DocManagerResult.DocManagerException = exevlavelfix
+                                Try
+                                    If DirectoryExists(sPathTemp) Then DirectoryDelete(sPathTemp, True)
+                                Catch
+
+                                End Try
+                                Return DocManagerResult
+                            End If
                         End If
                     Else
                         ' Without the fix flag a stamp mismatch is not repaired. Dropping xDoc
                         ' sends the file through the full Word conversion below instead of the
                         ' early return.
-                        Dim ftime As Int64 = Convert.ToInt64(fileLastWrite.ToString("yyyyMMddHHmmssfff"))
-                        Dim xtime As Int64 = Convert.ToInt64(attrib.Value)
-                        If Math.Abs(ftime - xtime) > 5000 Then
+                        Dim xtime As Date = Date.ParseExact(attrib.Value, "yyyyMMddHHmmssfff", Globalization.CultureInfo.CurrentCulture)
+                        If Math.Abs((fileLastWrite - xtime).TotalMilliseconds) > 5000 Then
                             xDoc = Nothing ' delink this with the document
                         End If
                     End If
@@ -435,7 +442,10 @@ LabelSkip:
         If oApp Is Nothing Then
             Try
                 oApp = GetObject("", "Word.Application")
-                If oApp IsNot Nothing Then lastException = Nothing
+                If oApp IsNot Nothing Then
+                    lastException = Nothing
+                    bReleaseObject = True
+                End If
             Catch ex As Exception
                 ' Keeps the first error seen, so the reported cause comes from the earliest
                 ' attempt that failed.
@@ -454,9 +464,9 @@ LabelSkip:
 
                 If oApp IsNot Nothing Then
                     lastException = Nothing
-                    ' Only an instance created here is marked as owned. Cleanup quits an owned
-                    ' instance but only releases a borrowed one, leaving its other documents
-                    ' open.
+                    ' Only an instance created here or by GetObject above is marked as owned.
+                    ' Cleanup quits an owned instance but only releases a borrowed one, leaving
+                    ' its other documents open.
                     bReleaseObject = True
                 End If
             Catch ex As Exception
@@ -1162,7 +1172,7 @@ LabelExit2:
 
         End Try
 
-        If bReleaseObject Then
+        If bReleaseObject OrElse bReleaseOwner Then
             Try
                 If oApp IsNot Nothing Then
                     oApp.Quit(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)

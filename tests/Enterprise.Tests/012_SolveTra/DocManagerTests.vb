@@ -23,14 +23,15 @@ Namespace SolveTraTests
         End Sub
 
         ' A package holding evlavel.xml stamped mdtStamp, with the file's write time set to match.
-        Private Function MakeStamped(sName As String) As String
+        Private Function MakeStamped(sName As String, Optional dtStamp As Date = Nothing) As String
+            If dtStamp = Nothing Then dtStamp = mdtStamp
             Dim sFile As String = Path.Combine(msDir, sName)
             Using z As New LanneVan.ZipFile(sFile)
                 z.UpdateEntry("[Content_Types].xml", Text.Encoding.UTF8.GetBytes("<Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""/>"))
-                z.UpdateEntry("evlavel.xml", Text.Encoding.UTF8.GetBytes("<evlavel lastevlavelsave=""" & mdtStamp.ToString("yyyyMMddHHmmssfff") & """/>"))
+                z.UpdateEntry("evlavel.xml", Text.Encoding.UTF8.GetBytes("<evlavel lastevlavelsave=""" & dtStamp.ToString("yyyyMMddHHmmssfff") & """/>"))
                 z.Save(sFile)
             End Using
-            File.SetLastWriteTime(sFile, mdtStamp)
+            File.SetLastWriteTime(sFile, dtStamp)
             Return sFile
         End Function
 
@@ -43,6 +44,19 @@ Namespace SolveTraTests
             Assert.Equal(DocManagerResult.ExceptionCode.NoException, r.DocManagerExceptionCode)
             Assert.Equal(DocManagerResult.AdditionalOutputCode.FileAlreadyConvertedSuccessfully, r.DocManagerAdditionalOutputCode)
             Assert.Equal(mdtStamp, File.GetLastWriteTime(sDoc))
+        End Sub
+
+        ' A stamp two seconds before the file time still counts, also across a minute boundary.
+        <Theory>
+        <InlineData(False)>
+        <InlineData(True)>
+        Public Sub StampTwoSecondsOffAcrossMinuteIsAlreadyConverted(bFixEvlavelXML As Boolean)
+            Dim dtStamp As New Date(2024, 1, 2, 3, 4, 59)
+            Dim sDoc As String = MakeStamped("Letter.docx", dtStamp)
+            File.SetLastWriteTime(sDoc, dtStamp.AddSeconds(2))
+            Dim r As DocManagerResult = DocManager.ConvertDocument(sDoc, String.Empty, False, bFixEvlavelXML, False)
+            Assert.Null(r.DocManagerException)
+            Assert.Equal(DocManagerResult.AdditionalOutputCode.FileAlreadyConvertedSuccessfully, r.DocManagerAdditionalOutputCode)
         End Sub
 
         ' Into another folder (created on the way) the .docx is copied, keeping its write time.

@@ -134,24 +134,22 @@ Partial Public Class DocManager
             End Try
         End If
 
-        If oException Is Nothing Then
-            Try
-                ' The package is saved only when every part succeeded, and the source file is
-                ' overwritten in place.
-                oZipFile.Save(sPath)
-            Catch ex As Exception
-                oException = ex
-            Finally
-                If Not oZipFile Is Nothing Then
-                    ' Disposal errors are swallowed so they cannot replace the save result.
-                    Try
-                        oZipFile.Dispose()
-                    Catch ex As Exception
-                    End Try
-                    oZipFile = Nothing
-                End If
-            End Try
-        End If
+        Try
+            ' The package is saved only when every part succeeded, and the source file is
+            ' overwritten in place.
+            If oException Is Nothing Then oZipFile.Save(sPath)
+        Catch ex As Exception
+            oException = ex
+        Finally
+            If Not oZipFile Is Nothing Then
+                ' Disposal errors are swallowed so they cannot replace the save result.
+                Try
+                    oZipFile.Dispose()
+                Catch ex As Exception
+                End Try
+                oZipFile = Nothing
+            End If
+        End Try
 
         Return oException
     End Function
@@ -184,21 +182,19 @@ Partial Public Class DocManager
             End Try
         End If
 
-        If oException Is Nothing Then
-            Try
-                oZipFile.Save(sPath)
-            Catch ex As Exception
-                oException = ex
-            Finally
-                If Not oZipFile Is Nothing Then
-                    Try
-                        oZipFile.Dispose()
-                    Catch ex As Exception
-                    End Try
-                    oZipFile = Nothing
-                End If
-            End Try
-        End If
+        Try
+            If oException Is Nothing Then oZipFile.Save(sPath)
+        Catch ex As Exception
+            oException = ex
+        Finally
+            If Not oZipFile Is Nothing Then
+                Try
+                    oZipFile.Dispose()
+                Catch ex As Exception
+                End Try
+                oZipFile = Nothing
+            End If
+        End Try
 
         Return oException
     End Function

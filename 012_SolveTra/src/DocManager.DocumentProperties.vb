@@ -72,15 +72,15 @@ Partial Public Class DocManager
             Dim oFooterX As XmlDocument = Nothing
             Dim oXatt As XmlAttribute = Nothing
             ' When custom.xml is absent, the package relationships must also point at it. That
-            ' entry is added only if none with the target "custom.xml" is found.
+            ' entry is added only if none with the target "docProps/custom.xml" is found.
             If Not bPropertyExists Then
                 oArchive.ExtractSelectedEntry("_rels\.rels", sTempDir)
                 oFooterX = New XmlDocument()
                 oFooterX.Load(System.IO.Path.Combine(sTempDir, "_rels\.rels"))
                 Dim oNsMgr As XmlNamespaceManager = New XmlNamespaceManager(oFooterX.NameTable)
                 oNsMgr.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships")
-                ' The existing relationship is matched on the literal Target value "custom.xml".
-                Dim oElr As XmlElement = CType(oFooterX.SelectSingleNode("w:Relationships/w:Relationship[@Target=""custom.xml""]", oNsMgr), XmlElement)
+                ' The existing relationship is matched on the literal Target value "docProps/custom.xml".
+                Dim oElr As XmlElement = CType(oFooterX.SelectSingleNode("w:Relationships/w:Relationship[@Target=""docProps/custom.xml""]", oNsMgr), XmlElement)
                 If oElr Is Nothing Then
                     ' We do not yet find reference to entry for custom.xml
                     ' Now create it! First figure out the number of "Relationship" -tags being used
@@ -113,14 +113,28 @@ Partial Public Class DocManager
                     oXatt.Value = "rId" & (iCount + 1).ToString()
                     oElr.Attributes.SetNamedItem(oXatt)
                     oXatt = oFooterX.CreateAttribute("Type")
-                    oXatt.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/xml"
+                    oXatt.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties"
                     oElr.Attributes.SetNamedItem(oXatt)
                     oXatt = oFooterX.CreateAttribute("Target")
-                    oXatt.Value = "custom.xml"
+                    oXatt.Value = "docProps/custom.xml"
                     oElr.Attributes.SetNamedItem(oXatt)
                     oFooterX.Save(System.IO.Path.Combine(sTempDir, "_rels\.rels"))
                     ' The edited .rels is written back into the archive from the temp folder.
                     oArchive.UpdateFile(sTempDir, "_rels", ".rels")
+                End If
+                ' The part also needs its content type, or Office does not read it.
+                oArchive.ExtractSelectedEntry("[Content_Types].xml", sTempDir)
+                Dim oTypesX As XmlDocument = New XmlDocument()
+                oTypesX.Load(System.IO.Path.Combine(sTempDir, "[Content_Types].xml"))
+                Dim oTypesNsMgr As XmlNamespaceManager = New XmlNamespaceManager(oTypesX.NameTable)
+                oTypesNsMgr.AddNamespace("t", "http://schemas.openxmlformats.org/package/2006/content-types")
+                If oTypesX.SelectSingleNode("t:Types/t:Override[@PartName=""/docProps/custom.xml""]", oTypesNsMgr) Is Nothing Then
+                    Dim oOverride As XmlElement = oTypesX.CreateElement("Override", "http://schemas.openxmlformats.org/package/2006/content-types")
+                    oOverride.SetAttribute("PartName", "/docProps/custom.xml")
+                    oOverride.SetAttribute("ContentType", "application/vnd.openxmlformats-officedocument.custom-properties+xml")
+                    oTypesX.DocumentElement.AppendChild(oOverride)
+                    oTypesX.Save(System.IO.Path.Combine(sTempDir, "[Content_Types].xml"))
+                    oArchive.UpdateFile(sTempDir, "[Content_Types].xml")
                 End If
             End If
 
@@ -278,7 +292,9 @@ Partial Public Class DocManager
                     ' never appears as one string, so it is left as it is.
                     If xmlDoc.OuterXml.IndexOf("[DIA:TrackReference]") > -1 Then
                         ' Drop in track reference
-                        xmlDoc.LoadXml(xmlDoc.OuterXml.Replace("[DIA:TrackReference]", sEvlavelTrackReference))
+                        Dim oElt As XmlElement = xmlDoc.CreateElement("test")
+                        oElt.InnerText = sEvlavelTrackReference
+                        xmlDoc.LoadXml(xmlDoc.OuterXml.Replace("[DIA:TrackReference]", oElt.InnerXml))
                     End If
                     If xmlDoc.OuterXml.IndexOf("[DIA:Document]") > -1 Then
                         ' Drop in document name
@@ -326,7 +342,7 @@ Partial Public Class DocManager
                             oFollowupNode = CType(oFollowupNode.NextSibling, XmlElement)
                             If oFollowupNode IsNot Nothing Then
                                 oFollowupNode = CType(oFollowupNode.SelectSingleNode("w:t", xmlManager), XmlElement)
-                                oFollowupNode.InnerText = sEvlavelSiteID
+                                If oFollowupNode IsNot Nothing Then oFollowupNode.InnerText = sEvlavelSiteID
                             End If
                         End If
                     Next
@@ -349,7 +365,7 @@ Partial Public Class DocManager
                             oFollowupNode = CType(oFollowupNode.NextSibling, XmlElement)
                             If oFollowupNode IsNot Nothing Then
                                 oFollowupNode = CType(oFollowupNode.SelectSingleNode("w:t", xmlManager), XmlElement)
-                                oFollowupNode.InnerText = sEvlavelTrackReference
+                                If oFollowupNode IsNot Nothing Then oFollowupNode.InnerText = sEvlavelTrackReference
                             End If
                         End If
                     Next
@@ -372,7 +388,7 @@ Partial Public Class DocManager
                             oFollowupNode = CType(oFollowupNode.NextSibling, XmlElement)
                             If oFollowupNode IsNot Nothing Then
                                 oFollowupNode = CType(oFollowupNode.SelectSingleNode("w:t", xmlManager), XmlElement)
-                                oFollowupNode.InnerText = sEvlavelVersionNumber
+                                If oFollowupNode IsNot Nothing Then oFollowupNode.InnerText = sEvlavelVersionNumber
                             End If
                         End If
                     Next
@@ -421,7 +437,9 @@ Partial Public Class DocManager
                         xmlDoc.Load(sPathX)
                         If xmlDoc.OuterXml.IndexOf("[DIA:TrackReference]") > -1 Then
                             ' Drop in track reference
-                            xmlDoc.LoadXml(xmlDoc.OuterXml.Replace("[DIA:TrackReference]", sEvlavelTrackReference))
+                            Dim oElt As XmlElement = xmlDoc.CreateElement("test")
+                            oElt.InnerText = sEvlavelTrackReference
+                            xmlDoc.LoadXml(xmlDoc.OuterXml.Replace("[DIA:TrackReference]", oElt.InnerXml))
                         End If
                         If xmlDoc.OuterXml.IndexOf("[DIA:Document]") > -1 Then
                             ' Drop in document name
@@ -453,7 +471,7 @@ Partial Public Class DocManager
                                 oFollowupNode = CType(oFollowupNode.NextSibling, XmlElement)
                                 If oFollowupNode IsNot Nothing Then
                                     oFollowupNode = CType(oFollowupNode.SelectSingleNode("w:t", xmlManager), XmlElement)
-                                    oFollowupNode.InnerText = sEvlavelSiteID
+                                    If oFollowupNode IsNot Nothing Then oFollowupNode.InnerText = sEvlavelSiteID
                                 End If
                             End If
                         Next
@@ -476,7 +494,7 @@ Partial Public Class DocManager
                                 oFollowupNode = CType(oFollowupNode.NextSibling, XmlElement)
                                 If oFollowupNode IsNot Nothing Then
                                     oFollowupNode = CType(oFollowupNode.SelectSingleNode("w:t", xmlManager), XmlElement)
-                                    oFollowupNode.InnerText = sEvlavelTrackReference
+                                    If oFollowupNode IsNot Nothing Then oFollowupNode.InnerText = sEvlavelTrackReference
                                 End If
                             End If
                         Next
@@ -499,7 +517,7 @@ Partial Public Class DocManager
                                 oFollowupNode = CType(oFollowupNode.NextSibling, XmlElement)
                                 If oFollowupNode IsNot Nothing Then
                                     oFollowupNode = CType(oFollowupNode.SelectSingleNode("w:t", xmlManager), XmlElement)
-                                    oFollowupNode.InnerText = sEvlavelVersionNumber
+                                    If oFollowupNode IsNot Nothing Then oFollowupNode.InnerText = sEvlavelVersionNumber
                                 End If
                             End If
                         Next
@@ -539,7 +557,9 @@ Partial Public Class DocManager
                         xmlDoc.Load(sPathX)
                         If xmlDoc.OuterXml.IndexOf("[DIA:TrackReference]") > -1 Then
                             ' Drop in track reference
-                            xmlDoc.LoadXml(xmlDoc.OuterXml.Replace("[DIA:TrackReference]", sEvlavelTrackReference))
+                            Dim oElt As XmlElement = xmlDoc.CreateElement("test")
+                            oElt.InnerText = sEvlavelTrackReference
+                            xmlDoc.LoadXml(xmlDoc.OuterXml.Replace("[DIA:TrackReference]", oElt.InnerXml))
                         End If
                         If xmlDoc.OuterXml.IndexOf("[DIA:Document]") > -1 Then
                             ' Drop in document name
@@ -571,7 +591,7 @@ Partial Public Class DocManager
                                 oFollowupNode = CType(oFollowupNode.NextSibling, XmlElement)
                                 If oFollowupNode IsNot Nothing Then
                                     oFollowupNode = CType(oFollowupNode.SelectSingleNode("w:t", xmlManager), XmlElement)
-                                    oFollowupNode.InnerText = sEvlavelSiteID
+                                    If oFollowupNode IsNot Nothing Then oFollowupNode.InnerText = sEvlavelSiteID
                                 End If
                             End If
                         Next
@@ -594,7 +614,7 @@ Partial Public Class DocManager
                                 oFollowupNode = CType(oFollowupNode.NextSibling, XmlElement)
                                 If oFollowupNode IsNot Nothing Then
                                     oFollowupNode = CType(oFollowupNode.SelectSingleNode("w:t", xmlManager), XmlElement)
-                                    oFollowupNode.InnerText = sEvlavelTrackReference
+                                    If oFollowupNode IsNot Nothing Then oFollowupNode.InnerText = sEvlavelTrackReference
                                 End If
                             End If
                         Next
@@ -617,7 +637,7 @@ Partial Public Class DocManager
                                 oFollowupNode = CType(oFollowupNode.NextSibling, XmlElement)
                                 If oFollowupNode IsNot Nothing Then
                                     oFollowupNode = CType(oFollowupNode.SelectSingleNode("w:t", xmlManager), XmlElement)
-                                    oFollowupNode.InnerText = sEvlavelVersionNumber
+                                    If oFollowupNode IsNot Nothing Then oFollowupNode.InnerText = sEvlavelVersionNumber
                                 End If
                             End If
                         Next

@@ -59,6 +59,35 @@ Namespace SolveTraTests
             Assert.Equal(DocManagerResult.AdditionalOutputCode.FileAlreadyConvertedSuccessfully, r.DocManagerAdditionalOutputCode)
         End Sub
 
+        ' A .docx with no custom properties, whose body holds the track reference placeholder and a
+        ' DOCPROPERTY field with an empty result.
+        Private Function MakePropertiesDocx() As String
+            Dim sDoc As String = Path.Combine(msDir, "Props.docx")
+            Using d = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Create(sDoc, DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
+                d.AddMainDocumentPart().Document = New DocumentFormat.OpenXml.Wordprocessing.Document(New DocumentFormat.OpenXml.Wordprocessing.Body(
+                    New DocumentFormat.OpenXml.Wordprocessing.Paragraph(New DocumentFormat.OpenXml.Wordprocessing.Run(New DocumentFormat.OpenXml.Wordprocessing.Text("Ref [DIA:TrackReference]"))),
+                    New DocumentFormat.OpenXml.Wordprocessing.Paragraph(
+                        New DocumentFormat.OpenXml.Wordprocessing.Run(New DocumentFormat.OpenXml.Wordprocessing.FieldChar() With {.FieldCharType = DocumentFormat.OpenXml.Wordprocessing.FieldCharValues.Begin}),
+                        New DocumentFormat.OpenXml.Wordprocessing.Run(New DocumentFormat.OpenXml.Wordprocessing.FieldCode(" DOCPROPERTY EvlavelSiteID ")),
+                        New DocumentFormat.OpenXml.Wordprocessing.Run(New DocumentFormat.OpenXml.Wordprocessing.FieldChar() With {.FieldCharType = DocumentFormat.OpenXml.Wordprocessing.FieldCharValues.Separate}),
+                        New DocumentFormat.OpenXml.Wordprocessing.Run(),
+                        New DocumentFormat.OpenXml.Wordprocessing.Run(New DocumentFormat.OpenXml.Wordprocessing.FieldChar() With {.FieldCharType = DocumentFormat.OpenXml.Wordprocessing.FieldCharValues.End}))))
+            End Using
+            Return sDoc
+        End Function
+
+        ' The properties land where Word reads them, and a track reference with "&" goes into the body as text.
+        <Fact>
+        Public Sub DocumentPropertiesAreAddedAndTrackReferenceIsText()
+            Dim sDoc As String = MakePropertiesDocx()
+            Dim r As DocManagerResult = DocManager.SetEvlavelDocumentProperties(sDoc, "12", "A&B", "M1", "3", "Letter")
+            Assert.Null(r.DocManagerException)
+            Using d = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Open(sDoc, False)
+                Assert.Contains("Ref A&B", d.MainDocumentPart.Document.Body.InnerText)
+                Assert.Contains("<vt:lpwstr>A&amp;B</vt:lpwstr>", d.CustomFilePropertiesPart.Properties.OuterXml)
+            End Using
+        End Sub
+
         ' Into another folder (created on the way) the .docx is copied, keeping its write time.
         <Fact>
         Public Sub StampedDocxIsCopiedToNewTarget()

@@ -146,7 +146,8 @@ Class DBCode
             Return iRecordsAffected
 
         Catch ex As Exception
-            Return Nothing
+            msLastError = ex.Message
+            Return -1
         End Try
 
     End Function

@@ -46,8 +46,8 @@ Partial Friend Class DependentActionsDialog
     End Sub
 
     Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click
-        ' OK closes through HandleCancel, so pressing OK leaves Cancelled True.
-        HandleCancel()
+        ' OK closes through HandleAccepted, so pressing OK sets Cancelled False.
+        HandleAccepted()
     End Sub
 
 End Class

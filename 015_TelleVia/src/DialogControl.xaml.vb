@@ -568,9 +568,8 @@ Partial Class DialogControl
         End Try
 
         If Me.gbHeaderDoubleClicked Then
-            If mbCanMaximize Then
-                Me.ToggleMax()
-            End If
+            ' The press already toggled the window state, so the release only clears the flag.
+            Me.gbHeaderDoubleClicked = False
         End If
     End Sub
 

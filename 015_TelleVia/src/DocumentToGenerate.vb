@@ -229,8 +229,8 @@ Public Class DocumentToGenerate
                 sMirrorRemaining = sSourceRemaining & ".mirror"
 
                 ' A cached copy is used as is, with no call to Azure and no staleness check.
-                ' The map stores the local copy, so later instances with this path get that
-                ' copy, while this instance keeps the path as given.
+                ' The map stores the local copy, and this instance and later instances with
+                ' this path get that copy.
                 If IO.File.Exists(IO.Path.Combine(sExpectedLocalPath, sSourceRemaining)) = True Then
                     mnPrecedentExists = 1
 
@@ -238,8 +238,8 @@ Public Class DocumentToGenerate
 
                     moPrecedentsInAzure.Add(oInAzure.msOriginalPath, oInAzure)
 
-                    ' got to this successfully so we can just set the path to the UNC 
-                    msFilePathUNC = value
+                    ' got to this successfully so we can just set the path to the cached copy
+                    msFilePathUNC = oInAzure.msCalculatedPath
                     Exit Property
                 End If
 

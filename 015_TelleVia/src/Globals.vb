@@ -34,14 +34,18 @@ Partial Friend Class Globals
 		Dim sValue As String
 		Dim oFrameworkSubkey As RegistryKey = GetFrameworkRegistryKey()
 
-		sValue = CStr(oFrameworkSubkey.GetValue("UseAdobeForPreview", "Adobe"))
-		If sValue = "False" Then
-			oFrameworkSubkey.SetValue("UseAdobeForPreview", "Moon")
-			sValue = "Moon"
-		ElseIf sValue = "True" Then
-			oFrameworkSubkey.SetValue("UseAdobeForPreview", "Adobe")
-			sValue = "Adobe"
-		End If
+		Try
+			sValue = CStr(oFrameworkSubkey.GetValue("UseAdobeForPreview", "Adobe"))
+			If sValue = "False" Then
+				oFrameworkSubkey.SetValue("UseAdobeForPreview", "Moon")
+				sValue = "Moon"
+			ElseIf sValue = "True" Then
+				oFrameworkSubkey.SetValue("UseAdobeForPreview", "Adobe")
+				sValue = "Adobe"
+			End If
+		Finally
+			If oFrameworkSubkey IsNot Nothing Then oFrameworkSubkey.Close()
+		End Try
 		GetAdobeViewer = sValue
 
 	End Function
@@ -95,6 +99,7 @@ Partial Friend Class Globals
 				EvlavelKey = SoftwareKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
 			Catch Excep As Exception
 
+					SoftwareKey.Close()
 					GetFrameworkRegistryKey = Nothing
 					Exit Function
 			End Try
@@ -104,6 +109,7 @@ Partial Friend Class Globals
 
 		If EvlavelKey Is Nothing = True Then
 
+				SoftwareKey.Close()
 				GetFrameworkRegistryKey = Nothing
 				Exit Function
 		End If
@@ -121,12 +127,16 @@ Partial Friend Class Globals
 				FrameworkSubkey = EvlavelKey.CreateSubKey(sSubKeyName, RegistryKeyPermissionCheck.ReadWriteSubTree)
 			Catch Excep As Exception
 
+					EvlavelKey.Close()
+					SoftwareKey.Close()
 					GetFrameworkRegistryKey = Nothing
 					Exit Function
 			End Try
 
 		End If
 
+		EvlavelKey.Close()
+		SoftwareKey.Close()
 		If FrameworkSubkey Is Nothing = True Then
 				GetFrameworkRegistryKey = Nothing
 				Exit Function

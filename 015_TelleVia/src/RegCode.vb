@@ -31,13 +31,15 @@ Class RegCode
         Try
             rkLatest = rk.OpenSubKey("CurVer", RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
-            Return 0
+            rkLatest = Nothing
         End Try
+        rk.Close()
 
         If rkLatest Is Nothing Then Return 0
 
         ' A missing default value falls back to "0", so the result is then 0.
         skey = rkLatest.GetValue("", "0").ToString
+        rkLatest.Close()
 
         Try
             ' Keeps the text after the last dot. With no dot, LastIndexOf gives -1, so the whole
@@ -104,9 +106,10 @@ Class RegCode
             Try
                 rkEvlavel = rkCompany.CreateSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                Return Nothing
+                rkEvlavel = Nothing
             End Try
         End If
+        rkCompany.Close()
         If rkEvlavel Is Nothing Then Return Nothing
 
 
@@ -120,9 +123,10 @@ Class RegCode
             Try
                 rkApp = rkEvlavel.CreateSubKey(sApplication, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                Return Nothing
+                rkApp = Nothing
             End Try
         End If
+        rkEvlavel.Close()
         If rkApp Is Nothing Then Return Nothing
 
 
@@ -166,9 +170,10 @@ Class RegCode
             Try
                 rkEvlavel = rkCompany.CreateSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                Return Nothing
+                rkEvlavel = Nothing
             End Try
         End If
+        rkCompany.Close()
         If rkEvlavel Is Nothing Then Return Nothing
 
 
@@ -182,9 +187,10 @@ Class RegCode
             Try
                 rkApp = rkEvlavel.CreateSubKey(sApplication, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                Return Nothing
+                rkApp = Nothing
             End Try
         End If
+        rkEvlavel.Close()
         If rkApp Is Nothing Then Return Nothing
 
 
@@ -228,9 +234,10 @@ Class RegCode
             Try
                 rkEvlavel = rkCompany.CreateSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                Return Nothing
+                rkEvlavel = Nothing
             End Try
         End If
+        rkCompany.Close()
         If rkEvlavel Is Nothing Then Return Nothing
 
 
@@ -244,9 +251,10 @@ Class RegCode
             Try
                 rkApp = rkEvlavel.CreateSubKey(sApplication, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                Return Nothing
+                rkApp = Nothing
             End Try
         End If
+        rkEvlavel.Close()
         If rkApp Is Nothing Then Return Nothing
 
 
@@ -375,9 +383,10 @@ Class RegCode
             Try
                 rkEvlavel = rkCompany.CreateSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                Return Nothing
+                rkEvlavel = Nothing
             End Try
         End If
+        rkCompany.Close()
         If rkEvlavel Is Nothing Then Return Nothing
 
 
@@ -391,9 +400,10 @@ Class RegCode
             Try
                 rkApp = rkEvlavel.CreateSubKey(sApplication, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                Return Nothing
+                rkApp = Nothing
             End Try
         End If
+        rkEvlavel.Close()
         If rkApp Is Nothing Then Return Nothing
 
 

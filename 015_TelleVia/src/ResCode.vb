@@ -47,6 +47,7 @@ Friend Class ResCode
         End Try
         Try
             sBase = rmRes.GetString(sIdentifier)
+            If sBase Is Nothing Then Return ""
         Catch ex As Exception
             Return ""
         End Try
@@ -97,6 +98,7 @@ Friend Class ResCode
         End Try
         Try
             sBase = rmRes.GetString(sIdentifier)
+            If sBase Is Nothing Then Return ""
         Catch ex As Exception
             Return ""
         End Try
@@ -148,7 +150,7 @@ Friend Class ResCode
             colImages.Add(sIdentifier, imgRes)
             Return CType(imgRes, Bitmap)
         Catch ex As Exception
-            colImages.Add(sIdentifier, Nothing)
+            colImages(sIdentifier) = Nothing
             Return Nothing
         End Try
     End Function
@@ -332,6 +334,7 @@ Friend Class ResCode
         End Try
         Try
             sBase = rmRes.GetString(sIdentifier)
+            If sBase Is Nothing Then Throw New MissingManifestResourceException()
         Catch ex As Exception
             ' A failed lookup in the culture's resources is retried once in the en-IE resources.
             Try
@@ -341,6 +344,7 @@ Friend Class ResCode
             End Try
             Try
                 sBase = rmRes.GetString(sIdentifier)
+                If sBase Is Nothing Then Return ""
             Catch ex2 As Exception
                 Return ""
             End Try

@@ -256,15 +256,15 @@ Partial Friend Class CaseAssociateSelectionWindow
     Private Sub AddMaintainCaseAssociate(sender As Object, e As Input.MouseButtonEventArgs)
         Dim sRegressTo As String = String.Empty
         Dim sConTypeDesc As String = String.Empty
-        ' Takes the list currently displayed, which is the filtered list while a search is active.
-        Dim oCompleteList As List(Of CaseAssociate) = TryCast(lvCaseAssociates.ItemsSource, List(Of CaseAssociate))
+        ' Takes the full list, including rows hidden by the search filter.
+        Dim oCompleteList As List(Of CaseAssociate) = moCompleteList
         Dim oPrevSelection As New Dictionary(Of String, CaseAssociate)
         For Each oCA As CaseAssociate In oCompleteList
             If oCA.Selected = True Then
                 ' Key is trimmed, lower-case NameCode and ConType joined by "_", e.g. NameCode "
                 ' AB1 " with ConType "Sol" gives "ab1_sol". It survives the reload below, which
                 ' creates new objects.
-                oPrevSelection.Add(oCA.NameCode.ToString.Trim.ToLower & "_" & oCA.ConType.ToString.Trim.ToLower, oCA)
+                oPrevSelection(oCA.NameCode.ToString.Trim.ToLower & "_" & oCA.ConType.ToString.Trim.ToLower) = oCA
             End If
         Next
 
@@ -340,8 +340,16 @@ Partial Friend Class CaseAssociateSelectionWindow
 
         ' Reloaded so the edits show. The edited row is highlighted again by NameCode, ConType and
         ' Seq, because the reload creates new objects.
+        Dim oPrevSelection As New HashSet(Of String)
+        For Each oPrev As CaseAssociate In moCompleteList
+            If oPrev.Selected = True Then oPrevSelection.Add(oPrev.NameCode.ToString.Trim.ToLower & "_" & oPrev.ConType.ToString.Trim.ToLower & "_" & oPrev.Seq.ToString)
+        Next
         moCompleteList = CaseAssociate.ListAssociates(msCaseCode, msConType, mbSelectAll)
+        For Each oNew As CaseAssociate In moCompleteList
+            If oPrevSelection.Contains(oNew.NameCode.ToString.Trim.ToLower & "_" & oNew.ConType.ToString.Trim.ToLower & "_" & oNew.Seq.ToString) Then oNew.Selected = True
+        Next
         lvCaseAssociates.ItemsSource = moCompleteList
+        dtReloadSearch_Tick(Nothing, Nothing)
         For Each oCA2 As CaseAssociate In moCompleteList
             If oCA2.NameCode = oCA.NameCode AndAlso oCA2.ConType = oCA.ConType AndAlso oCA2.Seq = oCA.Seq Then
                 lvCaseAssociates.UnselectAll()
@@ -561,5 +569,9 @@ Partial Friend Class CaseAssociateSelectionWindow
     ''' </summary>
     Private Sub SelectCaseAssociates_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         txtSearch.Focus()
+    End Sub
+
+    Private Sub SelectCaseAssociates_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        RemoveHandler TellaNo.Refocus, AddressOf Me.Refocus
     End Sub
 End Class

@@ -536,4 +536,13 @@ Friend Class SelectClientContactsWindow
     Private Sub SelectClientContacts_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         txtSearch.Focus()
     End Sub
+
+    Private Sub SelectClientContacts_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        RemoveHandler TellaNo.Refocus, AddressOf Refocus
+        If Not dtReFocus Is Nothing Then
+            dtReFocus.Stop()
+            dtReFocus.Enabled = False
+            dtReFocus = Nothing
+        End If
+    End Sub
 End Class

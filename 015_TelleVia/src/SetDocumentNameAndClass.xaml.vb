@@ -68,6 +68,7 @@ Partial Friend Class SetDocumentNameAndClassDialog
         moDTG.DocClass = cmbDocumentClass.EditValue
         Cancelled = False
         SaveWindowState()
+        RemoveHandler TellaNo.Refocus, AddressOf Me.Refocus
         Me.Close()
 
     End Sub
@@ -76,6 +77,7 @@ Partial Friend Class SetDocumentNameAndClassDialog
     Public Sub HandleCancel() Implements IDialog.HandleCancel
         Cancelled = True
         SaveWindowState()
+        RemoveHandler TellaNo.Refocus, AddressOf Me.Refocus
         Me.Close()
 
     End Sub
@@ -223,7 +225,7 @@ Partial Friend Class SetDocumentNameAndClassDialog
             oDockedOut.Close()
             Me.btnOpenPrecedent.Visibility = Windows.Visibility.Collapsed
             Me.btnDockOut.Visibility = Windows.Visibility.Collapsed
-            Me.gShowPreview.Visibility = Windows.Visibility.Collapsed
+            Me.gShowPreview.Visibility = Windows.Visibility.Visible
             ClosePreview(Nothing, Nothing)
         End If
     End Sub

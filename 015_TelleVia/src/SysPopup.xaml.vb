@@ -76,12 +76,15 @@ Partial Class SysPopupWindow : Inherits Window : Implements IDialog
         End If
 
         BusyOrNot.SetBusy()
-        ' If generation throws, the list built above is kept and processed below.
+        ' If generation throws, the user is told, nothing is stored and the dialog reports a cancel.
         Try
             If Not oDocumentsToGenerate Is Nothing Then
                 oDocumentsToGenerate = TellaNo.GetDocumentsToGenerate(oDocumentsToGenerate, Owner, mnActionID, msCaseCode, msCurrentHandler, False)
             End If
-        Catch
+        Catch ex As Exception
+            Cancelled = True
+            oDocumentsToGenerate = Nothing
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Document generation failed")
         End Try
 
         BusyOrNot.SetBusy()
@@ -113,6 +116,11 @@ Partial Class SysPopupWindow : Inherits Window : Implements IDialog
     End Sub
 
     Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
+    End Sub
+
+    Protected Overrides Sub OnClosed(ByVal e As System.EventArgs)
+        RemoveHandler TellaNo.Refocus, AddressOf Refocus
+        MyBase.OnClosed(e)
     End Sub
 
     Public Sub SaveWindowState() Implements IDialog.SaveWindowState

@@ -397,14 +397,15 @@ Partial Public Class TellaNo
 
                 If Not oPopup.Cancelled Then
                     oList = oPopup.DocumentsToGenerate
+
+                    If oList Is Nothing Then
+                        oList = New List(Of DocumentToGenerate)
+                    End If
+
                     If Not sLogProgress Is Nothing Then
                         sLogProgress = oPopup.LogProgress
                         sLogProgress = sLogProgress & vbCrLf & "Prompt returned " &
                             oList.Count.ToString & " documents"
-                    End If
-
-                    If oList Is Nothing Then
-                        oList = New List(Of DocumentToGenerate)
                     End If
                 Else
                     oList = New List(Of DocumentToGenerate)
@@ -568,7 +569,7 @@ Partial Public Class TellaNo
 
         If not oSysRuns Is Nothing Then
             For each orunEntry As SysRunEntry in oSysRuns
-                Dim oProcess as New System.Diagnostics.Process() 
+                Using oProcess as New System.Diagnostics.Process() 
                 oProcess.StartInfo.FileName = orunEntry.Exe
                 If Not String.IsNullOrEmpty(orunEntry.Parameters) Then
                     oProcess.StartInfo.Arguments = orunEntry.Parameters
@@ -576,6 +577,7 @@ Partial Public Class TellaNo
                 oProcess.StartInfo.WindowStyle = ProcessWindowStyle.Normal
 				oProcess.Start
                 If orunEntry.RunMode = SysRunEntry.RunModes.Wait Then oProcess.WaitForExit()
+                End Using
             Next
         End If
 

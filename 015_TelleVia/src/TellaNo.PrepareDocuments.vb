@@ -493,6 +493,9 @@ Partial Public Class TellaNo
                         End If
                     End If
 
+                    If oFinal.Contains(oItem) Then
+                        oTemporaryGroup(oItem.Document) = oItem
+                    End If
                 Else
                     Dim oSisterDTG As DocumentToGenerate = Nothing
                     Try

@@ -1,4 +1,5 @@
 Imports System.Xml
+Imports System.Linq
 
 Partial Public Class TellaNo
 
@@ -24,7 +25,7 @@ Partial Public Class TellaNo
             Dim contactSpecificField As String = String.Empty
             Dim sActionFound As String
 
-            For Each node As XmlNode In item.Fields.SelectNodes("Fields/Field")
+            For Each node As XmlNode In item.Fields.SelectNodes("Fields/Field").Cast(Of XmlNode)().ToList()
                 Dim idAttribute As XmlAttribute
                 idAttribute = node.Attributes.GetNamedItem("id")
                 ' Two id forms are accepted: "lcn:Name#99" and "prefix>lcn:Name#99". The raw field
@@ -128,7 +129,7 @@ Partial Public Class TellaNo
                                                     guideAttr = node.Attributes.GetNamedItem("id")
                                                     Dim sFieldnameRaw As String = guideAttr.Value
                                                     ' trim off the lcn:
-                                                    sFieldnameRaw = sFieldnameRaw.Substring(4)
+                                                    sFieldnameRaw = sFieldnameRaw.Substring(If(sFieldnameRaw.IndexOf("lcn:") = 0, 4, sFieldnameRaw.IndexOf(">lcn:") + 5))
                                                     ' trim off the tailing #xx
                                                     sFieldnameRaw = sFieldnameRaw.Substring(0, sFieldnameRaw.Length - sActionFound.Substring(1).Length - 2) ' need to also strip off the "."
 
@@ -137,11 +138,10 @@ Partial Public Class TellaNo
                                                     guideAttr = guide.Attributes.GetNamedItem("id")
                                                     Dim sFieldNameFromGuide As String = guideAttr.Value
                                                     sFieldNameFromGuide = sFieldNameFromGuide.Substring(4)
-                                                    ' This assumes the guide's action suffix has the
-                                                    ' same length as the current one. Guide
+                                                    ' The guide's own "#" suffix is cut off. Guide
                                                     ' "lcn:Addr#@&?" gives "Addr", so its subfield
                                                     ' "lcn:Addr.City" becomes "lcn:Name.City" below.
-                                                    sFieldNameFromGuide = sFieldNameFromGuide.Substring(0, sFieldNameFromGuide.Length - sActionFound.Substring(1).Length - 2) ' need to also strip off the "."
+                                                    sFieldNameFromGuide = sFieldNameFromGuide.Substring(0, sFieldNameFromGuide.IndexOf("#")) ' need to also strip off the "."
 
                                                     guideAttr = sub1.Attributes.GetNamedItem("id")
                                                     Dim sFieldNameFromGuideSubs As String = guideAttr.Value.Substring(4 + sFieldNameFromGuide.Length)
@@ -176,7 +176,7 @@ Partial Public Class TellaNo
 
                                     If (sActionFound = "@,?" Or _
                                             sActionFound = "@&?" Or _
-                                            sActionFound = "@r?") Then
+                                            sActionFound.ToLower = "@r?") Then
 
                                         If listContacts.Count > 0 Then
                                             Dim frmMultiSelect As MultiSelectClientContacts = Nothing

@@ -97,6 +97,7 @@ Partial Public Class TellaNo
                                                 If oThingToCheck.Value.Length = 4 Then
                                                     oFields.RemoveChild(oField)
                                                     n1 = n1 - 1
+                                                    nC = nC - 1
                                                 Else
                                                     If Not oUDFs.ContainsKey(oThingToCheck.Value) Then
                                                         oUDFs.Add(oThingToCheck.Value, "")
@@ -217,13 +218,16 @@ Partial Public Class TellaNo
                                                             End If
                                                         End If
                                                     End If
-                                                    ' The scan starts at the first # if there is one,
-                                                    ' otherwise at the start of the reference. The four
+                                                    ' The scan starts at the first # if there is one
+                                                    ' before the next reference, otherwise at the start
+                                                    ' of the reference. The four
                                                     ' prefix characters are never terminators, so at
                                                     ' least four characters are consumed and the loop
                                                     ' always moves forward.
                                                     nP = sPartToCheck.IndexOf("#")
-                                                    If nP = -1 Then
+                                                    Dim nNextAus As Integer = sPartToCheck.IndexOf("aus:", 4)
+                                                    Dim nNextAud As Integer = sPartToCheck.IndexOf("aud:", 4)
+                                                    If nP = -1 OrElse (nNextAus > -1 AndAlso nP > nNextAus) OrElse (nNextAud > -1 AndAlso nP > nNextAud) Then
                                                         nP = 0
                                                     End If
                                                     ' The reference ends at the first operator, space,

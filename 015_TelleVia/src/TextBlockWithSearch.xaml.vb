@@ -122,12 +122,13 @@ Friend Partial Class TextBlockWithSearch
                 Me.gContainer.ColumnDefinitions(Me.gContainer.ColumnDefinitions.Count - 1).Width = GridLength.Auto
                 ' The highlighted segment is cut from the text, so it keeps the text's own
                 ' casing.
-                Dim bFoundText As New SearchSnippet(True, sText.Substring(iLoc, Len(Me.msSearch)))
+                Dim iMatchLen As Integer = GetMatchLength(sText, iLoc, Me.msSearch)
+                Dim bFoundText As New SearchSnippet(True, sText.Substring(iLoc, iMatchLen))
                 bFoundText.SetValue(Grid.ColumnProperty, Me.gContainer.ColumnDefinitions.Count - 1)
                 Me.gContainer.Children.Add(bFoundText)
                 ' Searching continues in the remainder after the match, so matches never
                 ' overlap.
-                sText = sText.Substring(iLoc + Len(Me.msSearch))
+                sText = sText.Substring(iLoc + iMatchLen)
                 iLoc = sText.IndexOf(Me.msSearch, 0, StringComparison.CurrentCultureIgnoreCase)
             End While
             ' With empty text and a search, no segment is added and only the Star column
@@ -143,6 +144,15 @@ Friend Partial Class TextBlockWithSearch
         Me.gContainer.ColumnDefinitions.Add(New ColumnDefinition)
         Me.gContainer.ColumnDefinitions(Me.gContainer.ColumnDefinitions.Count - 1).Width = New GridLength(1, GridUnitType.Star)
     End Sub
+    Private Shared Function GetMatchLength(sText As String, iLoc As Integer, sSearch As String) As Integer
+        Dim iRemain As Integer = sText.Length - iLoc
+        For iLen As Integer = 1 To iRemain
+            If String.Compare(sText.Substring(iLoc, iLen), sSearch, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                Return iLen
+            End If
+        Next
+        Return If(Len(sSearch) < iRemain, Len(sSearch), iRemain)
+    End Function
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Private Sub NotifyPropertyChanged(ByVal info As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(info))

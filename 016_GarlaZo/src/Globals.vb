@@ -61,7 +61,7 @@ Friend Class Globals
         Try
             ' nActionID is an Integer, so only its numeric text is placed into the statement.
             ' NOLOCK reads without shared locks and can see uncommitted rows.
-            sStatement = "SELECT COUNT(1) AS [TOTAL] FROM [dbo].[diary] WITH (NOLOCK) WHERE [ACTIONID] = %01"
+            sStatement = "SELECT COUNT(1) AS [TOTAL] FROM [dbo].[diary] WITH (NOLOCK) WHERE [ACTIONID] = %01 AND [ATTACHMENTS] = 'Y'"
             sStatement = sStatement.Replace("%01", nActionID.ToString)
             Dim oDS As DataSet = Nothing
             Try
@@ -82,7 +82,8 @@ Friend Class Globals
                 End If
             End Try
 
-            ' The 'Y' update runs only when the count found no diary row for the action, or
+            ' The 'Y' update runs only when the count found no diary row for the action that is
+            ' already flagged 'Y', or
             ' when the count itself failed.
             If Not bRevertAttachmentsYFlag Then
                 sStatement = "UPDATE [DIA] SET [DIA].[ATTACHMENTS] = 'Y' FROM [dbo].[diary] [DIA] WHERE [DIA].[ACTIONID] = %01"
@@ -120,7 +121,7 @@ Friend Class Globals
         Dim sStatement As String
 
         Try
-            sStatement = "SELECT COUNT(1) AS [TOTAL] FROM [dbo].[diary] WITH (NOLOCK) WHERE [ACTIONID] = %01"
+            sStatement = "SELECT COUNT(1) AS [TOTAL] FROM [dbo].[diary] WITH (NOLOCK) WHERE [ACTIONID] = %01 AND [ATTACHMENTS] = 'Y'"
             sStatement = sStatement.Replace("%01", nActionID.ToString)
             Dim oDS As DataSet = Nothing
             Try
@@ -325,8 +326,8 @@ Friend Class Globals
         End If
 
         sStatement = String.Empty
-        ' Nothing catches errors from this create, so a failure propagates out of
-        ' UseAzureBlobStorage's getter and oKHD is not disposed.
+        ' Errors from this create are ignored, so UseAzureBlobStorage's getter still reads
+        ' its setting and oKHD is disposed.
         sStatement &= vbCrLf & "Create Procedure"
         sStatement &= vbCrLf & "       [dbo].[ky_NETSPGetAzureDATInfo]"
         sStatement &= vbCrLf & "      (@TrackReference INT,"
@@ -421,7 +422,7 @@ Friend Class Globals
         ' TrackReference 42 becomes "Letter".
         sStatement &= vbCrLf & "          SET @Document = REVERSE(SUBSTRING(@FilePath, 1, @SlashPos - 1))"
         sStatement &= vbCrLf & "          SET @Document = SUBSTRING(@Document, 1, LEN(@Document) - LEN(@FileExtension))"
-        sStatement &= vbCrLf & "          IF @Document LIKE '%_' + CONVERT(VARCHAR(10), @TrackReference)"
+        sStatement &= vbCrLf & "          IF @Document LIKE '%[_]' + CONVERT(VARCHAR(10), @TrackReference)"
         sStatement &= vbCrLf & "            BEGIN"
         sStatement &= vbCrLf & "              SET @Document = SUBSTRING(@Document, 1, LEN(@Document) - LEN('_' + CONVERT(VARCHAR(10), @TrackReference)))"
         sStatement &= vbCrLf & "            END"
@@ -452,7 +453,11 @@ Friend Class Globals
         sStatement &= vbCrLf & "         @IsCurrent      AS [IsCurrent],"
         sStatement &= vbCrLf & "         @Type           AS [Type]"
         sStatement &= vbCrLf & "END"
-        oKHD.ExecuteStatement(sStatement, False)
+        Try
+            oKHD.ExecuteStatement(sStatement, False)
+        Catch
+            'Do nothing
+        End Try
 
         Try
             oKHD.Dispose()
@@ -1166,7 +1171,7 @@ Friend Class Globals
         For Each drvC In drvCs
             ' DriveInfo.Name has the form "H:\". If no drive matches, nDriveType stays 0
             ' (Unknown) and the input is returned unchanged.
-            If drvC.Name = sDriveStart Then
+            If String.Equals(drvC.Name, sDriveStart, System.StringComparison.OrdinalIgnoreCase) Then
                 nDriveType = drvC.DriveType
                 Exit For
             End If
@@ -1246,7 +1251,7 @@ Friend Class Globals
         i = sPath.LastIndexOf(".")
         ' If the last dot comes after the last backslash, the final segment is treated as a
         ' file name. So "C:\a\v1.2" creates only "C:\a".
-        If i > -1 Then
+        If i > nPos Then
             If i > nPos Then
                 'Assume it is a file
                 sPath = sPath.Substring(0, nPos) & "\"

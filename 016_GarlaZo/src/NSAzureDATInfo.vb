@@ -33,7 +33,7 @@ Public Class NSAzureDATInfo
     End Sub
     Public ReadOnly Property MatterCode As String
         Get
-            If msMatterCode Is Nothing Then
+            If String.IsNullOrEmpty(msMatterCode) Then
                 GetAzureDATInfo()
             End If
 
@@ -42,7 +42,7 @@ Public Class NSAzureDATInfo
     End Property
     Public ReadOnly Property ClientCode As String
         Get
-            If msClientCode Is Nothing Then
+            If String.IsNullOrEmpty(msClientCode) Then
                 GetAzureDATInfo()
             End If
 

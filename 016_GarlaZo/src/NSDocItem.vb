@@ -248,20 +248,24 @@ Public Class NSDocItem
             End If
 
             '' Upload the DAT file associated with this version
+            Dim oRes As KHAzureFunctions.AzureResult = Nothing
             Try
                 If bIsNewVersion Then
-                    KHAzureFunctions.AzureFunctions.UploadDocumentToAzure(sCurrentPath, sPHPPath, Globals.AzureBlobStorageClientVersionsFolder)
+                    oRes = KHAzureFunctions.AzureFunctions.UploadDocumentToAzure(sCurrentPath, sPHPPath, Globals.AzureBlobStorageClientVersionsFolder)
                 Else
                     ' The current version is uploaded with the metadata held for version 0 of this
                     ' track reference.
                     Dim oMeta As KHAzureFunctions.AzureMetaData = NetworkSecurity.GetAllFileMetadata(Me.TrackReference, 0)
-                    KHAzureFunctions.AzureFunctions.UploadDocumentToAzure(sCurrentPath, sPHPPath, Globals.AzureBlobStorageClientFolder, oMeta)
+                    oRes = KHAzureFunctions.AzureFunctions.UploadDocumentToAzure(sCurrentPath, sPHPPath, Globals.AzureBlobStorageClientFolder, oMeta)
                 End If
             Catch oEx As Exception
 
             End Try
 
             oAzInfo = Nothing
+            If oRes Is Nothing OrElse oRes.ErrorCode <> KHAzureFunctions.AzureResult.AzureResultCode.Success Then
+                Return (0)
+            End If
             Return (Me.TrackReference)
 
         Else
@@ -2061,9 +2065,10 @@ Public Class NSDocItem
         Try
             sTempFolder = IO.Path.GetTempPath
             sTempFolder = IO.Path.Combine(sTempFolder, "KHNSDTemp")
-            If Directory.Exists(sTempFolder) = False Then
-                Directory.CreateDirectory(sTempFolder)
+            If Directory.Exists(sTempFolder) Then
+                Directory.Delete(sTempFolder, True)
             End If
+            Directory.CreateDirectory(sTempFolder)
         Catch
             Return False
         End Try

@@ -198,6 +198,7 @@ Public Class NSIManageHandler
         If String.IsNullOrEmpty(sIManageMatter2) Then
             Return False
         End If
+        sIManageMatter = sIManageMatter2
         Return True
     End Function
 
@@ -329,6 +330,10 @@ Public Class NSIManageHandler
             myProcess = System.Diagnostics.Process.Start(sImanageHandler32)
             myProcess.WaitForExit()
 
+        Catch
+        End Try
+        Try
+            System.IO.File.Delete(wrkFolder)
         Catch
         End Try
         If myProcess IsNot Nothing Then
@@ -475,6 +480,10 @@ Public Class NSIManageHandler
             myProcess = System.Diagnostics.Process.Start(sImanageHandler32)
             myProcess.WaitForExit()
 
+        Catch
+        End Try
+        Try
+            System.IO.File.Delete(wrkFolder)
         Catch
         End Try
         If myProcess IsNot Nothing Then
@@ -796,18 +805,21 @@ Public Class NSIManageHandler
             oParam1.Value = sReturn
             Dim Params() As OleDb.OleDbParameter = {oParam, oParam1}
 
-            If Not KHD2 Is Nothing Then
-                ' This call is outside any Try, so a database error here reaches the caller even
-                ' though the document has already been filed.
-                KHD2.ExecuteNonQuery("[dbo].[ky_NETSPStoreIMTrackRef]", Params, False)
-            End If
-            If Not KHD2 Is Nothing Then
-                Try
-                    KHD2.Dispose()
-                Catch
-                End Try
-                KHD2 = Nothing
-            End If
+            Try
+                If Not KHD2 Is Nothing Then
+                    ' A database error here reaches the caller even though the document has
+                    ' already been filed.
+                    KHD2.ExecuteNonQuery("[dbo].[ky_NETSPStoreIMTrackRef]", Params, False)
+                End If
+            Finally
+                If Not KHD2 Is Nothing Then
+                    Try
+                        KHD2.Dispose()
+                    Catch
+                    End Try
+                    KHD2 = Nothing
+                End If
+            End Try
         End If
 
         Return sReturn
@@ -962,6 +974,10 @@ Public Class NSIManageHandler
             myProcess = System.Diagnostics.Process.Start(sImanageHandler32)
             myProcess.WaitForExit()
 
+        Catch
+        End Try
+        Try
+            System.IO.File.Delete(wrkFolder)
         Catch
         End Try
         If myProcess IsNot Nothing Then

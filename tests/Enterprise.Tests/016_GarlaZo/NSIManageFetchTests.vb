@@ -50,6 +50,13 @@ Namespace GarlaZoTests
             Assert.Empty(Directory.GetFiles(msTo))
         End Sub
 
+        ' The request file carries the user's password, so it is removed once the handler has run.
+        <Fact>
+        Public Sub GetIMDocument_LeavesNoRequestFile()
+            NSIManageHandler.GetIMDocument(msDocId, msTo)
+            Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), "IMHandler32", "Request.xml")))
+        End Sub
+
         <Fact>
         Public Sub CheckoutDocument_FetchesSameBytesAndChecksOut()
             Dim sFile As String = NSIManageHandler.CheckoutDocument(msDocId, msTo)

@@ -202,7 +202,7 @@ Partial Public Class NetworkSecurity
                     Dim finSourceR As FileInfo = Nothing
                     ' Stays 0 when the FileInfo cannot be built, so a bad source path copies
                     ' nothing and raises nothing.
-                    Dim nSourceLengthR As Integer = 0
+                    Dim nSourceLengthR As Long = 0
                     Try
                         finSourceR = New FileInfo(sSource)
                     Catch
@@ -598,7 +598,7 @@ Partial Public Class NetworkSecurity
         Try
             FileCopy(sFilePath, sTargetFilePath, False)
         Catch
-
+            Return String.Empty
         End Try
         Try
             ' The source times are copied onto the target so the check above treats this copy as

@@ -247,14 +247,14 @@ Partial Public Class NetworkSecurity
                             sStatement = sStatement.Replace("%02", (sMimeType.Replace("'", "''")))
                             sStatement = sStatement.Replace("%03", nTargetTrackReference.ToString)
                             ' The earlier connection was already disposed, so a fresh one is taken
-                            ' for the update. A failed update is ignored and the upload still
-                            ' counts as a success.
+                            ' for the update. A failed update is reported back as a failure.
                             oKHD = Nothing
                             Try
                                 oKHD = GetKHD()
                                 oKHD.ExecuteStatement(sStatement, True)
-                            Catch
-                                'Eat the error 
+                            Catch ex As Exception
+                                bSuccess = False
+                                oEx = ex
                             Finally
                                 If oKHD IsNot Nothing Then
                                     Try
@@ -390,11 +390,11 @@ Partial Public Class NetworkSecurity
                             Dim sBlobExtension As String = String.Empty
                             Try
                                 ' Path.GetExtension throws on paths with invalid characters under
-                                ' .NET Framework. In that case sBlobExtension is still empty and
-                                ' stays empty.
+                                ' .NET Framework. In that case the extension is taken from the
+                                ' last dot in the stored path.
                                 sBlobExtension = System.IO.Path.GetExtension(sSourceFileOnDisk)
                             Catch ex As Exception
-                                If sBlobExtension.LastIndexOf(".") < 0 Then
+                                If sSourceFileOnDisk.LastIndexOf(".") < 0 Then
                                     sBlobExtension = String.Empty
                                 Else
                                     sBlobExtension = sSourceFileOnDisk.Substring(sSourceFileOnDisk.LastIndexOf("."))
@@ -498,7 +498,13 @@ Partial Public Class NetworkSecurity
                         Exit Sub
                     Else
                         Dim sTest As String = "<html><body>(folder)</body></html>"
-                        System.IO.File.WriteAllText(sTarget, sTest)
+                        Try
+                            If Directory.Exists(Path.GetDirectoryName(sTarget)) = False Then
+                                Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
+                            End If
+                            System.IO.File.WriteAllText(sTarget, sTest)
+                        Catch
+                        End Try
                         Exit Sub
                     End If
                 End If

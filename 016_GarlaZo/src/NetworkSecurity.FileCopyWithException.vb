@@ -254,6 +254,7 @@ Partial Public Class NetworkSecurity
                 isSource = New ImpersonationClass(String.Empty)
                 isSource.StartImpersonation(ClientDocumentsSecurityUser, ClientDocumentsSecurityDomain, ClientDocumentsSecurityPassword)
             Else
+                oEx = New Exception("Source path cannot be accessed as the client documents user")
                 Exit Sub
             End If
         Else
@@ -374,6 +375,21 @@ Partial Public Class NetworkSecurity
                 End Try
             End Try
 
+            If abBytes.Length = 0 Then
+                Try
+                    abBytes = System.IO.File.ReadAllBytes(sSource)
+                Catch ex As Exception
+                    abBytes = New Byte() {}
+                    oEx = ex
+                    Try
+                        isSource.Dispose()
+                        isSource = Nothing
+                    Catch
+
+                    End Try
+                    Exit Sub
+                End Try
+            End If
             'release the impersonation so that the source volume can be disconnected
             Try
                 isSource.Dispose()
@@ -386,6 +402,7 @@ Partial Public Class NetworkSecurity
                     isTarget = New ImpersonationClass(String.Empty)
                     isTarget.StartImpersonation(ClientDocumentsSecurityUser, ClientDocumentsSecurityDomain, ClientDocumentsSecurityPassword)
                 Else
+                    oEx = New Exception("Target path cannot be accessed as the client documents user")
                     Exit Sub
                 End If
 
@@ -416,15 +433,6 @@ Partial Public Class NetworkSecurity
             End If
             Dim bTargetExists As Boolean = False
             ' write out
-            If abBytes.Length = 0 Then
-                Try
-                    abBytes = System.IO.File.ReadAllBytes(sSource)
-                Catch ex As Exception
-                    abBytes = New Byte() {}
-                    oEx = ex
-                    Exit Sub
-                End Try
-            End If
             ' A source that still reads as empty is reported as an error, so zero-byte files are
             ' never written by this path.
             If abBytes.Length = 0 Then

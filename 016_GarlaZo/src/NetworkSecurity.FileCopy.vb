@@ -28,9 +28,7 @@ Partial Public Class NetworkSecurity
         Dim impTarget As New ImpersonationClass(sTarget)
         If bSourceAsCDUser = True Then
             If impSource.MustImpersonate = True Then
-                ' When the source path itself needs impersonation, the routine returns here
-                ' without copying and without raising an error.
-                Exit Sub
+                Throw New System.Exception("Source path cannot be accessed as the client documents user")
             Else
                 impSource = New ImpersonationClass("")
                 impSource.StartImpersonation(ClientDocumentsSecurityUser, ClientDocumentsSecurityDomain, ClientDocumentsSecurityPassword)
@@ -175,6 +173,32 @@ Partial Public Class NetworkSecurity
                 End If
             End Try
 
+            ' An empty buffer gets a second read attempt with File.ReadAllBytes. If that still
+            ' yields no bytes, the check below throws, so a zero-byte source never produces a
+            ' target file.
+            If bFile.Length = 0 Then
+                Try
+                    bFile = File.ReadAllBytes(sSource)
+                Catch exRead As System.Exception
+                    bFile = New Byte() {}
+                    If impSource Is Nothing = False Then
+                        Try
+                            impSource.Dispose()
+                        Catch
+                        End Try
+                        impSource = Nothing
+                    End If
+                    If impTarget Is Nothing = False Then
+                        Try
+                            impTarget.Dispose()
+                        Catch
+                        End Try
+                        impTarget = Nothing
+                    End If
+                    Throw exRead
+                End Try
+            End If
+
             ' Source impersonation ends before target impersonation starts, so the read and the
             ' write run under separate identities.
             If impSource Is Nothing = False Then
@@ -187,7 +211,7 @@ Partial Public Class NetworkSecurity
 
             If bTargetAsCDUser = True Then
                 If impTarget.MustImpersonate = True Then
-                    Exit Sub
+                    Throw New System.Exception("Target path cannot be accessed as the client documents user")
                 Else
                     impTarget = New ImpersonationClass("")
                     impTarget.StartImpersonation(ClientDocumentsSecurityUser, ClientDocumentsSecurityDomain, ClientDocumentsSecurityPassword)
@@ -225,17 +249,7 @@ Partial Public Class NetworkSecurity
 
             ' Delete the target file if it exists
             Dim bTargetExists As Boolean = False
-            ' An empty buffer gets a second read attempt with File.ReadAllBytes. If that still
-            ' yields no bytes, the check below throws, so a zero-byte source never produces a
-            ' target file.
-            If bFile.Length = 0 Then
-                Try
-                    bFile = File.ReadAllBytes(sSource)
-                Catch exRead As System.Exception
-                    bFile = New Byte() {}
-                    Throw exRead
-                End Try
-            End If
+            Dim bCopied As Boolean = False
             If bFile.Length = 0 Then
                 If impSource Is Nothing = False Then
                     Try
@@ -387,6 +401,7 @@ Partial Public Class NetworkSecurity
                         wtTarget = Nothing
                     End If
                     If bWriteComplete = True Then
+                        bCopied = True
                         Try
                             ' The target length is captured once the write succeeds. A value of 0
                             ' makes the check below read it again.
@@ -445,9 +460,9 @@ Partial Public Class NetworkSecurity
 
                     End Try
                 End If
-                ' A missing or zero-length target counts as a failed copy. A zero-length file is
-                ' deleted so no empty document is left behind.
-                If iTargetLength = 0 Then
+                ' A missing, zero-length or partly written target counts as a failed copy. Such a
+                ' file is deleted so no empty or partial document is left behind.
+                If iTargetLength = 0 OrElse bCopied = False Then
                     Try
                         DeleteFileHard(sTarget)
                     Catch
@@ -484,9 +499,8 @@ Partial Public Class NetworkSecurity
             Throw errX
         End If
         If bMustLargeCopy = True Then
-            ' LargeFileCopy is always called with both impersonation flags False and logging on,
-            ' whatever the caller passed for those arguments.
-            LargeFileCopy(sSource, False, sTarget, False, bOverwrite, True)
+            ' LargeFileCopy is called with the caller's impersonation flags and logging choice.
+            LargeFileCopy(sSource, bSourceAsCDUser, sTarget, bTargetAsCDUser, bOverwrite, bLogError)
         End If
         Exit Sub
     End Sub

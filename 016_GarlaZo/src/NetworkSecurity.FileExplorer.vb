@@ -68,9 +68,7 @@ Partial Public Class NetworkSecurity
         'get a reference to the file bytes
         If bSourceAsCDUser Then
             If oSourceIc.MustImpersonate Then
-                ' With a CD-user source whose path already needs impersonation, control jumps
-                ' straight to the exit label. Nothing is read or written, and no error is raised.
-                GoTo SkipImpersonationFinal
+                Throw New System.Exception("Source path cannot be accessed as the client documents user")
             Else
                 'if it is not network or local then we still have not done enough to set the impersonation state
                 oSourceIc = New ImpersonationClass(String.Empty)
@@ -231,6 +229,32 @@ Partial Public Class NetworkSecurity
 
         End Try
 
+        'read all bytes from the source
+        If oFileBytes.Length = 0 Then
+            Try
+                'there are no previously read bytes
+                oFileBytes = System.IO.File.ReadAllBytes(sSource)
+            Catch ex As Exception
+                'an exception has occurred!
+                ReDim oFileBytes(-1)
+                If oSourceIc IsNot Nothing Then
+                    Try
+                        oSourceIc.Dispose()
+                    Catch
+                    End Try
+                    oSourceIc = Nothing
+                End If
+                If oTargetIc IsNot Nothing Then
+                    Try
+                        oTargetIc.Dispose()
+                    Catch
+                    End Try
+                    oTargetIc = Nothing
+                End If
+                Throw ex
+            End Try
+        End If
+
         ' Only one impersonation is active at a time. The source identity is dropped here before
         ' the target identity is started below.
         If oSourceIc IsNot Nothing Then
@@ -244,9 +268,7 @@ Partial Public Class NetworkSecurity
         'if there is a target then check the target
         If bTargetAsCDUser Then
             If oTargetIc.MustImpersonate Then
-                ' Same jump as for the source. A CD-user target whose path already needs
-                ' impersonation ends the call silently, with nothing written.
-                GoTo SkipImpersonationFinal
+                Throw New System.Exception("Target path cannot be accessed as the client documents user")
             Else
                 'if it is not network or local then we still have not done enough to set the impersonation state
                 oTargetIc = New ImpersonationClass(String.Empty)
@@ -297,17 +319,6 @@ Partial Public Class NetworkSecurity
 
         Dim bTargetExists As Boolean = False
 
-        'read all bytes from the source
-        If oFileBytes.Length = 0 Then
-            Try
-                'there are no previously read bytes
-                oFileBytes = System.IO.File.ReadAllBytes(sSource)
-            Catch ex As Exception
-                'an exception has occurred!
-                ReDim oFileBytes(-1)
-                Throw ex
-            End Try
-        End If
         ' An empty source always ends in this exception, so a zero-length file can never be
         ' copied. A missing source, an unreadable one and a genuinely empty one all end the same
         ' way.
@@ -723,6 +734,10 @@ SkipImpersonationFinal:
         End If
 
 
+        If String.IsNullOrEmpty(sFilePath) Then
+            Return Nothing
+        End If
+
         Return New Uri(sFilePath)
 
     End Function
@@ -944,6 +959,10 @@ SkipImpersonationFinal:
 
         'there is no azure copy
         If String.IsNullOrEmpty(sFileType) = False AndAlso sFileType <> "fol" AndAlso NetworkSecurity.FileExists(sNativeFolder) = False Then
+            Return Nothing
+        End If
+
+        If String.IsNullOrEmpty(sNativeFolder) Then
             Return Nothing
         End If
 

@@ -584,6 +584,7 @@ Public Class cIM2Document
             Try
                 WebResponse = WebRequest.GetResponseAsync.Result
             Catch Ex As Exception
+                If TypeOf Ex.InnerException Is Net.WebException AndAlso CType(Ex.InnerException, Net.WebException).Response IsNot Nothing Then CType(Ex.InnerException, Net.WebException).Response.Close()
                 'There is a bug with lots of errors in the api. Ignore
             End Try
 
@@ -673,6 +674,7 @@ Public Class cIM2Document
             Try
                 WebResponse = WebRequest.GetResponseAsync.Result
             Catch Ex As Exception
+                If TypeOf Ex.InnerException Is Net.WebException AndAlso CType(Ex.InnerException, Net.WebException).Response IsNot Nothing Then CType(Ex.InnerException, Net.WebException).Response.Close()
                 'There is a bug with lots of errors in the api. Ignore
             End Try
 
@@ -829,6 +831,7 @@ Public Class cIM2Document
                 ' the method returns String.Empty.
                 WebResponse = WebRequest.GetResponseAsync.Result
             Catch Ex As Exception
+                If TypeOf Ex.InnerException Is Net.WebException AndAlso CType(Ex.InnerException, Net.WebException).Response IsNot Nothing Then CType(Ex.InnerException, Net.WebException).Response.Close()
                 'There is a bug with lots of errors in the api. Ignore
             End Try
 

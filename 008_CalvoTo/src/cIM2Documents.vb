@@ -137,6 +137,7 @@ Public Class cIM2Documents
                     ' collected in earlier iterations are discarded.
                     oResponse = request.GetResponseAsync.Result
                 Catch ex As Exception
+                    If TypeOf ex.InnerException Is Net.WebException AndAlso CType(ex.InnerException, Net.WebException).Response IsNot Nothing Then CType(ex.InnerException, Net.WebException).Response.Close()
                     ' Set return value to empty array in case of exception.
                     oDocuments = New cIM2Documents
                     oDocuments.data = New List(Of cIM2Document)
@@ -310,6 +311,7 @@ Public Class cIM2Documents
                 Try
                     oResponse = request.GetResponseAsync.Result
                 Catch ex As Exception
+                    If TypeOf ex.InnerException Is Net.WebException AndAlso CType(ex.InnerException, Net.WebException).Response IsNot Nothing Then CType(ex.InnerException, Net.WebException).Response.Close()
                     ' Set return value to empty array in case of exception.
                     oDocuments = New cIM2Documents
                     oDocuments.data = New List(Of cIM2Document)
@@ -447,6 +449,7 @@ Public Class cIM2Documents
                 Try
                     oResponse = request.GetResponseAsync.Result
                 Catch ex As Exception
+                    If TypeOf ex.InnerException Is Net.WebException AndAlso CType(ex.InnerException, Net.WebException).Response IsNot Nothing Then CType(ex.InnerException, Net.WebException).Response.Close()
                     Return Nothing
                 End Try
             Loop Until Not oResponse Is Nothing
@@ -527,6 +530,7 @@ Public Class cIM2Documents
                 Try
                     oResponse = request.GetResponseAsync.Result
                 Catch ex As Exception
+                    If TypeOf ex.InnerException Is Net.WebException AndAlso CType(ex.InnerException, Net.WebException).Response IsNot Nothing Then CType(ex.InnerException, Net.WebException).Response.Close()
                     Return Nothing
                 End Try
             Loop Until Not oResponse Is Nothing

@@ -551,8 +551,8 @@ END"
             Return oDS
           End If
           oDS = Nothing
-        Catch
-
+        Catch ex As Exception
+          Call SetKHError(KHErrorCodes.CommandFailure, ConvertHResultToHexString(ex.HResult) & vbNewLine & ex.Message)
         End Try
         If Not oDS Is Nothing Then
           Return oDS
@@ -686,8 +686,8 @@ END"
             Return oDS
           End If
           oDS = Nothing
-        Catch
-
+        Catch ex As Exception
+          Call SetKHError(KHErrorCodes.CommandFailure, ConvertHResultToHexString(ex.HResult) & vbNewLine & ex.Message)
         End Try
         If Not oDS Is Nothing Then
           Return oDS

@@ -293,8 +293,8 @@ Partial Public Class KHData
                     Else
                         oDS = Nothing
                     End If
-                Catch
-
+                Catch ex As Exception
+                    SetKHError(KHErrorCodes.CommandFailure, ConvertHResultToHexString(ex.HResult) & vbNewLine & ex.Message)
                 End Try
                 If oDS IsNot Nothing Then
                     Return oDS
@@ -563,8 +563,8 @@ Partial Public Class KHData
                     Else
                         oDS = Nothing
                     End If
-                Catch
-
+                Catch ex As Exception
+                    SetKHError(KHErrorCodes.CommandFailure, ConvertHResultToHexString(ex.HResult) & vbNewLine & ex.Message)
                 End Try
                 If oDS IsNot Nothing Then
                     Return oDS

@@ -265,7 +265,6 @@ isnotapi:
             ReopenConnection(cn)
 
 
-            ' Reset so the Finally block below disposes only if this second attempt commits.
             bOK = False
 
             Using transaction As OleDbTransaction = cn.BeginTransaction(moIsolationLevel)
@@ -310,9 +309,6 @@ isnotapi:
                         End If
                     Catch
                     End Try
-                    cmd = Nothing
-                    ' Release the connection
-                    cn = Nothing
                     Return -3
                 Finally
                     Try
@@ -325,7 +321,7 @@ isnotapi:
                     Catch
                     End Try
                     Try
-                        If bOK AndAlso Not cmd Is Nothing Then
+                        If Not cmd Is Nothing Then
                             cmd.Dispose()
                         End If
                     Catch
@@ -339,7 +335,7 @@ isnotapi:
                         Catch
                         End Try
                         Try
-                            If bOK Then
+                            If Not cn Is Nothing Then
                                 cn.Dispose()
                             End If
                         Catch

@@ -93,14 +93,12 @@ Partial Public Class DocManager
                 Dim dFileLastModified As DateTime = NetworkSecurity.FileGetLastWriteTime(sOriginal)
                 If dFileXml IsNot Nothing Then
                     ' The stamp is read from the lastevlavelsave attribute of the evlavel
-                    ' element, parsed as Int64 and compared with the file's write time in the
-                    ' yyyyMMddHHmmssfff layout.
+                    ' element, parsed as a date in the yyyyMMddHHmmssfff layout and compared
+                    ' with the file's write time.
                     Dim oEvlavelSaveTime As XmlAttribute = CType(CType(dFileXml.SelectSingleNode("evlavel"), XmlElement).Attributes.GetNamedItem("lastevlavelsave"), XmlAttribute)
-                    Dim lFileDate As Long = Convert.ToInt64(dFileLastModified.ToString("yyyyMMddHHmmssfff"))
-                    Dim lEvlavelDate As Long = Convert.ToInt64(oEvlavelSaveTime.Value)
-                    ' The last five digits of both numbers are seconds and milliseconds, so while
-                    ' the higher digits match, a difference of 5000 equals five seconds.
-                    If Math.Abs(lFileDate - lEvlavelDate) > 5000 Then
+                    Dim dEvlavelDate As Date = Date.ParseExact(oEvlavelSaveTime.Value, "yyyyMMddHHmmssfff", Globalization.CultureInfo.CurrentCulture)
+                    ' The stamp and the file time may differ by five seconds.
+                    If Math.Abs((dFileLastModified - dEvlavelDate).TotalMilliseconds) > 5000 Then
                         ' A file written after its stamp counts as not converted and goes through
                         ' the full conversion below.
                         dFileXml = Nothing

@@ -492,4 +492,8 @@ Partial Friend Class SelectDocumentsWindow
         Me.txtSearch.Focus()
     End Sub
 
+    Private Sub SelectDocumentsToGenerate_Closed(sender As Object, e As System.EventArgs) Handles Me.Closed
+        RemoveHandler TellaNo.Refocus, AddressOf Refocus
+    End Sub
+
 End Class

@@ -612,15 +612,13 @@ Partial Public Class NetworkSecurity
                         Dim oSourceStream As FileStream = Nothing
                         Dim oReader As BinaryReader = Nothing
                         Dim oInfo As FileInfo = Nothing
-                        Dim iRemaining As Integer = 0
+                        Dim iRemaining As Long = 0
                         Try
                             oInfo = New FileInfo(sSource)
                         Catch
                         End Try
                         If oInfo IsNot Nothing Then
-                            ' Files of 2,147,483,648 bytes or more overflow CInt; the exception
-                            ' ends up in oEx through the outer catch.
-                            iRemaining = CInt(oInfo.Length)
+                            iRemaining = oInfo.Length
                         End If
                         ' For a zero-length or unreadable FileInfo, the target is never opened, so
                         ' no target file is created.

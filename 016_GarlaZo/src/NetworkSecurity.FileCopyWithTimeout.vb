@@ -39,11 +39,9 @@ Partial Public Class NetworkSecurity
         oSourceImpersonation = New ImpersonationClass(sSource)
         oTargetImpersonation = New ImpersonationClass(sTarget)
 
-        ' When the service account is requested but MustImpersonate is True, the method returns
-        ' without copying, without logging and without an exception.
         If bSourceAsCDUser Then
             If oSourceImpersonation.MustImpersonate Then
-                Exit Sub
+                Throw New Exception("Source path cannot be accessed as the client documents user")
             End If
             oSourceImpersonation = New ImpersonationClass(String.Empty)
             oSourceImpersonation.StartImpersonation(ClientDocumentsSecurityUser, ClientDocumentsSecurityDomain, ClientDocumentsSecurityPassword)
@@ -216,11 +214,9 @@ Partial Public Class NetworkSecurity
             oSourceImpersonation = Nothing
         End If
 
-        ' This is the same silent return as for the source: nothing is written and no error is
-        ' raised.
         If bTargetAsCDUser Then
             If oTargetImpersonation.MustImpersonate Then
-                Exit Sub
+                Throw New Exception("Target path cannot be accessed as the client documents user")
             End If
             oTargetImpersonation = New ImpersonationClass(String.Empty)
             oTargetImpersonation.StartImpersonation(ClientDocumentsSecurityUser, ClientDocumentsSecurityDomain, ClientDocumentsSecurityPassword)
@@ -491,7 +487,7 @@ Partial Public Class NetworkSecurity
         Dim oTargetImpersonation As New ImpersonationClass(sTarget)
 
         ' If either side requests the service account while MustImpersonate is True, the method
-        ' returns without copying and leaves oEx unchanged.
+        ' returns without copying and sets oEx.
         If Not bSourceAsCDUser OrElse Not oSourceImpersonation.MustImpersonate Then
             If Not bTargetAsCDUser OrElse Not oTargetImpersonation.MustImpersonate Then
                 ' Both impersonations are started before any file access and stay active until the
@@ -764,7 +760,11 @@ Partial Public Class NetworkSecurity
                         oTargetImpersonation = Nothing
                     End If
                 End If
+            Else
+                oEx = New Exception("Target path cannot be accessed as the client documents user")
             End If
+        Else
+            oEx = New Exception("Source path cannot be accessed as the client documents user")
         End If
     End Sub
 

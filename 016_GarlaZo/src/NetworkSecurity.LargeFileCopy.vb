@@ -20,18 +20,16 @@ Partial Public Class NetworkSecurity
 
         Dim isSource As New ImpersonationClass(sSource)
         Dim isTarget As New ImpersonationClass(sTarget)
-        ' When the client documents account is asked for but the path already needs user
-        ' impersonation, the copy is skipped with no error and no log.
         If bSourceAsCDUser Then
             If isSource.MustImpersonate = True Then
                 'found user impersonation - can't update security - too complicated 
-                Exit Sub
+                Throw New System.Exception("Source path cannot be accessed as the client documents user")
             End If
         End If
         If bTargetAsCDUser Then
             If isTarget.MustImpersonate = True Then
                 'found user impersonation - can't update security - too complicated 
-                Exit Sub
+                Throw New System.Exception("Target path cannot be accessed as the client documents user")
             End If
         End If
 

@@ -615,7 +615,7 @@ Partial Public Class NetworkSecurity
         ' disposed.
         If oEx Is Nothing = True Then
             If bSourceIsHuge Then
-                LargeFileCopy(sSource, False, sTarget, False, bOverwrite, oEx)
+                LargeFileCopy(sSource, bSourceAsCDUser, sTarget, bTargetAsCDUser, bOverwrite, oEx)
             End If
         End If
     End Sub

@@ -432,6 +432,7 @@ Partial Public Class NetworkSecurity
                 Exit Sub
             End If
             Dim bTargetExists As Boolean = False
+            Dim bCopied As Boolean = False
             ' write out
             ' A source that still reads as empty is reported as an error, so zero-byte files are
             ' never written by this path.
@@ -557,7 +558,10 @@ Partial Public Class NetworkSecurity
                         End Try
                         fsTarget = Nothing
                     End If
-                    If bSuccess Then Exit While
+                    If bSuccess Then
+                        bCopied = True
+                        Exit While
+                    End If
                     '08.33
                     i = i - 1
                     Thread.Sleep(50)
@@ -584,7 +588,7 @@ Partial Public Class NetworkSecurity
                     oEx = New Exception("File was not copied successfully")
                 Else
                     ' Does target file length == 0?
-                    If FileLength(sTarget, False) = 0 Then
+                    If FileLength(sTarget, False) = 0 OrElse bCopied = False Then
                         Try
                             DeleteFileHard(sTarget)
                         Catch

@@ -318,6 +318,7 @@ Partial Public Class NetworkSecurity
         End If
 
         Dim bTargetExists As Boolean = False
+        Dim bCopied As Boolean = False
 
         ' An empty source always ends in this exception, so a zero-length file can never be
         ' copied. A missing source, an unreadable one and a genuinely empty one all end the same
@@ -499,6 +500,7 @@ Partial Public Class NetworkSecurity
                 End If
 
                 If bSuccess Then
+                    bCopied = True
                     Exit While
                 End If
 
@@ -550,11 +552,11 @@ Partial Public Class NetworkSecurity
         'check the file length is not 0
         Try
             ' This check runs whether or not the loop succeeded, and its exception replaces any
-            ' error kept from the loop. A zero-length target is deleted and reported as not
-            ' copied, in line with the refusal to copy empty sources.
+            ' error kept from the loop. A zero-length or partly written target is deleted and
+            ' reported as not copied, in line with the refusal to copy empty sources.
             If Not System.IO.File.Exists(sTarget) Then
                 Throw New Exception("File was not copied successfully")
-            ElseIf NetworkSecurity.FileLength(sTarget, False) = 0 Then
+            ElseIf NetworkSecurity.FileLength(sTarget, False) = 0 OrElse bCopied = False Then
                 Try
                     DeleteFileHard(sTarget)
                 Catch

@@ -183,7 +183,17 @@ Partial Public Class AddinModule
                     objF2 = objF1.GetDecryptedMessage
                 Catch
                 End Try
-                If objF2 Is Nothing Then Exit Sub
+                If objF2 Is Nothing Then
+                    Try
+                        Marshal.FinalReleaseComObject(objF1)
+                    Catch
+                    End Try
+                    Try
+                        If Not objMailItem Is Nothing Then Marshal.FinalReleaseComObject(objMailItem)
+                    Catch
+                    End Try
+                    Exit Sub
+                End If
             End If
             l = BL.OutlookCode.ListExistingCases(objF1, objF2, False, strAssignedMatterRef, GetUTCTime(dteReminderDate), lngTrackReference, strTrackSentDate, strMessageHash, strNavCaseReference)
 
@@ -250,6 +260,7 @@ Partial Public Class AddinModule
                 'ok now get the adjacent message in the file
                 Dim dstemp As DataSet = Nothing
                 objSearchString = GetSQLStatement("GetAdjacentMessages", {lngActionID.ToString})
+                lngActionID = 0
                 Try
                     dstemp = objKH.FillDataSetFromStatementWithoutTransaction(objSearchString)
                 Catch ex As Exception
@@ -275,6 +286,10 @@ Partial Public Class AddinModule
             Loop Until NetworkSecurity.FileExists(lngFileTrackReference, 0, strFilePath)
             BL.DBManager.KillKHDataObject(objKH)
             objKH = Nothing
+        Else
+            MsgBox("Unable to connect to Evlavel Case. Check your network connection.", MsgBoxStyle.Exclamation Or
+                   MsgBoxStyle.DefaultButton1, "Network or connectivity problem")
+            Exit Sub
         End If
 
         ' This is reached only when the loop ended on action ID 0, meaning no earlier message with

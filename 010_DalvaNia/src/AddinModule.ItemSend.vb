@@ -449,6 +449,7 @@ Partial Public Class AddinModule
                             bMustTry = False
                         Else
                             bMustTry = False
+                            EventHandler.PauseReprocessing = False
                             Throw ex
                         End If
                     End Try

@@ -2715,12 +2715,13 @@ Namespace BL
                     If bHasFollowOnActions Then
                         bSetComplete = False
                     End If
-                    ' This import returns no result, so SaveFailed stays False and the mail can
-                    ' still be deleted.
-                    ImportAsMultipleDiaryEntries(oRDOMail, oDecEmail, oOLMail, xml, keepAttachments, sEntryID, sFromAddress, sFromName, _
+                    ' A failed import flags the item SaveFailed, which later blocks deletion.
+                    If ImportAsMultipleDiaryEntries(oRDOMail, oDecEmail, oOLMail, xml, keepAttachments, sEntryID, sFromAddress, sFromName, _
                               sSourceApp, sConversationID, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
                               sCurrentHandler, sCurrentTeam, bSetComplete, bUseFileDate, bUseEmailDateForActualFileName, bSetGenerated, sFileReference, _
-                              bUseAutoSaveSentOptions, sSentStamp, sMessageHash, sCaseReference, bDeleteMail, bPostOnly, nTimeToPost)
+                              bUseAutoSaveSentOptions, sSentStamp, sMessageHash, sCaseReference, bDeleteMail, bPostOnly, nTimeToPost) = False Then
+                        oAtt.SaveFailed = True
+                    End If
                     For Each oDocEntry In keepAttachments
                         If oDocEntry.IsMainMailFile = True Then
                             oAtt.oAtt.TrackReference = oDocEntry.TrackReference

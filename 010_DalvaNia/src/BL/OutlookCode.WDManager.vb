@@ -282,8 +282,11 @@ Public Class WDManager
             msApptActionType = sSelectedActionType
             msApptHandler = sSelectedHandler
             EventHandler.PauseReprocessing = True
-            oKHAMS.AdvancedMatterSearchForFramework(Nothing, oOwnHwnd, IOManager.GetHandlerCode(), sSubject, String.Empty, bUserCancelled, ColButtonOptions, oMatter, False, False, False, False, String.Empty, oMatDoc)
-            EventHandler.PauseReprocessing = False
+            Try
+                oKHAMS.AdvancedMatterSearchForFramework(Nothing, oOwnHwnd, IOManager.GetHandlerCode(), sSubject, String.Empty, bUserCancelled, ColButtonOptions, oMatter, False, False, False, False, String.Empty, oMatDoc)
+            Finally
+                EventHandler.PauseReprocessing = False
+            End Try
             If bUserCancelled = False Then
                 sSelectedActionType = msApptActionType
                 sSelectedHandler = msApptHandler

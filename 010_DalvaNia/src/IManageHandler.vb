@@ -850,6 +850,10 @@ Friend Class IManageHandler
             End Try
         End If
         oProcess = Nothing
+        Try
+            System.IO.File.Delete(sTempRequestFile)
+        Catch
+        End Try
 
         Try
             If (Not System.IO.File.Exists(sTempResponseFile)) Then

@@ -45,10 +45,8 @@ Class cIManageClassFolder
                 For Each lRow As DataRow In lData.Tables(0).Rows
                     Dim lClassFolder As New cIManageClassFolder
 
-                    ' A null database value cannot convert to String, so the stored procedure must
-                    ' return non-null values in both columns.
-                    lClassFolder.IManageClass = lRow("IManageClass")
-                    lClassFolder.IManageFolder = lRow("IManageFolder")
+                    lClassFolder.IManageClass = lRow("IManageClass").ToString
+                    lClassFolder.IManageFolder = lRow("IManageFolder").ToString
 
                     lClassFolders.Add(lClassFolder)
                 Next

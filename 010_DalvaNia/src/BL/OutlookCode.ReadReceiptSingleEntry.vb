@@ -263,8 +263,8 @@ Partial Class OutlookCode
 
         Dim sExistingCases As String = ""
 
-        ' This is never assigned, so the existing-case lookup at the check below always receives
-        ' the UTC conversion of Date.MinValue.
+        ' The existing-case lookup at the check below does not read this value: it clears the
+        ' date and takes the sent date from the item itself.
         Dim dtSentOnDate As Date = Date.MinValue
 
         Dim sStoreID As String = ""

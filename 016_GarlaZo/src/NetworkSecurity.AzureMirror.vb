@@ -304,6 +304,7 @@ Partial Public Class NetworkSecurity
                                     End If
                             End Select
                         End If
+                        oAzureResult = Nothing
                         If Not String.IsNullOrEmpty(sResultFile) Then
                             'Got a file, so now we need to import it.
                             oAzureResult = Nothing
@@ -333,7 +334,7 @@ Partial Public Class NetworkSecurity
                     ' When the mirror was already up to date, oAzureResult still holds the
                     ' successful source time lookup from above. The event is therefore raised in
                     ' that case too, not only after an upload.
-                    If oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success Then
+                    If oAzureResult IsNot Nothing AndAlso oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success Then
 
                         'This had to have worked!
                         If oDispatcher IsNot Nothing Then

@@ -236,9 +236,9 @@ Partial Public Class NetworkSecurity
                 End If
             End If
 
-            ' The local file is uploaded and then downloaded again, so the text always comes from
-            ' the blob copy. Versions go to the versions folder without metadata. Current
-            ' documents carry metadata for version 0.
+            ' The local file is uploaded and then downloaded again, so the text comes from the blob
+            ' copy, or from the local file if that fails. Versions go to the versions folder
+            ' without metadata. Current documents carry metadata for version 0.
             If Globals.UseAzureBlobStorage Then
                 Try
                     'must upload the file to the upload folder as at some point we may want to come back to the file
@@ -271,6 +271,7 @@ Partial Public Class NetworkSecurity
                     End If
                 Catch
                 End Try
+                If Not String.IsNullOrEmpty(sDocumentType) Then Return FileText(sSourcePath, bWithPrompt)
             End If
         Catch
         Finally

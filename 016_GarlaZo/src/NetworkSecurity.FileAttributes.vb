@@ -509,6 +509,7 @@ Partial Public Class NetworkSecurity
                     End If
                 Else
                     'This is a folder so do it the old local way and hope the folder can be accessed
+                    If DirectoryExists(sPath) Then Return DirectoryGetCreationTime(sPath)
                     Return FileGetCreationTime(sPath)
                 End If
             End If

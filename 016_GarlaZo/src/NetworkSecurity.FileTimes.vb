@@ -572,7 +572,15 @@ Partial Public Class NetworkSecurity
         Dim oParams() As OleDbParameter = {oParam1}
         ' This call is not guarded, so database errors reach the caller. UpdateMetaData catches
         ' them.
-        DS = oData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetDocumentIM]", oParams)
+        Try
+            DS = oData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetDocumentIM]", oParams)
+        Finally
+            Try
+                oData.Dispose()
+            Catch
+            End Try
+            oData = Nothing
+        End Try
         Dim oMetadata As New KHAzureFunctions.AzureMetaData
 
         If DS IsNot Nothing Then
@@ -601,7 +609,7 @@ Partial Public Class NetworkSecurity
                         ' of any other type are still added, with an empty value.
                         Select Case True
                             Case sColumnName = "System.String"
-                                svalue = oTable.Rows(0).Item(oColumn.ColumnName)
+                                svalue = oTable.Rows(0).Item(oColumn.ColumnName).ToString()
                             Case sColumnName = "System.Boolean"
                                 svalue = oTable.Rows(0).Item(oColumn.ColumnName).ToString()
                             Case sColumnName = "System.DateTime"

@@ -285,7 +285,9 @@ Partial Public Class NetworkSecurity
                 msClientDocumentsSecurityUserName = String.Empty
             Else
                 SharedProc.SetConfigurationSetting("ClientDocumentsSecurityUserName", Encryption.Encrypt(value))
-                msClientDocumentsSecurityUserName = value
+                msClientDocumentsSecurityUserName = Nothing
+                msClientDocumentsSecurityDomain = Nothing
+                msClientDocumentsSecurityUser = Nothing
             End If
         End Set
     End Property

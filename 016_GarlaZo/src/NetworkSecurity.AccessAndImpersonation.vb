@@ -90,15 +90,13 @@ Partial Public Class NetworkSecurity
                             Catch
                             End Try
 
-                            ' If the current ACL cannot be read, the rule is added to a new,
-                            ' empty FileSecurity before being written.
-                            If fs Is Nothing Then
-                                fs = New FileSecurity
+                            ' If the current ACL cannot be read, nothing is written, so the
+                            ' file's existing permissions are kept.
+                            If fs IsNot Nothing Then
+                                'Give the process' account full access.
+                                fs.AddAccessRule(New FileSystemAccessRule(sProcessWindowsIdentityName, FileSystemRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow))
+                                fi.SetAccessControl(fs)
                             End If
-
-                            'Give the process' account full access.
-                            fs.AddAccessRule(New FileSystemAccessRule(sProcessWindowsIdentityName, FileSystemRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow))
-                            fi.SetAccessControl(fs)
                         End If
 
                     Catch ex As Exception
@@ -612,6 +610,7 @@ Friend Class ImpersonationClass
     Private MyImpersonation As WindowsImpersonationContext = Nothing
 
     Private Declare Auto Function LogonUser Lib "advapi32.dll" (ByVal lpszUsername As String, ByVal lpszDomain As String, ByVal lpszPassword As String, ByVal dwLogonType As Integer, ByVal dwLogonProvider As Integer, ByRef phToken As IntPtr) As Boolean
+    Private Declare Function CloseHandle Lib "kernel32.dll" (ByVal hObject As IntPtr) As Boolean
 
     Public Property MustImpersonate As Boolean = False
     Private Property ImpersonationUser As String = String.Empty
@@ -639,8 +638,8 @@ Friend Class ImpersonationClass
     Public Sub StartImpersonation()
         If MustImpersonate Then
             Dim bIsImpersonated As Boolean = False
+            Dim tokenHandle As New IntPtr(0)
             Try
-                Dim tokenHandle As New IntPtr(0)
                 ' Logon type 2 is LOGON32_LOGON_INTERACTIVE and provider 0 is
                 ' LOGON32_PROVIDER_DEFAULT.
                 Dim cReturnValue As Boolean = LogonUser(ImpersonationUser, ImpersonationDomain, ImpersonationPassword, 2, 0, tokenHandle)
@@ -654,6 +653,10 @@ Friend Class ImpersonationClass
                     End If
                 End If
             Catch
+            Finally
+                If tokenHandle <> IntPtr.Zero Then
+                    CloseHandle(tokenHandle)
+                End If
             End Try
             If Not bIsImpersonated Then
                 ClearImpersonation()
@@ -670,8 +673,8 @@ Friend Class ImpersonationClass
         ImpersonationUser = sImpersonationUser
         ImpersonationDomain = sImpersonationDomain
         ImpersonationPassword = sImpersonationPassword
+        Dim tokenHandle As New IntPtr(0)
         Try
-            Dim tokenHandle As New IntPtr(0)
             Dim cReturnValue As Boolean = LogonUser(ImpersonationUser, ImpersonationDomain, ImpersonationPassword, 2, 0, tokenHandle)
             If tokenHandle <> IntPtr.Zero Then
                 ImpersonatedIdentity = New WindowsIdentity(tokenHandle)
@@ -681,6 +684,10 @@ Friend Class ImpersonationClass
                 End If
             End If
         Catch
+        Finally
+            If tokenHandle <> IntPtr.Zero Then
+                CloseHandle(tokenHandle)
+            End If
         End Try
         If Not bIsImpersonated Then
             ClearImpersonation()

@@ -227,6 +227,12 @@ Partial Public Class NetworkSecurity
 				SharedProc.SetConfigurationSetting("PrecedentsSecurityUserName", Encryption.Encrypt(Value))
 				msPrecedentsSecurityUserName = Value
 			End If
+			msPrecedentsSecurityDomain = String.Empty
+			msPrecedentsSecurityUser = msPrecedentsSecurityUserName
+			If msPrecedentsSecurityUserName.IndexOf("\") >= 0 Then
+				msPrecedentsSecurityDomain = msPrecedentsSecurityUserName.Substring(0, msPrecedentsSecurityUserName.IndexOf("\"))
+				msPrecedentsSecurityUser = msPrecedentsSecurityUserName.Substring(msPrecedentsSecurityUserName.IndexOf("\") + 1)
+			End If
 		End Set
 	End Property
 
@@ -727,8 +733,8 @@ Partial Public Class NetworkSecurity
 	End Function
 
     ''' <summary>
-    ''' EnumerateFiles produces its results as the caller iterates the sequence, after this method
-    ''' has returned and impersonation has ended.
+    ''' The files are read into a list while impersonation is active, so the caller iterates a
+    ''' completed sequence after impersonation has ended.
     ''' </summary>
     Public Shared Function DirectoryEnumerateFiles(ByVal sPath As String) As IEnumerable(Of String)
         Dim eReturn As Exception = Nothing
@@ -758,7 +764,7 @@ Partial Public Class NetworkSecurity
         End If
         Dim sFiles As IEnumerable(Of String) = Nothing
         Try
-            sFiles = Directory.EnumerateFiles(sPath)
+            sFiles = New List(Of String)(Directory.EnumerateFiles(sPath))
         Catch e As Exception
             eReturn = e
         End Try

@@ -54,7 +54,7 @@ Partial Public Class NetworkSecurity
         Dim oRes As IEnumerable(Of String) = Nothing
         ' The failure is held rather than thrown at once, so the cleanup below always runs first.
         Try
-            oRes = Directory.EnumerateFiles(sPath, searchPattern)
+            oRes = New List(Of String)(Directory.EnumerateFiles(sPath, searchPattern))
         Catch ex As Exception
             oEx = ex
         End Try
@@ -111,7 +111,7 @@ Partial Public Class NetworkSecurity
 
         Dim oRes As IEnumerable(Of String) = Nothing
         Try
-            oRes = Directory.EnumerateFiles(sPath, searchPattern, searchOption)
+            oRes = New List(Of String)(Directory.EnumerateFiles(sPath, searchPattern, searchOption))
         Catch ex As Exception
             oEx = ex
         End Try
@@ -327,7 +327,7 @@ Partial Public Class NetworkSecurity
 
         Dim oRes As IEnumerable(Of String) = Nothing
         Try
-            oRes = Directory.EnumerateDirectories(sPath)
+            oRes = New List(Of String)(Directory.EnumerateDirectories(sPath))
         Catch ex As Exception
             oEx = ex
         End Try
@@ -378,7 +378,7 @@ Partial Public Class NetworkSecurity
 
         Dim oRes As IEnumerable(Of String) = Nothing
         Try
-            oRes = Directory.EnumerateDirectories(sPath, searchPattern)
+            oRes = New List(Of String)(Directory.EnumerateDirectories(sPath, searchPattern))
         Catch ex As Exception
             oEx = ex
         End Try
@@ -430,7 +430,7 @@ Partial Public Class NetworkSecurity
 
         Dim oRes As IEnumerable(Of String) = Nothing
         Try
-            oRes = Directory.EnumerateDirectories(sPath, searchPattern, searchOption)
+            oRes = New List(Of String)(Directory.EnumerateDirectories(sPath, searchPattern, searchOption))
         Catch ex As Exception
             oEx = ex
         End Try

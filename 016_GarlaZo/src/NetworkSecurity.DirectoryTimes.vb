@@ -349,7 +349,7 @@ Partial Public Class NetworkSecurity
                     ' The first rule covers the folder only. The second is inherit-only and covers
                     ' subfolders and files but not the folder itself. Together they give full
                     ' control over the whole tree.
-                    oDirSec.AddAccessRule(New FileSystemAccessRule(ClientDocumentsSecurityUserName, FileSystemRights.FullControl, InheritanceFlags.None, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
+                    oDirSec.AddAccessRule(New FileSystemAccessRule(ClientDocumentsSecurityUserName, FileSystemRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow))
                     oDirSec.AddAccessRule(New FileSystemAccessRule(ClientDocumentsSecurityUserName, FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.InheritOnly, AccessControlType.Allow))
 
                     oDirInfo.SetAccessControl(oDirSec)

@@ -40,10 +40,13 @@ Partial Public Class NetworkSecurity
 		Dim blnExists As Boolean
 
 		Try
-			If sPath.IndexOf("https://", 0, StringComparison.InvariantCultureIgnoreCase) = 0 Then
-				Return False
-			End If
-			If sPath.IndexOf("http://", 0, StringComparison.InvariantCultureIgnoreCase) = 0 Then
+			If sPath.IndexOf("https://", 0, StringComparison.InvariantCultureIgnoreCase) = 0 OrElse
+				sPath.IndexOf("http://", 0, StringComparison.InvariantCultureIgnoreCase) = 0 Then
+				Try
+					oIn.Dispose()
+				Catch
+				End Try
+				oIn = Nothing
 				Return False
 			End If
 
@@ -89,7 +92,17 @@ Partial Public Class NetworkSecurity
 			Return False
 		End Try
 
-		If oInfo Is Nothing Then Return False
+		If oInfo Is Nothing Then
+			If oIn IsNot Nothing Then
+				Try
+					oIn.Dispose()
+				Catch
+				End Try
+				oIn = Nothing
+			End If
+
+			Return False
+		End If
 
 		Try
 			' Refresh makes Exists reflect the file's current state under impersonation rather
@@ -337,7 +350,7 @@ Partial Public Class NetworkSecurity
 		Dim oTRP As New OleDbParameter("TrackReference", OleDbType.Integer)
 		oTRP.Value = nTrackReference
 		Dim oAzureVersion As New OleDbParameter("Version", OleDbType.Integer)
-		oAzureVersion.Value = 0
+		oAzureVersion.Value = nVersion
 		Dim oPs() As OleDbParameter = {oTRP, oAzureVersion}
 		Dim oDS As DataSet = Nothing
 		Try

@@ -172,7 +172,7 @@ Partial Public Class NetworkSecurity
 
             ' This check runs after the substitutions above, so only a pair that is still
             ' identical is refused.
-            If sOriginalLocation.ToLower = sModifiedLocation.ToLower Then
+            If (Not String.IsNullOrEmpty(sOriginalLocation)) AndAlso sOriginalLocation.ToLower = sModifiedLocation.ToLower Then
                 ' IF ARE THE SAME THEN GET OUT (This is so we don't lose the modified version
 
                 oEx = New Exception("Original and Modified location are the same")
@@ -265,6 +265,23 @@ Partial Public Class NetworkSecurity
                                 oEx = New Exception("Unable to Fetch Azure Storage Settings", ex)
                                 bCopied = False
                                 bSaveNewVersionSuccess = False
+                                'Roll Back
+                                Try
+                                    nOldDatVersions = CInt(oDataSet.Tables(0).Rows(0).Item("id"))
+                                    If (nOldDatVersions > 0) Then
+                                        Dim oParameterID As OleDb.OleDbParameter = New OleDb.OleDbParameter("@id", OleDb.OleDbType.Integer)
+                                        oParameterID.Value = nOldDatVersions
+                                        Dim oParameterRollbackHandler As New OleDb.OleDbParameter("@Handler", OleDb.OleDbType.VarChar, 10)
+                                        oParameterRollbackHandler.Value = sCurrentHandler
+                                        oParameters = New OleDb.OleDbParameter() {oParameterID, oParameterRollbackHandler}
+                                        oKHD.ExecuteNonQuery("[dbo].[ky_NETSPDeleteDocumentVersion2]", oParameters, True)
+                                    End If
+                                Catch
+                                End Try
+                                Try : oDataSet.Dispose() : Catch : End Try
+                                oDataSet = Nothing
+                                Try : oKHD.CloseConnection() : Catch : End Try
+                                Try : oKHD.Dispose() : Catch : End Try
                                 Exit Sub
                             Finally
                                 If (oAzureDS IsNot Nothing) Then
@@ -570,13 +587,17 @@ Partial Public Class NetworkSecurity
                 oParameterHandler.Value = sCurrentHandler
 
                 Dim oParameterNewDateValue As New OleDb.OleDbParameter("DateTime", OleDb.OleDbType.VarChar, 20)
-                ' The versioning date is the modified file's last write time in UTC. This call has
-                ' no local handler, so an exception here reaches the caller.
-                Dim dNewFileDateTime As Date = FileGetLastWriteTime(sModifiedLocation)
-                oParameterNewDateValue.Value = GetUTCTime(dNewFileDateTime).ToString("yyyyMMdd HH:mm:ss")
+                ' The versioning date is the modified file's last write time in UTC. A failure here
+                ' is returned through oEx, and the already replaced files still count as saved.
+                Try
+                    Dim dNewFileDateTime As Date = FileGetLastWriteTime(sModifiedLocation)
+                    oParameterNewDateValue.Value = GetUTCTime(dNewFileDateTime).ToString("yyyyMMdd HH:mm:ss")
 
-                oParameters = New OleDb.OleDbParameter() {oParameterTrackReference, oParameterHandler, oParameterNewDateValue}
-                oKHD.ExecuteNonQuery("[dbo].[ky_NETSPSetDocVersioningDate]", oParameters, True)
+                    oParameters = New OleDb.OleDbParameter() {oParameterTrackReference, oParameterHandler, oParameterNewDateValue}
+                    oKHD.ExecuteNonQuery("[dbo].[ky_NETSPSetDocVersioningDate]", oParameters, True)
+                Catch ex As Exception
+                    oEx = ex
+                End Try
             End If
 
             Try : oDataSet.Dispose() : Catch : End Try

@@ -480,8 +480,8 @@ UPDATE [DAT]
                 End If
             Else
                 ' The versioning date is the modified file's last write time in UTC, not the time
-                ' of saving. This call is not wrapped in a Try, so its exceptions reach the
-                ' caller.
+                ' of saving. If the procedure fails, the connection is closed and the exception
+                ' reaches the caller.
                 aParamTrackReference = New OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)
                 aParamTrackReference.Value = nTrackReference
                 aParamHandler = New OleDb.OleDbParameter("Handler", OleDb.OleDbType.VarChar, 10)
@@ -490,7 +490,19 @@ UPDATE [DAT]
                 Dim LastWriteTime As DateTime = FileGetLastWriteTime(sModifiedLocation)
                 aParamDateTimeIn.Value = GetUTCTime(LastWriteTime).ToString("yyyyMMdd HH:mm:ss")
                 aParams = {aParamTrackReference, aParamHandler, aParamDateTimeIn}
-                dat.ExecuteNonQuery("[dbo].[ky_NETSPSetDocVersioningDate]", aParams, True)
+                Try
+                    dat.ExecuteNonQuery("[dbo].[ky_NETSPSetDocVersioningDate]", aParams, True)
+                Catch
+                    Try
+                        dat.CloseConnection()
+                    Catch
+                    End Try
+                    Try
+                        dat.Dispose()
+                    Catch
+                    End Try
+                    Throw
+                End Try
             End If
 
             Try
@@ -540,7 +552,7 @@ UPDATE [DAT]
             Dim digest As New Crc64()
             digest.Append(File.ReadAllBytes(sPath))
             Dim hashbuffer As Byte() = digest.GetCurrentHash()
-            sHash = System.Text.Encoding.UTF8.GetString(hashbuffer)
+            sHash = Convert.ToBase64String(hashbuffer)
         Catch
             Return String.Empty
         End Try

@@ -153,7 +153,7 @@ Partial Public Class NetworkSecurity
       Try
          'call URLMon to get the mime type as a string or pointer
          mimePtr = IntPtr.Zero
-         FindMimeFromData(IntPtr.Zero, Nothing, data, dataSize, Nothing, 0, mimePtr, 0)
+         FindMimeFromData(IntPtr.Zero, Nothing, data, Math.Min(dataSize, data.Length), Nothing, 0, mimePtr, 0)
          ' The string must be copied out before Finally frees the unmanaged buffer it points to.
          mimeType = Marshal.PtrToStringUni(mimePtr)
       Catch ex As AccessViolationException

@@ -233,7 +233,7 @@ Partial Public Class AddinModule
                         End If
                     Catch
                         ' An empty target makes the prefix test below false, so the later open
-                        ' fails inside its own silent Catch.
+                        ' fails and the user is told by the outer handler.
                         sTargetFile = String.Empty
                     End Try
                 End If
@@ -328,10 +328,11 @@ Partial Public Class AddinModule
                         End If
 
                     Catch
+                        Throw
                     End Try
                 Catch ex As Exception
                     Try
-                        If IO.File.Exists(sTargetFile) Then
+                        If String.IsNullOrEmpty(sTargetFile) OrElse IO.File.Exists(sTargetFile) Then
                             MsgBox("PowerPoint could not (re)open the document" & vbCrLf & vbCrLf & "You may be able to open the document from Evlavel instead", MsgBoxStyle.Information, "Cannot (re)open document")
                         End If
                     Catch

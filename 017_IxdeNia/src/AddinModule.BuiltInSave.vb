@@ -132,6 +132,9 @@ Partial Public Class AddinModule
 					sFilename = sNewDir
 					bDoSave = False
 				Catch ex As Exception
+					MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+					e.Cancel = True
+					Exit Sub
 				End Try
 			ElseIf TypeOf (Me.HostApplication) Is Excel.Application Then
 				Try
@@ -148,6 +151,9 @@ Partial Public Class AddinModule
 					sFilename = sNewDir
 					bDoSave = False
 				Catch ex As Exception
+					MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+					e.Cancel = True
+					Exit Sub
 				End Try
 			ElseIf TypeOf (Me.HostApplication) Is PowerPoint.Application Then
 				Try
@@ -165,6 +171,9 @@ Partial Public Class AddinModule
 					sFilename = sNewDir
 					bDoSave = False
 				Catch ex As Exception
+					MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+					e.Cancel = True
+					Exit Sub
 				End Try
 			End If
 		End If

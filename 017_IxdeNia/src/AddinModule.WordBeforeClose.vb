@@ -296,6 +296,7 @@ Partial Public Class AddinModule
                     e.Cancel = True
                     Exit Sub
                 End If
+            End If
 
                 Dim iQuestionResult As WantToSave.WantToSaveResult
                 Dim sTitleText As String = "this document"
@@ -507,7 +508,6 @@ Partial Public Class AddinModule
                         mdtLastBeforeClose = Date.Now()
 
                 End Select
-            End If
         End If
 
     End Sub

@@ -107,6 +107,7 @@ Partial Public Class AddinModule
 
                                             End Try
                                         Catch
+                                            Return bytReturn
                                         End Try
                                     Finally
                                         If Not (zf Is Nothing) Then
@@ -163,8 +164,6 @@ Partial Public Class AddinModule
                                         Catch
                                         End Try
 
-                                        sTempFile = String.Empty
-
                                         For Each temppage As String In sTempIns
                                             Try
                                                 sTempFile = sTempFile & System.IO.File.ReadAllText(temppage)
@@ -216,6 +215,7 @@ Partial Public Class AddinModule
 
                                             End Try
                                         Catch
+                                            Return bytReturn
                                         End Try
                                     Finally
                                         If Not (zf Is Nothing) Then
@@ -248,6 +248,7 @@ Partial Public Class AddinModule
 
                         Catch ex As Exception
                             MsgBox("PINO 002 - Error getting Document Text: " & ex.Message)
+                            Return bytReturn
                         End Try
 
                         'Change the document's content into bytes
@@ -480,8 +481,9 @@ Partial Public Class AddinModule
 
         Try
             For Each sFileToDelete As String In sDeleteFiles
-                ' The check skips files removed since the listing was taken.
-                If System.IO.File.Exists(sFileToDelete) Then
+                ' The check skips files removed since the listing was taken, and names whose
+                ' length is not the base name plus the 14-digit stamp, which belong to other documents.
+                If System.IO.File.Exists(sFileToDelete) AndAlso System.IO.Path.GetFileNameWithoutExtension(sFileToDelete).Length = System.IO.Path.GetFileNameWithoutExtension(sPath).Length + 14 Then
                     Try
                         System.IO.File.SetAttributes(sFileToDelete, FileAttributes.Normal)
                     Catch

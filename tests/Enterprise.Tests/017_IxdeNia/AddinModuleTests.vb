@@ -4,6 +4,7 @@ Imports Xunit
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports Word = Microsoft.Office.Interop.Word
 Imports W = DocumentFormat.OpenXml.Wordprocessing
+Imports S = DocumentFormat.OpenXml.Spreadsheet
 
 Namespace IxdeNiaTests
     ' The add-in module as the host loads it (created, connected, controls pressed); no control whose handler needs the database is pressed.
@@ -53,6 +54,55 @@ Namespace IxdeNiaTests
             Finally
                 File.Delete(sDoc)
             End Try
+        End Sub
+        ' Autosave compares GetHash of each save with the last one and uploads only on a change; a changed number leaves the shared strings as they were.
+        <Fact>
+        Public Sub GetHash_WorkbookNumberChanged_HashChanges()
+            Dim sBook As String = Path.Combine(Path.GetTempPath(), "Hash" & Guid.NewGuid().ToString("N") & ".xlsx")
+            Dim oGetHash = GetType(IxdeNia.AddinModule).GetMethod("GetHash", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+            Try
+                WriteWorkbook(sBook, "1")
+                Dim bFirst = CType(oGetHash.Invoke(Nothing, {sBook}), Byte())
+                WriteWorkbook(sBook, "2")
+                Dim bSecond = CType(oGetHash.Invoke(Nothing, {sBook}), Byte())
+                Assert.NotEmpty(bFirst)
+                Assert.NotEqual(bFirst, bSecond)
+            Finally
+                File.Delete(sBook)
+            End Try
+        End Sub
+
+        ' Saving "<name>.docx" to the case clears its recovery backups (name, 14-digit stamp, extension); "<name>2.docx"'s stay.
+        <Fact>
+        Public Sub ClearBackupRecovery_OtherDocumentNameStartsAlike_ItsBackupKept()
+            Dim sFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", "RecoveryBackup")
+            Dim sName As String = "Rec" & Guid.NewGuid().ToString("N")
+            Dim sOwn As String = Path.Combine(sFolder, sName & "20240101120000.docx")
+            Dim sOther As String = Path.Combine(sFolder, sName & "220240101120000.docx")
+            Directory.CreateDirectory(sFolder)
+            File.WriteAllText(sOwn, "own")
+            File.WriteAllText(sOther, "other")
+            Try
+                GetType(IxdeNia.AddinModule).GetMethod("ClearBackupRecovery", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {Path.Combine(Path.GetTempPath(), sName & ".docx")})
+                Assert.False(File.Exists(sOwn))
+                Assert.True(File.Exists(sOther))
+            Finally
+                File.Delete(sOwn)
+                File.Delete(sOther)
+            End Try
+        End Sub
+
+        Private Shared Sub WriteWorkbook(sFile As String, sNumber As String)
+            Using d = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Create(sFile, DocumentFormat.OpenXml.SpreadsheetDocumentType.Workbook)
+                Dim oBook = d.AddWorkbookPart()
+                oBook.Workbook = New S.Workbook()
+                Dim oSheet = oBook.AddNewPart(Of DocumentFormat.OpenXml.Packaging.WorksheetPart)()
+                oSheet.Worksheet = New S.Worksheet(New S.SheetData(New S.Row(
+                    New S.Cell(New S.CellValue("0")) With {.CellReference = "A1", .DataType = S.CellValues.SharedString},
+                    New S.Cell(New S.CellValue(sNumber)) With {.CellReference = "B1"}) With {.RowIndex = 1UI}))
+                oBook.AddNewPart(Of DocumentFormat.OpenXml.Packaging.SharedStringTablePart)().SharedStringTable = New S.SharedStringTable(New S.SharedStringItem(New S.Text("Fee")))
+                oBook.Workbook.AppendChild(New S.Sheets(New S.Sheet With {.Id = oBook.GetIdOfPart(oSheet), .SheetId = 1UI, .Name = "Sheet1"}))
+            End Using
         End Sub
     End Class
 End Namespace

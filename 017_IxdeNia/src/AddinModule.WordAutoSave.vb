@@ -314,11 +314,12 @@ Partial Public Class AddinModule
                     ' holds them.
                     oWDoc.Save()
                     Try
-                        ' If this copy fails, whatever CreateAutoSaveBackup left at backupfilename
-                        ' is what gets uploaded, not the file just saved.
+                        ' If this copy fails, nothing is uploaded and the outer Catch leaves the
+                        ' document unsaved.
                         File.Copy(RecordSFName, backupfilename, True)
                     Catch
                         'file copy error
+                        Throw
                     End Try
 
                     ' The backup copy is uploaded, not RecordSFName itself. blnSaved starts False

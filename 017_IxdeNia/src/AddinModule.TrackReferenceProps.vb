@@ -172,7 +172,7 @@ Partial Public Class AddinModule
                                                          New Object() {"EvlavelFileLocation",
                                                                        False,
                                                                        MsoDocProperties.msoPropertyTypeString,
-                                                                       nTrackReference.ToString})
+                                                                       sOriginalFileLocation.ToString})
           End If
         Catch ex As Exception
         End Try
@@ -188,6 +188,12 @@ Partial Public Class AddinModule
 
     ' Release the COM property objects and the collection so the host does not keep references to
     ' the document.
+    If Not (oSiteID Is Nothing) Then
+      Try
+        Marshal.ReleaseComObject(oSiteID)
+      Catch
+      End Try
+    End If
     If Not (oFileLocation Is Nothing) Then
       Try
         Marshal.ReleaseComObject(oFileLocation)
@@ -214,6 +220,7 @@ Partial Public Class AddinModule
     End If
 
 
+    oSiteID = Nothing
     oFileLocation = Nothing
     oVersionNo = Nothing
     oTrackReference = Nothing

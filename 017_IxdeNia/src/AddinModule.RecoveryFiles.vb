@@ -362,7 +362,8 @@ Partial Public Class AddinModule
                                     ' The source is deleted only after the copy opened, because
                                     ' any earlier failure jumps to the Catch.
                                     GarlaZo.NetworkSecurity.DeleteFileHard(sNewFile)
-                                Catch
+                                Catch ex As Exception
+                                    MsgBox("The recovered document could not be opened." & vbNewLine & vbNewLine & ex.Message, vbExclamation, "Evlavel Recovery")
                                 End Try
                             Finally
                                 If oFile IsNot Nothing Then
@@ -397,9 +398,10 @@ Partial Public Class AddinModule
                                     ' open file in 'recovered folder' so it doesn't need to saved
                                     File.Copy(sNewFile, Path.Combine(sRecoveredFolder, Path.GetFileName(sNewFile)), True)
                                     oFile = TryCast(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).Presentations.Open(Path.Combine(sRecoveredFolder, Path.GetFileName(sNewFile)))
-                                    CObj(oFile).Activate()
+                                    oFile.Windows(1).Activate()
                                     GarlaZo.NetworkSecurity.DeleteFileHard(sNewFile)
-                                Catch
+                                Catch ex As Exception
+                                    MsgBox("The recovered document could not be opened." & vbNewLine & vbNewLine & ex.Message, vbExclamation, "Evlavel Recovery")
                                 End Try
                             Finally
                                 If oFile IsNot Nothing Then
@@ -422,7 +424,8 @@ Partial Public Class AddinModule
 
                         End If
 
-                    Catch
+                    Catch ex As Exception
+                        MsgBox("The recovered document could not be opened." & vbNewLine & vbNewLine & ex.Message, vbExclamation, "Evlavel Recovery")
                     Finally
                         ' Runs on every path, including the early Returns when the picker is
                         ' cancelled or the host is unknown.

@@ -149,10 +149,12 @@ Namespace Microsoft.Office.Interop.PowerPoint
     Public Class _Presentation
         Inherits HostDocument
         Friend ReadOnly moApp As Application
+        Public ReadOnly Property Windows As DocumentWindows
 
         Friend Sub New(app As Application, sFile As String, bReadOnly As Boolean, Optional sNewName As String = "")
             MyBase.New(sFile, sNewName, bReadOnly)
             moApp = app
+            Windows = New DocumentWindows(Me)
         End Sub
 
         Public ReadOnly Property Application As Application
@@ -225,6 +227,30 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Friend Sub New(app As Application, sFile As String, bReadOnly As Boolean, Optional sNewName As String = "")
             MyBase.New(app, sFile, bReadOnly, sNewName)
         End Sub
+    End Class
+
+    ''' <summary>The presentation's one window; Activate makes the presentation the active one.</summary>
+    Public Class DocumentWindow
+        Private ReadOnly moPres As _Presentation
+        Friend Sub New(p As _Presentation)
+            moPres = p
+        End Sub
+        Public Sub Activate()
+            moPres.moApp.Presentations.Active = CType(moPres, Presentation)
+        End Sub
+    End Class
+
+    Public Class DocumentWindows
+        Private ReadOnly moWin As DocumentWindow
+        Friend Sub New(p As _Presentation)
+            moWin = New DocumentWindow(p)
+        End Sub
+        Default Public ReadOnly Property Item(Index As Integer) As DocumentWindow
+            Get
+                If Index <> 1 Then Throw New COMException("Integer out of range")
+                Return moWin
+            End Get
+        End Property
     End Class
 
 End Namespace

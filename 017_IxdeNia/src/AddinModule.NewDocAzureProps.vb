@@ -115,10 +115,12 @@ Partial Public Class AddinModule
                         Dim strNewDocPath As String = String.Empty
                         Dim strNewDocControlled As String = String.Empty
 
-                        ' Unlike Word and Excel, there is no check for an existing suffix here, so
-                        ' the reference is always appended. "Deck_1234" becomes "Deck_1234_1234".
-                        strNewDocPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(pptPresActive.FullName), System.IO.Path.GetFileNameWithoutExtension(pptPresActive.FullName) & "_" & nNewAzureTrackReference.ToString.Trim & System.IO.Path.GetExtension(pptPresActive.FullName))
-                        pptPresActive.SaveAs(strNewDocPath, PpSaveAsFileType.ppSaveAsDefault)
+                        ' As for Word and Excel, the rename is skipped when the name already ends
+                        ' in the reference. "Deck_1234" is left as it is and saved below.
+                        If Not System.IO.Path.GetFileNameWithoutExtension(pptPresActive.FullName).EndsWith("_" & nNewAzureTrackReference.ToString.Trim) Then
+                            strNewDocPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(pptPresActive.FullName), System.IO.Path.GetFileNameWithoutExtension(pptPresActive.FullName) & "_" & nNewAzureTrackReference.ToString.Trim & System.IO.Path.GetExtension(pptPresActive.FullName))
+                            pptPresActive.SaveAs(strNewDocPath, PpSaveAsFileType.ppSaveAsDefault)
+                        End If
 
                     Catch ex As Exception
                     End Try

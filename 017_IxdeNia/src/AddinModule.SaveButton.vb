@@ -121,6 +121,8 @@ Partial Public Class AddinModule
                     moWordDoc = Nothing
                 End With
             Catch ex As Exception
+                MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+                Exit Sub
             End Try
         ElseIf TypeOf Me.HostApplication Is Microsoft.Office.Interop.Excel.Application Then
             Try
@@ -149,7 +151,7 @@ Partial Public Class AddinModule
                         ' Only a workbook whose full name starts with Excel's AutoRecover path (a
                         ' case-sensitive test) and contains "(version" is moved. Any failure here
                         ' is ignored and the workbook keeps its current location.
-                        If oWorkbook.FullName.IndexOf(oWorkbook.Application.AutoRecover.Path) = 0 AndAlso oWorkbook.FullName.LastIndexOf("(version", StringComparison.CurrentCultureIgnoreCase) > oWorkbook.FullName.LastIndexOf("\", 0, StringComparison.CurrentCultureIgnoreCase) Then
+                        If oWorkbook.FullName.IndexOf(oWorkbook.Application.AutoRecover.Path) = 0 AndAlso oWorkbook.FullName.LastIndexOf("(version", StringComparison.CurrentCultureIgnoreCase) > oWorkbook.FullName.LastIndexOf("\", StringComparison.CurrentCultureIgnoreCase) Then
                             Dim sAppTempPath As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
 
                             sAppTempPath = IO.Path.Combine(sAppTempPath, "Evlavel")
@@ -492,27 +494,29 @@ Partial Public Class AddinModule
             End If
         End If
 
-        ' A successful save ends the handler. A failed one is swallowed, and because bJustSave is
-        ' still True the reset and filing steps below are skipped too, so the click ends with no
-        ' message.
+        ' A successful save ends the handler. A failed one shows the error, and because bJustSave is
+        ' still True the reset and filing steps below are skipped too.
         If bJustSave Then
             If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Word.Application Then
                 Try
                     TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Save()
                     Exit Sub
                 Catch ex As Exception
+                    MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
                 End Try
             ElseIf TypeOf Me.HostApplication Is Microsoft.Office.Interop.Excel.Application Then
                 Try
                     TryCast(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Save()
                     Exit Sub
                 Catch ex As Exception
+                    MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
                 End Try
             ElseIf TypeOf Me.HostApplication Is Microsoft.Office.Interop.PowerPoint.Application Then
                 Try
                     TryCast(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Save()
                     Exit Sub
                 Catch ex As Exception
+                    MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
                 End Try
             End If
         End If
@@ -591,6 +595,7 @@ Partial Public Class AddinModule
                 moCaseDoc = New KHCaseDocs.CaseDoc
             Catch ex As Exception
                 MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+                Exit Sub
             End Try
             Try
                 moCaseDoc.moWordApp = TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application)

@@ -21,9 +21,9 @@ Partial Public Class AddinModule
 
     ''' <summary>
     ''' This handler strips the custom document properties from the active Word document, Excel
-    ''' workbook or PowerPoint presentation, saves it and files it to the case. If the upload or
-    ''' connection check fails, the properties and the Saved flag are restored. If it succeeds, the
-    ''' item is closed without saving and the host may be shut down.
+    ''' workbook or PowerPoint presentation, saves it and files it to the case. If the save, upload
+    ''' or connection check fails, the properties are put back. If it succeeds, the item is closed
+    ''' without saving and the host may be shut down.
     ''' </summary>
     Private Sub btnWordSaveAsPDF_OnClick(ByVal sender As Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As Boolean)
 
@@ -106,6 +106,7 @@ Partial Public Class AddinModule
         Dim oSavedProperties As New Dictionary(Of String, String)
         Dim savedState As Boolean = False
         Dim savedState2 As Boolean = False
+        Dim bSaveFailed As Boolean = False
 
         ' Only the branch matching the host runs. For any other host the dictionary stays empty
         ' and savedState stays False.
@@ -182,11 +183,14 @@ Partial Public Class AddinModule
             End Try
 
             ' remove doc props
-            CType(Me.HostApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Saved = False
-            ' Saved is forced to False first so Save always writes the stripped workbook. This
-            ' Save is outside any Try, so an exception here ends the handler with the properties
-            ' already removed.
-            CType(Me.HostApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Save()
+            Try
+                CType(Me.HostApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Saved = False
+                ' Saved is forced to False first so Save always writes the stripped workbook. If
+                ' Save throws, the upload is skipped and the properties are put back.
+                CType(Me.HostApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Save()
+            Catch
+                bSaveFailed = True
+            End Try
         End If
 
         If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Word.Application Then
@@ -256,10 +260,11 @@ Partial Public Class AddinModule
             ' remove doc props
             Try
                 CType(Me.HostApplication.ActiveDocument, Microsoft.Office.Interop.Word.Document).Saved = False
-                ' Saved is forced to False so Save writes even when nothing else changed. Errors
-                ' are swallowed, and the upload still runs.
+                ' Saved is forced to False so Save writes even when nothing else changed. If Save
+                ' throws, the upload is skipped and the properties are put back.
                 CType(Me.HostApplication.ActiveDocument, Microsoft.Office.Interop.Word.Document).Save()
             Catch
+                bSaveFailed = True
             End Try
         End If
 
@@ -333,17 +338,19 @@ Partial Public Class AddinModule
             ' remove doc props
             Try
                 CType(Me.HostApplication.ActivePresentation, Microsoft.Office.Interop.PowerPoint.Presentation).Saved = Microsoft.Office.Core.MsoTriState.msoFalse
-                ' Saved is forced to False so Save writes the stripped presentation. Errors are
-                ' swallowed, and the upload still runs.
+                ' Saved is forced to False so Save writes the stripped presentation. If Save
+                ' throws, the upload is skipped and the properties are put back.
                 CType(Me.HostApplication.ActivePresentation, Microsoft.Office.Interop.PowerPoint.Presentation).Save()
             Catch
+                bSaveFailed = True
             End Try
         End If
 
         Dim iNewDocID As Integer = 0
-        ' The connection is checked again here even when MustReset was False. If it fails, the
-        ' flow goes to the restore path in the Else branch, and the document stays open.
-        If CheckConnectionValid(moCaseDoc, Me.HostApplication) Then
+        ' The connection is checked again here even when MustReset was False. If the save failed
+        ' or the check fails, the flow goes to the restore path in the Else branch, and the
+        ' document stays open.
+        If Not bSaveFailed AndAlso CheckConnectionValid(moCaseDoc, Me.HostApplication) Then
             ' A return of 0 counts as success and tags the new document with iNewDocID. Any other
             ' value sends the flow to the restore path.
             If SaveToCase(True, iNewDocID) = 0 Then
@@ -358,9 +365,9 @@ Partial Public Class AddinModule
 
                 If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Excel.Application Then
                     If CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook IsNot Nothing Then
-                        ' The original dirty flag is restored before the removed properties are
-                        ' added back.
-                        CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved = savedState2
+                        ' The file on disk is now stripped, so the item is marked unsaved before
+                        ' the removed properties are added back.
+                        CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved = False
 
                         ' replace doc props values
                         Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
@@ -402,9 +409,9 @@ Partial Public Class AddinModule
 
                 If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Word.Application Then
                     If CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument IsNot Nothing Then
-                        ' The original dirty flag is restored before the removed properties are
-                        ' added back.
-                        CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved = savedState2
+                        ' The file on disk is now stripped, so the item is marked unsaved before
+                        ' the removed properties are added back.
+                        CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved = False
 
                         ' replace doc props values
                         Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
@@ -443,8 +450,9 @@ Partial Public Class AddinModule
                     If CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation Is Nothing Then
                         Exit Sub
                     End If
-                    ' The Boolean is mapped back to the MsoTriState that PowerPoint expects.
-                    CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Saved = If(savedState2 = True, Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse)
+                    ' The file on disk is now stripped, so the item is marked unsaved before the
+                    ' removed properties are added back.
+                    CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Saved = Microsoft.Office.Core.MsoTriState.msoFalse
 
                     ' replace doc props values
                     Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
@@ -601,8 +609,8 @@ Partial Public Class AddinModule
                     End Try
                 End If
             End If
-            ' Leaving here keeps a failed connection check from reaching the close or quit steps
-            ' below.
+            ' Leaving here keeps a failed save or connection check from reaching the close or quit
+            ' steps below.
             Exit Sub
         End If
 

@@ -224,8 +224,8 @@ Partial Public Class AddinModule
                     End If
 
                 Catch
-                    ' An empty name makes the later Workbooks.Open throw, and the catch around it
-                    ' swallows that without any message to the user.
+                    ' An empty name makes the later Workbooks.Open throw, and that exception
+                    ' reaches the handler around the open.
                     sFilename = String.Empty
                 End Try
             End If
@@ -311,9 +311,11 @@ Partial Public Class AddinModule
                         End Try
                     End If
                 Catch
+                    Throw
                 End Try
 
             Catch moExcept As Exception
+                If Not File.Exists(sFilename) Then Throw
                 Try
                     If (File.Exists(sFilename)) Then
                         MsgBox("Excel could not (re)open the workbook" & ControlChars.CrLf & ControlChars.CrLf & "This can happen when you have already opened another copy of the same workbook" & ControlChars.CrLf & ControlChars.CrLf & "If this is the case, please close the other copy, and then re-open the workbook from Evlavel", MsgBoxStyle.Information, "Cannot (re)open workbook")
@@ -322,7 +324,8 @@ Partial Public Class AddinModule
                 Catch
                 End Try
             End Try
-        Catch
+        Catch oExcept As Exception
+            MsgBox("Unable to open the spreadsheet from Evlavel" & ControlChars.CrLf & ControlChars.CrLf & "An error occurred" & ControlChars.CrLf & oExcept.Message, MsgBoxStyle.OkOnly Or MsgBoxStyle.Exclamation, "Cannot open spreadsheet from Evlavel")
         End Try
 
     End Sub

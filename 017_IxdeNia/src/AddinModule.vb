@@ -199,8 +199,8 @@ Partial Public Class AddinModule
         Dim oData As GalvoNix.KHData = Nothing
 
         Try
-            ' Starts as True and is only set to False on a reported failure. The outer Catch
-            ' swallows any other exception without changing it.
+            ' Starts as True and is set to False on a reported failure. The outer Catch
+            ' also sets it to False for any other exception.
             bSuccess = True
 
             If mbConnectionChecked = False Then
@@ -311,6 +311,7 @@ Partial Public Class AddinModule
             End If
 
         Catch
+            bSuccess = False
         Finally
             If Not oData Is Nothing Then
                 Try
@@ -339,6 +340,7 @@ Partial Public Class AddinModule
                     mbConnectionChecked = False
                     moCaseDoc = Nothing
                     MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+                    Return
                 End Try
 
                 Try
@@ -423,9 +425,12 @@ Partial Public Class AddinModule
             Try
                 oEvlavelKey = oSoftwareKey.CreateSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                oSoftwareKey.Close()
                 Return Nothing
             End Try
         End If
+
+        oSoftwareKey.Close()
 
         If oEvlavelKey Is Nothing Then
             Return Nothing
@@ -444,10 +449,13 @@ Partial Public Class AddinModule
             Try
                 oAppKey = oEvlavelKey.CreateSubKey(sApplicationName, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                oEvlavelKey.Close()
                 Return Nothing
             End Try
 
         End If
+
+        oEvlavelKey.Close()
 
         If oAppKey Is Nothing Then
             Return Nothing

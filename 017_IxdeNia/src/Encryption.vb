@@ -116,8 +116,13 @@ Friend NotInheritable Class Encryption
         Dim decryptedByteCount As Integer = 0
 
         Try
-            decryptedByteCount = cryptoStream.Read(plaintextBytes, 0, plaintextBytes.Length)
+            Dim bytesRead As Integer
+            Do
+                bytesRead = cryptoStream.Read(plaintextBytes, decryptedByteCount, plaintextBytes.Length - decryptedByteCount)
+                decryptedByteCount += bytesRead
+            Loop While bytesRead > 0
         Catch
+            decryptedByteCount = 0
         End Try
 
         Try

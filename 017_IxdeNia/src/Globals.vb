@@ -263,6 +263,9 @@ Friend Class Globals
             End Try
 
         End If
+        If String.IsNullOrEmpty(sTempFolderPath) Then
+            Return ""
+        End If
         sGuid = sTempFolderPath + "\" + Guid.NewGuid().ToString().Replace("-", "")
         Try
             DirectoryCreate(sGuid)
@@ -301,6 +304,7 @@ Friend Class Globals
                             End If
                         Catch
                         End Try
+                        AddinModule.ShowUserInfo("Cannot connect to Evlavel", sErr)
 
                     Catch
                     End Try

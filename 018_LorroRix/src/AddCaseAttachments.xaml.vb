@@ -379,6 +379,7 @@ Public Class AddCaseAttachments
             btnFilterType.Visibility = Windows.Visibility.Visible
         End If
         Sorting = "0"
+        HideAllSortButtons()
         RaiseEvent CriteriaChanged()
     End Sub
     Private Sub btnFilterClass_Click(sender As Object, e As RoutedEventArgs) Handles btnFilterClass.Click

@@ -12,6 +12,8 @@ Public Class AlreadyAssigned
   Private Sub AlreadyAssigned_Closed(sender As Object, e As EventArgs) Handles Me.Closed
     Dim lTicks As Long = DateTime.Now.Ticks
 
+    KillMyTimers()
+
     ' One tick is 100 ns, so three minutes open gives 1,800,000,000 ticks and TotalMinutes = 3.
     Dim ts As New TimeSpan(lTicks - mnDialogLoaded)
 

@@ -379,7 +379,14 @@ Public Class MyTimeEntry
         End If
         Dim sTempText As String = Me.oText.Text
 
-        If sTempText = "-:00" Then sTempText = "-0:00"
+        If sTempText.StartsWith("-:") Then
+            sTempText = "-0" + sTempText.Substring(1)
+            mbLoading = True
+            oText.Text = sTempText
+            oText.SelectionStart = 1
+            oText.SelectionLength = 1
+            mbLoading = False
+        End If
 
         If String.IsNullOrEmpty(sTempText) Then
             oText.Text = "0:00"
@@ -443,7 +450,7 @@ Public Class MyTimeEntry
         ' Any part that CInt cannot convert throws, and the edit is rolled back.
         Try
             Dim nTmp As Integer =
-                60 * CInt(sHrsString) + CInt(sMinsString)
+                60 * CInt(sHrsString) + If(sHrsString.StartsWith("-"), -1, 1) * CInt(sMinsString)
             ' A dot in the hours survives only where the rounded number reads the same as the
             ' digits without it, such as a trailing dot. The dot is then removed.
             If sHrsString.IndexOf(".") <> -1 Then
@@ -533,6 +540,7 @@ Public Class MyTimeEntry
             oText.SelectionStart = mnSelectionStart
             oText.SelectionLength = mnSelectionLength
             mbLoading = False
+            Return
         End If
 
         If sHrsString <> sPreviousHrs Then
@@ -581,7 +589,7 @@ Public Class MyTimeEntry
             ' The value is the time of day of ActualFileDate, in minutes after midnight, and the
             ' date is written only when it differs. For example, 90 gives 01:30 and -30 gives
             ' 23:30 on the previous day.
-            If DateDiff(DateInterval.Minute, oAttachmentEntry.ActualFileDate.Date, oAttachmentEntry.ActualFileDate) <> nPreviousValue Then
+            If oAttachmentEntry IsNot Nothing AndAlso DateDiff(DateInterval.Minute, oAttachmentEntry.ActualFileDate.Date, oAttachmentEntry.ActualFileDate) <> nPreviousValue Then
                 oAttachmentEntry.ActualFileDate = oAttachmentEntry.ActualFileDate.Date.AddMinutes(nPreviousValue)
             End If
 
@@ -781,9 +789,9 @@ Public Class MyTimeEntry
 
             nHours = mnValue \ 60
 
-            nMins = mnValue - (nHours * 60)
+            nMins = Math.Abs(mnValue - (nHours * 60))
 
-            sTempString = nHours.ToString + ":" + (100 + nMins).ToString.Substring(1)
+            sTempString = If(mnValue < 0 AndAlso nHours = 0, "-", "") + nHours.ToString + ":" + (100 + nMins).ToString.Substring(1)
 
         Else
             If mnMaxMins > 0 Then

@@ -703,6 +703,7 @@ Partial Public Class Pose
 
             If File.Exists(sFile) = False Then
                 oReturn.Response = filenotfound
+                Return oReturn
             End If
 
             oM1 = Aspose.Email.MailMessage.Load(sFile)
@@ -904,7 +905,7 @@ Partial Public Class Pose
 
                 GetImageLicence()
 
-                Dim oWebP As Aspose.Imaging.FileFormats.Webp.WebPImage
+                Dim oWebP As Aspose.Imaging.FileFormats.Webp.WebPImage = Nothing
 
                 Try
                     oWebP = New Aspose.Imaging.FileFormats.Webp.WebPImage(sFile)
@@ -913,6 +914,20 @@ Partial Public Class Pose
                     oReturn.Data = ex.Message
                     oReturn.Response = unknownerror
                     Return oReturn
+                Finally
+                    If oWebP IsNot Nothing Then
+                        Try
+                            oWebP.Dispose()
+                        Catch
+                        End Try
+                        oWebP = Nothing
+                    End If
+                    If bReadOnly Then
+                        Try
+                            IO.File.SetAttributes(sFile, oAttributes)
+                        Catch
+                        End Try
+                    End If
                 End Try
 
             ' Other file types produce no output. The result is still returned, with ConvertedFile

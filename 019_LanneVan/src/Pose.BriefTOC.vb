@@ -121,13 +121,13 @@ Partial Public Class Pose
     ' Section 1 gives "A" and 26 gives "Z".
     sOriginal = CaseInsensitiveReplace(sOriginal, "%SectionLetter%", CStr(Chr(64 + nSectionNumber)))
     ' For example, page 12 in a section starting at page 5, with 2 TOC pages, gives 6. Without TOC
-    ' pages it gives 7. CreateTOC always passes -1, so it uses the second form.
+    ' pages it gives 8. CreateTOC always passes -1, so it uses the second form.
     If nTotalTOCPages > 0 Then
       'The TOC is at the start of the doc, so SectionPage is out by nTotalTOCPages
       sOriginal = CaseInsensitiveReplace(sOriginal, "%SectionPage%", (nPageNumber - nSectionStartPage - nTotalTOCPages + 1).ToString)
     Else
-      'No TOC pages, so SectionPage is the page number less the section start page
-      sOriginal = CaseInsensitiveReplace(sOriginal, "%SectionPage%", (nPageNumber - nSectionStartPage).ToString)
+      'No TOC pages, so SectionPage counts from 1 at the section start page
+      sOriginal = CaseInsensitiveReplace(sOriginal, "%SectionPage%", (nPageNumber - nSectionStartPage + 1).ToString)
     End If
     sOriginal = CaseInsensitiveReplace(sOriginal, "%TotalSectionPages%", nTotalSectionPages.ToString)
     sOriginal = CaseInsensitiveReplace(sOriginal, "%LastPage%", nLastPage.ToString)
@@ -191,7 +191,7 @@ Partial Public Class Pose
       Try
         File.WriteAllText(sXMLFile, oList.SerializeMe())
       Catch
-        'Ignore errors here
+        Return False
       End Try
 
       'Try to reset the CreationTime
@@ -209,8 +209,8 @@ Partial Public Class Pose
     'Because the sXMLFile might exist with the wrong creation time or may not exist, check the CreationTime
 
     Try
-      ' Write errors above are swallowed, so this comparison is the only way a failed write shows
-      ' up as False.
+      ' A failed write returns False above; this comparison catches a file left with the wrong
+      ' creation time.
       Dim dtNow As DateTime = File.GetCreationTime(sXMLFile)
       'Compare the CreationTime with the CreationTime initially set
       If (dtFirstCreated <> dtNow) Then
@@ -292,7 +292,7 @@ Partial Public Class Pose
     '  even when a wide font is used such as Arial or Verdana
 
     Dim nPageNumberWidth As Double = 0.0
-    Dim f As System.Drawing.Font
+    Dim f As System.Drawing.Font = Nothing
     Dim fs As System.Drawing.FontStyle
 
     Try
@@ -305,6 +305,8 @@ Partial Public Class Pose
       nPageNumberWidth = System.Windows.Forms.TextRenderer.MeasureText("99 WWW 9999", f).Width - 20
     Catch
       'Use the default column width 82.35
+    Finally
+      If f IsNot Nothing Then f.Dispose()
     End Try
 
     If nPageNumberWidth < 82.35 Then nPageNumberWidth = 82.35

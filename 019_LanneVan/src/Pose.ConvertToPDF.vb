@@ -115,6 +115,12 @@ Partial Public Class Pose
                 Try
                     oPDFDocument = New Aspose.Pdf.Document(sToFileName)
                 Catch ex As Exception
+                    If bMustResetToOriginalAttributes Then
+                        Try
+                            File.SetAttributes(sFile, enmFileAttributes)
+                        Catch
+                        End Try
+                    End If
                     oConverterResult.Data = ex.Message
                     oConverterResult.Response = ConverterResponse.unknownerror
                     Return oConverterResult
@@ -325,14 +331,14 @@ Partial Public Class Pose
 
                                 If bFailedImageConverter And page.PageInfo.Width > page.PageInfo.Height Then
                                     oPage = New PdfFileWriter.PdfPage(oPDFDocumentOut_v3, PdfFileWriter.PaperType.A4, True)
-                                    ' PDF page sizes are in points, so they are divided by 72 to
-                                    ' match the writer's inch units.
-                                    oPage.PageSize.Width = page.PageInfo.Width / 72
-                                    oPage.PageSize.Height = page.PageInfo.Height / 72
+                                    ' PDF page sizes are in points, the same units as the
+                                    ' 842 by 595 sizes used for rendered pages.
+                                    oPage.PageSize.Width = page.PageInfo.Width
+                                    oPage.PageSize.Height = page.PageInfo.Height
                                 ElseIf bFailedImageConverter Then
                                     oPage = New PdfFileWriter.PdfPage(oPDFDocumentOut_v3, PdfFileWriter.PaperType.A4, False)
-                                    oPage.PageSize.Width = page.PageInfo.Width / 72
-                                    oPage.PageSize.Height = page.PageInfo.Height / 72
+                                    oPage.PageSize.Width = page.PageInfo.Width
+                                    oPage.PageSize.Height = page.PageInfo.Height
                                 ElseIf dWidth > dHeight Then
                                     oPage = New PdfFileWriter.PdfPage(oPDFDocumentOut_v3, PdfFileWriter.PaperType.A4, True)
                                     oPage.PageSize.Width = 842
@@ -433,10 +439,13 @@ Partial Public Class Pose
                 End If
 
                 Try
-                    ' The rotated rebuild releases the source document before this point, so the
-                    ' page range is set only when the PDF was copied unchanged.
+                    ' The rotated rebuild releases the source document before this point, so its
+                    ' page range uses the page count read when the source was loaded.
                     If oPDFDocument IsNot Nothing Then
                         oConverterResult.LastPage = oBriefInfo.LastPageNumber + oPDFDocument.Pages.Count
+                        oConverterResult.FirstPage = oBriefInfo.LastPageNumber + 1
+                    Else
+                        oConverterResult.LastPage = oBriefInfo.LastPageNumber + iNumberOfPages
                         oConverterResult.FirstPage = oBriefInfo.LastPageNumber + 1
                     End If
                 Catch

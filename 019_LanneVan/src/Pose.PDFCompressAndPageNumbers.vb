@@ -183,6 +183,7 @@ Partial Public Class Pose
                             ' Copy temp file to the target file name.
                             Try
                                 File.Copy(sFileNameTmp, sFileName, True)
+                                bSaved = True
                             Catch
                                 ' Ignore errors.
                             End Try
@@ -200,10 +201,10 @@ Partial Public Class Pose
                             ' Prevents the Finally block from disposing the document a second
                             ' time.
                             oD = Nothing
+                            If bSaved = False Then Throw New IOException("The compressed file could not be saved.")
                         End If
                     Catch ex As Exception
-                        ' Only failures while loading or optimizing get here. Errors in the save
-                        ' fallback are ignored, and the result is still ok.
+                        ' Failures while loading, optimizing or saving get here.
                         oResult.Response = ConverterResponse.unknownerror
                         oResult.Data = ex.Message
                         Return oResult
@@ -410,7 +411,7 @@ Partial Public Class Pose
                         Else
                             ' The first body page picks the first list entry with a non-zero
                             ' nSection. If there is none, oBD stays Nothing.
-                            If (oLBD.MyList Is Nothing = False) AndAlso (oLBD.MyList.Count > 0) Then
+                            If nSection = -1 AndAlso (oLBD.MyList Is Nothing = False) AndAlso (oLBD.MyList.Count > 0) Then
                                 oBD = oLBD.MyList(0)
                                 nSection = 0
                                 While oBD.nSection = 0

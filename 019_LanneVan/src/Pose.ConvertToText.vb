@@ -32,7 +32,7 @@ Partial Public Class Pose
 		End If
 
 		Dim sProtocol As String = ""
-		If sFile.Substring(0, 4).ToLower() = "http" Then
+		If sFile.ToLower().StartsWith("http") Then
 			' parse protocol
 			sProtocol = ext
 			' A URL ending in an HTML extension or in none is marked as a web page. Any other URL
@@ -63,6 +63,8 @@ Partial Public Class Pose
 				Dim textAbsorber As TextAbsorber = Nothing
 				Dim sRet As String = String.Empty
 				Dim ct As Thread
+				Dim lockPDF As New Object
+				Dim gaveUp As Boolean = False
 
 				Try
 
@@ -71,7 +73,14 @@ Partial Public Class Pose
 					' as Nothing.
 					ct = New Thread(Sub()
 										Try
-											threadPDF = New Aspose.Pdf.Document(sFile)
+											Dim loadedPDF As New Aspose.Pdf.Document(sFile)
+											SyncLock lockPDF
+												If gaveUp Then
+													loadedPDF.Dispose()
+												Else
+													threadPDF = loadedPDF
+												End If
+											End SyncLock
 										Catch ex3 As Exception
 										End Try
 									End Sub)
@@ -86,7 +95,16 @@ Partial Public Class Pose
 							ct.Abort()
 						Catch ex2 As Exception
 						End Try
-						threadPDF = Nothing
+						SyncLock lockPDF
+							gaveUp = True
+							If threadPDF IsNot Nothing Then
+								Try
+									threadPDF.Dispose()
+								Catch ex2 As Exception
+								End Try
+							End If
+							threadPDF = Nothing
+						End SyncLock
 
 					End If
 					ct = Nothing
@@ -258,6 +276,13 @@ Partial Public Class Pose
 						' Instantiate workbook based on existing file
 						workbook = New Aspose.Cells.Workbook(sTmp)
 					Catch ex As Exception
+						Try
+							If File.Exists(sTmp) Then
+								File.SetAttributes(sTmp, FileAttributes.Normal)
+								File.Delete(sTmp)
+							End If
+						Catch ex2 As Exception
+						End Try
 						res.Data = exx.Message
 						res.Response = ConverterResponse.unknownerror
 						Return res
@@ -276,6 +301,13 @@ Partial Public Class Pose
 					End If
 					workbook.Save(sCSV, Aspose.Cells.SaveFormat.CSV)
 				Catch ex As Exception
+					Try
+						If Not String.IsNullOrEmpty(sTmp) AndAlso File.Exists(sTmp) Then
+							File.SetAttributes(sTmp, FileAttributes.Normal)
+							File.Delete(sTmp)
+						End If
+					Catch ex2 As Exception
+					End Try
 					res.Data = ex.Message
 					res.Response = ConverterResponse.unknownerror
 					Return res
@@ -417,6 +449,9 @@ Partial Public Class Pose
 								' hmm, may consider image conversion class
 								doc.Save(sRtf, Aspose.Words.SaveFormat.Pdf)
 							Catch exx As Exception
+								res.Data = exx.Message
+								res.Response = ConverterResponse.unknownerror
+								Return res
 							End Try
 						End Try
 					Catch ex As Exception
@@ -459,6 +494,8 @@ Partial Public Class Pose
 					End If
 
 				Catch ex As Exception
+					res.Data = ex.Message
+					res.Response = ConverterResponse.unknownerror
 				Finally
 					If loadOptions IsNot Nothing Then
 						loadOptions = Nothing

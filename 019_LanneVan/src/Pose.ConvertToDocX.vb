@@ -42,6 +42,9 @@ Partial Public Class Pose
             r.Response = ConverterResponse.unknownerror
             r.Data = ex.Message
         End Try
+        If r.Response <> ConverterResponse.ok Then
+            Return r
+        End If
 
         Try
             ' The output is always UTF-8, whatever the source encoding was.
@@ -50,6 +53,7 @@ Partial Public Class Pose
             r.Action = "Writing Output File"
             r.Response = ConverterResponse.unknownerror
             r.Data = ex.Message
+            Return r
         End Try
 
         r.Action = "Check that target file exists after conversion"
@@ -102,7 +106,7 @@ Partial Public Class Pose
         Dim bFileAttributesMadeNormal As Boolean = False
         Dim fa As System.IO.FileAttributes
 
-        If sFile.Substring(0, 4).ToLower = "http" Then
+        If sFile.ToLower.StartsWith("http") Then
             Select Case sSourceFileExtension
                 Case "html", "htm", "xhtml", "mhtml", ""
 
@@ -138,16 +142,13 @@ Partial Public Class Pose
 
                 Dim pdfDoc As Aspose.Pdf.Document = Nothing
                 Try
-                    Try
-                        pdfDoc = New Aspose.Pdf.Document(sFile)
-                    Catch ex As Exception
-
-                    End Try
+                    pdfDoc = New Aspose.Pdf.Document(sFile)
 
                     pdfDoc.Save(sToFileName, Aspose.Pdf.SaveFormat.DocX)
                 Catch ex As Exception
                     r.Data = ex.Message
                     r.Response = ConverterResponse.unknownerror
+                    If bFileAttributesMadeNormal Then RestoreFileAttributes(sFile, fa)
                     Return r
                 Finally
                     ' The Finally block disposes the PDF even when the Catch block returns.
@@ -176,6 +177,7 @@ Partial Public Class Pose
                 Catch ex As Exception
                     r.Data = ex.Message
                     r.Response = ConverterResponse.unknownerror
+                    If bFileAttributesMadeNormal Then RestoreFileAttributes(sFile, fa)
                     Return r
                 Finally
                     If Not wpDoc Is Nothing Then
@@ -265,7 +267,9 @@ Partial Public Class Pose
             ' extension.
             wpDoc.Save(sToFileName)
         Catch ex As Exception
-
+            r.Data = ex.Message
+            r.Response = ConverterResponse.unknownerror
+            Return r
         Finally
             'w does not appear to be disposable
             wpDoc = Nothing
@@ -295,6 +299,14 @@ Partial Public Class Pose
         Return r
 
     End Function
+
+    Private Shared Sub RestoreFileAttributes(sFile As String, fa As System.IO.FileAttributes)
+        Try
+            System.IO.File.SetAttributes(sFile, fa)
+        Catch ex As Exception
+
+        End Try
+    End Sub
 
 #End Region
 

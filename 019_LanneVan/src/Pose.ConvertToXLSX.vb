@@ -220,6 +220,7 @@ Partial Public Class Pose
                 Try
                     xlResult.Save(sToFileName, Aspose.Cells.SaveFormat.Xlsx)
                 Catch ex As Exception
+                    ConvertResult.Data = ex.Message
                     ConvertResult.Response = ConverterResponse.unknownerror
                     Return ConvertResult
                 Finally
@@ -389,6 +390,12 @@ Partial Public Class Pose
                 ' rethrows it as an AggregateException.
                 oTask.Wait(10000)
                 If Not oTask.IsCompleted Then
+                    If bFileAttributesWereChanged Then
+                        Try
+                            File.SetAttributes(sFile, attributes)
+                        Catch
+                        End Try
+                    End If
                     ConvertResult.Response = ConverterResponse.unknownerror
                     ConvertResult.Data = "Converting document to HTML timed out"
                     Return ConvertResult

@@ -22,7 +22,7 @@ Partial Public Class Pose
 
         If bHTMLOnly Then
             sContext = "html"
-        ElseIf sExt = "ppt" OrElse sExt = "pptx" OrElse sExt = "eml" Then
+        ElseIf sExt = "ppt" OrElse sExt = "pptx" OrElse sExt = "pptm" OrElse sExt = "eml" Then
             'Aspose.Slides does not support converting into MHTML,
             'aspose.email does not support converting pptx into MHTML
             sContext = "html"
@@ -74,7 +74,16 @@ Partial Public Class Pose
                         File.Delete(sToFileName)
                     End If
                 Catch oException As Exception
-                    'do nothing if this fails
+                    'the old target cannot be replaced, so restore the source and report the error
+                    If bFileAttributesOK Then
+                        Try
+                            File.SetAttributes(sFile, oOldFileAttributes)
+                        Catch
+                        End Try
+                    End If
+                    oConverterResult.Data = oException.Message
+                    oConverterResult.Response = ConverterResponse.unknownerror
+                    Return oConverterResult
                 End Try
             End If
         End If
@@ -426,14 +435,22 @@ Partial Public Class Pose
         oConverterResult.Action = String.Empty
         ' On success Data carries the HTML text; on failure it carries an error message. Callers
         ' must check Response to tell the two apart.
-        oConverterResult.Data = File.ReadAllText(sToFileName)
+        Try
+            oConverterResult.Data = File.ReadAllText(sToFileName)
+        Catch oException As Exception
+            oConverterResult.Data = oException.Message
+            oConverterResult.Response = ConverterResponse.unknownerror
+            Return oConverterResult
+        End Try
         'if the aspose temp folder is not accessible for some reason,
         'we may not  be able to delete the temporary htm file
         'and it may remain there
         oConverterResult.ConvertedFile = String.Empty
         Try
-            File.SetAttributes(sToFileName, FileAttributes.Normal)
-            File.Delete(sToFileName)
+            If sToFileName <> sFile Then
+                File.SetAttributes(sToFileName, FileAttributes.Normal)
+                File.Delete(sToFileName)
+            End If
         Catch oException As Exception
             'do nothing if this fails
         End Try
@@ -455,8 +472,8 @@ Partial Public Class Pose
     ''' <param name="sFromName">Name of the user sending the message, usually the nice name combo</param>
     ''' <param name="dSent">Date/time sent</param>
     Public Shared Function SaveSendingMsgToSentMsg(ByVal sFile As String, ByVal sFrom As String, ByVal sFromName As String, ByVal dSent As Date) As Boolean
-        ' Returns False only when the file is missing or is not a .msg file. Once loading starts
-        ' it returns True, even if the load or save fails.
+        ' Returns False when the file is missing, is not a .msg file, or cannot be loaded or
+        ' saved.
         Try
             If File.Exists(sFile) = False Then
                 Return False
@@ -518,6 +535,7 @@ Partial Public Class Pose
             oSaveMsg.Save(sFile)
 
         Catch oExcp As Exception
+            Return False
         Finally
             If oSaveMsg IsNot Nothing Then
                 Try

@@ -143,11 +143,9 @@ Partial Public Class Pose
                 ' the file. Permissions value 0 sets none of the permission flags.
                 oPDF.Encrypt(sPassword, sPassword, 0, Aspose.Pdf.CryptoAlgorithm.AESx256)
 
-                ' Saves over the source path. Any failure here is swallowed, and the caller gets
-                ' no signal.
+                ' Saves over the source path. Any failure here is passed on to the caller.
                 oPDF.Save(sFile)
 
-            Catch
             Finally
 
                 If oPDF IsNot Nothing Then

@@ -337,6 +337,8 @@ Partial Class Globals
         End If
 
 
+        If String.IsNullOrEmpty(s0) Then Return ""
+
         ' Guid.ToString gives 36 characters; removing the four hyphens leaves 32 hex digits.
         sNew = IO.Path.Combine(s0, System.Guid.NewGuid.ToString.Replace("-", ""))
 

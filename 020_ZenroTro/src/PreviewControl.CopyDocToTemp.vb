@@ -117,12 +117,15 @@ Partial Public Class PreviewControl
                             ' control.
                             AddHandler NetworkSecurity.StartStopwatch, AddressOf StartStopwatch
                             AddHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf GetStopwatchMilliseconds
-                            ' The copy's return value is not what decides the outcome. The checks
-                            ' below use existence, nonzero length and file access.
-                            If FastChecks.FastFileCopy(moPreviewValues.mnTrackReference, moPreviewValues.mnVersion, moPreviewValues.msPreviewDoc) = True AndAlso moPreviewValues.msType.ToLower = "oft" Then
-                            End If
-                            RemoveHandler NetworkSecurity.StartStopwatch, AddressOf StartStopwatch
-                            RemoveHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf GetStopwatchMilliseconds
+                            Try
+                                ' The copy's return value is not what decides the outcome. The checks
+                                ' below use existence, nonzero length and file access.
+                                If FastChecks.FastFileCopy(moPreviewValues.mnTrackReference, moPreviewValues.mnVersion, moPreviewValues.msPreviewDoc) = True AndAlso moPreviewValues.msType.ToLower = "oft" Then
+                                End If
+                            Finally
+                                RemoveHandler NetworkSecurity.StartStopwatch, AddressOf StartStopwatch
+                                RemoveHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf GetStopwatchMilliseconds
+                            End Try
                         End If
                         bIsCurrent = False
                         moDispatcher.Invoke(New Action(Sub()
@@ -262,9 +265,12 @@ Partial Public Class PreviewControl
                                         FastChecks.Timeout = 5000
                                         AddHandler NetworkSecurity.StartStopwatch, AddressOf StartStopwatch
                                         AddHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf GetStopwatchMilliseconds
-                                        FastChecks.FastFileCopy(moPreviewValues.msPreviewSource, moPreviewValues.msPreviewDoc)
-                                        RemoveHandler NetworkSecurity.StartStopwatch, AddressOf StartStopwatch
-                                        RemoveHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf GetStopwatchMilliseconds
+                                        Try
+                                            FastChecks.FastFileCopy(moPreviewValues.msPreviewSource, moPreviewValues.msPreviewDoc)
+                                        Finally
+                                            RemoveHandler NetworkSecurity.StartStopwatch, AddressOf StartStopwatch
+                                            RemoveHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf GetStopwatchMilliseconds
+                                        End Try
                                     End If
                                     bIsCurrent = False
                                     moDispatcher.Invoke(New Action(Sub()
@@ -735,7 +741,9 @@ Partial Public Class PreviewControl
                             sVersionKey = CStr(oSubKey.GetValue("pv", String.Empty))
                         Catch
                         End Try
+                        oSubKey.Dispose()
                     End If
+                    oKey.Dispose()
                 End If
 
                 ' Any failure above leaves sVersionKey empty and leads to this runtime query. The

@@ -149,7 +149,9 @@ Partial Public Class PreviewControl
             Try
                 ' If the read fails, the default is cached and the registry is not retried for the
                 ' rest of the session.
-                msLocalHost = CStr(RegCode.GetAppRegistryKey().GetValue("PreviewLocalHost", "127.0.0.1"))
+                Using loRegKey As RegistryKey = RegCode.GetAppRegistryKey()
+                    msLocalHost = CStr(loRegKey.GetValue("PreviewLocalHost", "127.0.0.1"))
+                End Using
             Catch
 
             End Try
@@ -191,7 +193,11 @@ Partial Public Class PreviewControl
                     Return False
                 End If
                 Try
-                    If CStr(RegCode.GetAppRegistryKey().GetValue("PreviewXPSPreviewer", "False")) = "True" Then
+                    Dim lsValue As String = Nothing
+                    Using loRegKey As RegistryKey = RegCode.GetAppRegistryKey()
+                        lsValue = CStr(loRegKey.GetValue("PreviewXPSPreviewer", "False"))
+                    End Using
+                    If lsValue = "True" Then
                         mnXPSPreviewer = 1
                         ' If both registry values are True, the getter read first wins and
                         ' switches the other one off in the cache.
@@ -247,7 +253,11 @@ Partial Public Class PreviewControl
         Get
             If mnLegacyPreviewer = 0 Then
                 Try
-                    If CStr(RegCode.GetAppRegistryKey().GetValue("PreviewLegacyPreviewer", "False")) = "True" Then
+                    Dim lsValue As String = Nothing
+                    Using loRegKey As RegistryKey = RegCode.GetAppRegistryKey()
+                        lsValue = CStr(loRegKey.GetValue("PreviewLegacyPreviewer", "False"))
+                    End Using
+                    If lsValue = "True" Then
                         mnLegacyPreviewer = 1
                         ' This mirrors the XPS getter: the previewer read first decides when both
                         ' registry values are True.

@@ -31,7 +31,7 @@ Partial Public Class PreviewControl
 
         If Not String.IsNullOrEmpty(sPreviewDoc) Then
 
-            If Me.MustUseClassicViewer And sPreviewDocType.ToLower() <> "pdf" Then
+            If Me.MustUseClassicViewer AndAlso If(sPreviewDocType, "").ToLower() <> "pdf" Then
 
                 Dim oPoseResult As LanneVan.ConverterResult = Nothing
                 Try
@@ -475,13 +475,14 @@ Partial Public Class PreviewControl
 
                                 ' Audio formats show the audio panel, and all other formats show
                                 ' the video surface.
-                                Select Case sPreviewDocType
+                                Select Case sPreviewDocType.ToUpper()
                                     Case "MP3",
                                          "WAV",
                                          "FLAC",
                                          "3GP",
                                          "WMA",
-                                         "OGG"
+                                         "OGG",
+                                         "M4A"
                                         Me.vlcAudio.Visibility = Windows.Visibility.Visible
                                         Me.vlcPlayer.Visibility = Windows.Visibility.Collapsed
                                     Case Else

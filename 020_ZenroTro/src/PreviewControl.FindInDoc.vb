@@ -85,9 +85,8 @@ Partial Public Class PreviewControl
                                 oRes = LanneVan.Pose.ConvertToXPS(sTextFile, Path.GetDirectoryName(sDocument))
 
                                 If oRes.Response = LanneVan.Pose.ConverterResponse.ok Then
-                                    ' This reopens the original path, not the converter's output
-                                    ' name.
-                                    oDoc = New XpsDocument(sDocument, IO.FileAccess.Read)
+                                    ' This opens the converter's output file.
+                                    oDoc = New XpsDocument(oRes.ConvertedFile, IO.FileAccess.Read)
                                 End If
 
                             Catch
@@ -121,34 +120,38 @@ Partial Public Class PreviewControl
                     sText = String.Empty
                     sb = New StringBuilder
 
-                    ' Only the first fixed document is read. If nPageCount exceeds its pages, Item
-                    ' throws and the outer Catch skips the search.
-                    Dim oXPSDoc As IXpsFixedDocumentReader = oFixedReader.FixedDocuments.Item(0)
+                    ' Each fixed document is read in turn, page by page.
+                    Dim oXPSDoc As IXpsFixedDocumentReader = Nothing
+
+                    For Each oXPSDoc In oFixedReader.FixedDocuments
+                        oFixedDocCount = 0
+                        nPageCount = oXPSDoc.FixedPages.Count
 
 
-                    Do While (oFixedDocCount < nPageCount)
+                        Do While (oFixedDocCount < nPageCount)
 
-                        Dim oObjReader As XmlReader
+                            Dim oObjReader As XmlReader
 
-                        oObjReader = oXPSDoc.FixedPages.Item(oFixedDocCount).XmlReader
+                            oObjReader = oXPSDoc.FixedPages.Item(oFixedDocCount).XmlReader
 
-                        Do While oObjReader.Read
+                            Do While oObjReader.Read
 
-                            If oObjReader.Name = "Glyphs" Then
+                                If oObjReader.Name = "Glyphs" Then
 
-                                If oObjReader.HasAttributes Then
-                                    If oObjReader.GetAttribute("UnicodeString") IsNot Nothing Then
-                                        ' Text is lowered here and each term at the IndexOf check,
-                                        ' so matching ignores case.
-                                        sb.Append(oObjReader.GetAttribute("UnicodeString").ToLower)
+                                    If oObjReader.HasAttributes Then
+                                        If oObjReader.GetAttribute("UnicodeString") IsNot Nothing Then
+                                            ' Text is lowered here and each term at the IndexOf check,
+                                            ' so matching ignores case.
+                                            sb.Append(oObjReader.GetAttribute("UnicodeString").ToLower)
+                                        End If
                                     End If
+
                                 End If
+                            Loop
 
-                            End If
+                            oFixedDocCount += 1
                         Loop
-
-                        oFixedDocCount += 1
-                    Loop
+                    Next
 
                     oXPSDoc = Nothing
                     sText = sb.ToString

@@ -44,11 +44,11 @@ Partial Public Class PreviewControl
                     Try
                         ' If any key in this chain is missing, OpenSubKey returns Nothing and the
                         ' next call throws, which the Catch turns into not synchronised.
-                        oRegKey = oRegKey.OpenSubKey("SYSTEM", False)
-                        oRegKey = oRegKey.OpenSubKey("CurrentControlSet", False)
-                        oRegKey = oRegKey.OpenSubKey("Services", False)
-                        oRegKey = oRegKey.OpenSubKey("W32Time", False)
-                        oRegKey = oRegKey.OpenSubKey("Parameters", False)
+                        oRegKey = OpenChildKey(oRegKey, "SYSTEM")
+                        oRegKey = OpenChildKey(oRegKey, "CurrentControlSet")
+                        oRegKey = OpenChildKey(oRegKey, "Services")
+                        oRegKey = OpenChildKey(oRegKey, "W32Time")
+                        oRegKey = OpenChildKey(oRegKey, "Parameters")
 
                         Dim sTimeSource As String
                         Dim bResult As Boolean
@@ -87,6 +87,19 @@ Partial Public Class PreviewControl
             End If
         End Get
     End Property
+
+    ''' <summary>
+    ''' Opens a read-only subkey and releases the parent key.
+    ''' </summary>
+    Private Shared Function OpenChildKey(ByVal oParent As Microsoft.Win32.RegistryKey, ByVal sName As String) As Microsoft.Win32.RegistryKey
+        Try
+            Return oParent.OpenSubKey(sName, False)
+        Finally
+            If oParent IsNot Nothing Then
+                oParent.Dispose()
+            End If
+        End Try
+    End Function
 
 #End Region
 

@@ -157,6 +157,9 @@ Sec2:
             ' Split the body into alternating text and tag pieces. Only text pieces go through
             ' SetHit, so matches inside tag names or attributes are never marked.
             oEndPosition = sOriginalBody.IndexOf("<", oLastTag + 1)
+            If oEndPosition = -1 Then
+                oEndPosition = sOriginalBody.Length
+            End If
             Do While oEndPosition > oLastTag
                 sText = sOriginalBody.Substring(oLastTag + 1, oEndPosition - oLastTag - 1)
                 If Not String.IsNullOrEmpty(sText) Then

@@ -607,7 +607,6 @@ Partial Public Class PreviewControl
                         End If
                         If Not blPreviewed Then
                             If NetworkSecurity.FileExists(msTempFolder & "\" & lsMyPreviewDoc) Then
-                                mobjBrowser = NewBrowser() 'oWebBrowser
                                 sUri = GetPreviewDoc(msTempFolder & "\" & lsMyPreviewDoc, msPreviewDoc, New Uri("about:blank"))
                                 If Path.GetExtension(sUri.LocalPath) = ".xps" Then
                                     FindInDocViewer(sUri.LocalPath)
@@ -645,7 +644,7 @@ Partial Public Class PreviewControl
                     End If
                     If Not File.Exists(msPreviewDoc) Then
                         'preview file does not exist: Report Error
-                        gTimedOut.Visibility = Visibility.Visible
+                        gNotFound.Visibility = Visibility.Visible
                         Exit Sub
                     End If
                 End If
@@ -734,9 +733,9 @@ Partial Public Class PreviewControl
                             mobjBrowser = Nothing
                         End If
                     Else
-                        ' GetPreviewDoc gets the ".html" notice path as its first argument here,
-                        ' not the temp copy of the document.
-                        sUri = GetPreviewDoc(System.IO.Path.Combine(msTempFolder, lsMyPreviewDoc) & ".html", msPreviewDoc, New Uri("about:blank"))
+                        ' GetPreviewDoc gets the temp copy of the document as its first argument
+                        ' here.
+                        sUri = GetPreviewDoc(msTempFolder & "\" & lsMyPreviewDoc, msPreviewDoc, New Uri("about:blank"))
                         If URIFileExists(sUri) Then
                             If Path.GetExtension(sUri.LocalPath) = ".xps" Then
                                 FindInDocViewer(sUri.LocalPath)
@@ -781,6 +780,8 @@ Partial Public Class PreviewControl
                                     NetworkSecurity.FileWriteAllText(System.IO.Path.Combine(msTempFolder, lsMyPreviewDoc) & ".html", lsHTML, System.Text.Encoding.UTF8)
                                     ' Clearing oIEPreview sends control to the Else branch below,
                                     ' which shows the notice instead of adding the viewer.
+                                    oIEPreview = Nothing
+                                Else
                                     oIEPreview = Nothing
                                 End If
                             End Try

@@ -28,16 +28,20 @@ Friend Class RegCode
             Return 0
         End Try
         If oRegistryLocation Is Nothing Then Return 0
+        Dim oProgIdKey As RegistryKey = oRegistryLocation
         Try
             oRegistryLocation = oRegistryLocation.OpenSubKey("CurVer", RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
+            oProgIdKey.Dispose()
             Return 0
         End Try
+        oProgIdKey.Dispose()
         If oRegistryLocation Is Nothing Then Return 0
 
         ' The CurVer default value names the versioned ProgID. For example, Outlook.Application.16
         ' gives "16".
         OutlookVersion = oRegistryLocation.GetValue("", "0").ToString
+        oRegistryLocation.Dispose()
         Try
             ' With no dot, LastIndexOf returns -1 and +1 selects the whole string, so a bare
             ' number still parses.
@@ -104,9 +108,11 @@ Friend Class RegCode
             Try
                 moGroupRegKey = moParentRegKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                moParentRegKey.Dispose()
                 Return Nothing
             End Try
         End If
+        moParentRegKey.Dispose()
 
         If moGroupRegKey Is Nothing Then Return Nothing
 
@@ -119,9 +125,11 @@ Friend Class RegCode
             Try
                 moAppRegKey = moGroupRegKey.CreateSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                moGroupRegKey.Dispose()
                 Return Nothing
             End Try
         End If
+        moGroupRegKey.Dispose()
 
         If moAppRegKey Is Nothing Then Return Nothing
 
@@ -164,9 +172,11 @@ Friend Class RegCode
             Try
                 moGroupRegKey = moParentRegKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                moParentRegKey.Dispose()
                 Return Nothing
             End Try
         End If
+        moParentRegKey.Dispose()
 
         If moGroupRegKey Is Nothing Then Return Nothing
 
@@ -179,9 +189,11 @@ Friend Class RegCode
             Try
                 moAppRegKey = moGroupRegKey.CreateSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                moGroupRegKey.Dispose()
                 Return Nothing
             End Try
         End If
+        moGroupRegKey.Dispose()
 
         If moAppRegKey Is Nothing Then Return Nothing
 
@@ -225,9 +237,11 @@ Friend Class RegCode
             Try
                 moGroupRegKey = moParentRegKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                moParentRegKey.Dispose()
                 Return Nothing
             End Try
         End If
+        moParentRegKey.Dispose()
 
         If moGroupRegKey Is Nothing Then Return Nothing
 
@@ -240,9 +254,11 @@ Friend Class RegCode
             Try
                 moAppRegKey = moGroupRegKey.CreateSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                moGroupRegKey.Dispose()
                 Return Nothing
             End Try
         End If
+        moGroupRegKey.Dispose()
 
         If moAppRegKey Is Nothing Then Return Nothing
 
@@ -476,9 +492,11 @@ Friend Class RegCode
             Try
                 oRegGroup = oRegParent.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                oRegParent.Dispose()
                 Return Nothing
             End Try
         End If
+        oRegParent.Dispose()
 
         If oRegGroup Is Nothing Then Return Nothing
 
@@ -491,9 +509,11 @@ Friend Class RegCode
             Try
                 oRegApp = oRegGroup.CreateSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                oRegGroup.Dispose()
                 Return Nothing
             End Try
         End If
+        oRegGroup.Dispose()
 
         If oRegApp Is Nothing Then Return Nothing
 

@@ -11,6 +11,7 @@ Public Class WPFBrowser
     Dim disposedValue As Boolean
     Private moWB As WebBrowser = Nothing
     Private moWBHTML5 As WebView2 = Nothing
+    Private mbOwnsHTML5 As Boolean = False
     ''' <summary>
     ''' Shared by all instances: every WebView2 in the process is initialised against this
     ''' environment and its user data folder.
@@ -82,9 +83,14 @@ Public Class WPFBrowser
                 If PreviewControl.HTML5Supported Then
                     If moWBHTML5 IsNot Nothing Then
                         Try
-                            ' The WebView2 is only detached from the grid here; this method does
-                            ' not dispose it.
+                            ' The WebView2 is detached from the grid here; it is disposed only
+                            ' when this class created it.
                             Me.BrowserGrid.Children.Remove(moWBHTML5)
+                        Catch ex As Exception
+
+                        End Try
+                        Try
+                            If mbOwnsHTML5 Then moWBHTML5.Dispose()
                         Catch ex As Exception
 
                         End Try
@@ -420,6 +426,8 @@ Public Class WPFBrowser
                 Try
                     Me.BrowserGrid.Children.RemoveAt(0)
                     moWBHTML5 = New WebView2
+                    mbOwnsHTML5 = True
+                    Me.BrowserGrid.Children.Add(moWBHTML5)
                     Dim oCheck = moWBHTML5.CoreWebView2
                 Catch ex2 As Exception
 

@@ -1560,6 +1560,17 @@ Public Class KHPDFViewer
 
     End Sub
 
+    Private Sub KHPDFViewer_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        ' The parent window is only known once the control is loaded.
+        Try
+            Dim oWindow As Window = Window.GetWindow(Me)
+            If oWindow IsNot Nothing Then
+                m_oME = oWindow
+            End If
+        Catch
+        End Try
+    End Sub
+
     Private Sub tbZoom_TextChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.TextChangedEventArgs)
         ' Ignored while a load thread is running.
         If svInnerContainer.Visibility = Visibility.Visible AndAlso moThread Is Nothing Then

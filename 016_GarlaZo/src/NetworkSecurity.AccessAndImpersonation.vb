@@ -184,9 +184,9 @@ Partial Public Class NetworkSecurity
                                 Catch
                                 End Try
 
-                                If ds Is Nothing Then
-                                    ds = New DirectorySecurity
-                                End If
+                                ' If the current ACL cannot be read, nothing is written, so the
+                                ' folder's existing permissions are kept.
+                                If ds Is Nothing Then Exit Try
 
                                 ds.AddAccessRule(New FileSystemAccessRule(sProcessWindowsIdentityName, FileSystemRights.Modify, InheritanceFlags.ContainerInherit, PropagationFlags.None, AccessControlType.Allow))
                                 ' ObjectInherit with InheritOnly gives Modify to files in the

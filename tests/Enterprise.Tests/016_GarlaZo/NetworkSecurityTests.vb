@@ -158,5 +158,14 @@ Namespace GarlaZoTests
             File.WriteAllText(sPng, "not text")
             Assert.Equal("", New NSDocItem With {.FilePath = sPng}.DocumentText)
         End Sub
+
+        ' The listing is read while the call runs, not later when the caller iterates it.
+        <Fact>
+        Public Sub DirectoryEnumerateFiles_ListsFilesAsAtCall()
+            MakeFile("a.txt", "a")
+            Dim oFiles As IEnumerable(Of String) = NetworkSecurity.DirectoryEnumerateFiles(msDir)
+            MakeFile("b.txt", "b")
+            Assert.Equal({Path.Combine(msDir, "a.txt")}, oFiles.ToArray())
+        End Sub
     End Class
 End Namespace

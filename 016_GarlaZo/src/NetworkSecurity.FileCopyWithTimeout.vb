@@ -146,9 +146,10 @@ Partial Public Class NetworkSecurity
                                     iRemaining = 0
                                 End If
                             End While
-                        Catch
-                            ' A read error is not reported; it only leaves aBytes empty, just as a
-                            ' stopped read does.
+                        Catch exBlock As Exception
+                            ' A read error is raised once the reader and the source stream are
+                            ' closed.
+                            oError = exBlock
                             aBytes = New Byte() {}
                         End Try
                     End If
@@ -177,6 +178,7 @@ Partial Public Class NetworkSecurity
                 oSourceStream = Nothing
             End If
             oInfo = Nothing
+            If oError IsNot Nothing Then Throw oError
         Catch exRead As Exception
             Try
                 oError = exRead
@@ -255,7 +257,7 @@ Partial Public Class NetworkSecurity
 
         bTargetExists = False
         ' File.Exists is only checked when bOverwrite is True. Otherwise an existing target is not
-        ' deleted; it is opened with OpenOrCreate and written from its first byte.
+        ' deleted, and opening it below fails.
         If bOverwrite Then
             Try
                 bTargetExists = File.Exists(sTarget)
@@ -333,15 +335,16 @@ Partial Public Class NetworkSecurity
             End Try
             ' The retries apply only to opening the target: up to 3 tries, 50 ms apart. Once the
             ' stream is open, iAttempts is set to 0, so a write is never retried. If all 3 opens
-            ' fail, the loop ends with no error.
+            ' fail, the error of the last open is raised.
             Dim iAttempts As Integer = 3
             While iAttempts > 0
                 Dim bSuccess As Boolean = False
                 Dim oTargetStream As FileStream = Nothing
                 Try
-                    oTargetStream = File.Open(sTarget, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite)
+                    oTargetStream = File.Open(sTarget, If(bOverwrite, FileMode.Create, FileMode.CreateNew), FileAccess.Write, FileShare.ReadWrite)
                     bSuccess = True
                 Catch
+                    If iAttempts <= 1 Then Throw
                 End Try
                 If oTargetStream IsNot Nothing Then
                     Try
@@ -397,6 +400,7 @@ Partial Public Class NetworkSecurity
                         End If
                     Catch exWrite As Exception
                         bSuccess = False
+                        oError = exWrite
                     End Try
                     Try
                         oTargetStream.Close()
@@ -410,11 +414,11 @@ Partial Public Class NetworkSecurity
                     If bSuccess Then
                         iAttempts = 0
                     Else
-                        ' A stopped or failed write truncates the target to an empty file and ends
-                        ' the loop without raising an error. If WriteAllText itself throws, the
-                        ' exception goes to the outer catch, where it is logged and rethrown.
+                        ' A stopped or failed write truncates the target to an empty file and then
+                        ' raises an error, which the outer catch logs and rethrows, as it does when
+                        ' WriteAllText itself throws.
                         File.WriteAllText(sTarget, String.Empty)
-                        Exit While
+                        Throw If(oError, New IOException("File Copy did not complete: " & sTarget))
                     End If
                 End If
                 If bSuccess Then

@@ -167,5 +167,18 @@ Namespace GarlaZoTests
             MakeFile("b.txt", "b")
             Assert.Equal({Path.Combine(msDir, "a.txt")}, oFiles.ToArray())
         End Sub
+
+        ' Without overwrite an existing target is refused and kept whole.
+        <Fact>
+        Public Sub FileCopyWithTimeout_KeepsExistingTargetWithoutOverwrite()
+            Dim sDst As String = MakeFile("b.txt", "a much longer old text")
+            NetworkSecurity.FastCopyThread = Threading.Thread.CurrentThread
+            Try
+                Assert.ThrowsAny(Of IOException)(Sub() NetworkSecurity.FileCopy(MakeFile("a.txt", "new"), sDst, False, TimeSpan.FromMinutes(1), False))
+            Finally
+                NetworkSecurity.FastCopyThread = Nothing
+            End Try
+            Assert.Equal("a much longer old text", File.ReadAllText(sDst))
+        End Sub
     End Class
 End Namespace

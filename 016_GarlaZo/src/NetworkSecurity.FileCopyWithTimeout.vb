@@ -620,24 +620,31 @@ Partial Public Class NetworkSecurity
                         If oInfo IsNot Nothing Then
                             iRemaining = oInfo.Length
                         End If
-                        ' For a zero-length or unreadable FileInfo, the target is never opened, so
-                        ' no target file is created.
+                        ' For a zero-length source an empty target file is created; for a FileInfo
+                        ' that could not be created, the target is never opened.
                         If iRemaining = 0 Then
                             aBytes = New Byte() {}
+                            If oInfo IsNot Nothing Then
+                                File.Open(sTarget, If(bOverwrite, FileMode.Create, FileMode.CreateNew), FileAccess.Write, FileShare.ReadWrite).Dispose()
+                            End If
                         Else
                             Try
                                 oSourceStream = New FileStream(sSource, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                            Catch
+                            Catch exSource As Exception
+                                oEx = exSource
                             End Try
                             Dim bSuccess As Boolean = False
+                            Dim bTargetOpened As Boolean = False
                             Dim oTargetStream As FileStream = Nothing
                             Try
                                 ' The target is opened before the reader is created. If this open
-                                ' fails, bSuccess stays False, nothing is read, and the cleanup
-                                ' below deletes the file at sTarget.
-                                oTargetStream = File.Open(sTarget, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite)
+                                ' fails, bSuccess stays False, nothing is read, the error is kept
+                                ' in oEx and the file at sTarget is left as it is.
+                                oTargetStream = File.Open(sTarget, If(bOverwrite, FileMode.Create, FileMode.CreateNew), FileAccess.Write, FileShare.ReadWrite)
                                 bSuccess = True
-                            Catch
+                                bTargetOpened = True
+                            Catch exTarget As Exception
+                                oEx = exTarget
                             End Try
                             Try
                                 oReader = New BinaryReader(oSourceStream)
@@ -649,8 +656,8 @@ Partial Public Class NetworkSecurity
                                 ' + 5,000,000.
                                 While iRemaining > 0 AndAlso bSuccess
                                     ' A missing source stream or reader ends the loop as a
-                                    ' failure, but oEx is not set. The only trace is the removal
-                                    ' of the target.
+                                    ' failure; a failed source open is already kept in oEx, and
+                                    ' the target is removed.
                                     If oSourceStream IsNot Nothing AndAlso oReader IsNot Nothing Then
                                         Try
                                             If iRemaining > 20000000 Then
@@ -660,9 +667,10 @@ Partial Public Class NetworkSecurity
                                                 aBytes = oReader.ReadBytes(iRemaining)
                                                 iRemaining = 0
                                             End If
-                                        Catch
+                                        Catch exRead As Exception
                                             ' After a read error the empty array is still written
                                             ' (zero bytes), and the loop then ends.
+                                            oEx = exRead
                                             aBytes = New Byte() {}
                                             bSuccess = False
                                         End Try
@@ -671,6 +679,7 @@ Partial Public Class NetworkSecurity
                                                 oTargetStream.Write(aBytes, 0, aBytes.Length)
                                             Catch exWrite As Exception
                                                 bSuccess = False
+                                                oEx = exWrite
                                             End Try
                                         End If
                                     Else
@@ -691,10 +700,9 @@ Partial Public Class NetworkSecurity
                             Catch
                             End Try
                             oTargetStream = Nothing
-                            ' Any failure removes whatever file is at sTarget. This includes a
-                            ' file that existed before the call when bOverwrite was False. Errors
-                            ' from the deletion are ignored.
-                            If Not bSuccess Then
+                            ' Any failure after the target was opened removes the file at sTarget.
+                            ' Errors from the deletion are ignored.
+                            If Not bSuccess AndAlso bTargetOpened Then
                                 Try
                                     If File.Exists(sTarget) Then
                                         DeleteFileHard(sTarget)

@@ -180,5 +180,19 @@ Namespace GarlaZoTests
             End Try
             Assert.Equal("a much longer old text", File.ReadAllText(sDst))
         End Sub
+
+        ' The streaming copy of a source over 100,000,000 bytes does the same.
+        <Fact>
+        Public Sub LargeFileCopy_KeepsExistingTargetWithoutOverwrite()
+            Dim sSrc As String = Path.Combine(msDir, "big.bin")
+            Using oStream As New FileStream(sSrc, FileMode.CreateNew)
+                oStream.SetLength(100000001)
+            End Using
+            Dim sDst As String = MakeFile("b.txt", "keep me")
+            Dim oEx As Exception = Nothing
+            NetworkSecurity.FileCopy(sSrc, sDst, False, oEx)
+            Assert.IsAssignableFrom(Of IOException)(oEx)
+            Assert.Equal("keep me", File.ReadAllText(sDst))
+        End Sub
     End Class
 End Namespace

@@ -10,8 +10,8 @@ Partial Public Class NetworkSecurity
     ''' Copies sSource to sTarget in chunks of 20,000,000 bytes, each side under its own
     ''' impersonation. A true AsCDUser flag uses the client documents account; false uses the server
     ''' impersonation. Bad arguments and failures while checking or deleting the target are thrown,
-    ''' and logged first when bLogError is set. Read and write failures during the copy raise
-    ''' nothing: the partial target is removed instead.
+    ''' and logged first when bLogError is set. Open, read and write failures during the copy
+    ''' remove the partial target and are thrown once both impersonations end.
     ''' </summary>
     Friend Shared Sub LargeFileCopy(ByVal sSource As String, ByVal bSourceAsCDUser As Boolean, ByVal sTarget As String, ByVal bTargetAsCDUser As Boolean, ByVal bOverwrite As Boolean, ByVal bLogError As Boolean)
         Dim exCaught As Exception = Nothing
@@ -218,7 +218,8 @@ Partial Public Class NetworkSecurity
                         'length present - do stream etc 
                         Try
                             fsSource = New FileStream(sSource, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                        Catch
+                        Catch exSource As Exception
+                            exCaught = exSource
                         End Try
 
                         Dim bTargetFinished As Boolean = False
@@ -229,7 +230,8 @@ Partial Public Class NetworkSecurity
                             ' trailing bytes of a longer old file would remain.
                             fsTarget = File.Open(sTarget, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite)
                             bTargetFinished = True
-                        Catch
+                        Catch exTarget As Exception
+                            exCaught = exTarget
                         End Try
 
 
@@ -267,7 +269,8 @@ Partial Public Class NetworkSecurity
                                                 baRead = brSource.ReadBytes(nSourceLengthR)
                                                 nSourceLengthR = 0
                                             End If
-                                        Catch
+                                        Catch exRead As Exception
+                                            exCaught = exRead
                                             baRead = {}
                                             bTargetFinished = False
                                             Exit While
@@ -281,6 +284,7 @@ Partial Public Class NetworkSecurity
                                                 ' A failed write does not stop the loop. The
                                                 ' remaining chunks are still read, and the target is
                                                 ' deleted after it is closed.
+                                                exCaught = ex
                                                 bTargetFinished = False
                                             End Try
                                         End If

@@ -160,7 +160,7 @@ Partial Public Class NetworkSecurity
         ' Blob storage needs only the modified file, because the previous copy is read from
         ' storage.
         If Not Globals.UseAzureBlobStorage Then
-            If sOriginalLocation.ToLower = sModifiedLocation.ToLower Then
+            If (Not String.IsNullOrEmpty(sOriginalLocation)) AndAlso sOriginalLocation.ToLower = sModifiedLocation.ToLower Then
                 If bForAddin Then
                     If Not sOriginalLocation = OriginalLocation Then
                         sOriginalLocation = OriginalLocation
@@ -174,7 +174,7 @@ Partial Public Class NetworkSecurity
                     End If
                 End If
             End If
-            If sOriginalLocation.ToLower = sModifiedLocation.ToLower OrElse String.IsNullOrEmpty(sOriginalLocation) OrElse String.IsNullOrEmpty(sModifiedLocation) OrElse Not FileExists(sOriginalLocation) Then
+            If String.IsNullOrEmpty(sOriginalLocation) OrElse String.IsNullOrEmpty(sModifiedLocation) OrElse sOriginalLocation.ToLower = sModifiedLocation.ToLower OrElse Not FileExists(sOriginalLocation) Then
                 Return
             End If
             If Not FileExists(sModifiedLocation) Then

@@ -236,6 +236,8 @@ Partial Public Class AddinModule
                     oWorkbook = Nothing
                 End With
             Catch ex As Exception
+                MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+                Exit Sub
             End Try
         ElseIf TypeOf Me.HostApplication Is Microsoft.Office.Interop.PowerPoint.Application Then
             Try
@@ -269,6 +271,8 @@ Partial Public Class AddinModule
                     oPresentation = Nothing
                 End With
             Catch ex As Exception
+                MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+                Exit Sub
             End Try
         End If
 

@@ -23,6 +23,7 @@ Partial Public Class AddinModule
                 moCaseDoc = New KHCaseDocs.CaseDoc
             Catch ex As Exception
                 MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+                Exit Sub
             End Try
             Try
                 ' TryCast gives Nothing for a host of another type, so only the reference matching
@@ -41,8 +42,7 @@ Partial Public Class AddinModule
             Catch ex As Exception
                 MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
             End Try
-            ' Checked again because the constructor may have failed above. Each assignment failure
-            ' is reported but does not stop the next one.
+            ' Each assignment failure is reported but does not stop the next one.
             fIsNothing = (moCaseDoc Is Nothing)
         End If
         If fIsNothing = True Then Exit Sub
@@ -127,6 +127,7 @@ Partial Public Class AddinModule
                 moCaseDoc = New KHCaseDocs.CaseDoc
             Catch ex As Exception
                 MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+                Exit Sub
             End Try
             Try
                 moCaseDoc.moWordApp = TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application)
@@ -165,6 +166,7 @@ Partial Public Class AddinModule
                 moCaseDoc = New KHCaseDocs.CaseDoc
             Catch ex As Exception
                 MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+                Return -1
             End Try
             Try
                 moCaseDoc.moWordApp = TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application)
@@ -223,6 +225,7 @@ Partial Public Class AddinModule
                 moCaseDoc = New KHCaseDocs.CaseDoc
             Catch ex As Exception
                 MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
+                Exit Sub
             End Try
             Try
                 moCaseDoc.moWordApp = TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application)

@@ -723,9 +723,9 @@ Public Class MyTimeEntry
             mnValue -= 1
             nHours = mnValue \ 60
 
-            nMins = mnValue - (nHours * 60)
+            nMins = Math.Abs(mnValue - (nHours * 60))
 
-            sTempString = nHours.ToString + ":" + (100 + nMins).ToString.Substring(1)
+            sTempString = If(mnValue < 0 AndAlso nHours = 0, "-", "") + nHours.ToString + ":" + (100 + nMins).ToString.Substring(1)
 
         Else
             If mnMinMins <= mnMaxMins Then

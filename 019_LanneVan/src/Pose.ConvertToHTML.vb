@@ -43,7 +43,7 @@ Partial Public Class Pose
         ' Only URLs whose extension looks like HTML, or that have none, become "webpage" and are
         ' passed through untouched. Other URL extensions fall through to the normal converters
         ' below.
-        If sFile.Substring(0, 4).ToLower() = "http" Then
+        If sFile.ToLower().StartsWith("http") Then
             Select Case sExt
                 Case "html", "htm", "xhtml", "mhtml", String.Empty
                     If sFile.ToLower.IndexOf("http://") = 0 Then
@@ -292,7 +292,7 @@ Partial Public Class Pose
         'Had to reset attributed since acrobat produces readonly XML files
         '  And this leads to error when trying to delete them.
         Dim bFileAttributesOK As Boolean = False
-        If sFile.Substring(0, 4).ToLower() = "http" Then
+        If sFile.ToLower().StartsWith("http") Then
             Select Case sExt
                 Case "html", "htm", "xhtml", "mhtml", String.Empty
                     If sFile.ToLower.IndexOf("http://") = 0 Then

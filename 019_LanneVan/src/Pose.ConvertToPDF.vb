@@ -68,7 +68,7 @@ Partial Public Class Pose
 
         ' A URL whose extension is html, htm, xhtml, mhtml or missing is fetched as a web page.
         ' Any other URL keeps its extension, and file attributes are not touched for URLs.
-        If sFile.Substring(0, 4).ToLower = "http" Then
+        If sFile.ToLower.StartsWith("http") Then
             Select Case sFileExtension
                 Case "html", "htm", "xhtml", "mhtml", String.Empty
                     If sFile.ToLower.IndexOf("http://") = 0 Then

@@ -156,9 +156,7 @@ Partial Public Class Pose
         Dim bFileAttributesWereChanged As Boolean = False
         Dim attributes As System.IO.FileAttributes
 
-        ' This requires sFile to have at least four characters. Substring throws for anything
-        ' shorter, and nothing here catches it.
-        If sFile.Substring(0, 4).ToLower() = "http" Then
+        If sFile.ToLower().StartsWith("http") Then
             Select Case sExtension
                 Case "html", "htm", "xhtml", "mhtml", String.Empty
                     ' No proper extension provided
@@ -324,7 +322,7 @@ Partial Public Class Pose
         ' An http or https address with an HTML-like extension or none is marked "webpage". It is
         ' not downloaded: the address itself becomes ConvertedFile, and the existence check is
         ' skipped.
-        If sFile.Substring(0, 4).ToLower() = "http" Then
+        If sFile.ToLower().StartsWith("http") Then
 
             Select Case sExtension
                 Case "html", "htm", "xhtml", "mhtml", String.Empty

@@ -86,7 +86,7 @@ Partial Public Class Pose
 
         ' Only local paths have their attributes changed. A URL ending in html, htm, xhtml, mhtml
         ' or no extension gets the extension "webpage".
-        If sFile.Substring(0, 4).ToLower = "http" Then
+        If sFile.ToLower.StartsWith("http") Then
             sCheckExt = sExtension
             If sCheckExt = "html" _
             Or sCheckExt = "htm" _

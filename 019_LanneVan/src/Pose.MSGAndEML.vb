@@ -173,7 +173,7 @@ Partial Public Class Pose
         Dim oAttributes As FileAttributes
 
         'if online then determine webtype
-        If sFile.Substring(0, 4).ToLower = "http" Then
+        If sFile.ToLower.StartsWith("http") Then
             Select Case sType
                 Case "html", "htm", "xhtml", "mhtml", String.Empty
                     'check whether normal web page or other web download
@@ -566,7 +566,7 @@ Partial Public Class Pose
         Dim oAttributes As FileAttributes
 
         'if online then determine webtype
-        If sFile.Substring(0, 4).ToLower = "http" Then
+        If sFile.ToLower.StartsWith("http") Then
             Select Case sType
                 Case "html", "htm", "xhtml", "mhtml", String.Empty
                     'check whether normal web page or other web download
@@ -797,7 +797,7 @@ Partial Public Class Pose
         End If
 
         'if online then determine webtype
-        If sFile.Substring(0, 4).ToLower = "http" Then
+        If sFile.ToLower.StartsWith("http") Then
             Select Case sType
                 Case "html", "htm", "xhtml", "mhtml", String.Empty
                     'check whether normal web page or other web download

@@ -108,7 +108,7 @@ Partial Public Class Pose
                 Else
                     Dim bResetAttributes As Boolean = False
                     Dim oD As Aspose.Pdf.Document
-                    If sFile.Substring(0, 4).ToLower() = "http" Then
+                    If sFile.ToLower().StartsWith("http") Then
                         Select Case sTypeToConvertFrom
                             Case "html", "htm", "xhtml", "mhtml", ""
                                 If sFile.ToLower().IndexOf("http://") = 0 Then

@@ -277,8 +277,8 @@ Partial Public Class Pose
 
 
     ''' <summary>
-    ''' This overload passes bHTMLOnly as False, so output is MHTML except for ppt, pptx and eml
-    ''' sources.
+    ''' This overload passes bHTMLOnly as False, so output is MHTML except for ppt, pptx, pptm and
+    ''' eml sources.
     ''' </summary>
     Public Shared Function ConvertToHTML(ByVal sFile As String, ByVal sToFolder As String, ByVal sToFileName As String, ByVal bOverWriteIfExists As Boolean) As ConverterResult
         Return ConvertToHTML(sFile, sToFolder, sToFileName, False, bOverWriteIfExists)
@@ -301,7 +301,7 @@ Partial Public Class Pose
         If bHTMLOnly Then
             sDestinationExtension = "html"
         Else
-            If sExtension = "ppt" OrElse sExtension = "pptx" OrElse sExtension = "eml" Then
+            If sExtension = "ppt" OrElse sExtension = "pptx" OrElse sExtension = "pptm" OrElse sExtension = "eml" Then
                 sDestinationExtension = "html"
             Else
                 sDestinationExtension = "mhtml"

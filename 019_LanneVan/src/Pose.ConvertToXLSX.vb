@@ -363,6 +363,15 @@ Partial Public Class Pose
                         File.Delete(sToFileName)
                     End If
                 Catch ex As Exception
+                    If bFileAttributesWereChanged Then
+                        Try
+                            File.SetAttributes(sFile, attributes)
+                        Catch
+                        End Try
+                    End If
+                    ConvertResult.Data = ex.Message
+                    ConvertResult.Response = ConverterResponse.unknownerror
+                    Return ConvertResult
                 End Try
             End If
         End If

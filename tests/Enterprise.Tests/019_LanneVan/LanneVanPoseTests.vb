@@ -177,4 +177,62 @@ Public Class LanneVanPoseTests
         Assert.True(Pose.IsValidPDF(sPdf, "s3cret"))
         Assert.False(Pose.IsValidPDF(Make("plain.txt", "x"), String.Empty))
     End Sub
+
+    <Fact>
+    Public Sub ConvertToHTMLText_KeepsALocalHtmlSource()
+        Dim sHtml As String = Make("keep.html", "<html><body>Keep me</body></html>")
+        Dim r As ConverterResult = Pose.ConvertToHTMLText(sHtml)
+        Assert.Equal(Pose.ConverterResponse.ok, r.Response)
+        Assert.Contains("Keep me", r.Data)
+        Assert.True(File.Exists(sHtml))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertToText_FailedExtractionIsReported()
+        Assert.Equal(Pose.ConverterResponse.unknownerror, Pose.ConvertToText(Make("bad.msg", "not a message")).Response)
+        Dim r As ConverterResult = Pose.ConvertToText(Make("bad.xlsx", "not a workbook"), msDir, "bad", True)
+        Assert.Equal(Pose.ConverterResponse.unknownerror, r.Response)
+        Assert.NotEmpty(r.Data)
+        Assert.False(File.Exists(Path.Combine(msDir, "bad.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertToText_ShortRelativePath()
+        Dim sOld As String = Environment.CurrentDirectory
+        Make("a.z", "x")
+        Try
+            Environment.CurrentDirectory = msDir
+            Assert.Equal(Pose.ConverterResponse.ok, Pose.ConvertToText("a.z").Response)
+        Finally
+            Environment.CurrentDirectory = sOld
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GetMessageBody_MissingFileIsFileNotFound()
+        Dim sText As String = Nothing, sHtml As String = Nothing, sRtf As String = Nothing
+        Assert.Equal(Pose.ConverterResponse.filenotfound, Pose.GetMessageBody(Path.Combine(msDir, "gone.msg"), False, sText, sHtml, sRtf).Response)
+    End Sub
+
+    <Fact>
+    Public Sub ConvertToPDF_UnreadableReadOnlyPdfStaysReadOnly()
+        Dim sPdf As String = Make("broken.pdf", "not a pdf")
+        File.SetAttributes(sPdf, FileAttributes.ReadOnly)
+        Dim sOut As String = Path.Combine(msDir, "out")
+        Assert.Equal(Pose.ConverterResponse.unknownerror, Pose.ConvertToPDF(sPdf, sOut).Response)
+        Assert.True(File.GetAttributes(sPdf).HasFlag(FileAttributes.ReadOnly))
+        File.SetAttributes(sPdf, FileAttributes.Normal)
+    End Sub
+
+    <Fact>
+    Public Sub AddStandardPageNumbers_BespokeSectionFooter()
+        Dim oLBD As New ListOfBriefDocuments With {.BespokeFooter = "S%SectionPage%", .MyList = New List(Of BriefDocument) From {
+            New BriefDocument With {.sDocument = "Claim", .nSection = 1, .sSection = "Pleadings", .nFirstPage = 1, .nLastPage = 2}}}
+        Dim r As ConverterResult = Pose.AddStandardPageNumbers(MakePdf("body.pdf", 4), msDir, "numbered", "Arial", 10, False, False, False, False, False, False, 0, 0, False, 1,
+            New Dictionary(Of Integer, Integer) From {{1, 1}}, New Dictionary(Of Integer, Integer) From {{1, 2}}, oLBD)
+        Assert.Equal(Pose.ConverterResponse.ok, r.Response)
+        Using d = UglyToad.PdfPig.PdfDocument.Open(r.ConvertedFile)
+            Assert.Equal({"S1", "S2", "3", "4"}, Enumerable.Range(1, 4).Select(Function(i) d.GetPage(i).Text.Trim).ToArray)
+        End Using
+    End Sub
 End Class

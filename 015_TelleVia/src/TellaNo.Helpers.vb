@@ -241,6 +241,8 @@ Partial Public Class TellaNo
             End Try
         End If
 
+        If String.IsNullOrEmpty(sPath) Then Return ""
+
         ' go with a guid within all this
         sFolder = Path.Combine(sPath, (Guid.NewGuid().ToString().Replace("-", "")))
         Try

@@ -820,6 +820,8 @@ Friend Class Globals
             End Try
         End If
 
+        If String.IsNullOrEmpty(sFolderPath) Then Return ""
+
         ' A GUID without dashes is 32 hex characters, so concurrent calls and processes get
         ' distinct folders.
         sFolder = sFolderPath & "\" & Guid.NewGuid.ToString.Replace("-", "")

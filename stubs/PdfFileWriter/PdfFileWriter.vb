@@ -90,7 +90,7 @@ Namespace PdfFileWriter
         End Sub
     End Class
 
-    ''' <summary>A page; its PageSize is in the document's unit of measure.</summary>
+    ''' <summary>A page; its PageSize is in points, whatever the document's unit of measure.</summary>
     Public Class PdfPage
         Friend ReadOnly Owner As PdfDocument
         Friend ReadOnly Contents As New List(Of PdfContents)
@@ -98,15 +98,14 @@ Namespace PdfFileWriter
 
         Public Sub New(Document As PdfDocument, Paper As PaperType, Landscape As Boolean)
             Owner = Document
-            Dim pts As SizeD = PdfDocument.PaperSize(Paper, Landscape)
-            PageSize = New SizeD With {.Width = pts.Width / Document.ScaleFactor, .Height = pts.Height / Document.ScaleFactor}
+            PageSize = PdfDocument.PaperSize(Paper, Landscape)
             Document.Pages.Add(Me)
         End Sub
 
         Friend Sub Render()
             Dim p As PdfSharp.Pdf.PdfPage = Owner.Doc.AddPage()
-            p.Width = XUnit.FromPoint(PageSize.Width * Owner.ScaleFactor)
-            p.Height = XUnit.FromPoint(PageSize.Height * Owner.ScaleFactor)
+            p.Width = XUnit.FromPoint(PageSize.Width)
+            p.Height = XUnit.FromPoint(PageSize.Height)
             Using g As XGraphics = XGraphics.FromPdfPage(p)
                 For Each c As PdfContents In Contents
                     For Each op As Action(Of XGraphics, Double, Double) In c.Ops

@@ -222,12 +222,12 @@ Partial Public Class KHData
         Dim ParameterList() As OleDbParameter = {New OleDbParameter("@Statement", OleDbType.VarWChar, -1) With {.Value = "SELECT 1 AS [SUCCESS]"}}
         sParameters = KHOJWrap.ParameterHelper.SerializeParameters(ParameterList)
 
-        Dim Call1 As New KHOJWrap.ProcedureCall With {
+        Dim oCall As New KHOJWrap.ProcedureCall With {
           .Procedure = "[dbo].[KAAS_Execute]",
           .Parameters = sParameters,
           .RunInTransaction = False
         }
-        Dim sJsonInput As String = JsonConvert.SerializeObject(Call1)
+        Dim sJsonInput As String = JsonConvert.SerializeObject(oCall)
         Dim sJsonOutput As String = String.Empty
 
         Dim RequestInfo() As Byte
@@ -270,10 +270,10 @@ Partial Public Class KHData
         ' A failed request leaves sJsonOutput empty. Whether parsing it then throws or yields no
         ' result, ds stays Nothing and the answer is False.
         Try
-          Dim Response1 As KHOJWrap.ProcedureReturn2 = KHOJWrap.ParameterHelper.ReturnedData(sJsonOutput)
-          If Response1.result IsNot Nothing Then
-            Response1.result.UpdateParameterList(ParameterList)
-            ds = Response1.result.ReturnedDataSet()
+          Dim oReturnedData As KHOJWrap.ProcedureReturn2 = KHOJWrap.ParameterHelper.ReturnedData(sJsonOutput)
+          If oReturnedData.result IsNot Nothing Then
+            oReturnedData.result.UpdateParameterList(ParameterList)
+            ds = oReturnedData.result.ReturnedDataSet()
           Else
             ds = Nothing
           End If

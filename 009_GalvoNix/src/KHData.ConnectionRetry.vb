@@ -229,7 +229,7 @@ Partial Public Class KHData
   Public Function EvlavelConnectionRetry() As OleDb.OleDbConnection
     If moConn IsNot Nothing Then
 
-      Dim ServerIp As String = String.Empty
+      Dim sResolvedServer As String = String.Empty
       If Not String.IsNullOrEmpty(msEvlavelServer) Then
         ' Attempt a name resolution process (DNS) to verify connectivity
         Dim oGetHostEntryTask As Threading.Tasks.Task(Of System.Net.IPHostEntry) = Nothing
@@ -243,18 +243,18 @@ Partial Public Class KHData
           End If
           ' Make an asynchronous DNS request - launch the async request
           oGetHostEntryTask = System.Net.Dns.GetHostEntryAsync(sEvlavelServer)
-          ' DNS gets 3000 ms. On timeout ServerIp stays empty and the connection is treated as
+          ' DNS gets 3000 ms. On timeout sResolvedServer stays empty and the connection is treated as
           ' unreachable.
           If Not oGetHostEntryTask.Wait(3000) Then
             ' failure to resolve, so probably we have lost network connectivity
-            ServerIp = String.Empty
+            sResolvedServer = String.Empty
           Else
             ' The call succeeded, so get the resolved server name
-            ServerIp = oGetHostEntryTask.Result.HostName
+            sResolvedServer = oGetHostEntryTask.Result.HostName
           End If
         Catch
         Finally
-          If Not String.IsNullOrEmpty(ServerIp) Then
+          If Not String.IsNullOrEmpty(sResolvedServer) Then
             If oGetHostEntryTask IsNot Nothing AndAlso oGetHostEntryTask.IsCompleted Then
               oGetHostEntryTask.Dispose()
             End If
@@ -263,10 +263,10 @@ Partial Public Class KHData
         End Try
       Else
         ' With no server name, a non-empty marker lets the open-state check below still run.
-        ServerIp = "."
+        sResolvedServer = "."
       End If
 
-      If Not String.IsNullOrEmpty(ServerIp) Then
+      If Not String.IsNullOrEmpty(sResolvedServer) Then
 
         ' An open connection is returned untouched and no reopen is attempted.
         If moConn.State = ConnectionState.Open Then

@@ -529,7 +529,7 @@ Partial Public Class KHData
 
               If String.IsNullOrEmpty(msAzureIP) Then
                 ' If we have no ip, then grab it from the ky_NETFNGetConnectionIPAddress function, if it exists
-                Dim sStatement2 As String =
+                Dim sIPAddressStatement As String =
 "
 IF EXISTS
   (SELECT TOP 1 1
@@ -539,7 +539,7 @@ IF EXISTS
 BEGIN
   select [dbo].[ky_NETFNGetConnectionIPAddress](@@spid) AS [IPAddress]
 END"
-                oGuidDS = FillDataSetFromStatementWithoutTransaction(sStatement2)
+                oGuidDS = FillDataSetFromStatementWithoutTransaction(sIPAddressStatement)
                 ' When the function does not exist the batch selects nothing, so indexing
                 ' Tables(0) throws. The Catch then replaces the GUID just read with
                 ' String.Empty.

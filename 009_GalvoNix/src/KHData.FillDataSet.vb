@@ -262,7 +262,7 @@ Partial Public Class KHData
             If String.IsNullOrEmpty(msAzureIP) Then
               ' The function is called only when it exists in sys.objects. Without it the batch
               ' returns no result set.
-              Dim sSQLToCreateFN As String = "
+              Dim sIPAddressStatement As String = "
 IF EXISTS
   (SELECT TOP 1 1
      FROM sys.objects [SO]
@@ -272,7 +272,7 @@ BEGIN
   select [dbo].[ky_NETFNGetConnectionIPAddress](@@spid) AS [IPAddress]
 END"
               If (bWithFetch) Then
-                oDS2 = FillDataSetFromStatementWithoutTransaction(sSQLToCreateFN)
+                oDS2 = FillDataSetFromStatementWithoutTransaction(sIPAddressStatement)
                 msAzureIP = CStr(oDS2.Tables(0).Rows(0)("IPAddress"))
               End If
             End If

@@ -538,7 +538,7 @@ isnotapi:
     ''' </summary>
     Private Shared Function WriteLocalErrorLogFile(ByVal objEx As Exception, ByVal sCurrentHandlerCode As String) As String
         Dim sFolderPath As String
-        Dim fiErrorFile As String
+        Dim sErrorFile As String
 
         Try
             sFolderPath = Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData)
@@ -584,14 +584,14 @@ isnotapi:
             End Try
         End If
 
-        fiErrorFile = sFolderPath & "LOGHandler" & sCurrentHandlerCode & ".txt"
+        sErrorFile = sFolderPath & "LOGHandler" & sCurrentHandlerCode & ".txt"
 
         Try
-            If Not File.Exists(fiErrorFile) Then
-                File.Create(fiErrorFile).Close()
+            If Not File.Exists(sErrorFile) Then
+                File.Create(sErrorFile).Close()
             End If
 
-            Using errorWriter As StreamWriter = New StreamWriter(fiErrorFile, True)
+            Using errorWriter As StreamWriter = New StreamWriter(sErrorFile, True)
                 errorWriter.WriteLine("")
                 errorWriter.WriteLine("")
                 errorWriter.WriteLine("This is the current Error Logged Time : ")
@@ -629,7 +629,7 @@ isnotapi:
             ' Any exception while writing the entry returns "FAIL" instead of the path.
             Return "FAIL"
         End Try
-        Return fiErrorFile
+        Return sErrorFile
 
     End Function
 

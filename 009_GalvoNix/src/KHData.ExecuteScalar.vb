@@ -32,7 +32,7 @@ Partial Public Class KHData
             Optional ByVal bKeepConnectionOpen As Boolean = True) As Object
 
         'Setup Return data set
-        Dim moReturnedData As Object = Nothing
+        Dim oReturnedData As Object = Nothing
 
         ' This whole block sits in a Try with an empty Catch, so it falls through to the database
         ' path only when something throws before the request is sent, such as serialization. A
@@ -175,7 +175,7 @@ Partial Public Class KHData
                     oCommand.Transaction = oTran
                     DebugProc(oCommand)
                     'Execute the query
-                    moReturnedData = oCommand.ExecuteScalar()
+                    oReturnedData = oCommand.ExecuteScalar()
                     'Commit the transaction
                     oTran.Commit()
                     ' This is set only after Commit. The Finally block disposes the command and
@@ -231,7 +231,7 @@ Partial Public Class KHData
 
             ' ExecuteScalar gives Nothing when no row comes back and DBNull when the first cell is
             ' null, so callers must handle both.
-            Return moReturnedData
+            Return oReturnedData
 
         Catch ex As Exception
             'This is a last ditch attempt to execute a procedure if the transaction fails. This should open a
@@ -272,7 +272,7 @@ Partial Public Class KHData
                     oCommand.Transaction = oTran
                     DebugProc(oCommand)
                     'Execute the query
-                    moReturnedData = oCommand.ExecuteScalar()
+                    oReturnedData = oCommand.ExecuteScalar()
                     'Commit the transaction
                     oTran.Commit()
                     bSuccess = True
@@ -321,7 +321,7 @@ Partial Public Class KHData
                 End Try
             End Using
 
-            Return moReturnedData
+            Return oReturnedData
         End Try
 
     End Function
@@ -338,7 +338,7 @@ Partial Public Class KHData
             Optional ByVal bKeepConnectionOpen As Boolean = True) As Object
 
         'Setup Return data set
-        Dim moReturnedData As Object = Nothing
+        Dim oReturnedData As Object = Nothing
 
         If Not (String.IsNullOrEmpty(msTenantAPI)) Then
             Try
@@ -494,7 +494,7 @@ Partial Public Class KHData
                     oCommand.Transaction = oTran
                     DebugProc(oCommand)
                     'Execute the query
-                    moReturnedData = oCommand.ExecuteScalar()
+                    oReturnedData = oCommand.ExecuteScalar()
                     'Commit the transaction
                     oTran.Commit()
                     bSuccess = True
@@ -567,7 +567,7 @@ Partial Public Class KHData
                 End Try
             End Using
 
-            Return moReturnedData
+            Return oReturnedData
 
         Catch ex As Exception
             'This is a last ditch attempt to execute a procedure if the transaction fails. This should open a
@@ -618,7 +618,7 @@ Partial Public Class KHData
                     oCommand.Transaction = oTran
                     DebugProc(oCommand)
                     'Execute the query
-                    moReturnedData = oCommand.ExecuteScalar()
+                    oReturnedData = oCommand.ExecuteScalar()
                     'Commit the transaction
                     oTran.Commit()
                     bSuccess = True
@@ -686,7 +686,7 @@ Partial Public Class KHData
             End Using
 
             ' Nothing means no row or a failure, and DBNull means the first cell was null.
-            Return moReturnedData
+            Return oReturnedData
         End Try
 
     End Function

@@ -150,21 +150,21 @@ Public Class cIM2Documents
 
                     Dim reader As New IO.StreamReader(oResponse.GetResponseStream)
 
-                    Dim w As String = reader.ReadToEnd()
+                    Dim sResponse As String = reader.ReadToEnd()
                     reader.Dispose()
 
                     Dim json As New JavaScriptSerializer()
                     ' These are plain text replacements, so every key with these exact names
                     ' is renamed at any depth of the JSON. The new names match the properties
                     ' cIM2Document exposes for class, operator and to.
-                    w = w.Replace("""class"":", """documentclass"":")
-                    w = w.Replace("""operator"":", """documentoperator"":")
-                    w = w.Replace("""to"":", """sentto"":")
+                    sResponse = sResponse.Replace("""class"":", """documentclass"":")
+                    sResponse = sResponse.Replace("""operator"":", """documentoperator"":")
+                    sResponse = sResponse.Replace("""to"":", """sentto"":")
                     ' The serializer's default length limit is far smaller than a response
                     ' holding thousands of documents. The limit is raised to 1,000,000,000
                     ' characters.
                     json.MaxJsonLength = 1000000000
-                    oDocuments = json.Deserialize(Of cIM2Documents)(w)
+                    oDocuments = json.Deserialize(Of cIM2Documents)(sResponse)
                     ' Each page's reported total overwrites the previous one, so the last
                     ' page's value is the one kept.
                     oAllDocuments.total_count = oDocuments.total_count
@@ -324,18 +324,18 @@ Public Class cIM2Documents
 
                     Dim reader As New IO.StreamReader(oResponse.GetResponseStream)
 
-                    Dim w As String = reader.ReadToEnd()
+                    Dim sResponse As String = reader.ReadToEnd()
                     reader.Dispose()
 
                     Dim json As New JavaScriptSerializer()
                     ' The renames line up the server's class, operator and to keys with the
                     ' cIM2Document property names. This is a plain text replacement and
                     ' applies at every depth.
-                    w = w.Replace("""class"":", """documentclass"":")
-                    w = w.Replace("""operator"":", """documentoperator"":")
-                    w = w.Replace("""to"":", """sentto"":")
+                    sResponse = sResponse.Replace("""class"":", """documentclass"":")
+                    sResponse = sResponse.Replace("""operator"":", """documentoperator"":")
+                    sResponse = sResponse.Replace("""to"":", """sentto"":")
                     json.MaxJsonLength = 1000000000
-                    oDocuments = json.Deserialize(Of cIM2Documents)(w)
+                    oDocuments = json.Deserialize(Of cIM2Documents)(sResponse)
                     oAllDocuments.total_count = oDocuments.total_count
                     oAllDocuments.data.AddRange(oDocuments.data)
 
@@ -455,19 +455,19 @@ Public Class cIM2Documents
             Loop Until Not oResponse Is Nothing
 
             Dim reader As New IO.StreamReader(oResponse.GetResponseStream)
-            Dim w As String = reader.ReadToEnd()
+            Dim sResponse As String = reader.ReadToEnd()
             reader.Dispose()
 
             Dim json As New JavaScriptSerializer()
             'here is the problem... to and class are reserved words in VB
-            w = w.Replace("""class"":", """documentclass"":")
-            w = w.Replace("""operator"":", """documentoperator"":")
-            w = w.Replace("""to"":", """sentto"":")
+            sResponse = sResponse.Replace("""class"":", """documentclass"":")
+            sResponse = sResponse.Replace("""operator"":", """documentoperator"":")
+            sResponse = sResponse.Replace("""to"":", """sentto"":")
             json.MaxJsonLength = 1000000000
             ' Drops the first 8 characters and the last one, which fits a reply of the form
             ' {"data":...} with no whitespace. Any other envelope layout yields JSON that no
             ' longer matches cIM2Document. A reply shorter than 9 characters throws.
-            Return json.Deserialize(Of cIM2Document)(w.Substring(8, w.Length - 9))
+            Return json.Deserialize(Of cIM2Document)(sResponse.Substring(8, sResponse.Length - 9))
 
 
         Finally
@@ -536,18 +536,18 @@ Public Class cIM2Documents
             Loop Until Not oResponse Is Nothing
 
             Dim reader As New IO.StreamReader(oResponse.GetResponseStream)
-            Dim w As String = reader.ReadToEnd()
+            Dim sResponse As String = reader.ReadToEnd()
             reader.Dispose()
 
             Dim json As New JavaScriptSerializer()
             'here is the problem... to and class are reserved words in VB
-            w = w.Replace("""class"":", """documentclass"":")
-            w = w.Replace("""operator"":", """documentoperator"":")
-            w = w.Replace("""to"":", """sentto"":")
+            sResponse = sResponse.Replace("""class"":", """documentclass"":")
+            sResponse = sResponse.Replace("""operator"":", """documentoperator"":")
+            sResponse = sResponse.Replace("""to"":", """sentto"":")
             json.MaxJsonLength = 1000000000
             ' Uses the same {"data":...} envelope strip as GetDocument. It depends on exactly
             ' 8 leading characters and 1 trailing character.
-            Return json.Deserialize(Of cIM2Document)(w.Substring(8, w.Length - 9))
+            Return json.Deserialize(Of cIM2Document)(sResponse.Substring(8, sResponse.Length - 9))
 
 
         Finally
@@ -717,8 +717,8 @@ Public Class cIM2Documents
         ' sent as ContentLength.
         req.ContentType = "multipart/form-data; boundary=" + boundary
         ' For the Multipart/form-data we should write it into Request  stream.
-        Dim w As New System.IO.MemoryStream
-        With New System.IO.StreamWriter(w)
+        Dim oRequestBody As New System.IO.MemoryStream
+        With New System.IO.StreamWriter(oRequestBody)
             .Write(vbCrLf)
             .Write("--")
             .Write(boundary)
@@ -745,7 +745,7 @@ Public Class cIM2Documents
 
             ' The file bytes are written straight to the memory stream, bypassing the writer
             ' and its text encoding.
-            w.Write(oFileData.file, 0, oFileData.file.Count)
+            oRequestBody.Write(oFileData.file, 0, oFileData.file.Count)
 
             .Write(vbCrLf)
             .Write("--")
@@ -756,10 +756,10 @@ Public Class cIM2Documents
         End With
 
         ' ContentLength is set from the finished body before the request stream is opened.
-        req.ContentLength = w.Length
+        req.ContentLength = oRequestBody.Length
 
         Dim stream As System.IO.Stream = req.GetRequestStream()
-        w.WriteTo(stream)
+        oRequestBody.WriteTo(stream)
         stream.Close()
 
         Try

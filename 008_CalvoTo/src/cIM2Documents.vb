@@ -185,34 +185,34 @@ Public Class cIM2Documents
                 cIM2Document.SearchValue = sSearch
                 oAllDocuments.data = oAllDocuments.data.FindAll(AddressOf cIM2Document.Search)
             End If
-            Dim nComparer As System.Collections.Generic.IComparer(Of cIM2Document)
+            Dim oComparer As System.Collections.Generic.IComparer(Of cIM2Document)
             ' None, or any value not listed here, leaves the items in the order the server
             ' returned them.
             Select Case nSortby
                 Case lvDocumentSort.typeAsc
-                    nComparer = New cIM2DocumentComparewstypeasc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentComparewstypeasc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.typeDesc
-                    nComparer = New cIM2DocumentComparewstypedesc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentComparewstypedesc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.idAsc
-                    nComparer = New cIM2DocumentCompareidasc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentCompareidasc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.idDesc
-                    nComparer = New cIM2DocumentCompareiddesc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentCompareiddesc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.nameAsc
-                    nComparer = New cIM2DocumentComparenameasc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentComparenameasc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.nameDesc
-                    nComparer = New cIM2DocumentComparenamedesc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentComparenamedesc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.editAsc
-                    nComparer = New cIM2DocumentCompareeditasc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentCompareeditasc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.editDesc
-                    nComparer = New cIM2DocumentCompareeditdesc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentCompareeditdesc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
             End Select
 
             ' After filtering or sorting, total_count is the number of items actually
@@ -352,32 +352,32 @@ Public Class cIM2Documents
                 cIM2Document.SearchValue = sSearch
                 oAllDocuments.data = oAllDocuments.data.FindAll(AddressOf cIM2Document.Search)
             End If
-            Dim nComparer As System.Collections.Generic.IComparer(Of cIM2Document)
+            Dim oComparer As System.Collections.Generic.IComparer(Of cIM2Document)
             Select Case nSortby
                 Case lvDocumentSort.typeAsc
-                    nComparer = New cIM2DocumentComparewstypeasc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentComparewstypeasc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.typeDesc
-                    nComparer = New cIM2DocumentComparewstypedesc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentComparewstypedesc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.idAsc
-                    nComparer = New cIM2DocumentCompareidasc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentCompareidasc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.idDesc
-                    nComparer = New cIM2DocumentCompareiddesc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentCompareiddesc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.nameAsc
-                    nComparer = New cIM2DocumentComparenameasc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentComparenameasc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.nameDesc
-                    nComparer = New cIM2DocumentComparenamedesc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentComparenamedesc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.editAsc
-                    nComparer = New cIM2DocumentCompareeditasc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentCompareeditasc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
                 Case lvDocumentSort.editDesc
-                    nComparer = New cIM2DocumentCompareeditdesc
-                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, nComparer)
+                    oComparer = New cIM2DocumentCompareeditdesc
+                    oAllDocuments.data.Sort(0, oAllDocuments.data.Count, oComparer)
             End Select
 
             ' After filtering or sorting, total_count becomes the count of returned items, so

@@ -953,29 +953,29 @@ Public Class cIM2Document
         Dim iVersion As Integer = 0
         Dim iNumber As Integer = 0
         Dim sLibrary As String = String.Empty
-        Dim biwl As String = String.Empty
+        Dim sIwl As String = String.Empty
         Try
             ' A stored link from the document record takes priority over parsing sID. If the
-            ' lookup throws or iwl is Nothing, the Catch clears biwl and the ID is parsed
+            ' lookup throws or iwl is Nothing, the Catch clears sIwl and the ID is parsed
             ' instead.
-            biwl = cIM2Documents.GetDocument(sID).iwl
+            sIwl = cIM2Documents.GetDocument(sID).iwl
             ' Collapses any run of ampersands into one, e.g. "a&&&&b" becomes "a&&b" on the
             ' first pass and "a&b" on the second. The loop ends when a Replace no longer
             ' changes the length.
-            Do Until biwl.Replace("&&", "&").Length = biwl.Length
-                biwl = biwl.Replace("&&", "&")
+            Do Until sIwl.Replace("&&", "&").Length = sIwl.Length
+                sIwl = sIwl.Replace("&&", "&")
             Loop
             ' Adds "&latest=1" only when no "&latest" parameter is present, in any case, so an
             ' existing value is never duplicated or overridden.
-            If biwl.IndexOf("&latest", 0, StringComparison.InvariantCultureIgnoreCase) < 0 Then
-                biwl = biwl + "&latest=1"
+            If sIwl.IndexOf("&latest", 0, StringComparison.InvariantCultureIgnoreCase) < 0 Then
+                sIwl = sIwl + "&latest=1"
             End If
         Catch
-            biwl = String.Empty
+            sIwl = String.Empty
         End Try
         ' Parsing is needed only when no stored link was found; with a stored link, sLibrary,
         ' iNumber and iVersion stay at their defaults and are not used.
-        If String.IsNullOrEmpty(biwl) Then
+        If String.IsNullOrEmpty(sIwl) Then
 
             ' Counts the "!" marks: the test holds only when sID has three or more, e.g.
             ' "!nrtdms:0:!session:srv:!database:LIB:!document:123,4:" has four and is parsed
@@ -1115,8 +1115,8 @@ Public Class cIM2Document
             iwlVariable = String.Empty
             ' A stored link is used as it is after the normalisation above; otherwise the link
             ' is built from the parsed parts.
-            If Not String.IsNullOrEmpty(biwl) Then
-                iwlVariable = biwl
+            If Not String.IsNullOrEmpty(sIwl) Then
+                iwlVariable = sIwl
             Else
                 ' Example with sServer "srv", library "LIB", number 123 and version 4:
                 ' "iwl:dms=srv&lib=LIB&num=123&ver=4&latest=1".

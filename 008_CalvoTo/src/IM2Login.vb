@@ -194,12 +194,12 @@ Public Class cIM2Login
 
                 End Try
                 Try
-                    Dim o As Object = oResponse
+                    Dim oDisposable As Object = oResponse
                     Try
-                        o.Dispose()
+                        oDisposable.Dispose()
                     Catch ex As Exception
                     End Try
-                    o = Nothing
+                    oDisposable = Nothing
                 Catch ex As Exception
 
                 End Try
@@ -402,12 +402,12 @@ Public Class cIM2Login
 
                 End Try
                 Try
-                    Dim o As Object = oResponse
+                    Dim oDisposable As Object = oResponse
                     Try
-                        o.Dispose()
+                        oDisposable.Dispose()
                     Catch ex As Exception
                     End Try
-                    o = Nothing
+                    oDisposable = Nothing
                 Catch ex As Exception
 
                 End Try

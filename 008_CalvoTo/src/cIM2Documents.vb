@@ -247,12 +247,12 @@ Public Class cIM2Documents
                 ' release the handle
                 Try
                     ' The response is held as Object, so Dispose is called late-bound.
-                    Dim x As Object = oResponse
+                    Dim oDisposable As Object = oResponse
                     Try
-                        x.Dispose()
+                        oDisposable.Dispose()
                     Catch ex As Exception
                     End Try
-                    x = Nothing
+                    oDisposable = Nothing
                 Catch ex As Exception
                 End Try
                 oResponse = Nothing
@@ -408,12 +408,12 @@ Public Class cIM2Documents
                 End Try
                 ' release the handle
                 Try
-                    Dim x As Object = oResponse
+                    Dim oDisposable As Object = oResponse
                     Try
-                        x.Dispose()
+                        oDisposable.Dispose()
                     Catch ex As Exception
                     End Try
-                    x = Nothing
+                    oDisposable = Nothing
                 Catch ex As Exception
                 End Try
                 oResponse = Nothing
@@ -494,12 +494,12 @@ Public Class cIM2Documents
                 End Try
                 ' release the handle
                 Try
-                    Dim x As Object = oResponse
+                    Dim oDisposable As Object = oResponse
                     Try
-                        x.Dispose()
+                        oDisposable.Dispose()
                     Catch ex As Exception
                     End Try
-                    x = Nothing
+                    oDisposable = Nothing
                 Catch ex As Exception
                 End Try
                 oResponse = Nothing
@@ -574,12 +574,12 @@ Public Class cIM2Documents
                 End Try
                 ' release the handle
                 Try
-                    Dim x As Object = oResponse
+                    Dim oDisposable As Object = oResponse
                     Try
-                        x.Dispose()
+                        oDisposable.Dispose()
                     Catch ex As Exception
                     End Try
-                    x = Nothing
+                    oDisposable = Nothing
                 Catch ex As Exception
                 End Try
                 oResponse = Nothing

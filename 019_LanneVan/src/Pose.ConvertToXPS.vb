@@ -71,7 +71,7 @@ Partial Public Class Pose
             Return cr
         End If
 
-        Dim sFileExists As Boolean
+        Dim bFileExists As Boolean
 
         Dim sExtension As String = Path.GetExtension(sFile)
 
@@ -579,17 +579,17 @@ Partial Public Class Pose
 
         ' Reaching this point means no branch returned an error. The file's presence is the only
         ' remaining proof of success.
-        sFileExists = False
+        bFileExists = False
 
         Try
-            sFileExists = File.Exists(sToFileName)
+            bFileExists = File.Exists(sToFileName)
         Catch ex As Exception
             cr.Data = ex.Message
             cr.Response = ConverterResponse.unknownerror
             Return cr
         End Try
 
-        If Not sFileExists Then
+        If Not bFileExists Then
             cr.Data = "Conversion seemed to work correctly, no error was raised, but target file cannot be found afterwards"
             cr.Response = ConverterResponse.unknownerror
 

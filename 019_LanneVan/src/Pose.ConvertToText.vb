@@ -326,9 +326,9 @@ Partial Public Class Pose
 				If File.Exists(sCSV) Then
 					Try
 						' may have annoying BOM issues..
-						Dim s3 As String = File.ReadAllText(sCSV)
+						Dim sCSVText As String = File.ReadAllText(sCSV)
 						res.Response = ConverterResponse.ok
-						res.Data = s3
+						res.Data = sCSVText
 						Return res
 					Catch ex As Exception
 						Try
@@ -400,12 +400,12 @@ Partial Public Class Pose
 
 					' The plain Body is kept, the HTML body is cleared, and the text is put back
 					' so the HTML export is built from the plain body.
-					Dim s1 As String = mailMsg.Body
+					Dim sPlainBody As String = mailMsg.Body
 
 					mailMsg.IsBodyHtml = False
 					mailMsg.SetHtmlBody(String.Empty, False)
 
-					mailMsg.Body = s1
+					mailMsg.Body = sPlainBody
 
 					' Save as HTML format into memory stream
 					' Instantiate HTML save option object.

@@ -72,16 +72,16 @@ Partial Public Class DocManager
             ' Unknown types are reported in the result rather than thrown, so callers must check
             ' DocManagerExceptionCode.
             Case Else
-                Dim oEx As New DocManagerResult
-                oEx.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType
-                oEx.DocManagerException = New Exception("There is no converter for this type of document")
-                oEx.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo
+                Dim oResult As New DocManagerResult
+                oResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType
+                oResult.DocManagerException = New Exception("There is no converter for this type of document")
+                oResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo
                 If sExtension = String.Empty Then
-                    oEx.DocManagerAdditionalOutput = "Cannot convert document " & sOriginal & ". It contains no extension so we cannot establish its type"
+                    oResult.DocManagerAdditionalOutput = "Cannot convert document " & sOriginal & ". It contains no extension so we cannot establish its type"
                 Else
-                    oEx.DocManagerAdditionalOutput = "Cannot convert document " & sOriginal & " of type """ & sExtension & """"
+                    oResult.DocManagerAdditionalOutput = "Cannot convert document " & sOriginal & " of type """ & sExtension & """"
                 End If
-                Return oEx
+                Return oResult
 
         End Select
 

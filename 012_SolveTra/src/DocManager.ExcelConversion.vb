@@ -27,18 +27,18 @@ Partial Public Class DocManager
         Dim oResult As New DocManagerResult()
 
         ' --- start ---
-        Dim oRFormatResult As DocManagerResult = Nothing
+        Dim oTempPathResult As DocManagerResult = Nothing
         ' Declared before any step so the cleanup at Finish can release whatever was created.
         Dim oExcel As Excel.Application = Nothing
         Dim oWb As Excel.Workbook = Nothing
         Dim sTempPath As String = String.Empty
 
         ' Create Temporary directory
-        oRFormatResult = CreateTempPath()
+        oTempPathResult = CreateTempPath()
         ' On failure no temporary folder exists yet, so the helper's result is returned as is.
-        If oRFormatResult.DocManagerException IsNot Nothing Then Return oRFormatResult
-        sTempPath = oRFormatResult.Output
-        oRFormatResult = Nothing
+        If oTempPathResult.DocManagerException IsNot Nothing Then Return oTempPathResult
+        sTempPath = oTempPathResult.Output
+        oTempPathResult = Nothing
 
         ' Extract file name
         oResult.CurrentAction = "Extract File Name"

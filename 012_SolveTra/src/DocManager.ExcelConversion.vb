@@ -344,10 +344,10 @@ Partial Public Class DocManager
 
         ' Remove Empty <r> <t> tags from temp files
         Try
-            Dim myPictureException = MergeXlsXRuns(sConvertedTempFile, sTempPath)
-            If myPictureException IsNot Nothing Then
+            Dim myMergeException = MergeXlsXRuns(sConvertedTempFile, sTempPath)
+            If myMergeException IsNot Nothing Then
                 oResult.DocManagerExceptionCode = ExceptionCode.ParseError
-                oResult.DocManagerException = myPictureException
+                oResult.DocManagerException = myMergeException
                 GoTo Finish
             End If
         Catch ex As Exception

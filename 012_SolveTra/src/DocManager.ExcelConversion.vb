@@ -87,24 +87,24 @@ Partial Public Class DocManager
             sOriginalConvertedFile = Path.Combine(sPath, sFileName)
 
             ' check if file is already evlavel file
-            Dim dFileXml As XmlDocument = Nothing
+            Dim oEvlavelXml As XmlDocument = Nothing
             If CBool(IsValidZip(sOriginal)) Then
-                dFileXml = GetEvlavelXML(sOriginal, sTempPath)
+                oEvlavelXml = GetEvlavelXML(sOriginal, sTempPath)
                 Dim dFileLastModified As DateTime = NetworkSecurity.FileGetLastWriteTime(sOriginal)
-                If dFileXml IsNot Nothing Then
+                If oEvlavelXml IsNot Nothing Then
                     ' The stamp is read from the lastevlavelsave attribute of the evlavel
                     ' element, parsed as a date in the yyyyMMddHHmmssfff layout and compared
                     ' with the file's write time.
-                    Dim oEvlavelSaveTime As XmlAttribute = CType(CType(dFileXml.SelectSingleNode("evlavel"), XmlElement).Attributes.GetNamedItem("lastevlavelsave"), XmlAttribute)
+                    Dim oEvlavelSaveTime As XmlAttribute = CType(CType(oEvlavelXml.SelectSingleNode("evlavel"), XmlElement).Attributes.GetNamedItem("lastevlavelsave"), XmlAttribute)
                     Dim dEvlavelDate As Date = Date.ParseExact(oEvlavelSaveTime.Value, "yyyyMMddHHmmssfff", Globalization.CultureInfo.CurrentCulture)
                     ' The stamp and the file time may differ by five seconds.
                     If Math.Abs((dFileLastModified - dEvlavelDate).TotalMilliseconds) > 5000 Then
                         ' A file written after its stamp counts as not converted and goes through
                         ' the full conversion below.
-                        dFileXml = Nothing
+                        oEvlavelXml = Nothing
                     End If
                 End If
-                If dFileXml IsNot Nothing Then
+                If oEvlavelXml IsNot Nothing Then
                     Try
                         oResult.CurrentAction = "Check if already XLSX - check whether target = original"
                         ' Here the target would be the original itself, so nothing is copied.

@@ -555,7 +555,7 @@ LabelSkip2:
         Dim bOn_ContextualSpeller As Boolean = False
         Dim bOn_CheckSpellingAsYouType As Boolean = False
 
-        Dim bDocTargetChain As Boolean = False
+        Dim bDocNoProofing As Boolean = False
 
         Dim bSameInstance As Boolean = False
         DocManagerResult.CurrentAction = "Unset problematic application settings"
@@ -565,9 +565,9 @@ LabelSkip2:
             ' A range with mixed proofing reports wdUndefined. That case is recorded as False
             ' so the later restore writes a definite value.
             If oDoc.Range.NoProofing = Word.WdConstants.wdUndefined Then
-                bDocTargetChain = False
+                bDocNoProofing = False
             Else
-                bDocTargetChain = oDoc.Range.NoProofing
+                bDocNoProofing = oDoc.Range.NoProofing
             End If
             bOn_ShowGrammaticalErrors = oDoc.ShowGrammaticalErrors
             bOn_ShowSpellingErrors = oDoc.ShowSpellingErrors
@@ -1002,7 +1002,7 @@ LabelSkip2:
             oApp.Options.ContextualSpeller = bOn_ContextualSpeller
             oApp.Options.CheckGrammarWithSpelling = bOn_CheckGrammarWithSpelling
             oApp.Options.CheckGrammarAsYouType = bOn_CheckGrammarAsYouType
-            oDoc.Range.NoProofing = bDocTargetChain
+            oDoc.Range.NoProofing = bDocNoProofing
             oDoc.ShowSpellingErrors = bOn_ShowSpellingErrors
             oDoc.ShowGrammaticalErrors = bOn_ShowGrammaticalErrors
 

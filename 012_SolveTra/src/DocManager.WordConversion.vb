@@ -641,7 +641,7 @@ LabelSkip2:
                         ' DateDiff in minutes counts minute boundaries crossed, not elapsed
                         ' time, so the cap falls between two and three minutes. A start at
                         ' 10:00:59 stops once the clock reads 10:03:00.
-                        Dim iStartTime As Date = DateTime.Now
+                        Dim dtStartTime As Date = DateTime.Now
                         objSel = oApp.Selection
                         objSel.WholeStory()
                         objFind = objSel.Find
@@ -650,7 +650,7 @@ LabelSkip2:
                         ' wrapping round, which is what lets the loop end.
                         objFind.Execute(FindText:="\[[!\]]@\]", MatchWildcards:=True, Format:=False, Wrap:=Word.WdFindWrap.wdFindStop)
                         ' while we find any characters in square brackets (not another square bracket)...
-                        Do While objFind.Found And DateDiff(DateInterval.Minute, iStartTime, DateTime.Now) < 3
+                        Do While objFind.Found And DateDiff(DateInterval.Minute, dtStartTime, DateTime.Now) < 3
                             Dim rngText As Object = Nothing
                             Dim strText As String = ""
                             Try
@@ -734,13 +734,13 @@ LabelSkip2:
                     End Try
 
                     Try
-                        Dim iStartTime As Date = DateTime.Now
+                        Dim dtStartTime As Date = DateTime.Now
                         objSel = oApp.Selection
                         objSel.WholeStory()
                         objFind = objSel.Find
                         objFind.Execute(FindText:="\[[!\]]@\]", MatchWildcards:=True, Format:=False, Wrap:=Word.WdFindWrap.wdFindStop)
                         ' while we find any characters in square brackets (not another square bracket)...
-                        Do While objFind.Found And DateDiff(DateInterval.Minute, iStartTime, DateTime.Now) < 3
+                        Do While objFind.Found And DateDiff(DateInterval.Minute, dtStartTime, DateTime.Now) < 3
                             Dim rngText As Object = Nothing
                             Dim strText As String = ""
                             Try
@@ -817,13 +817,13 @@ LabelSkip2:
                     End Try
 
                     Try
-                        Dim iStartTime As Date = DateTime.Now
+                        Dim dtStartTime As Date = DateTime.Now
                         objSel = oApp.Selection
                         objSel.WholeStory()
                         objFind = objSel.Find
                         objFind.Execute(FindText:="\[[!\]]@\]", MatchWildcards:=True, Format:=False, Wrap:=Word.WdFindWrap.wdFindStop)
                         ' while we find any characters in square brackets (not another square bracket)...
-                        Do While objFind.Found And DateDiff(DateInterval.Minute, iStartTime, DateTime.Now) < 3
+                        Do While objFind.Found And DateDiff(DateInterval.Minute, dtStartTime, DateTime.Now) < 3
                             Dim rngText As Object = Nothing
                             Dim strText As String = ""
                             Try
@@ -944,13 +944,13 @@ LabelSkip2:
             Dim objR As Object = Nothing
             Dim cP As Integer = newDoc.Paragraphs.Count
             Dim i As Integer = 0
-            Dim istartTime As Date = DateTime.Now
+            Dim dtStartTime As Date = DateTime.Now
 
             ' Paragraphs are 1-based, so i is incremented before use. This clears the
             ' no-proofing flag set above and marks the text unchecked so Word proofs it again.
             ' Paragraphs past the three-minute cap keep their flag until the whole-range
             ' restore below.
-            Do While i < cP And DateDiff(DateInterval.Minute, istartTime, DateTime.Now) < 3
+            Do While i < cP And DateDiff(DateInterval.Minute, dtStartTime, DateTime.Now) < 3
                 i += 1
                 Try
                     objP = newDoc.Paragraphs.Item(i)

@@ -1096,10 +1096,10 @@ LabelSkip2:
         Try
             ' MergeDocXRuns reports failure by returning an exception, which aborts with
             ' ParseError. An exception it throws is swallowed and processing continues.
-            Dim mergeappend As Exception = MergeDocXRuns(sNewFileName, sPathTemp)
-            If mergeappend IsNot Nothing Then
+            Dim exMergeRuns As Exception = MergeDocXRuns(sNewFileName, sPathTemp)
+            If exMergeRuns IsNot Nothing Then
                 DocManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ParseError
-                DocManagerResult.DocManagerException = mergeappend
+                DocManagerResult.DocManagerException = exMergeRuns
                 GoTo LabelExit2
             End If
         Catch ex As Exception

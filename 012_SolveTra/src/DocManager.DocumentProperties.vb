@@ -69,18 +69,18 @@ Partial Public Class DocManager
             ' shows up in the temp folder after this extraction.
             oArchive.ExtractSelectedEntry("docProps\custom.xml", sTempDir)
             If NetworkSecurity.FileExists(System.IO.Path.Combine(sTempDir, "docProps", "custom.xml")) Then bPropertyExists = True
-            Dim oFooterX As XmlDocument = Nothing
+            Dim oPartX As XmlDocument = Nothing
             Dim oXatt As XmlAttribute = Nothing
             ' When custom.xml is absent, the package relationships must also point at it. That
             ' entry is added only if none with the target "docProps/custom.xml" is found.
             If Not bPropertyExists Then
                 oArchive.ExtractSelectedEntry("_rels\.rels", sTempDir)
-                oFooterX = New XmlDocument()
-                oFooterX.Load(System.IO.Path.Combine(sTempDir, "_rels\.rels"))
-                Dim oNsMgr As XmlNamespaceManager = New XmlNamespaceManager(oFooterX.NameTable)
+                oPartX = New XmlDocument()
+                oPartX.Load(System.IO.Path.Combine(sTempDir, "_rels\.rels"))
+                Dim oNsMgr As XmlNamespaceManager = New XmlNamespaceManager(oPartX.NameTable)
                 oNsMgr.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships")
                 ' The existing relationship is matched on the literal Target value "docProps/custom.xml".
-                Dim oElr As XmlElement = CType(oFooterX.SelectSingleNode("w:Relationships/w:Relationship[@Target=""docProps/custom.xml""]", oNsMgr), XmlElement)
+                Dim oElr As XmlElement = CType(oPartX.SelectSingleNode("w:Relationships/w:Relationship[@Target=""docProps/custom.xml""]", oNsMgr), XmlElement)
                 If oElr Is Nothing Then
                     ' We do not yet find reference to entry for custom.xml
                     ' Now create it! First figure out the number of "Relationship" -tags being used
@@ -88,7 +88,7 @@ Partial Public Class DocManager
                     ' The new relationship Id is one above the highest numeric "rId" suffix. Ids
                     ' rId1, rId3 and rIdX give iCount 3 and a new Id of rId4. A suffix that fails
                     ' to parse, or that parses to 0, is ignored.
-                    For Each oElr In oFooterX.SelectNodes("w:Relationships/w:Relationship", oNsMgr)
+                    For Each oElr In oPartX.SelectNodes("w:Relationships/w:Relationship", oNsMgr)
                         oXatt = CType(oElr.Attributes.GetNamedItem("Id"), XmlAttribute)
                         If Not String.IsNullOrEmpty(oXatt.Value) AndAlso oXatt.Value.IndexOf("rId") = 0 Then
                             Dim iNum As Integer = 0
@@ -105,20 +105,20 @@ Partial Public Class DocManager
                         End If
                     Next
                     ' Now create the actual element to add
-                    oElr = oFooterX.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships")
+                    oElr = oPartX.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships")
                     ' The new Relationship is appended as the last child of the Relationships
                     ' root.
-                    oFooterX.SelectSingleNode("w:Relationships", oNsMgr).AppendChild(oElr)
-                    oXatt = oFooterX.CreateAttribute("Id")
+                    oPartX.SelectSingleNode("w:Relationships", oNsMgr).AppendChild(oElr)
+                    oXatt = oPartX.CreateAttribute("Id")
                     oXatt.Value = "rId" & (iCount + 1).ToString()
                     oElr.Attributes.SetNamedItem(oXatt)
-                    oXatt = oFooterX.CreateAttribute("Type")
+                    oXatt = oPartX.CreateAttribute("Type")
                     oXatt.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties"
                     oElr.Attributes.SetNamedItem(oXatt)
-                    oXatt = oFooterX.CreateAttribute("Target")
+                    oXatt = oPartX.CreateAttribute("Target")
                     oXatt.Value = "docProps/custom.xml"
                     oElr.Attributes.SetNamedItem(oXatt)
-                    oFooterX.Save(System.IO.Path.Combine(sTempDir, "_rels\.rels"))
+                    oPartX.Save(System.IO.Path.Combine(sTempDir, "_rels\.rels"))
                     ' The edited .rels is written back into the archive from the temp folder.
                     oArchive.UpdateFile(sTempDir, "_rels", ".rels")
                 End If
@@ -138,7 +138,7 @@ Partial Public Class DocManager
                 End If
             End If
 
-            oFooterX = New XmlDocument()
+            oPartX = New XmlDocument()
             ' When the package had no custom.xml, nothing was extracted. The docProps folder and
             ' an empty Properties root declaring both namespaces are therefore created here before
             ' loading.
@@ -150,11 +150,11 @@ Partial Public Class DocManager
                     "<Properties xmlns=""http://schemas.openxmlformats.org/officeDocument/2006/custom-properties"" xmlns:vt=""http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes""></Properties>")
             End If
             ' This loads either the extracted part or the skeleton written just above.
-            oFooterX.Load(System.IO.Path.Combine(sTempDir, "docProps", "custom.xml"))
-            Dim oNsMgr2 As XmlNamespaceManager = New XmlNamespaceManager(oFooterX.NameTable)
+            oPartX.Load(System.IO.Path.Combine(sTempDir, "docProps", "custom.xml"))
+            Dim oNsMgr2 As XmlNamespaceManager = New XmlNamespaceManager(oPartX.NameTable)
             oNsMgr2.AddNamespace("x", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties")
             oNsMgr2.AddNamespace("vt", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
-            Dim oEl As XmlElement, oElf As XmlElement, oElP As XmlElement = CType(oFooterX.SelectSingleNode("x:Properties", oNsMgr2), XmlElement)
+            Dim oEl As XmlElement, oElf As XmlElement, oElP As XmlElement = CType(oPartX.SelectSingleNode("x:Properties", oNsMgr2), XmlElement)
             ' Starting at 2 and adding 1 after the scan makes the first new pid at least 3.
             ' Existing pids 2 and 5 give 6 as the first new pid, and no properties at all give 3.
             ' A pid that is missing, non-numeric or not above the current maximum leaves the count
@@ -181,17 +181,17 @@ Partial Public Class DocManager
             ' created, so new properties get consecutive pids.
             oEl = CType(oElP.SelectSingleNode("x:property[@name=""EvlavelSiteID""]", oNsMgr2), XmlElement)
             If oEl Is Nothing Then
-                oEl = oFooterX.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties")
+                oEl = oPartX.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties")
                 oElP.AppendChild(oEl)
-                oXatt = oFooterX.CreateAttribute("fmtid")
+                oXatt = oPartX.CreateAttribute("fmtid")
                 ' Every property created in this method carries this same fmtid.
                 oXatt.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}"
                 oEl.Attributes.SetNamedItem(oXatt)
-                oXatt = oFooterX.CreateAttribute("pid")
+                oXatt = oPartX.CreateAttribute("pid")
                 oXatt.Value = iNewPid.ToString
                 oEl.Attributes.SetNamedItem(oXatt)
                 iNewPid += 1
-                oXatt = oFooterX.CreateAttribute("name")
+                oXatt = oPartX.CreateAttribute("name")
                 oXatt.Value = "EvlavelSiteID"
                 oEl.Attributes.SetNamedItem(oXatt)
             End If
@@ -201,74 +201,74 @@ Partial Public Class DocManager
             If oElf Is Nothing Then
                 ' The vt prefix in the qualified name matches the vt namespace declared on the
                 ' Properties root.
-                oElf = oFooterX.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
+                oElf = oPartX.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
                 oEl.AppendChild(oElf)
             End If
             oElf.InnerText = sEvlavelSiteID
             oEl = CType(oElP.SelectSingleNode("x:property[@name=""EvlavelTrackReference""]", oNsMgr2), XmlElement)
             If oEl Is Nothing Then
-                oEl = oFooterX.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties")
+                oEl = oPartX.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties")
                 oElP.AppendChild(oEl)
-                oXatt = oFooterX.CreateAttribute("fmtid")
+                oXatt = oPartX.CreateAttribute("fmtid")
                 oXatt.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}"
                 oEl.Attributes.SetNamedItem(oXatt)
-                oXatt = oFooterX.CreateAttribute("pid")
+                oXatt = oPartX.CreateAttribute("pid")
                 oXatt.Value = iNewPid.ToString
                 oEl.Attributes.SetNamedItem(oXatt)
                 iNewPid += 1
-                oXatt = oFooterX.CreateAttribute("name")
+                oXatt = oPartX.CreateAttribute("name")
                 oXatt.Value = "EvlavelTrackReference"
                 oEl.Attributes.SetNamedItem(oXatt)
             End If
             oElf = CType(oEl.SelectSingleNode("vt:lpwstr", oNsMgr2), XmlElement)
             If oElf Is Nothing Then
-                oElf = oFooterX.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
+                oElf = oPartX.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
                 oEl.AppendChild(oElf)
             End If
             oElf.InnerText = sEvlavelTrackReference
             oEl = CType(oElP.SelectSingleNode("x:property[@name=""EvlavelMatterReference""]", oNsMgr2), XmlElement)
             If oEl Is Nothing Then
-                oEl = oFooterX.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties")
+                oEl = oPartX.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties")
                 oElP.AppendChild(oEl)
-                oXatt = oFooterX.CreateAttribute("fmtid")
+                oXatt = oPartX.CreateAttribute("fmtid")
                 oXatt.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}"
                 oEl.Attributes.SetNamedItem(oXatt)
-                oXatt = oFooterX.CreateAttribute("pid")
+                oXatt = oPartX.CreateAttribute("pid")
                 oXatt.Value = iNewPid.ToString
                 oEl.Attributes.SetNamedItem(oXatt)
                 iNewPid += 1
-                oXatt = oFooterX.CreateAttribute("name")
+                oXatt = oPartX.CreateAttribute("name")
                 oXatt.Value = "EvlavelMatterReference"
                 oEl.Attributes.SetNamedItem(oXatt)
             End If
             oElf = CType(oEl.SelectSingleNode("vt:lpwstr", oNsMgr2), XmlElement)
             If oElf Is Nothing Then
-                oElf = oFooterX.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
+                oElf = oPartX.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
                 oEl.AppendChild(oElf)
             End If
             oElf.InnerText = sEvlavelMatterReference
             oEl = CType(oElP.SelectSingleNode("x:property[@name=""EvlavelVersionNumber""]", oNsMgr2), XmlElement)
             If oEl Is Nothing Then
-                oEl = oFooterX.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties")
+                oEl = oPartX.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties")
                 oElP.AppendChild(oEl)
-                oXatt = oFooterX.CreateAttribute("fmtid")
+                oXatt = oPartX.CreateAttribute("fmtid")
                 oXatt.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}"
                 oEl.Attributes.SetNamedItem(oXatt)
-                oXatt = oFooterX.CreateAttribute("pid")
+                oXatt = oPartX.CreateAttribute("pid")
                 oXatt.Value = iNewPid.ToString
                 oEl.Attributes.SetNamedItem(oXatt)
                 iNewPid += 1
-                oXatt = oFooterX.CreateAttribute("name")
+                oXatt = oPartX.CreateAttribute("name")
                 oXatt.Value = "EvlavelVersionNumber"
                 oEl.Attributes.SetNamedItem(oXatt)
             End If
             oElf = CType(oEl.SelectSingleNode("vt:lpwstr", oNsMgr2), XmlElement)
             If oElf Is Nothing Then
-                oElf = oFooterX.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
+                oElf = oPartX.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
                 oEl.AppendChild(oElf)
             End If
             oElf.InnerText = sEvlavelVersionNumber
-            oFooterX.Save(System.IO.Path.Combine(sTempDir, "docProps", "custom.xml"))
+            oPartX.Save(System.IO.Path.Combine(sTempDir, "docProps", "custom.xml"))
             ' The properties part is written back to the archive before the body, footers and
             ' headers are touched.
             oArchive.UpdateFile(sTempDir, "docProps", "custom.xml")

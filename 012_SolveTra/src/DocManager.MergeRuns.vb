@@ -228,7 +228,7 @@ Partial Public Class DocManager
             ' earlier ones.
             For iToken As Integer = 0 To aStartTokens.Count - 1
                 If sTypeOfDoc = "docx" Then
-                    Dim sCurrentStarToken As String = aStartTokens(iToken)
+                    Dim sCurrentStartToken As String = aStartTokens(iToken)
                     Dim sCurrentEndToken As String = aEndTokens(iToken)
 
                     '/// the trick to determine if runs need to be merged
@@ -241,7 +241,7 @@ Partial Public Class DocManager
 
                     ' Text holding either the start or the end token counts, so a paragraph where
                     ' only the closing half sits in a w:t is still collected.
-                    For Each oNode As XmlElement In oXMLDocument.SelectNodes(".//w:t[contains(text(), """ & Replace(sCurrentStarToken, """", """""") & """) or contains(text(), """ & Replace(sCurrentEndToken, """", """""") & """)]", nsmgr)
+                    For Each oNode As XmlElement In oXMLDocument.SelectNodes(".//w:t[contains(text(), """ & Replace(sCurrentStartToken, """", """""") & """) or contains(text(), """ & Replace(sCurrentEndToken, """", """""") & """)]", nsmgr)
                         '/// get paragraph, if any
                         Dim oParagraph As XmlElement = Nothing
                         If oNode.ParentNode IsNot Nothing Then
@@ -368,10 +368,10 @@ Partial Public Class DocManager
                     '/// if found, then merge all runs that contain the token
                     For Each oNode As XmlElement In oXMLDocument.SelectNodes("*/s:si", nsmgr)
                         Dim bCombine As Boolean = False
-                        Dim sCurrentStarToken As String = aStartTokens(iToken)
+                        Dim sCurrentStartToken As String = aStartTokens(iToken)
                         Dim sCurrentEndToken As String = aEndTokens(iToken)
 
-                        Dim oTest As XmlNodeList = oNode.SelectNodes("*/s:t[contains(text(), """ & Replace(sCurrentStarToken, """", """""") & """)]", nsmgr)
+                        Dim oTest As XmlNodeList = oNode.SelectNodes("*/s:t[contains(text(), """ & Replace(sCurrentStartToken, """", """""") & """)]", nsmgr)
                         If oTest.Count > 0 Then
                             Dim iRunCount As Integer = oNode.SelectNodes("s:r", nsmgr).Count
                             Dim oRun As XmlElement
@@ -383,7 +383,7 @@ Partial Public Class DocManager
                                 ' here, and MergeXlsXRuns then returns that exception without
                                 ' saving the package.
                                 oRunText = TryCast(oRun.SelectSingleNode("s:t", nsmgr).ChildNodes.Item(0), XmlText)
-                                If Not oRunText Is Nothing AndAlso oRunText.InnerText.IndexOf(sCurrentStarToken) > -1 Then
+                                If Not oRunText Is Nothing AndAlso oRunText.InnerText.IndexOf(sCurrentStartToken) > -1 Then
                                     '/// found it
                                     Exit While
                                 End If
@@ -393,11 +393,11 @@ Partial Public Class DocManager
                             If iRunCount > 0 Then
                                 oRun = oNode.SelectNodes("s:r", nsmgr).Item(i)
                                 oRunText = TryCast(oRun.SelectSingleNode("s:t", nsmgr).ChildNodes.Item(0), XmlText)
-                                Dim iLocation As Integer = oRunText.InnerText.IndexOf(sCurrentStarToken)
+                                Dim iLocation As Integer = oRunText.InnerText.IndexOf(sCurrentStartToken)
                                 ' Two start tokens in the first token run set bCombine, which
                                 ' makes the loop below join everything from that run to the last
                                 ' run of the entry.
-                                If oRunText.InnerText.IndexOf(sCurrentStarToken, iLocation + 1) > -1 Then
+                                If oRunText.InnerText.IndexOf(sCurrentStartToken, iLocation + 1) > -1 Then
                                     bCombine = True
                                 End If
                             End If
@@ -420,7 +420,7 @@ Partial Public Class DocManager
                                             '/// found start token, look for end token
                                             If sCombineText.IndexOf(sCurrentEndToken) >= 0 Then
                                                 '/// found end token
-                                                If oRunText.InnerText.IndexOf(sCurrentStarToken) > -1 Then
+                                                If oRunText.InnerText.IndexOf(sCurrentStartToken) > -1 Then
                                                     '/// found the start token, its combineable
                                                     bCombine = True
                                                     ' When the run that closes a marker also opens

@@ -97,9 +97,9 @@ Partial Public Class DocManager
         If oException Is Nothing Then
             Try
                 oZipFile.ExtractSelectedEntry("word\endnotes.xml", sTempFolder)
-                Dim sFoot As String = Path.Combine(sTempFolder, "word\endnotes.xml")
-                If NetworkSecurity.FileExists(sFoot) Then
-                    oException = MergeXMLRuns(sFoot, sTempFolder, "", "", "docx")
+                Dim sFile As String = Path.Combine(sTempFolder, "word\endnotes.xml")
+                If NetworkSecurity.FileExists(sFile) Then
+                    oException = MergeXMLRuns(sFile, sTempFolder, "", "", "docx")
                     oZipFile.UpdateFile(sTempFolder, "word", "endnotes.xml")
                 End If
             Catch ex As Exception
@@ -111,9 +111,9 @@ Partial Public Class DocManager
         If oException Is Nothing Then
             Try
                 oZipFile.ExtractSelectedEntry("word\comments.xml", sTempFolder)
-                Dim sFoot As String = Path.Combine(sTempFolder, "word\comments.xml")
-                If NetworkSecurity.FileExists(sFoot) Then
-                    oException = MergeXMLRuns(sFoot, sTempFolder, "", "", "docx")
+                Dim sFile As String = Path.Combine(sTempFolder, "word\comments.xml")
+                If NetworkSecurity.FileExists(sFile) Then
+                    oException = MergeXMLRuns(sFile, sTempFolder, "", "", "docx")
                     oZipFile.UpdateFile(sTempFolder, "word", "comments.xml")
                 End If
             Catch ex As Exception
@@ -124,9 +124,9 @@ Partial Public Class DocManager
         If oException Is Nothing Then
             Try
                 oZipFile.ExtractSelectedEntry("word\commentsExtended.xml", sTempFolder)
-                Dim sFoot As String = Path.Combine(sTempFolder, "word\commentsExtended.xml")
-                If NetworkSecurity.FileExists(sFoot) Then
-                    oException = MergeXMLRuns(sFoot, sTempFolder, "", "", "docx")
+                Dim sFile As String = Path.Combine(sTempFolder, "word\commentsExtended.xml")
+                If NetworkSecurity.FileExists(sFile) Then
+                    oException = MergeXMLRuns(sFile, sTempFolder, "", "", "docx")
                     oZipFile.UpdateFile(sTempFolder, "word", "commentsExtended.xml")
                 End If
             Catch ex As Exception

@@ -105,7 +105,7 @@ Partial Public Class AddinModule
         ' create dic to temporary store doc props values
         Dim oSavedProperties As New Dictionary(Of String, String)
         Dim savedState As Boolean = False
-        Dim savedState2 As Boolean = False
+        Dim bWasSaved As Boolean = False
         Dim bSaveFailed As Boolean = False
 
         ' Only the branch matching the host runs. For any other host the dictionary stays empty
@@ -119,7 +119,7 @@ Partial Public Class AddinModule
             savedState = True
             ' This keeps the item's original Saved flag so the restore path can put the dirty
             ' state back the way the user left it.
-            savedState2 = CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved
+            bWasSaved = CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved
 
             ' must open the file in write mode to remove DocProps (out of Temp)
             If CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.ReadOnly Then
@@ -198,7 +198,7 @@ Partial Public Class AddinModule
                 Exit Sub
             End If
             savedState = True
-            savedState2 = CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved
+            bWasSaved = CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved
 
             ' must open the file in write mode to remove DocProps (out of Temp)
             If Me.HostApplication.ActiveDocument.ReadOnly Then
@@ -276,7 +276,7 @@ Partial Public Class AddinModule
 
             ' PowerPoint reports Saved as an MsoTriState, which CBool turns into a Boolean.
             ' msoTrue (-1) becomes True and msoFalse (0) becomes False.
-            savedState2 = CBool(CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Saved)
+            bWasSaved = CBool(CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Saved)
 
             ' must open the file in write mode to remove DocProps (out of Temp)
             If Me.HostApplication.ActivePresentation.ReadOnly Then
@@ -499,7 +499,7 @@ Partial Public Class AddinModule
             If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Excel.Application Then
                 If CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook IsNot Nothing Then
 
-                    CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved = savedState2
+                    CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved = bWasSaved
 
                     ' replace doc props values
                     Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
@@ -537,7 +537,7 @@ Partial Public Class AddinModule
             If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Word.Application Then
                 If CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument IsNot Nothing Then
 
-                    CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved = savedState2
+                    CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved = bWasSaved
 
                     ' replace doc props values
                     Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
@@ -575,7 +575,7 @@ Partial Public Class AddinModule
             If TypeOf Me.HostApplication Is Microsoft.Office.Interop.PowerPoint.Application Then
                 If CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation IsNot Nothing Then
                     ' The Boolean is mapped back to the MsoTriState that PowerPoint expects.
-                    CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Saved = If(savedState2 = True, Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse)
+                    CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Saved = If(bWasSaved = True, Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse)
 
                     ' replace doc props values
                     Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing

@@ -104,19 +104,19 @@ Partial Public Class AddinModule
 
         ' create dic to temporary store doc props values
         Dim oSavedProperties As New Dictionary(Of String, String)
-        Dim savedState As Boolean = False
+        Dim bItemHandled As Boolean = False
         Dim bWasSaved As Boolean = False
         Dim bSaveFailed As Boolean = False
 
         ' Only the branch matching the host runs. For any other host the dictionary stays empty
-        ' and savedState stays False.
+        ' and bItemHandled stays False.
         If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Excel.Application Then
             If CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook Is Nothing Then
                 Exit Sub
             End If
             ' This is set before any stripping. If the strip or save fails, the restore path after
             ' a failed upload still runs for this host.
-            savedState = True
+            bItemHandled = True
             ' This keeps the item's original Saved flag so the restore path can put the dirty
             ' state back the way the user left it.
             bWasSaved = CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved
@@ -197,7 +197,7 @@ Partial Public Class AddinModule
             If Me.HostApplication.ActiveDocument Is Nothing Then
                 Exit Sub
             End If
-            savedState = True
+            bItemHandled = True
             bWasSaved = CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved
 
             ' must open the file in write mode to remove DocProps (out of Temp)
@@ -272,7 +272,7 @@ Partial Public Class AddinModule
             If Me.HostApplication.ActivePresentation Is Nothing Then
                 Exit Sub
             End If
-            savedState = True
+            bItemHandled = True
 
             ' PowerPoint reports Saved as an MsoTriState, which CBool turns into a Boolean.
             ' msoTrue (-1) becomes True and msoFalse (0) becomes False.
@@ -359,7 +359,7 @@ Partial Public Class AddinModule
 
                 ' False means no supported host with an open item was handled, so nothing was
                 ' removed and there is nothing to put back.
-                If savedState = False Then
+                If bItemHandled = False Then
                     Exit Sub
                 End If
 
@@ -492,7 +492,7 @@ Partial Public Class AddinModule
 
             ' False means no supported host with an open item was handled, so nothing was removed
             ' and there is nothing to put back.
-            If savedState = False Then
+            If bItemHandled = False Then
                 Exit Sub
             End If
 

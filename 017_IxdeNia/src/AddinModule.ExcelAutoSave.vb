@@ -152,7 +152,7 @@ Partial Public Class AddinModule
                 Return
             End If
 
-            Dim oK1 As KHData = Nothing
+            Dim oKHData As KHData = Nothing
             Dim oDS As DataSet = Nothing
 
             Dim sNetworkPath As String = Nothing
@@ -160,9 +160,9 @@ Partial Public Class AddinModule
             Dim nRetrievedVersion As Integer
 
             Try
-                oK1 = New KHData()
+                oKHData = New KHData()
 
-                If oK1 Is Nothing Then
+                If oKHData Is Nothing Then
                     Try
                         oEDoc.Saved = False
                     Catch
@@ -170,7 +170,7 @@ Partial Public Class AddinModule
                     End Try
 
                     Return
-                ElseIf oK1.KHErrorCode() <> 0 Then
+                ElseIf oKHData.KHErrorCode() <> 0 Then
                     Try
                         oEDoc.Saved = False
                     Catch
@@ -190,7 +190,7 @@ Partial Public Class AddinModule
 
                 Dim params() As OleDb.OleDbParameter = New OleDb.OleDbParameter() {oPTrackReference, oPVersion}
 
-                oDS = oK1.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetAzureDATInfo]", params, False)
+                oDS = oKHData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetAzureDATInfo]", params, False)
 
                 ' A missing table or row throws, and the Catch below marks the workbook unsaved.
                 With oDS.Tables(0).Rows(0)
@@ -213,12 +213,12 @@ Partial Public Class AddinModule
                     End Try
                     oDS = Nothing
                 End If
-                If oK1 IsNot Nothing Then
+                If oKHData IsNot Nothing Then
                     Try
-                        oK1.Dispose()
+                        oKHData.Dispose()
                     Catch
                     End Try
-                    oK1 = Nothing
+                    oKHData = Nothing
                 End If
             End Try
 
@@ -406,7 +406,7 @@ Partial Public Class AddinModule
     Private Shared Function HasSPGetDocumentFileData() As Boolean
         If mnHasSPGetDocumentFileData = 0 Then
             Dim oDS As DataSet = Nothing
-            Dim oK1 As KHData = Nothing
+            Dim oKHData As KHData = Nothing
 
             Try
                 ' Returns a row only when a stored procedure (type 'P') with this name exists, so
@@ -421,10 +421,10 @@ Partial Public Class AddinModule
 
                 End Try
 
-                oK1 = New KHData(True, True)
-                oK1.ApplicationName("KHDesktop_OfficeAddin")
+                oKHData = New KHData(True, True)
+                oKHData.ApplicationName("KHDesktop_OfficeAddin")
 
-                oDS = oK1.FillDataSetFromStatementWithoutTransaction(sSQL)
+                oDS = oKHData.FillDataSetFromStatementWithoutTransaction(sSQL)
 
                 If oDS.Tables(0).Rows.Count = 0 Then
                     mnHasSPGetDocumentFileData = 1
@@ -448,12 +448,12 @@ Partial Public Class AddinModule
                     End Try
                     oDS = Nothing
                 End If
-                If oK1 IsNot Nothing Then
+                If oKHData IsNot Nothing Then
                     Try
-                        oK1.Dispose()
+                        oKHData.Dispose()
                     Catch
                     End Try
-                    oK1 = Nothing
+                    oKHData = Nothing
                 End If
             End Try
         End If

@@ -321,12 +321,12 @@ Partial Public Class AddinModule
           ' otherwise a logon is tried and its result is judged only by whether sHandler is now
           ' set.
           If String.IsNullOrEmpty(sHandler) Then
-            Dim o As KHData = Nothing
+            Dim oKHData As KHData = Nothing
             Dim bOK As Boolean = False
             Try
-              o = Globals.GetGalvoNixObject()
-              If Not o.CurrentHandlerCode Is Nothing AndAlso o.CurrentHandlerCode.Length > 0 Then
-                sHandler = o.CurrentHandlerCode
+              oKHData = Globals.GetGalvoNixObject()
+              If Not oKHData.CurrentHandlerCode Is Nothing AndAlso oKHData.CurrentHandlerCode.Length > 0 Then
+                sHandler = oKHData.CurrentHandlerCode
                 bOK = True
               Else
                 Try
@@ -342,12 +342,12 @@ Partial Public Class AddinModule
             Finally
               ' The data object is always disposed here, whether the handler was found, the logon
               ' ran, or an exception was swallowed.
-              If Not (o Is Nothing) Then
+              If Not (oKHData Is Nothing) Then
                 Try
-                  o.Dispose()
+                  oKHData.Dispose()
                 Catch
                 End Try
-                o = Nothing
+                oKHData = Nothing
               End If
             End Try
             ' Without a handler the user is told and the connection check is not run.

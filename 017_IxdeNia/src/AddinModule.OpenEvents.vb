@@ -23,7 +23,7 @@ Partial Public Class AddinModule
     ''' </summary>
     Private Sub AdxExcelAppEvents1_WorkbookOpen(ByVal sender As Object, ByVal hostObj As Object)
 
-        Dim lEnableNoVBAWorking As Boolean = False
+        Dim bEnableNoVBAWorking As Boolean = False
         Dim sPath As String = String.Empty
         Dim sFullName As String = String.Empty
         Dim sOrigFullName As String = String.Empty
@@ -49,25 +49,25 @@ Partial Public Class AddinModule
                     sDirectory = String.Empty
                 End Try
 
-                Dim lFail As Boolean = False
+                Dim bFail As Boolean = False
                 If String.IsNullOrEmpty(sDirectory) Then
-                    lFail = True
+                    bFail = True
                 ElseIf sOrigFullName.IndexOf("\\") = 0 Then
-                    lFail = True
+                    bFail = True
                 ElseIf sOrigFullName.IndexOf(":\") >= 0 Then
                     ' The path must start with the LocalApplicationData folder, compared
                     ' case-insensitively.
                     If sOrigFullName.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
-                        lFail = True
+                        bFail = True
                     ElseIf sOrigFullName.IndexOf("\Evlavel\") < 0 Then
-                        lFail = True
+                        bFail = True
                     ElseIf (sOrigFullName.IndexOf("\" & sExcelCopyName & "\") < 0) AndAlso (sOrigFullName.IndexOf("\AzurePrecedents\") < 0) AndAlso (sOrigFullName.IndexOf("\MoveActionTemp\") < 0) Then
-                        lFail = True
+                        bFail = True
                     End If
 
                 End If
 
-                If lFail = False Then
+                If bFail = False Then
                     sPath = Globals.SCWPFolder
                     ' One new folder per open, named by a GUID without hyphens (32 hex
                     ' characters), so two opened files with the same name never share a folder.
@@ -78,10 +78,10 @@ Partial Public Class AddinModule
                     ' SCWPFolder. The file must pass both this prefix test and the folder filter
                     ' above.
                     If (sOrigFullName.Length >= sPath.Length) AndAlso (sOrigFullName.Substring(0, sPath.Length).ToLower = sPath.ToLower) Then
-                        lEnableNoVBAWorking = True
+                        bEnableNoVBAWorking = True
                     End If
 
-                    If lEnableNoVBAWorking = True Then
+                    If bEnableNoVBAWorking = True Then
                         Dim sNewFileName As String = sNewFullName
 
                         Try
@@ -184,7 +184,7 @@ Partial Public Class AddinModule
     ''' </summary>
     Private Sub AdxPowerPointAppEvents1_PresentationOpen(ByVal sender As Object, ByVal hostObj As Object)
 
-        Dim lEnableNoVBAWorking As Boolean = False
+        Dim bEnableNoVBAWorking As Boolean = False
         Dim sPath As String = String.Empty
         Dim sFullName As String = String.Empty
         Dim sOrigFullName As String = String.Empty
@@ -211,30 +211,30 @@ Partial Public Class AddinModule
                     sDirectory = String.Empty
                 End Try
 
-                Dim lFail As Boolean = False
+                Dim bFail As Boolean = False
                 If String.IsNullOrEmpty(sDirectory) Then
-                    lFail = True
+                    bFail = True
                 ElseIf sOrigFullName.IndexOf("\\") = 0 Then
-                    lFail = True
+                    bFail = True
                 ElseIf sOrigFullName.IndexOf(":\") >= 0 Then
                     If sOrigFullName.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
-                        lFail = True
+                        bFail = True
                     ElseIf sOrigFullName.IndexOf("\Evlavel\") < 0 Then
-                        lFail = True
+                        bFail = True
                     ElseIf (sOrigFullName.IndexOf("\" & sPowerCopyName & "\") < 0) AndAlso (sOrigFullName.IndexOf("\AzurePrecedents\") < 0) AndAlso (sOrigFullName.IndexOf("\MoveActionTemp\") < 0) Then
-                        lFail = True
+                        bFail = True
                     End If
 
                 End If
 
-                If lFail = False Then
+                If bFail = False Then
 
                     sPath = Globals.SCWPFolder
                     sNewFullName = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", sPowerCopyName, "Temp", Guid.NewGuid.ToString.Replace("-", ""))
                     If (sOrigFullName.Length >= sPath.Length) AndAlso (sOrigFullName.Substring(0, sPath.Length).ToLower = sPath.ToLower) Then
-                        lEnableNoVBAWorking = True
+                        bEnableNoVBAWorking = True
                     End If
-                    If lEnableNoVBAWorking = True Then
+                    If bEnableNoVBAWorking = True Then
                         Dim sNewFileName As String = sNewFullName
                         Try
                             Directory.CreateDirectory(sNewFileName)
@@ -326,7 +326,7 @@ Partial Public Class AddinModule
         Dim sSiteCode As String = String.Empty
         Dim lCRN As Integer = 0
         Dim lDocID As Integer = 0
-        Dim lReturnVal As Boolean = False
+        Dim bReturnVal As Boolean = False
         Try
             GetEvlavelProperties(hostObj, sSiteCode, lCRN, lDocID, sFullName)
             If (sSiteCode = NetworkSecurity.SiteGuid) AndAlso (lCRN <> 0) Then
@@ -335,14 +335,14 @@ Partial Public Class AddinModule
                 Dim dLastWrite As DateTime = NetworkSecurity.FileGetLastWriteTime(lCRN, 0, sFullName)
                 If lCRN <> 0 Then
                     CaseDoc.StoreLastWriteTime(lCRN, lDocID, dLastWrite)
-                    lReturnVal = True
+                    bReturnVal = True
                 End If
 
             End If
         Catch ex As Exception
 
         End Try
-        Return lReturnVal
+        Return bReturnVal
     End Function
 
 

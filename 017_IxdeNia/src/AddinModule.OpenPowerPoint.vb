@@ -294,12 +294,12 @@ Partial Public Class AddinModule
                         ' travel to the tick handler through Tag. Case document properties are
                         ' written directly only on the success branch.
                         If RetrieveEvlavelDocProperties((TryCast(Me.HostApplication, PowerPoint.Application).ActivePresentation), sOrgFullFileName) = False Then
-                            Dim objTimer As New RetrieveEvlavelPropertiesClass
-                            objTimer.FullName = sOrgFullFileName
-                            objTimer.Attempt = 5
+                            Dim oRetryParams As New RetrieveEvlavelPropertiesClass
+                            oRetryParams.FullName = sOrgFullFileName
+                            oRetryParams.Attempt = 5
 
                             Dim oTimer As System.Windows.Forms.Timer = New System.Windows.Forms.Timer()
-                            oTimer.Tag = objTimer
+                            oTimer.Tag = oRetryParams
 
                             AddHandler oTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
                             oTimer.Interval = 1000

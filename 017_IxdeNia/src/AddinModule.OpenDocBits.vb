@@ -284,11 +284,11 @@ Partial Public Class AddinModule
 
                     'Get the Evlavel Properties 
                     If Not RetrieveEvlavelDocProperties((TryCast(HostApplication, Excel.Application)).ActiveWorkbook, sFoundFilename) Then
-                        Dim mtRKP As New RetrieveEvlavelPropertiesClass
-                        mtRKP.FullName = sFoundFilename
-                        mtRKP.Attempt = 5
+                        Dim oRetryParams As New RetrieveEvlavelPropertiesClass
+                        oRetryParams.FullName = sFoundFilename
+                        oRetryParams.Attempt = 5
                         Dim tmrRetry As New Timer
-                        tmrRetry.Tag = mtRKP
+                        tmrRetry.Tag = oRetryParams
                         AddHandler tmrRetry.Tick, New System.EventHandler(AddressOf mtGetEvlavelProperties_Tick)
                         tmrRetry.Interval = 1000
                         tmrRetry.Start()

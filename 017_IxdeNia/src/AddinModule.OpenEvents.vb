@@ -112,12 +112,12 @@ Partial Public Class AddinModule
                     ' empty Catch swallows it.
                     If TryCast(ex, Runtime.InteropServices.COMException).ErrorCode = -2146827284 Then
                         ' Cannot open duplicate Excel document
-                        Dim moTimer As New Timer
+                        Dim oTimer As New Timer
                         ' The close is deferred to a one-second timer rather than done inside this
                         ' event.
-                        AddHandler moTimer.Tick, AddressOf mtCannotOpenDuplicatExcel_Tick
-                        moTimer.Interval = 1000
-                        moTimer.Start()
+                        AddHandler oTimer.Tick, AddressOf mtCannotOpenDuplicatExcel_Tick
+                        oTimer.Interval = 1000
+                        oTimer.Start()
                         ' Returning here skips property retrieval for this workbook.
                         Return
                     End If
@@ -135,15 +135,15 @@ Partial Public Class AddinModule
                 ' If it fails, try again on a timer
                 Try
                     If RetrieveEvlavelDocProperties(hostObj, sFullName) = False Then
-                        Dim moParam As New RetrieveEvlavelPropertiesClass
-                        moParam.FullName = sFullName
+                        Dim oRetryParams As New RetrieveEvlavelPropertiesClass
+                        oRetryParams.FullName = sFullName
                         ' The retry state travels to the tick handler in the timer's Tag.
-                        moParam.Attempt = 5
-                        Dim moTimer As New Timer
-                        moTimer.Tag = moParam
-                        AddHandler moTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
-                        moTimer.Interval = 1 * 1000
-                        moTimer.Start()
+                        oRetryParams.Attempt = 5
+                        Dim oTimer As New Timer
+                        oTimer.Tag = oRetryParams
+                        AddHandler oTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
+                        oTimer.Interval = 1 * 1000
+                        oTimer.Start()
                     End If
                 Catch
                 End Try
@@ -160,16 +160,16 @@ Partial Public Class AddinModule
                         sFullName = Path.GetFileName(sFullName)
 
                         ' So retrieving Properties now from server
-                        Dim moParam As New RetrieveEvlavelPropertiesClass
-                        moParam.FullName = sFullName
-                        moParam.Attempt = 5
+                        Dim oRetryParams As New RetrieveEvlavelPropertiesClass
+                        oRetryParams.FullName = sFullName
+                        oRetryParams.Attempt = 5
 
-                        Dim moTimer As New Timer
-                        moTimer.Tag = moParam
+                        Dim oTimer As New Timer
+                        oTimer.Tag = oRetryParams
 
-                        AddHandler moTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
-                        moTimer.Interval = 1 * 1000
-                        moTimer.Start()
+                        AddHandler oTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
+                        oTimer.Interval = 1 * 1000
+                        oTimer.Start()
                     Catch
                     End Try
                 End If
@@ -275,14 +275,14 @@ Partial Public Class AddinModule
                 ' If it fails, try again on a timer
                 Try
                     If RetrieveEvlavelDocProperties(hostObj, sFullName) = False Then
-                        Dim moParam As New RetrieveEvlavelPropertiesClass
-                        moParam.FullName = sFullName
-                        moParam.Attempt = 5
-                        Dim moTimer As New Timer
-                        moTimer.Tag = moParam
-                        AddHandler moTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
-                        moTimer.Interval = 1 * 1000
-                        moTimer.Start()
+                        Dim oRetryParams As New RetrieveEvlavelPropertiesClass
+                        oRetryParams.FullName = sFullName
+                        oRetryParams.Attempt = 5
+                        Dim oTimer As New Timer
+                        oTimer.Tag = oRetryParams
+                        AddHandler oTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
+                        oTimer.Interval = 1 * 1000
+                        oTimer.Start()
                     End If
                 Catch
                 End Try
@@ -296,16 +296,16 @@ Partial Public Class AddinModule
                         sFullName = Path.GetFileName(sFullName)
 
                         ' So retrieving Properties now from server
-                        Dim moParam As New RetrieveEvlavelPropertiesClass
-                        moParam.FullName = sFullName
-                        moParam.Attempt = 5
+                        Dim oRetryParams As New RetrieveEvlavelPropertiesClass
+                        oRetryParams.FullName = sFullName
+                        oRetryParams.Attempt = 5
 
-                        Dim moTimer As New Timer
-                        moTimer.Tag = moParam
+                        Dim oTimer As New Timer
+                        oTimer.Tag = oRetryParams
 
-                        AddHandler moTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
-                        moTimer.Interval = 1 * 1000
-                        moTimer.Start()
+                        AddHandler oTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
+                        oTimer.Interval = 1 * 1000
+                        oTimer.Start()
                     Catch
                     End Try
                 End If
@@ -350,14 +350,14 @@ Partial Public Class AddinModule
 
         ' The timer is stopped and disposed first, so the message and close happen once per failed
         ' open.
-        Dim moTimer As Timer = TryCast(sender, Timer)
-        If moTimer IsNot Nothing Then
+        Dim oTimer As Timer = TryCast(sender, Timer)
+        If oTimer IsNot Nothing Then
             Try
-                moTimer.Stop()
+                oTimer.Stop()
             Catch
             End Try
             Try
-                moTimer.Dispose()
+                oTimer.Dispose()
             Catch
             End Try
         End If

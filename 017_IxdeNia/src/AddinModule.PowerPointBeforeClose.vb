@@ -525,10 +525,10 @@ Partial Public Class AddinModule
                         RKPParams.Attempt = 5
                         ' The parameters travel in the timer's Tag, and each open gets its own
                         ' timer. The first tick comes after 1000 ms.
-                        Dim nt As New Windows.Forms.Timer With {.Tag = RKPParams}
-                        AddHandler nt.Tick, AddressOf mtGetEvlavelProperties_Tick
-                        nt.Interval = 1000
-                        nt.Start()
+                        Dim oTimer As New Windows.Forms.Timer With {.Tag = RKPParams}
+                        AddHandler oTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
+                        oTimer.Interval = 1000
+                        oTimer.Start()
                     End If
                 Catch
                 End Try
@@ -541,10 +541,10 @@ Partial Public Class AddinModule
                         Dim RKPParams As New RetrieveEvlavelPropertiesClass
                         RKPParams.FullName = msFullName
                         RKPParams.Attempt = 5
-                        Dim nt As New Windows.Forms.Timer With {.Tag = RKPParams}
-                        AddHandler nt.Tick, AddressOf mtGetEvlavelProperties_Tick
-                        nt.Interval = 1000
-                        nt.Start()
+                        Dim oTimer As New Windows.Forms.Timer With {.Tag = RKPParams}
+                        AddHandler oTimer.Tick, AddressOf mtGetEvlavelProperties_Tick
+                        oTimer.Interval = 1000
+                        oTimer.Start()
                     Catch
                     End Try
                 End If

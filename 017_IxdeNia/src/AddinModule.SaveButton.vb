@@ -37,11 +37,11 @@ Partial Public Class AddinModule
         If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Word.Application Then
             Try
                 With TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application)
-                    Dim moWordDoc As Microsoft.Office.Interop.Word.Document = .ActiveDocument
+                    Dim oWordDoc As Microsoft.Office.Interop.Word.Document = .ActiveDocument
                     ' A read-only document stops here after the dialog, before any property is
                     ' read or any file is saved. The dialog's "%01" placeholder is filled with the
                     ' application name.
-                    If moWordDoc.ReadOnly Then
+                    If oWordDoc.ReadOnly Then
                         Dim oReadOnly As New ReadOnlyFile
                         oReadOnly.Text = oReadOnly.Text.Replace("%01", "Word")
                         oReadOnly.ShowDialog()
@@ -53,13 +53,13 @@ Partial Public Class AddinModule
                         Exit Sub
                     End If
 
-                    sDocPath = moWordDoc.FullName
+                    sDocPath = oWordDoc.FullName
 
                     sAppKeyName = "WINWORD"
 
                     Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
                     Try
-                        oDocProps = DirectCast(moWordDoc.CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
+                        oDocProps = DirectCast(oWordDoc.CustomDocumentProperties, Microsoft.Office.Core.DocumentProperties)
                         Dim oPropPrecedent As Microsoft.Office.Core.DocumentProperty = Nothing
                         Try
                             ' Item throws when the document has no EvlavelPrecedentCode property.
@@ -110,7 +110,7 @@ Partial Public Class AddinModule
                         ' SaveAs2 switches the open document to the new file. Later Save calls and
                         ' the case-store filing therefore work on the copy, not on the file in the
                         ' working folder.
-                        moWordDoc.SaveAs2(sNewDocStorePath, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatDocumentDefault)
+                        oWordDoc.SaveAs2(sNewDocStorePath, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatDocumentDefault)
                         ' From here on sDocPath is the copy under
                         ' LocalApplicationData\Evlavel\WINWORD\Temp. That path contains both
                         ' "\Evlavel\" and "\WINWORD\", so none of the just-save branches below
@@ -118,7 +118,7 @@ Partial Public Class AddinModule
                         sDocPath = sNewDocStorePath
                     End If
 
-                    moWordDoc = Nothing
+                    oWordDoc = Nothing
                 End With
             Catch ex As Exception
                 MsgBox(ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)

@@ -39,7 +39,7 @@ Partial Public Class AddinModule
         Dim bEvlavelFilename As Boolean = False
         Dim msFullName As String = String.Empty
         Dim msDocType As String = String.Empty
-        Dim msTempFolder As String = String.Empty
+        Dim sSCWPFolder As String = String.Empty
         Dim mnCaseID As Integer = 0
         Dim msFilename As String = String.Empty
 
@@ -168,11 +168,11 @@ Partial Public Class AddinModule
 
         If Not bTempFilename Then
 
-            msTempFolder = Globals.SCWPFolder
+            sSCWPFolder = Globals.SCWPFolder
             ' The length check stops Substring from throwing on paths shorter than the SCWP
             ' folder.
-            If msFilename.Length >= msTempFolder.Length Then
-                If msFilename.Substring(0, msTempFolder.Length).ToLower = msTempFolder.ToLower Then
+            If msFilename.Length >= sSCWPFolder.Length Then
+                If msFilename.Substring(0, sSCWPFolder.Length).ToLower = sSCWPFolder.ToLower Then
                     bEvlavelFilename = True
                 End If
             End If
@@ -421,7 +421,7 @@ Partial Public Class AddinModule
     Private Sub AdxWordAppEvents1_DocumentOpen(ByVal sender As Object, ByVal hostObj As Object)
         ' Handle Evlavel documents in the same manner as other client formats.
         Dim bEvlavelFile As Boolean = False
-        Dim msTempFolder As String = String.Empty
+        Dim sSCWPFolder As String = String.Empty
         Dim msFullName As String = String.Empty
         Dim msPath As String = String.Empty
         Dim msNewPath As String = String.Empty
@@ -469,12 +469,12 @@ Partial Public Class AddinModule
                 'Drag out should not happen when the open click is done normally. The word word add in click is to be used for this.
                 If Not bTempFilename Then
 
-                    msTempFolder = SCWPFolder()
+                    sSCWPFolder = SCWPFolder()
 
                     '********************************************************************************************************  
                     msNewPath = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", msDocType, "Temp", System.Guid.NewGuid.ToString.Replace("-", ""))
-                    If msPath.Length >= msTempFolder.Length Then
-                        If msPath.Substring(0, msTempFolder.Length).ToLower = msTempFolder.ToLower Then
+                    If msPath.Length >= sSCWPFolder.Length Then
+                        If msPath.Substring(0, sSCWPFolder.Length).ToLower = sSCWPFolder.ToLower Then
                             bEvlavelFile = True
                         End If
                     End If

@@ -37,11 +37,11 @@ Partial Public Class AddinModule
         Dim nCheckInVersion As Integer = 0
         Dim bTempFilename As Boolean = False
         Dim bEvlavelFilename As Boolean = False
-        Dim msFullName As String = String.Empty
-        Dim msDocType As String = String.Empty
+        Dim sFullName As String = String.Empty
+        Dim sDocType As String = String.Empty
         Dim sSCWPFolder As String = String.Empty
-        Dim mnCaseID As Integer = 0
-        Dim msFilename As String = String.Empty
+        Dim nCaseID As Integer = 0
+        Dim sFilename As String = String.Empty
 
         ' Start of ThisPresentation_PresentationClose method. This is run when PowerPoint fires its PresentationClose event.
         Try
@@ -98,11 +98,11 @@ Partial Public Class AddinModule
 
                     ' Only a matching EvlavelTrackReference property survives the loop, because
                     ' every other property is released and cleared as soon as it is checked.
-                    ' Without a match, mnCaseID stays 0 and msFullName stays empty, and those are
+                    ' Without a match, nCaseID stays 0 and sFullName stays empty, and those are
                     ' the values UndoCheckout receives below.
                     If Not osCustomDataProperty Is Nothing Then
-                        mnCaseID = osCustomDataProperty.Value
-                        msFullName = osPresentation.FullName
+                        nCaseID = osCustomDataProperty.Value
+                        sFullName = osPresentation.FullName
                     End If
                 Catch
                 Finally
@@ -125,40 +125,40 @@ Partial Public Class AddinModule
 
             ' If already saved then check the doc back in (undo checkout) and return.
             If osPresentation.Saved Then
-                CaseDoc.UndoCheckout(mnCaseID, msFullName)
+                CaseDoc.UndoCheckout(nCaseID, sFullName)
                 Return
             End If
 
-            msFilename = osPresentation.FullName
-            msDocType = "POWERPOINT"
+            sFilename = osPresentation.FullName
+            sDocType = "POWERPOINT"
         Catch
             Return
         End Try
 
-        Dim msDir As String = String.Empty
+        Dim sDir As String = String.Empty
         Try
-            msDir = Path.GetDirectoryName(msFilename)
+            sDir = Path.GetDirectoryName(sFilename)
         Catch ex As Exception
-            msDir = String.Empty
+            sDir = String.Empty
         End Try
 
         ' Any path that is not under the local store folders counts as bTempFilename and closes
         ' without the store prompt. For example, %LOCALAPPDATA%\Evlavel\POWERPOINT\deck.pptx
         ' stays False, while a UNC path or D:\Shared\deck.pptx sets it True.
-        If String.IsNullOrEmpty(msDir) Then
+        If String.IsNullOrEmpty(sDir) Then
             bTempFilename = True
-        ElseIf msFilename.IndexOf("\\") = 0 Then
+        ElseIf sFilename.IndexOf("\\") = 0 Then
             bTempFilename = True
-        ElseIf msFilename.IndexOf(":\") >= 0 Then
+        ElseIf sFilename.IndexOf(":\") >= 0 Then
             ' The comparison must give 0, meaning the path begins with the local application data
             ' folder, ignoring case.
-            If msFilename.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
+            If sFilename.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
                 bTempFilename = True
-            ElseIf msFilename.IndexOf("\Evlavel\") < 0 Then
+            ElseIf sFilename.IndexOf("\Evlavel\") < 0 Then
                 bTempFilename = True
-            ElseIf msFilename.IndexOf("\" & msDocType & "\") < 0 Then
-                If msFilename.IndexOf("\AzurePrecedents\") < 0 Then
-                    If msFilename.IndexOf("\MoveActionTemp\") < 0 Then
+            ElseIf sFilename.IndexOf("\" & sDocType & "\") < 0 Then
+                If sFilename.IndexOf("\AzurePrecedents\") < 0 Then
+                    If sFilename.IndexOf("\MoveActionTemp\") < 0 Then
                         bTempFilename = True
                     End If
                 End If
@@ -171,8 +171,8 @@ Partial Public Class AddinModule
             sSCWPFolder = Globals.SCWPFolder
             ' The length check stops Substring from throwing on paths shorter than the SCWP
             ' folder.
-            If msFilename.Length >= sSCWPFolder.Length Then
-                If msFilename.Substring(0, sSCWPFolder.Length).ToLower = sSCWPFolder.ToLower Then
+            If sFilename.Length >= sSCWPFolder.Length Then
+                If sFilename.Substring(0, sSCWPFolder.Length).ToLower = sSCWPFolder.ToLower Then
                     bEvlavelFilename = True
                 End If
             End If
@@ -202,9 +202,9 @@ Partial Public Class AddinModule
 
             Dim osWantToSave As WantToSave
             Dim osResult As WantToSave.WantToSaveResult
-            Dim msName As String = "this presentation"
+            Dim sName As String = "this presentation"
             Try
-                msName = osPresentation.Name
+                sName = osPresentation.Name
             Catch
             End Try
 
@@ -216,7 +216,7 @@ Partial Public Class AddinModule
 
             osWantToSave = New WantToSave
             osWantToSave.Text = osWantToSave.Text.Replace("%01", "Powerpoint")
-            osWantToSave.Label1.Text = osWantToSave.Label1.Text.Replace("%01", msName)
+            osWantToSave.Label1.Text = osWantToSave.Label1.Text.Replace("%01", sName)
             osWantToSave.ShowDialog()
             ' Result is read before Dispose, because the form is not used after that.
             osResult = osWantToSave.Result
@@ -234,7 +234,7 @@ Partial Public Class AddinModule
                         ' Marking the presentation saved stops PowerPoint from showing its own
                         ' save prompt during the close that continues.
                         osPresentation.Saved = MsoTriState.msoTrue
-                        CaseDoc.UndoCheckout(mnCaseID, msFullName)
+                        CaseDoc.UndoCheckout(nCaseID, sFullName)
                     Catch
                     End Try
                     Exit Select
@@ -258,17 +258,17 @@ Partial Public Class AddinModule
                         ' Each save gets its own folder, %LOCALAPPDATA%\Evlavel\POWERPOINT\Temp\
                         ' followed by a 32-character GUID with the dashes removed. This keeps
                         ' repeated saves of the same file name from colliding.
-                        Dim sTempFolder As String = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", msDocType, "Temp", System.Guid.NewGuid.ToString.Replace("-", ""))
+                        Dim sTempFolder As String = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", sDocType, "Temp", System.Guid.NewGuid.ToString.Replace("-", ""))
                         Try
                             System.IO.Directory.CreateDirectory(sTempFolder)
                         Catch
                         End Try
-                        sTempFolder = System.IO.Path.Combine(sTempFolder, CaseDoc.GetUnversionedFilename(msFilename))
+                        sTempFolder = System.IO.Path.Combine(sTempFolder, CaseDoc.GetUnversionedFilename(sFilename))
                         ' This saves ActivePresentation, which was checked above to be
                         ' osPresentation.
                         Dim osDoc As PowerPoint.Presentation = TryCast(Me.HostApplication, PowerPoint.Application).ActivePresentation
                         osDoc.SaveAs(sTempFolder, PpSaveAsFileType.ppSaveAsDefault, MsoTriState.msoTriStateMixed)
-                        msFilename = sTempFolder
+                        sFilename = sTempFolder
                     End If
 
                     If Not moCaseDoc.SaveDocument(nCheckInVersion, String.Empty) Then
@@ -288,15 +288,15 @@ Partial Public Class AddinModule
                         ' Each clean-up step has its own Try, so a failure in one does not skip
                         ' the others.
                         Try
-                            CaseDoc.UndoCheckout(mnCaseID, msFullName)
+                            CaseDoc.UndoCheckout(nCaseID, sFullName)
                         Catch
                         End Try
                         Try
-                            ClearAutoSaveBackup(msFullName)
+                            ClearAutoSaveBackup(sFullName)
                         Catch
                         End Try
                         Try
-                            ClearBackupRecovery(msFullName)
+                            ClearBackupRecovery(sFullName)
                         Catch
                         End Try
                         Exit Select
@@ -341,7 +341,7 @@ Partial Public Class AddinModule
         ' 1. Repair the existing document e.g. in Norwegian, where quote marks may have been replaced, or
         ' 2. Change tags from old format to NetDocs format e.g. from #BuyerName# to {CLIENT1NAME}.
 
-        Dim msErrors As String = String.Empty
+        Dim sErrors As String = String.Empty
         Dim objWord As Word.Application = Nothing
         Dim objWordDoc As Word.Document = Nothing
 
@@ -422,15 +422,15 @@ Partial Public Class AddinModule
         ' Handle Evlavel documents in the same manner as other client formats.
         Dim bEvlavelFile As Boolean = False
         Dim sSCWPFolder As String = String.Empty
-        Dim msFullName As String = String.Empty
-        Dim msPath As String = String.Empty
-        Dim msNewPath As String = String.Empty
+        Dim sFullName As String = String.Empty
+        Dim sPath As String = String.Empty
+        Dim sNewPath As String = String.Empty
 
         If Not hostObj Is Nothing Then
             Try
 
-                msFullName = hostObj.FullName
-                msPath = msFullName
+                sFullName = hostObj.FullName
+                sPath = sFullName
 
                 ' Add a list of 'allowed' paths that include the AzurePrecedents root directory,
                 ' to ensure that Azure documents maybe dumped in this directory any additional
@@ -438,26 +438,26 @@ Partial Public Class AddinModule
                 ' they send us) wil be supported automatically without requiring any software
                 ' upgrades.
                 Dim bTempFilename As Boolean = False
-                Dim msDocType = "WINWORD"
-                Dim msDir As String = String.Empty
+                Dim sDocType = "WINWORD"
+                Dim sDir As String = String.Empty
                 Try
-                    msDir = Path.GetDirectoryName(msPath)
+                    sDir = Path.GetDirectoryName(sPath)
                 Catch ex As Exception
-                    msDir = String.Empty
+                    sDir = String.Empty
                 End Try
 
-                If String.IsNullOrEmpty(msDir) Then
+                If String.IsNullOrEmpty(sDir) Then
                     bTempFilename = True
-                ElseIf msPath.IndexOf("\\") = 0 Then
+                ElseIf sPath.IndexOf("\\") = 0 Then
                     bTempFilename = True
-                ElseIf msPath.IndexOf(":\") >= 0 Then
-                    If msPath.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
+                ElseIf sPath.IndexOf(":\") >= 0 Then
+                    If sPath.IndexOf(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
                         bTempFilename = True
-                    ElseIf msPath.IndexOf("\Evlavel\") < 0 Then
+                    ElseIf sPath.IndexOf("\Evlavel\") < 0 Then
                         bTempFilename = True
-                    ElseIf msPath.IndexOf("\" & msDocType & "\") < 0 Then
-                        If msPath.IndexOf("\AzurePrecedents\") < 0 Then
-                            If msPath.IndexOf("\MoveActionTemp\") < 0 Then
+                    ElseIf sPath.IndexOf("\" & sDocType & "\") < 0 Then
+                        If sPath.IndexOf("\AzurePrecedents\") < 0 Then
+                            If sPath.IndexOf("\MoveActionTemp\") < 0 Then
                                 bTempFilename = True
                             End If
                         End If
@@ -472,38 +472,38 @@ Partial Public Class AddinModule
                     sSCWPFolder = SCWPFolder()
 
                     '********************************************************************************************************  
-                    msNewPath = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", msDocType, "Temp", System.Guid.NewGuid.ToString.Replace("-", ""))
-                    If msPath.Length >= sSCWPFolder.Length Then
-                        If msPath.Substring(0, sSCWPFolder.Length).ToLower = sSCWPFolder.ToLower Then
+                    sNewPath = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", sDocType, "Temp", System.Guid.NewGuid.ToString.Replace("-", ""))
+                    If sPath.Length >= sSCWPFolder.Length Then
+                        If sPath.Substring(0, sSCWPFolder.Length).ToLower = sSCWPFolder.ToLower Then
                             bEvlavelFile = True
                         End If
                     End If
 
                     If bEvlavelFile Then
-                        Dim msNewFile As String = msNewPath
+                        Dim sNewFile As String = sNewPath
                         Try
-                            System.IO.Directory.CreateDirectory(msNewFile)
+                            System.IO.Directory.CreateDirectory(sNewFile)
                         Catch
                         End Try
-                        msNewFile = System.IO.Path.Combine(msNewFile, CaseDoc.GetUnversionedFilename(msPath))
+                        sNewFile = System.IO.Path.Combine(sNewFile, CaseDoc.GetUnversionedFilename(sPath))
                         ' A .doc file is closed unsaved, copied to the new path and reopened from
                         ' the copy. Other formats are re-saved to the new path by Word, so the
                         ' open document moves there.
-                        If System.IO.Path.GetExtension(msPath).ToLower <> ".doc" Then
-                            CType(hostObj, Word.Document).SaveAs2(msNewFile)
+                        If System.IO.Path.GetExtension(sPath).ToLower <> ".doc" Then
+                            CType(hostObj, Word.Document).SaveAs2(sNewFile)
                         Else
                             Try
                                 CType(hostObj, Word.Document).Close(Word.WdSaveOptions.wdDoNotSaveChanges)
                             Catch
                             End Try
                             Marshal.ReleaseComObject(hostObj)
-                            NetworkSecurity.FileCopy(msPath, msNewFile)
+                            NetworkSecurity.FileCopy(sPath, sNewFile)
 
                             ' hostObj now refers to the reopened copy, so the property lookup
                             ' below reads the copy and not the released original.
-                            hostObj = CType(Me.HostApplication, Word.Application).Documents.Open(msNewFile)
+                            hostObj = CType(Me.HostApplication, Word.Application).Documents.Open(sNewFile)
                         End If
-                        msPath = msNewFile
+                        sPath = sNewFile
                     End If
 
                 End If
@@ -513,15 +513,15 @@ Partial Public Class AddinModule
 
         End If
 
-        ' msNewPath is set only when the path passed the store-path checks, so other documents
-        ' skip property retrieval entirely. A path starting with msNewPath means the document was
+        ' sNewPath is set only when the path passed the store-path checks, so other documents
+        ' skip property retrieval entirely. A path starting with sNewPath means the document was
         ' just moved into its new Temp folder.
-        If Not String.IsNullOrEmpty(msNewPath) Then
-            If msPath.IndexOf(msNewPath, 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+        If Not String.IsNullOrEmpty(sNewPath) Then
+            If sPath.IndexOf(sNewPath, 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                 Try
-                    If Not RetrieveEvlavelDocProperties(hostObj, msFullName) Then
+                    If Not RetrieveEvlavelDocProperties(hostObj, sFullName) Then
                         Dim RKPParams As New RetrieveEvlavelPropertiesClass
-                        RKPParams.FullName = msFullName
+                        RKPParams.FullName = sFullName
                         RKPParams.Attempt = 5
                         ' The parameters travel in the timer's Tag, and each open gets its own
                         ' timer. The first tick comes after 1000 ms.
@@ -533,13 +533,13 @@ Partial Public Class AddinModule
                 Catch
                 End Try
             Else
-                msNewPath = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", "KHFramework", "Temp", "MoveActionTemp")
-                If msPath.IndexOf(msNewPath, 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                sNewPath = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", "KHFramework", "Temp", "MoveActionTemp")
+                If sPath.IndexOf(sNewPath, 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                     Try
                         ' This is a move action, the properties are retrieved using just the filename.
-                        msFullName = Path.GetFileName(msFullName)
+                        sFullName = Path.GetFileName(sFullName)
                         Dim RKPParams As New RetrieveEvlavelPropertiesClass
-                        RKPParams.FullName = msFullName
+                        RKPParams.FullName = sFullName
                         RKPParams.Attempt = 5
                         Dim oTimer As New Windows.Forms.Timer With {.Tag = RKPParams}
                         AddHandler oTimer.Tick, AddressOf mtGetEvlavelProperties_Tick

@@ -272,18 +272,18 @@ Partial Public Class AddinModule
 
 
                             ' Open file temporary to read custom properties
-                            Dim oDoc1 As Microsoft.Office.Interop.Word.Document
+                            Dim oDoc As Microsoft.Office.Interop.Word.Document
                             ' The recovery file is opened only to copy its whole content to the
                             ' clipboard and to read its EvlavelTrackReference property. It is
                             ' then closed without saving, and the content is pasted into the real
                             ' target.
-                            oDoc1 = TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application).Documents.Open(sNewFile)
-                            oDoc1.Select()
+                            oDoc = TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application).Documents.Open(sNewFile)
+                            oDoc.Select()
                             TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application).Selection().Copy()
                             Dim oCDPS As Object = Nothing
                             Dim oCDP As Object = Nothing
                             Try
-                                oCDPS = oDoc1.CustomDocumentProperties
+                                oCDPS = oDoc.CustomDocumentProperties
                                 oCDP = oCDPS.Item("EvlavelTrackReference")
                                 ' A missing property throws and is caught, so iDocListItemID stays
                                 ' 0 and a new blank document is used.
@@ -306,11 +306,11 @@ Partial Public Class AddinModule
                                 End If
                             End Try
                             Try
-                                oDoc1.Close(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
+                                oDoc.Close(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
                             Catch
                             End Try
                             Try
-                                Marshal.ReleaseComObject(oDoc1)
+                                Marshal.ReleaseComObject(oDoc)
                             Catch
                             End Try
                             Dim oLi As KHDocumentSelector.DSDocumentListItem = Nothing
@@ -322,14 +322,14 @@ Partial Public Class AddinModule
                                 OpenWordDocumentFromListItem(oLi)
                                 ' ActiveDocument is taken to be the document the call above
                                 ' opened.
-                                oDoc1 = TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument()
+                                oDoc = TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument()
 
                             Else
-                                oDoc1 = TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application).Documents.Add()
+                                oDoc = TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application).Documents.Add()
 
                             End If
-                            oDoc1.Activate()
-                            oDoc1.Select()
+                            oDoc.Activate()
+                            oDoc.Select()
                             TryCast(Me.HostApplication, Microsoft.Office.Interop.Word.Application).Selection().Paste()
                             ' Clears the clipboard after the paste, which also drops whatever the
                             ' user had copied before.
@@ -337,8 +337,8 @@ Partial Public Class AddinModule
 
                             ' Not wrapped. A failure here is caught by the outer Catch, and the
                             ' recovery file is then not deleted.
-                            Marshal.ReleaseComObject(oDoc1)
-                            oDoc1 = Nothing
+                            Marshal.ReleaseComObject(oDoc)
+                            oDoc = Nothing
                             Try
                                 GarlaZo.NetworkSecurity.DeleteFileHard(sNewFile)
                             Catch

@@ -342,15 +342,15 @@ SELECT TOP 1
 					' The stored procedure is used when present. Otherwise the inline SQL above
 					' runs with its tokens replaced.
 					If HasSPGetDocumentFileData() = True Then
-						Dim oParameter1 As System.Data.OleDb.OleDbParameter
-						oParameter1 = New System.Data.OleDb.OleDbParameter("FilePath", System.Data.OleDb.OleDbType.VarChar, 500)
-						oParameter1.Value = sFullName
+						Dim oFilePathParameter As System.Data.OleDb.OleDbParameter
+						oFilePathParameter = New System.Data.OleDb.OleDbParameter("FilePath", System.Data.OleDb.OleDbType.VarChar, 500)
+						oFilePathParameter.Value = sFullName
 
-						Dim oParameter2 As System.Data.OleDb.OleDbParameter
-						oParameter2 = New System.Data.OleDb.OleDbParameter("TrackReference", System.Data.OleDb.OleDbType.Integer)
-						oParameter2.Value = TrackReference
+						Dim oTrackReferenceParameter As System.Data.OleDb.OleDbParameter
+						oTrackReferenceParameter = New System.Data.OleDb.OleDbParameter("TrackReference", System.Data.OleDb.OleDbType.Integer)
+						oTrackReferenceParameter.Value = TrackReference
 
-						Dim oParameters() As System.Data.OleDb.OleDbParameter = {oParameter1, oParameter2}
+						Dim oParameters() As System.Data.OleDb.OleDbParameter = {oFilePathParameter, oTrackReferenceParameter}
 
 						ds = oKHData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetDocumentFileData]", oParameters)
 					Else

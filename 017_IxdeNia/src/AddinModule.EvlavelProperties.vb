@@ -316,10 +316,10 @@ SELECT TOP 1
 			If TrackReference <> 0 And VersionNumber = 0 Then
 				Dim nPos As Integer = -1
 				Try
-					Dim sTest = System.IO.Path.GetFileNameWithoutExtension(sFullName)
-					nPos = sTest.LastIndexOf("_V")
+					Dim sFileBaseName = System.IO.Path.GetFileNameWithoutExtension(sFullName)
+					nPos = sFileBaseName.LastIndexOf("_V")
 					If nPos > -1 Then
-						VersionNumber = sTest.Substring(nPos + 2)
+						VersionNumber = sFileBaseName.Substring(nPos + 2)
 					End If
 				Catch ex As Exception
 

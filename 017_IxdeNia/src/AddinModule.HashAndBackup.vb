@@ -54,14 +54,14 @@ Partial Public Class AddinModule
 
                                         zf.ExtractSelectedEntry("word\document.xml", Path.GetDirectoryName(sTempFile))
 
-                                        Dim sTempDir As String = sTempFile
+                                        Dim sTempCopy As String = sTempFile
 
                                         ' From here sTempFile holds the extracted XML text, not a
-                                        ' path, and sTempDir keeps the copy's path for cleanup.
+                                        ' path, and sTempCopy keeps the copy's path for cleanup.
                                         ' Every later step is wrapped, so the Catch below only
                                         ' runs while sTempFile is still the path, and the fallback
                                         ' then reads the copy itself.
-                                        sTempFile = System.IO.File.ReadAllText(Path.Combine(Path.GetDirectoryName(sTempDir), "word", "document.xml"))
+                                        sTempFile = System.IO.File.ReadAllText(Path.Combine(Path.GetDirectoryName(sTempCopy), "word", "document.xml"))
 
                                         Try
                                             zf.Dispose()
@@ -72,7 +72,7 @@ Partial Public Class AddinModule
                                         zf = Nothing
 
                                         Try
-                                            System.IO.File.Delete(Path.Combine(Path.GetDirectoryName(sTempDir), "word", "document.xml"))
+                                            System.IO.File.Delete(Path.Combine(Path.GetDirectoryName(sTempCopy), "word", "document.xml"))
                                         Catch
 
                                         End Try
@@ -81,13 +81,13 @@ Partial Public Class AddinModule
                                             ' Directory.Delete without the recursive flag only
                                             ' removes an empty folder. If anything else remains
                                             ' under "word", it stays and the error is ignored.
-                                            Directory.Delete(Path.Combine(Path.GetDirectoryName(sTempDir), "word"))
+                                            Directory.Delete(Path.Combine(Path.GetDirectoryName(sTempCopy), "word"))
                                         Catch
 
                                         End Try
 
                                         Try
-                                            System.IO.File.Delete(sTempDir)
+                                            System.IO.File.Delete(sTempCopy)
 
                                         Catch
 
@@ -133,13 +133,13 @@ Partial Public Class AddinModule
                                         zf.ExtractSelectedEntry("xl\sharedStrings.xml", Path.GetDirectoryName(sTempFile))
 
 
-                                        Dim sTempDir As String = sTempFile
+                                        Dim sTempCopy As String = sTempFile
                                         Dim sTempIns() As String = New String() {}
                                         Try
                                             ' GetFiles returns every file in xl\worksheets,
                                             ' including any left there earlier, not only those
                                             ' just extracted.
-                                            sTempIns = Directory.GetFiles(Path.Combine(Path.GetDirectoryName(sTempDir), "xl", "worksheets"))
+                                            sTempIns = Directory.GetFiles(Path.Combine(Path.GetDirectoryName(sTempCopy), "xl", "worksheets"))
                                         Catch
                                         End Try
 
@@ -160,7 +160,7 @@ Partial Public Class AddinModule
 
                                         sTempIns = New String() {}
                                         Try
-                                            sTempIns = Directory.GetFiles(Path.Combine(Path.GetDirectoryName(sTempDir), "xl"), "sharedStrings.xml", IO.SearchOption.TopDirectoryOnly)
+                                            sTempIns = Directory.GetFiles(Path.Combine(Path.GetDirectoryName(sTempCopy), "xl"), "sharedStrings.xml", IO.SearchOption.TopDirectoryOnly)
                                         Catch
                                         End Try
 
@@ -188,16 +188,16 @@ Partial Public Class AddinModule
                                             ' Folders are removed innermost first because the
                                             ' non-recursive Delete fails on a folder that still
                                             ' holds one.
-                                            Directory.Delete(Path.Combine(Path.GetDirectoryName(sTempDir), "xl", "worksheets"))
+                                            Directory.Delete(Path.Combine(Path.GetDirectoryName(sTempCopy), "xl", "worksheets"))
                                         Catch
                                         End Try
                                         Try
-                                            Directory.Delete(Path.Combine(Path.GetDirectoryName(sTempDir), "xl"))
+                                            Directory.Delete(Path.Combine(Path.GetDirectoryName(sTempCopy), "xl"))
                                         Catch
 
                                         End Try
                                         Try
-                                            System.IO.File.Delete(sTempDir)
+                                            System.IO.File.Delete(sTempCopy)
 
                                         Catch
 

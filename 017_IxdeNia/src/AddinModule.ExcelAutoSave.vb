@@ -32,7 +32,7 @@ Partial Public Class AddinModule
     ''' </summary>
     Private Shared Sub AutoSaveExcelWorkbook(ByRef oEDoc As Excel.Workbook)
 
-        Dim ln As Integer
+        Dim lTrackRef As Integer
 
         Dim sPath As String = String.Empty
         Dim bIsLocal As Boolean = False
@@ -116,9 +116,9 @@ Partial Public Class AddinModule
                 'AUDIT
                 oProperty = oProperties.Item("EvlavelTrackReference")
 
-                ' If the property is missing or unreadable, ln stays 0 and that is what the query
+                ' If the property is missing or unreadable, lTrackRef stays 0 and that is what the query
                 ' receives as the track reference.
-                ln = oProperty.Value
+                lTrackRef = oProperty.Value
             Catch
             Finally
                 If oProperty IsNot Nothing Then
@@ -181,7 +181,7 @@ Partial Public Class AddinModule
                 End If
 
                 Dim oPTrackReference As OleDb.OleDbParameter = New OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)
-                oPTrackReference.Value = ln
+                oPTrackReference.Value = lTrackRef
 
                 Dim oPVersion As OleDb.OleDbParameter = New OleDb.OleDbParameter("Version", OleDb.OleDbType.Integer)
                 ' Version 0 is sent as the parameter value; the version used below is read back
@@ -195,7 +195,7 @@ Partial Public Class AddinModule
                 ' A missing table or row throws, and the Catch below marks the workbook unsaved.
                 With oDS.Tables(0).Rows(0)
                     sNetworkPath = .Item("FilePath").ToString().Trim()
-                    nRetrievedTrackReference = ln
+                    nRetrievedTrackReference = lTrackRef
                     nRetrievedVersion = .Item("RetrievedVersion")
                 End With
             Catch
@@ -313,7 +313,7 @@ Partial Public Class AddinModule
 
                 ' bSuccess is the only success signal checked here; a False value leaves the
                 ' backup on disk.
-                NetworkSecurity.FileSaveNewVersion(ln, sNetworkPath, sSourceBackupPath, LogonHandler.sHandler, "Auto Saved for " & LogonHandler.sHandler, bSuccess)
+                NetworkSecurity.FileSaveNewVersion(lTrackRef, sNetworkPath, sSourceBackupPath, LogonHandler.sHandler, "Auto Saved for " & LogonHandler.sHandler, bSuccess)
 
                 If bSuccess Then
                     Try

@@ -203,15 +203,15 @@ Friend Class Globals
                 Catch
                 End Try
             End If
-            Dim FileNames2 As IEnumerable(Of String) = DirectoryEnumerateFiles(sPath)
-            Dim FilenameList2 As New List(Of String)
+            Dim FolderFileNames As IEnumerable(Of String) = DirectoryEnumerateFiles(sPath)
+            Dim FolderFileNameList As New List(Of String)
             Dim nFileIndex As Integer
-            For nFileIndex = 0 To FileNames2.Count - 1
-                FilenameList2.Add(FileNames2(nFileIndex))
+            For nFileIndex = 0 To FolderFileNames.Count - 1
+                FolderFileNameList.Add(FolderFileNames(nFileIndex))
             Next
-            For nFileIndex = 0 To FilenameList2.Count - 1
+            For nFileIndex = 0 To FolderFileNameList.Count - 1
                 Try
-                    DeleteFileHard(FilenameList2(nFileIndex))
+                    DeleteFileHard(FolderFileNameList(nFileIndex))
                 Catch ex As Exception
                 End Try
             Next

@@ -272,9 +272,9 @@ Partial Class Globals
 
             ' Takes the 7 characters as found, so the case-sensitive Replace below matches them
             ' even if the path uses a different case.
-            Dim sUser As String = s.Substring(s.IndexOf("\Local\", 0, StringComparison.CurrentCultureIgnoreCase), 7)
+            Dim sLocal As String = s.Substring(s.IndexOf("\Local\", 0, StringComparison.CurrentCultureIgnoreCase), 7)
 
-            s = s.Replace(sUser, "\Roaming\")
+            s = s.Replace(sLocal, "\Roaming\")
             Try
 
                 'just a precaution, in case there is a lot more data than I realise, but start with the immediate folders under  

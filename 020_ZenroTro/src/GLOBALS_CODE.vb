@@ -257,13 +257,13 @@ Partial Class Globals
         ' Create a NEW Temporary Folder as a sub-Folder of EvlavelTempFolderPath (set above)
         ' Typically this will be of the type C:\Users\[User]\AppData\Local\Evlavel\[appname.exe]\TEMP\414179c7d5e14c03bfb41cf560014c12
 
-        Dim s0 As String
+        Dim sTempFolderPath As String
         Dim s As String
         Dim sNew As String
 
-        s0 = EvlavelTempFolderPath
+        sTempFolderPath = EvlavelTempFolderPath
 
-        s = s0
+        s = sTempFolderPath
 
         ' When the temp path lies under AppData\Local, the matching AppData\Roaming\Evlavel\<run
         ' name>\Temp is swept too. All its subfolders are deleted on every call, whatever bClear
@@ -318,7 +318,7 @@ Partial Class Globals
                 Dim i As Integer
                 Dim c As Integer
                 Dim arrFolders() As String
-                arrFolders = System.IO.Directory.GetDirectories(s0)
+                arrFolders = System.IO.Directory.GetDirectories(sTempFolderPath)
                 c = arrFolders.Count
 
                 For i = 0 To c - 1
@@ -337,10 +337,10 @@ Partial Class Globals
         End If
 
 
-        If String.IsNullOrEmpty(s0) Then Return ""
+        If String.IsNullOrEmpty(sTempFolderPath) Then Return ""
 
         ' Guid.ToString gives 36 characters; removing the four hyphens leaves 32 hex digits.
-        sNew = IO.Path.Combine(s0, System.Guid.NewGuid.ToString.Replace("-", ""))
+        sNew = IO.Path.Combine(sTempFolderPath, System.Guid.NewGuid.ToString.Replace("-", ""))
 
         Try
             IO.Directory.CreateDirectory(sNew)

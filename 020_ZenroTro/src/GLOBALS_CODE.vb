@@ -457,24 +457,24 @@ Partial Class Globals
             Return Nothing
         End If
 
-        Dim iLoc1 As Integer = sSearchText.IndexOf("""") ' First quote
-        Dim iLoc2 As Integer
+        Dim iFirstQuote As Integer = sSearchText.IndexOf("""") ' First quote
+        Dim iSecondQuote As Integer
         Dim sStart As String
         Dim sEnd As String
-        Do Until iLoc1 = -1
+        Do Until iFirstQuote = -1
 
-            iLoc2 = sSearchText.IndexOf("""", iLoc1 + 1) ' Second quote
-            If iLoc2 = -1 Then Exit Do
+            iSecondQuote = sSearchText.IndexOf("""", iFirstQuote + 1) ' Second quote
+            If iSecondQuote = -1 Then Exit Do
             ' Spaces inside the quotes become a marker so the split below keeps the phrase; the
             ' marker turns back into spaces at the end. Input that already contains ***SP*** gets
             ' spaces there as well.
-            sStart = sSearchText.Substring(0, iLoc1 + 1) & sSearchText.Substring(iLoc1 + 1, iLoc2 - iLoc1 - 1).Replace(" ", "***SP***")
-            sEnd = sSearchText.Substring(iLoc2)
+            sStart = sSearchText.Substring(0, iFirstQuote + 1) & sSearchText.Substring(iFirstQuote + 1, iSecondQuote - iFirstQuote - 1).Replace(" ", "***SP***")
+            sEnd = sSearchText.Substring(iSecondQuote)
             ' The closing quote sits at sStart.Length in the rebuilt string, so the next search
             ' starts just after it.
-            iLoc2 = sStart.Length
+            iSecondQuote = sStart.Length
             sSearchText = sStart & sEnd
-            iLoc1 = sSearchText.IndexOf("""", iLoc2 + 1)
+            iFirstQuote = sSearchText.IndexOf("""", iSecondQuote + 1)
         Loop
         sSearchText = sSearchText.Replace("""", " ")
 

@@ -448,7 +448,7 @@ Partial Class Globals
 
         Dim sArray() As String
         Dim i As Integer
-        Dim sW As List(Of String) = New List(Of String)
+        Dim lSearchStrings As List(Of String) = New List(Of String)
 
         If String.IsNullOrEmpty(sSearchText) Then
             Return Nothing
@@ -485,10 +485,10 @@ Partial Class Globals
             ' Consecutive spaces give empty pieces, which are skipped.
             If String.IsNullOrEmpty(sSearchText) Then Continue For
             If sSearchText.Trim = "" Then Continue For
-            sW.Add(sSearchText.Replace("***SP***", " "))
+            lSearchStrings.Add(sSearchText.Replace("***SP***", " "))
         Next
 
-        Return sW
+        Return lSearchStrings
 
     End Function
     ''' <summary>

@@ -385,10 +385,10 @@ Partial Class Globals
 
         Next
 
-        Dim sFolders2 = IO.Directory.EnumerateDirectories(sPath)
+        Dim sFolders = IO.Directory.EnumerateDirectories(sPath)
         Dim lFolders As New List(Of String)
-        For f = 0 To sFolders2.Count - 1
-            lFolders.Add(sFolders2(f))
+        For f = 0 To sFolders.Count - 1
+            lFolders.Add(sFolders(f))
         Next
         For f = 0 To lFolders.Count - 1
             Try

@@ -432,7 +432,7 @@ Partial Class Globals
         sOriginal = sOriginal.Replace(vbLf, "**newline**")
         sOriginal = sOriginal.Replace(ChrW(161), " ")
 
-        sOriginal = (System.Web.HttpUtility.HtmlEncode(sOriginal)).ToString
+        sOriginal = System.Web.HttpUtility.HtmlEncode(sOriginal)
 
         sOriginal = sOriginal.Replace("**newline**", "<BR>")
         Return sOriginal

@@ -159,15 +159,15 @@ Public Class NSIManageHandler
         oParamMatter.Value = sMatter
         Dim parameters() As OleDb.OleDbParameter = {oParamMatter}
 
-        Dim KHD2 As GalvoNix.KHData = Nothing
+        Dim oKHD As GalvoNix.KHData = Nothing
         Try
-            KHD2 = NetworkSecurity.GetKHD
+            oKHD = NetworkSecurity.GetKHD
         Catch
         End Try
         Try
-            If KHD2 IsNot Nothing Then
+            If oKHD IsNot Nothing Then
 
-                oDS = KHD2.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetIManageMatterAndClientNumber]", parameters, False)
+                oDS = oKHD.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetIManageMatterAndClientNumber]", parameters, False)
             End If
         Catch
         End Try
@@ -185,13 +185,13 @@ Public Class NSIManageHandler
 
         End If
         ' The connection is closed and disposed whether or not the query succeeded.
-        If KHD2 IsNot Nothing Then
+        If oKHD IsNot Nothing Then
             Try
-                KHD2.CloseConnection()
+                oKHD.CloseConnection()
             Catch
             End Try
             Try
-                KHD2.Dispose()
+                oKHD.Dispose()
             Catch
             End Try
         End If
@@ -540,7 +540,7 @@ Public Class NSIManageHandler
         Dim sIMLocation As String = ""
         Dim dsTR As DataSet = Nothing
         Dim drTR As DataRow = Nothing
-        Dim KHD2 As GalvoNix.KHData = Nothing
+        Dim oKHD As GalvoNix.KHData = Nothing
 
         sPath = ""
         sIMatter = ""
@@ -558,14 +558,14 @@ Public Class NSIManageHandler
                 oParam.Value = CInt(sTrackReference)
                 Dim params() As OleDb.OleDbParameter = {oParam}
                 Try
-                    KHD2 = NetworkSecurity.GetKHD
+                    oKHD = NetworkSecurity.GetKHD
                 Catch
                 End Try
                 dsTR = Nothing
                 drTR = Nothing
                 Try
-                    If KHD2 IsNot Nothing Then
-                        dsTR = KHD2.FillDataSetWithoutTransaction("[dbo].[ky_NETSPIMGetDocInfo]", params, True)
+                    If oKHD IsNot Nothing Then
+                        dsTR = oKHD.FillDataSetWithoutTransaction("[dbo].[ky_NETSPIMGetDocInfo]", params, True)
                         ' Rows(0) throws when the procedure returns no rows. drTR then stays
                         ' Nothing, sPath stays empty and the method returns "".
                         drTR = dsTR.Tables(0).Rows(0)
@@ -603,12 +603,12 @@ Public Class NSIManageHandler
                     End If
                 Catch ex As Exception
                 End Try
-                If KHD2 IsNot Nothing Then
+                If oKHD IsNot Nothing Then
                     Try
-                        KHD2.Dispose()
+                        oKHD.Dispose()
                     Catch
                     End Try
-                    KHD2 = Nothing
+                    oKHD = Nothing
                 End If
                 Dim bFound = False
                 ' The source file must exist even for a document that already has an ID, because
@@ -637,24 +637,24 @@ Public Class NSIManageHandler
                     End Try
                     dsTR = Nothing
                 End If
-                If KHD2 IsNot Nothing Then
+                If oKHD IsNot Nothing Then
                     Try
-                        KHD2.Dispose()
+                        oKHD.Dispose()
                     Catch
                     End Try
-                    KHD2 = Nothing
+                    oKHD = Nothing
                 End If
 
                 Return ""
             End Try
 
         End If
-        If KHD2 IsNot Nothing Then
+        If oKHD IsNot Nothing Then
             Try
-                KHD2.Dispose()
+                oKHD.Dispose()
             Catch
             End Try
-            KHD2 = Nothing
+            oKHD = Nothing
         End If
 
         ' Already filed, so the stored ID is returned and nothing is filed.
@@ -787,16 +787,16 @@ Public Class NSIManageHandler
             Return ""
         End If
         If sTrackReference <> "" Then
-            If Not KHD2 Is Nothing Then
+            If Not oKHD Is Nothing Then
                 Try
-                    KHD2.Dispose()
+                    oKHD.Dispose()
                 Catch
                 End Try
 
             End If
 
             Try
-                KHD2 = NetworkSecurity.GetKHD
+                oKHD = NetworkSecurity.GetKHD
             Catch
             End Try
             Dim oParam As New OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)
@@ -806,18 +806,18 @@ Public Class NSIManageHandler
             Dim Params() As OleDb.OleDbParameter = {oParam, oParam1}
 
             Try
-                If Not KHD2 Is Nothing Then
+                If Not oKHD Is Nothing Then
                     ' A database error here reaches the caller even though the document has
                     ' already been filed.
-                    KHD2.ExecuteNonQuery("[dbo].[ky_NETSPStoreIMTrackRef]", Params, False)
+                    oKHD.ExecuteNonQuery("[dbo].[ky_NETSPStoreIMTrackRef]", Params, False)
                 End If
             Finally
-                If Not KHD2 Is Nothing Then
+                If Not oKHD Is Nothing Then
                     Try
-                        KHD2.Dispose()
+                        oKHD.Dispose()
                     Catch
                     End Try
-                    KHD2 = Nothing
+                    oKHD = Nothing
                 End If
             End Try
         End If

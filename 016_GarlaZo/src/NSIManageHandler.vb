@@ -764,25 +764,25 @@ Public Class NSIManageHandler
         End Try
         Dim sProfileType As String = ""
         sProfileType = SetProfileType(sExt)
-        Dim sExt2 As String
-        Dim sFileName2 As String
+        Dim sIMatterNumber As String
+        Dim sIMatterClient As String
         Try
             ' Split at the last dot: "12345.0001" gives client "12345" and matter number "0001",
             ' and "A.B.C" gives "A.B" and "C".
-            sExt2 = sIMatter.Substring(sIMatter.LastIndexOf(".") + 1)
+            sIMatterNumber = sIMatter.Substring(sIMatter.LastIndexOf(".") + 1)
         Catch ex As Exception
-            sExt2 = ""
+            sIMatterNumber = ""
         End Try
         Try
-            sFileName2 = sIMatter.Substring(0, sIMatter.LastIndexOf("."))
+            sIMatterClient = sIMatter.Substring(0, sIMatter.LastIndexOf("."))
         Catch ex As Exception
-            sFileName2 = sIMatter
+            sIMatterClient = sIMatter
         End Try
         Dim sReturn As String = String.Empty
 
-        ' Argument order matters here: sFileName2 goes in as the client, sExt2 as the matter
-        ' number and sIMLocation as the destination.
-        sReturn = DoStoreFile(sProfileType, sIMClass1, sIMSubClass, sPerson, sFileName2, sExt2, sPath, sIMDocDesc, sIMLocation)
+        ' Argument order matters here: sIMatterClient goes in as the client, sIMatterNumber as the
+        ' matter number and sIMLocation as the destination.
+        sReturn = DoStoreFile(sProfileType, sIMClass1, sIMSubClass, sPerson, sIMatterClient, sIMatterNumber, sPath, sIMDocDesc, sIMLocation)
         If sReturn = "" Then
             Return ""
         End If

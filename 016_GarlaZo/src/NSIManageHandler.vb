@@ -219,7 +219,7 @@ Public Class NSIManageHandler
         Dim wrkFolder As String = String.Empty
         Dim responseFile As String = String.Empty
         Dim oProcesses() As System.Diagnostics.Process = Nothing
-        Dim gopro As System.Diagnostics.Process = Nothing
+        Dim oCurrentProcess As System.Diagnostics.Process = Nothing
         Try
             If System.IO.File.Exists(sImanageHandler32) = False Then
                 Return String.Empty
@@ -228,10 +228,10 @@ Public Class NSIManageHandler
             Return String.Empty
         End Try
         Try
-            gopro = System.Diagnostics.Process.GetCurrentProcess
+            oCurrentProcess = System.Diagnostics.Process.GetCurrentProcess
         Catch
         End Try
-        If gopro IsNot Nothing Then
+        If oCurrentProcess IsNot Nothing Then
             Try
                 oProcesses = System.Diagnostics.Process.GetProcessesByName("IMHandler32")
             Catch
@@ -242,7 +242,7 @@ Public Class NSIManageHandler
                 ' first. WaitForExit has no timeout, so a handler that never ends blocks this call
                 ' indefinitely. Handlers in other sessions are not waited on.
                 For Each myProcess In oProcesses
-                    If myProcess.SessionId = gopro.SessionId Then
+                    If myProcess.SessionId = oCurrentProcess.SessionId Then
                         myProcess.WaitForExit()
                         Try
                             myProcess.Dispose()
@@ -381,7 +381,7 @@ Public Class NSIManageHandler
         Dim wrkFolder As String = String.Empty
         Dim responseFile As String = String.Empty
         Dim oProcesses() As System.Diagnostics.Process = Nothing
-        Dim gopro As System.Diagnostics.Process = Nothing
+        Dim oCurrentProcess As System.Diagnostics.Process = Nothing
         Try
             If System.IO.File.Exists(sImanageHandler32) = False Then
                 Return String.Empty
@@ -390,17 +390,17 @@ Public Class NSIManageHandler
             Return String.Empty
         End Try
         Try
-            gopro = System.Diagnostics.Process.GetCurrentProcess
+            oCurrentProcess = System.Diagnostics.Process.GetCurrentProcess
         Catch
         End Try
-        If gopro IsNot Nothing Then
+        If oCurrentProcess IsNot Nothing Then
             Try
                 oProcesses = System.Diagnostics.Process.GetProcessesByName("IMHandler32")
             Catch
             End Try
             If oProcesses IsNot Nothing Then
                 For Each myProcess In oProcesses
-                    If myProcess.SessionId = gopro.SessionId Then
+                    If myProcess.SessionId = oCurrentProcess.SessionId Then
                         myProcess.WaitForExit()
                         Try
                             myProcess.Dispose()
@@ -840,7 +840,7 @@ Public Class NSIManageHandler
         Dim wrkFolder As String = String.Empty
         Dim responseFile As String = String.Empty
         Dim oProcesses() As System.Diagnostics.Process = Nothing
-        Dim gopro As System.Diagnostics.Process = Nothing
+        Dim oCurrentProcess As System.Diagnostics.Process = Nothing
         Try
             If System.IO.File.Exists(sImanageHandler32) = False Then
                 Return String.Empty
@@ -849,17 +849,17 @@ Public Class NSIManageHandler
             Return String.Empty
         End Try
         Try
-            gopro = System.Diagnostics.Process.GetCurrentProcess
+            oCurrentProcess = System.Diagnostics.Process.GetCurrentProcess
         Catch
         End Try
-        If gopro IsNot Nothing Then
+        If oCurrentProcess IsNot Nothing Then
             Try
                 oProcesses = System.Diagnostics.Process.GetProcessesByName("IMHandler32")
             Catch
             End Try
             If oProcesses IsNot Nothing Then
                 For Each myProcess In oProcesses
-                    If myProcess.SessionId = gopro.SessionId Then
+                    If myProcess.SessionId = oCurrentProcess.SessionId Then
                         myProcess.WaitForExit()
                         Try
                             myProcess.Dispose()

@@ -727,12 +727,12 @@ Public Class NSIManageHandler
             End Try
         End If
 
-        Dim sIMClass1 As String = sIMClass
+        Dim sIMClassToUse As String = sIMClass
 
         Dim bIsDocClassExist As Boolean = False
         ' The record's IMCLASS is kept only if it appears among the class folders.
         For Each oClassFolder As cIManageClassFolder In cIManageClassFolder.ListIManageClassFolders
-            If oClassFolder.IManageClass = sIMClass1 Then
+            If oClassFolder.IManageClass = sIMClassToUse Then
                 bIsDocClassExist = True
                 Exit For
             End If
@@ -744,13 +744,13 @@ Public Class NSIManageHandler
             ' stop at a match, so the last such entry wins. If there is none, "DOC" is used.
             For Each imanageClass In cIManageClassReference.ListIManageClassReferences()
                 If imanageClass.EvlavelClass = String.Empty Then
-                    sIMClass1 = imanageClass.IManageClass
+                    sIMClassToUse = imanageClass.IManageClass
                     bIsDocClassExist = True
                 End If
             Next
         End If
         If bIsDocClassExist = False Then
-            sIMClass1 = "DOC"
+            sIMClassToUse = "DOC"
         End If
         Dim sPerson As String = System.Environment.UserName
         Dim sExt As String
@@ -782,7 +782,7 @@ Public Class NSIManageHandler
 
         ' Argument order matters here: sIMatterClient goes in as the client, sIMatterNumber as the
         ' matter number and sIMLocation as the destination.
-        sReturn = DoStoreFile(sProfileType, sIMClass1, sIMSubClass, sPerson, sIMatterClient, sIMatterNumber, sPath, sIMDocDesc, sIMLocation)
+        sReturn = DoStoreFile(sProfileType, sIMClassToUse, sIMSubClass, sPerson, sIMatterClient, sIMatterNumber, sPath, sIMDocDesc, sIMLocation)
         If sReturn = "" Then
             Return ""
         End If

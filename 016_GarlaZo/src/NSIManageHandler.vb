@@ -153,7 +153,7 @@ Public Class NSIManageHandler
         sIManageMatter = String.Empty
         Dim sIManageClient As String = "" 'deprecated
         Dim sIManageMatterNumber As String = ""
-        Dim sIManageMatter2 As String = ""
+        Dim sFoundIManageMatter As String = ""
         Dim oDS As DataSet = Nothing
         Dim oParamMatter As New OleDb.OleDbParameter("matter", OleDb.OleDbType.VarChar, 20)
         oParamMatter.Value = sMatter
@@ -175,7 +175,7 @@ Public Class NSIManageHandler
             If oDS.Tables.Count > 0 AndAlso oDS.Tables(0).Rows.Count > 0 Then
                 sIManageClient = oDS.Tables(0).Rows(0)("IManageClient").ToString
                 sIManageMatterNumber = oDS.Tables(0).Rows(0)("IManageMatterNumber").ToString
-                sIManageMatter2 = oDS.Tables(0).Rows(0)("IManageMatter").ToString
+                sFoundIManageMatter = oDS.Tables(0).Rows(0)("IManageMatter").ToString
             End If
             Try
                 oDS.Dispose()
@@ -195,10 +195,10 @@ Public Class NSIManageHandler
             Catch
             End Try
         End If
-        If String.IsNullOrEmpty(sIManageMatter2) Then
+        If String.IsNullOrEmpty(sFoundIManageMatter) Then
             Return False
         End If
-        sIManageMatter = sIManageMatter2
+        sIManageMatter = sFoundIManageMatter
         Return True
     End Function
 

@@ -636,7 +636,7 @@ SkipImpersonationFinal:
         End If
 
         'try to get the file path
-        Dim sMatterFolder As String = String.Empty
+        Dim sBlobName As String = String.Empty
         Dim sFilePath As String = String.Empty
         Dim sFileType As String = String.Empty
 
@@ -673,7 +673,7 @@ SkipImpersonationFinal:
                     ' of the stored path. For example, "ABC", 4567 and a path ending ".docx" give
                     ' "ABC\4567.docx". An older version with RetrievedVersion 2 gives
                     ' "ABC\4567_V2.docx" and is looked up in the versions folder.
-                    sMatterFolder = nowRow("MatterUniqueID").ToString.Trim + "\" + nowRow("TrackReference").ToString.Trim
+                    sBlobName = nowRow("MatterUniqueID").ToString.Trim + "\" + nowRow("TrackReference").ToString.Trim
                     sFileType = nowRow("Type").ToString.Trim.ToLower
 
                     Dim bIsCurrent As Boolean = True
@@ -683,9 +683,9 @@ SkipImpersonationFinal:
                     End If
 
                     If bIsCurrent Then
-                        sMatterFolder += IO.Path.GetExtension(sFilePath)
+                        sBlobName += IO.Path.GetExtension(sFilePath)
                     Else
-                        sMatterFolder += "_V" + nowRow("RetrievedVersion").ToString.Trim + IO.Path.GetExtension(sFilePath)
+                        sBlobName += "_V" + nowRow("RetrievedVersion").ToString.Trim + IO.Path.GetExtension(sFilePath)
                         bIsOldVersion = True
                     End If
 
@@ -713,16 +713,16 @@ SkipImpersonationFinal:
         ' falls through to the network path.
         If String.IsNullOrEmpty(sFileType) = False AndAlso sFileType <> "fol" AndAlso Globals.UseAzureBlobStorage Then
             'now see if we have azure
-            If String.IsNullOrEmpty(sMatterFolder) Then
+            If String.IsNullOrEmpty(sBlobName) Then
                 Return Nothing
             End If
 
             Dim oReUp As System.Uri = Nothing
             Dim oFCResA As AzureResult = Nothing
             If bIsOldVersion Then
-                oFCResA = AzureFunctions.GetAzureDocumentURI(sMatterFolder, Globals.AzureBlobStorageClientVersionsFolder, nMinutes, oReUp)
+                oFCResA = AzureFunctions.GetAzureDocumentURI(sBlobName, Globals.AzureBlobStorageClientVersionsFolder, nMinutes, oReUp)
             Else
-                oFCResA = AzureFunctions.GetAzureDocumentURI(sMatterFolder, Globals.AzureBlobStorageClientFolder, nMinutes, oReUp)
+                oFCResA = AzureFunctions.GetAzureDocumentURI(sBlobName, Globals.AzureBlobStorageClientFolder, nMinutes, oReUp)
             End If
 
             If oFCResA.ErrorCode = AzureResult.AzureResultCode.Success Then

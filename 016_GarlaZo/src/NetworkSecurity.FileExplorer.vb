@@ -872,7 +872,7 @@ SkipImpersonationFinal:
                 Dim oFCResA As AzureResult = Nothing
 
                 'if we want azure
-                Dim FileCheck As Date = AzureFunctions.GetDocumentFileTime(sMatterFolder, Globals.AzureBlobStorageBriefMirrors, AzureFunctions.FileTimeValue.LastWriteTimeUTC, oFCResA)
+                Dim dMirrorLastWriteTime As Date = AzureFunctions.GetDocumentFileTime(sMatterFolder, Globals.AzureBlobStorageBriefMirrors, AzureFunctions.FileTimeValue.LastWriteTimeUTC, oFCResA)
                 ' A failed or missing time lookup on either blob returns Nothing instead of
                 ' falling back to the network path.
                 If oFCResA Is Nothing Then
@@ -884,7 +884,7 @@ SkipImpersonationFinal:
                 End If
 
                 oFCResA = Nothing
-                Dim FileCheck2 As Date = AzureFunctions.GetDocumentFileTime(sFilePath, Globals.AzureBlobStorageClientFolder, AzureFunctions.FileTimeValue.LastWriteTimeUTC, oFCResA)
+                Dim dNativeLastWriteTime As Date = AzureFunctions.GetDocumentFileTime(sFilePath, Globals.AzureBlobStorageClientFolder, AzureFunctions.FileTimeValue.LastWriteTimeUTC, oFCResA)
                 If oFCResA Is Nothing Then
                     Return Nothing
                 End If
@@ -895,7 +895,7 @@ SkipImpersonationFinal:
                 ' native blob. A stale preview is returned only when bPreviewOnly is set.
                 ' Otherwise oReUp stays Nothing, and the Success result from the time check makes
                 ' the method return Nothing.
-                If FileCheck >= FileCheck2 Then
+                If dMirrorLastWriteTime >= dNativeLastWriteTime Then
 
                     ' The preview link lifetime is fixed at 5 minutes, whatever the caller uses
                     ' elsewhere.

@@ -717,16 +717,16 @@ SkipImpersonationFinal:
                 Return Nothing
             End If
 
-            Dim oReUp As System.Uri = Nothing
+            Dim oDocumentURI As System.Uri = Nothing
             Dim oFCResA As AzureResult = Nothing
             If bIsOldVersion Then
-                oFCResA = AzureFunctions.GetAzureDocumentURI(sBlobName, Globals.AzureBlobStorageClientVersionsFolder, nMinutes, oReUp)
+                oFCResA = AzureFunctions.GetAzureDocumentURI(sBlobName, Globals.AzureBlobStorageClientVersionsFolder, nMinutes, oDocumentURI)
             Else
-                oFCResA = AzureFunctions.GetAzureDocumentURI(sBlobName, Globals.AzureBlobStorageClientFolder, nMinutes, oReUp)
+                oFCResA = AzureFunctions.GetAzureDocumentURI(sBlobName, Globals.AzureBlobStorageClientFolder, nMinutes, oDocumentURI)
             End If
 
             If oFCResA.ErrorCode = AzureResult.AzureResultCode.Success Then
-                Return oReUp
+                Return oDocumentURI
             End If
         End If
 
@@ -859,7 +859,7 @@ SkipImpersonationFinal:
         If String.IsNullOrEmpty(sFileType) = False AndAlso sFileType <> "fol" Then
 
             If Globals.UseAzureBlobStorage Then
-                Dim oReUp As System.Uri = Nothing
+                Dim oDocumentURI As System.Uri = Nothing
                 'this should expire within 5 minutes
                 If String.IsNullOrEmpty(sFilePath) Then
                     Return Nothing
@@ -893,23 +893,23 @@ SkipImpersonationFinal:
                 End If
                 ' The preview is returned only when its last write time is at least that of the
                 ' native blob. A stale preview is returned only when bPreviewOnly is set.
-                ' Otherwise oReUp stays Nothing, and the Success result from the time check makes
+                ' Otherwise oDocumentURI stays Nothing, and the Success result from the time check makes
                 ' the method return Nothing.
                 If dMirrorLastWriteTime >= dNativeLastWriteTime Then
 
                     ' The preview link lifetime is fixed at 5 minutes, whatever the caller uses
                     ' elsewhere.
-                    oFCResA = AzureFunctions.GetAzureDocumentURI(sMatterFolder, Globals.AzureBlobStorageBriefMirrors, 5, oReUp)
+                    oFCResA = AzureFunctions.GetAzureDocumentURI(sMatterFolder, Globals.AzureBlobStorageBriefMirrors, 5, oDocumentURI)
 
                 ElseIf bPreviewOnly Then
 
 
-                    oFCResA = AzureFunctions.GetAzureDocumentURI(sMatterFolder, Globals.AzureBlobStorageBriefMirrors, 5, oReUp)
+                    oFCResA = AzureFunctions.GetAzureDocumentURI(sMatterFolder, Globals.AzureBlobStorageBriefMirrors, 5, oDocumentURI)
 
                 End If
 
                 If oFCResA.ErrorCode = AzureResult.AzureResultCode.Success Then
-                    Return oReUp
+                    Return oDocumentURI
                 End If
 
             Else

@@ -386,15 +386,15 @@ Public Class DocText
         ' removed later is not noticed until restart.
         If mnOCRExeExists = 0 Then
             'Get the folder of this assembly - which should be the LANNEVAN.EXE FOLDER as well!!!
-            Dim sPoseDLLFile As String = String.Empty
+            Dim sAssemblyLocation As String = String.Empty
             Dim sOCRFolder As String = String.Empty
             Dim sOCRExe As String = String.Empty
             Try
-                sPoseDLLFile = Reflection.Assembly.GetExecutingAssembly.Location
-                If String.IsNullOrEmpty(sPoseDLLFile) = False Then
-                    sPoseDLLFile = System.IO.Path.GetDirectoryName(sPoseDLLFile)
-                    If IO.Directory.Exists(sPoseDLLFile) = True Then
-                        sOCRFolder = sPoseDLLFile
+                sAssemblyLocation = Reflection.Assembly.GetExecutingAssembly.Location
+                If String.IsNullOrEmpty(sAssemblyLocation) = False Then
+                    sAssemblyLocation = System.IO.Path.GetDirectoryName(sAssemblyLocation)
+                    If IO.Directory.Exists(sAssemblyLocation) = True Then
+                        sOCRFolder = sAssemblyLocation
                         sOCRExe = IO.Path.Combine(sOCRFolder, "KHOCR.exe")
                     End If
                 End If

@@ -297,12 +297,12 @@ Public Class DocText
 
         'OK, so we HAVE to know the text for this file!
 
-        Dim oExtensionDialog As DocText = New DocText(sFile, sExtension, sVerboseType, sDocumentText, bShowOptions)
-        oExtensionDialog.ShowDialog()
+        Dim oDocTextDialog As DocText = New DocText(sFile, sExtension, sVerboseType, sDocumentText, bShowOptions)
+        oDocTextDialog.ShowDialog()
         ' Cancelled is False after Save and also when the window is closed with its close button;
         ' in that case DocumentText still holds the text passed in.
-        If oExtensionDialog.Cancelled = False Then sDocumentText = oExtensionDialog.DocumentText
-        oExtensionDialog = Nothing
+        If oDocTextDialog.Cancelled = False Then sDocumentText = oDocTextDialog.DocumentText
+        oDocTextDialog = Nothing
 
     End Sub
 

@@ -34,7 +34,7 @@ Partial Public Class NetworkSecurity
     New OleDbParameter() {New OleDbParameter("TrackReference", OleDbType.Integer),
     New OleDbParameter("Version", OleDbType.Integer)}
             paramList(0).Value = nSourceTrackReference
-            paramList(1).Value = CInt(0)
+            paramList(1).Value = 0
             Try
                 KHD = GetKHD()
             Catch
@@ -467,7 +467,7 @@ Partial Public Class NetworkSecurity
     New OleDbParameter() {New OleDbParameter("TrackReference", OleDbType.Integer),
     New OleDbParameter("Version", OleDbType.Integer)}
         paramList(0).Value = nSourceTrackReference
-        paramList(1).Value = CInt(0)
+        paramList(1).Value = 0
 
 
         Dim KHD As KHData = Nothing

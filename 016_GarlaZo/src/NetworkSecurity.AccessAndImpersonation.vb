@@ -574,12 +574,12 @@ Partial Public Class NetworkSecurity
     ''' 15.
     ''' </summary>
     Friend Shared Function ConvertHResultToHexString(ByVal nHResult As Integer) As String
-        Dim hResult As Long = CType(nHResult, Long)
+        Dim hResult As Long = nHResult
         Dim sHResultHexString As String = String.Empty
         ' The Xor with -&H100000000 clears the upper 32 bits of the sign-extended Long.
         ' Example: -1 becomes 4294967295 and prints as eight digits of index 15.
         If hResult < 0 Then
-            hResult = hResult Xor -CLng(&H100000000)
+            hResult = hResult Xor -&H100000000
         End If
 
         ' Zero skips this loop and is padded to eight zeros. Example: 26 gives the digits for

@@ -222,22 +222,22 @@ Partial Public Class PreviewControl
     ''' 0x00000000.
     ''' </summary>
     Friend Shared Function ConvertHResultToHexString(ByVal nHResult As Integer) As String
-        Dim nHandle As Long = nHResult
+        Dim hResult As Long = nHResult
         Dim sRtn As String = String.Empty
 
-        If nHandle < 0 Then
+        If hResult < 0 Then
             ' Widening to Long sign-extends, so this clears the upper 32 bits: -2147467259 becomes
             ' 2147500037, printed 0x80004005.
-            nHandle = nHandle Xor &HFFFFFFFF00000000
+            hResult = hResult Xor &HFFFFFFFF00000000
         End If
 
-        Do While nHandle > 0
-            Dim nx As Long = nHandle Mod &H10
+        Do While hResult > 0
+            Dim nx As Long = hResult Mod &H10
 
             sRtn = sHexDigits(nx) & sRtn
             ' Removing the digit first leaves an exact multiple of 16 for the division.
-            nHandle -= nx
-            nHandle \= &H10
+            hResult -= nx
+            hResult \= &H10
         Loop
 
         ' Pads to 8 digits, so 255 gives 0x000000 followed by the digits for 15 and 15.

@@ -232,11 +232,11 @@ Partial Public Class PreviewControl
         End If
 
         Do While hResult > 0
-            Dim nx As Long = hResult Mod &H10
+            Dim modulo As Long = hResult Mod &H10
 
-            sRtn = sHexDigits(nx) & sRtn
+            sRtn = sHexDigits(modulo) & sRtn
             ' Removing the digit first leaves an exact multiple of 16 for the division.
-            hResult -= nx
+            hResult -= modulo
             hResult \= &H10
         Loop
 

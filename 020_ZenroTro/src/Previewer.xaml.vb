@@ -20,7 +20,7 @@ Partial Public Class PreviewControl
         'check to see if the file resides locally, if not: copy it to the temp folder from client NAS location
         Dim preview_doc_exists As Boolean
         Dim mobjBrowser As WPFBrowser = Nothing
-        Dim oIEPreview As Object = Nothing
+        Dim oDevExpressViewer As Object = Nothing
         Dim preview_file_downloaded As Boolean = False
         ' Stopping, disabling and dropping the timer makes each preview request run this handler
         ' once. Assigning Nothing to the Handles field also detaches this handler, so a later
@@ -464,8 +464,8 @@ Partial Public Class PreviewControl
                             'Previews files in the iManage IPE Previewer (If the file can be accessed)
                             Try
                                 'Try to preview the file in the iManage IPE
-                                oIEPreview = CreateDevExpressViewer()
-                                oIEPreview.DocumentSource = msPreviewDoc
+                                oDevExpressViewer = CreateDevExpressViewer()
+                                oDevExpressViewer.DocumentSource = msPreviewDoc
                                 blPreviewed = True
                             Catch
                             End Try
@@ -590,8 +590,8 @@ Partial Public Class PreviewControl
                             'Previews files in the iManage IPE Previewer (If the file can be accessed)
                             Try
                                 'Try to preview the file in the iManage IPE
-                                oIEPreview = CreateDevExpressViewer()
-                                oIEPreview.DocumentSource = msPreviewDoc
+                                oDevExpressViewer = CreateDevExpressViewer()
+                                oDevExpressViewer.DocumentSource = msPreviewDoc
                                 blPreviewed = True
                             Catch
                             End Try
@@ -755,10 +755,10 @@ Partial Public Class PreviewControl
                         End If
                         'Try to preview the file in the iManage IPE
                         If NetworkSecurity.FileExists(msPreviewDoc) Then
-                            oIEPreview = CreateDevExpressViewer()
-                            oIEPreview.Margin = New Windows.Thickness(2)
+                            oDevExpressViewer = CreateDevExpressViewer()
+                            oDevExpressViewer.Margin = New Windows.Thickness(2)
                             Try
-                                oIEPreview.DocumentSource = msPreviewDoc
+                                oDevExpressViewer.DocumentSource = msPreviewDoc
                             Catch ex As Exception
                                 ' The exception is matched only by its type name, so any exception
                                 ' class with this name counts. The notice is written to the temp
@@ -778,20 +778,20 @@ Partial Public Class PreviewControl
                                     lsHTML &= vbCrLf & "  </body>"
                                     lsHTML &= vbCrLf & "</html>"
                                     NetworkSecurity.FileWriteAllText(System.IO.Path.Combine(msTempFolder, lsMyPreviewDoc) & ".html", lsHTML, System.Text.Encoding.UTF8)
-                                    ' Clearing oIEPreview sends control to the Else branch below,
+                                    ' Clearing oDevExpressViewer sends control to the Else branch below,
                                     ' which shows the notice instead of adding the viewer.
-                                    oIEPreview = Nothing
+                                    oDevExpressViewer = Nothing
                                 Else
-                                    oIEPreview = Nothing
+                                    oDevExpressViewer = Nothing
                                 End If
                             End Try
                         End If
                     Catch
 
                     End Try
-                    ' A non-null oIEPreview means DocumentSource was accepted. It is added to
+                    ' A non-null oDevExpressViewer means DocumentSource was accepted. It is added to
                     ' gPreview at the end, once no browser exists.
-                    If oIEPreview IsNot Nothing Then
+                    If oDevExpressViewer IsNot Nothing Then
                         sUri = New Uri("about:blank")
                         If mobjBrowser IsNot Nothing Then
                             Try
@@ -865,10 +865,10 @@ Partial Public Class PreviewControl
                     End Try
                 End If
             ElseIf oEvlavelViewer.Visibility <> Visibility.Visible Then
-                If oIEPreview IsNot Nothing Then
+                If oDevExpressViewer IsNot Nothing Then
                     Try
-                        oIEPreview.Margin = New System.Windows.Thickness(1)
-                        gPreview.Children.Add(oIEPreview)
+                        oDevExpressViewer.Margin = New System.Windows.Thickness(1)
+                        gPreview.Children.Add(oDevExpressViewer)
                     Catch ex As Exception
 
                     End Try

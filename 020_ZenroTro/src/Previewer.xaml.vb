@@ -19,7 +19,7 @@ Partial Public Class PreviewControl
     Private Sub mdtPreviewTimer_Tick(sender As Object, e As EventArgs) Handles mdtPreviewTimer.Tick
         'check to see if the file resides locally, if not: copy it to the temp folder from client NAS location
         Dim preview_doc_exists As Boolean
-        Dim mobjBrowser As WPFBrowser = Nothing
+        Dim oBrowser As WPFBrowser = Nothing
         Dim oDevExpressViewer As Object = Nothing
         Dim preview_file_downloaded As Boolean = False
         ' Stopping, disabling and dropping the timer makes each preview request run this handler
@@ -368,8 +368,8 @@ Partial Public Class PreviewControl
                     Case "PDF5", "HTM", "HTML", "XHTML", "JHTML", "ASP", "ASPX", "AXD", "ASX", "ASMX", "ASHX", "JSP", "JSPX", "PL", "PHP", "PHP4", "PHP3", "PHTML", "PY", "RB", "RHTML"
                         'Just try to preview the remote document in the browser or XPS window
                         sUri = New Uri(msPreviewDoc)
-                        mobjBrowser = NewBrowser()
-                        mobjBrowser.Navigate(sUri)
+                        oBrowser = NewBrowser()
+                        oBrowser.Navigate(sUri)
 
                     Case Else
                         Dim blPreviewed As Boolean = False
@@ -408,14 +408,14 @@ Partial Public Class PreviewControl
                             ' The notice is saved next to the temp copy as its full name plus
                             ' ".html", e.g. "report.pdf.html".
                             NetworkSecurity.FileWriteAllText(System.IO.Path.Combine(msTempFolder, lsMyPreviewDoc) & ".html", lsHTML, System.Text.Encoding.UTF8)
-                            mobjBrowser = NewBrowser() 'oWebBrowser
+                            oBrowser = NewBrowser() 'oWebBrowser
                             sUri = New Uri(System.IO.Path.Combine(msTempFolder, lsMyPreviewDoc) & ".html")
                             ' If the notice file cannot be found, the browser shows a blank page
                             ' instead.
                             If Not URIFileExists(sUri) Then
-                                mobjBrowser.Navigate("about:blank")
+                                oBrowser.Navigate("about:blank")
                             Else
-                                mobjBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
+                                oBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
                             End If
                             ' Returns before the final steps, so tbDocumentName is not updated and
                             ' no focus is given.
@@ -449,13 +449,13 @@ Partial Public Class PreviewControl
                             ' Setting sUri to "about:blank" keeps the focus step at the end from
                             ' running.
                             sUri = New Uri("about:blank")
-                            If mobjBrowser IsNot Nothing Then
+                            If oBrowser IsNot Nothing Then
                                 Try
-                                    mobjBrowser.Dispose()
+                                    oBrowser.Dispose()
                                 Catch
 
                                 End Try
-                                mobjBrowser = Nothing
+                                oBrowser = Nothing
                             End If
                         End If
                         ' This check is separate from the one above it. Because AdobePreviewer
@@ -470,13 +470,13 @@ Partial Public Class PreviewControl
                             Catch
                             End Try
                             sUri = New Uri("about:blank")
-                            If mobjBrowser IsNot Nothing Then
+                            If oBrowser IsNot Nothing Then
                                 Try
-                                    mobjBrowser.Dispose()
+                                    oBrowser.Dispose()
                                 Catch
 
                                 End Try
-                                mobjBrowser = Nothing
+                                oBrowser = Nothing
                             End If
                         End If
                         ' Fallback: the temp copy is shown if it exists. Otherwise the browser
@@ -492,14 +492,14 @@ Partial Public Class PreviewControl
                                 If Path.GetExtension(sUri.LocalPath) = ".xps" Then
                                     FindInDocViewer(sUri.LocalPath)
                                 Else
-                                    mobjBrowser = NewBrowser()
-                                    mobjBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
+                                    oBrowser = NewBrowser()
+                                    oBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
                                 End If
                             Else
                                 ' Reached when the download left no temp copy.
-                                mobjBrowser = NewBrowser() 'oWebBrowser
+                                oBrowser = NewBrowser() 'oWebBrowser
                                 sUri = New Uri(msPreviewDoc)
-                                mobjBrowser.Navigate(sUri)
+                                oBrowser.Navigate(sUri)
                             End If
                         End If
                 End Select
@@ -510,8 +510,8 @@ Partial Public Class PreviewControl
                     Case "PDF5", "HTM", "HTML", "XHTML", "JHTML", "ASP", "ASPX", "AXD", "ASX", "ASMX", "ASHX", "JSP", "JSPX", "PL", "PHP", "PHP4", "PHP3", "PHTML", "PY", "RB", "RHTML"
                         'Just try to preview the remote document in the browser or XPS window
                         sUri = New Uri(msPreviewDoc)
-                        mobjBrowser = NewBrowser() 'oWebBrowser
-                        mobjBrowser.Navigate(sUri)
+                        oBrowser = NewBrowser() 'oWebBrowser
+                        oBrowser.Navigate(sUri)
                     Case Else
                         Dim blPreviewed As Boolean = False
                         If lsPreviewDocExt = "PDF" And Not LanneVan.Pose.IsValidPDF(msPreviewDoc, String.Empty) Then
@@ -543,12 +543,12 @@ Partial Public Class PreviewControl
                             "  </body>" & vbCrLf & _
                             "</html>"
                             NetworkSecurity.FileWriteAllText(System.IO.Path.Combine(msTempFolder, lsMyPreviewDoc) & ".html", lsHTML, System.Text.Encoding.UTF8)
-                            mobjBrowser = NewBrowser() 'oWebBrowser
+                            oBrowser = NewBrowser() 'oWebBrowser
                             sUri = New Uri(System.IO.Path.Combine(msTempFolder, lsMyPreviewDoc) & ".html")
                             If Not URIFileExists(sUri) Then
-                                mobjBrowser.Navigate("about:blank")
+                                oBrowser.Navigate("about:blank")
                             Else
-                                mobjBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
+                                oBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
                             End If
                             Exit Sub
                         ElseIf lsPreviewDocExt = "PDF" And AdobePreviewer = "Evlavel" Then
@@ -577,13 +577,13 @@ Partial Public Class PreviewControl
                                 KHPDFViewer.LogPreviewError(lsEMsg, ex)
                             End Try
                             sUri = New Uri("about:blank")
-                            If mobjBrowser IsNot Nothing Then
+                            If oBrowser IsNot Nothing Then
                                 Try
-                                    mobjBrowser.Dispose()
+                                    oBrowser.Dispose()
                                 Catch
 
                                 End Try
-                                mobjBrowser = Nothing
+                                oBrowser = Nothing
                             End If
                         End If
                         If lsPreviewDocExt = "PDF" And AdobePreviewer = "DevExpress" And HasDevExpressViewer Then
@@ -596,13 +596,13 @@ Partial Public Class PreviewControl
                             Catch
                             End Try
                             sUri = New Uri("about:blank")
-                            If mobjBrowser IsNot Nothing Then
+                            If oBrowser IsNot Nothing Then
                                 Try
-                                    mobjBrowser.Dispose()
+                                    oBrowser.Dispose()
                                 Catch
 
                                 End Try
-                                mobjBrowser = Nothing
+                                oBrowser = Nothing
                             End If
                         End If
                         If Not blPreviewed Then
@@ -611,13 +611,13 @@ Partial Public Class PreviewControl
                                 If Path.GetExtension(sUri.LocalPath) = ".xps" Then
                                     FindInDocViewer(sUri.LocalPath)
                                 Else
-                                    mobjBrowser = NewBrowser
-                                    mobjBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
+                                    oBrowser = NewBrowser
+                                    oBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
                                 End If
                             Else
-                                mobjBrowser = NewBrowser() 'oWebBrowser
+                                oBrowser = NewBrowser() 'oWebBrowser
                                 sUri = New Uri(msPreviewDoc)
-                                mobjBrowser.Navigate(sUri)
+                                oBrowser.Navigate(sUri)
                             End If
                         End If
                 End Select
@@ -683,12 +683,12 @@ Partial Public Class PreviewControl
                                     "  </body>" & vbCrLf & _
                                     "</html>"
                     NetworkSecurity.FileWriteAllText(System.IO.Path.Combine(msTempFolder, lsMyPreviewDoc) & ".html", lsHTML, System.Text.Encoding.UTF8)
-                    mobjBrowser = NewBrowser() 'oWebBrowser
+                    oBrowser = NewBrowser() 'oWebBrowser
                     sUri = New Uri(System.IO.Path.Combine(msTempFolder, lsMyPreviewDoc) & ".html")
                     If Not URIFileExists(sUri) Then
-                        mobjBrowser.Navigate("about:blank")
+                        oBrowser.Navigate("about:blank")
                     Else
-                        mobjBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
+                        oBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
                     End If
                 ElseIf lsPreviewDocExt = "PDF" And AdobePreviewer = "Evlavel" Then
                     'previews files in the Evlavel Viewer (If it's on the newtwork)
@@ -724,13 +724,13 @@ Partial Public Class PreviewControl
                     ' hidden viewer falls back to GetPreviewDoc.
                     If oEvlavelViewer.Visibility = Visibility.Visible Then
                         sUri = New Uri("about:blank")
-                        If mobjBrowser IsNot Nothing Then
+                        If oBrowser IsNot Nothing Then
                             Try
-                                mobjBrowser.Dispose()
+                                oBrowser.Dispose()
                             Catch
 
                             End Try
-                            mobjBrowser = Nothing
+                            oBrowser = Nothing
                         End If
                     Else
                         ' GetPreviewDoc gets the temp copy of the document as its first argument
@@ -740,8 +740,8 @@ Partial Public Class PreviewControl
                             If Path.GetExtension(sUri.LocalPath) = ".xps" Then
                                 FindInDocViewer(sUri.LocalPath)
                             Else
-                                mobjBrowser = NewBrowser() 'oWebBrowser
-                                mobjBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
+                                oBrowser = NewBrowser() 'oWebBrowser
+                                oBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
                             End If
                         End If
                     End If
@@ -793,13 +793,13 @@ Partial Public Class PreviewControl
                     ' gPreview at the end, once no browser exists.
                     If oDevExpressViewer IsNot Nothing Then
                         sUri = New Uri("about:blank")
-                        If mobjBrowser IsNot Nothing Then
+                        If oBrowser IsNot Nothing Then
                             Try
-                                mobjBrowser.Dispose()
+                                oBrowser.Dispose()
                             Catch
 
                             End Try
-                            mobjBrowser = Nothing
+                            oBrowser = Nothing
                         End If
                     Else
                         sUri = GetPreviewDoc(System.IO.Path.Combine(msTempFolder, lsMyPreviewDoc) & ".html", msPreviewDoc, New Uri("about:blank"))
@@ -807,8 +807,8 @@ Partial Public Class PreviewControl
                             If Path.GetExtension(sUri.LocalPath) = ".xps" Then
                                 FindInDocViewer(sUri.LocalPath)
                             Else
-                                mobjBrowser = NewBrowser() 'oWebBrowser
-                                mobjBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
+                                oBrowser = NewBrowser() 'oWebBrowser
+                                oBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
                             End If
                         End If
                     End If
@@ -827,24 +827,24 @@ Partial Public Class PreviewControl
                             If Path.GetExtension(sUri.LocalPath) = ".xps" Then
                                 FindInDocViewer(sUri.LocalPath)
                             ElseIf Path.GetExtension(sUri.LocalPath).ToLower() = ".pdf" Then
-                                mobjBrowser = NewBrowser()
+                                oBrowser = NewBrowser()
                                 ' A PDF URI is passed to NavigateToPDF as is, without the
                                 ' LocalHostAlias rewrite used elsewhere.
-                                mobjBrowser.NavigateToPDF(sUri.AbsoluteUri, False)
+                                oBrowser.NavigateToPDF(sUri.AbsoluteUri, False)
                             Else
-                                mobjBrowser = NewBrowser()
+                                oBrowser = NewBrowser()
                                 Try
                                     ' A returned path equal to PrepareDocForPreview.png in the
                                     ' system temp folder goes to NavigateToImage. Every other file
                                     ' goes through the LocalHostAlias rewrite.
                                     If sUri.LocalPath = IO.Path.Combine(IO.Path.GetTempPath, "PrepareDocForPreview.png") Then
-                                        mobjBrowser.NavigateToImage(sUri.LocalPath, True)
+                                        oBrowser.NavigateToImage(sUri.LocalPath, True)
                                     Else
-                                        mobjBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
+                                        oBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
                                     End If
                                 Catch ex As Exception
                                     'Timing Issue: They Closed Preview Before we got here: Now we can't navigate.
-                                    mobjBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
+                                    oBrowser.Navigate(sUri.AbsoluteUri.Replace("%23search=", "#search=").Replace(":/", "$/").Replace("file$///", "file://" + LocalHostAlias + "/"))
                                 End Try
                             End If
                         End If
@@ -852,13 +852,13 @@ Partial Public Class PreviewControl
                 End If
             End If
             ' The browser gets focus only when it shows a real page, not "about:blank".
-            If mobjBrowser IsNot Nothing Then
+            If oBrowser IsNot Nothing Then
                 If sUri.ToString <> "about:blank" Then
                     Try
                         ' Invoke runs synchronously on the control's dispatcher. A failure here is
                         ' ignored and does not stop the name from being shown.
                         moDispatcher.Invoke(Sub()
-                                                mobjBrowser.FocusContent()
+                                                oBrowser.FocusContent()
                                             End Sub)
                     Catch ex As Exception
 

@@ -32,18 +32,18 @@ Partial Public Class PreviewControl
     ''' </summary>
     Private Sub CopyDocToTemp()
         Dim bIsCurrent As Boolean
-        Dim moPreviewValues As PreviewValues = Nothing
+        Dim oPreviewValues As PreviewValues = Nothing
         Dim oCurrentThread As Thread = Thread.CurrentThread
         Dim bFileExists As Boolean
         Try
-            moPreviewValues = PreviewValues.ThreadPreviewDataSet(oCurrentThread)
+            oPreviewValues = PreviewValues.ThreadPreviewDataSet(oCurrentThread)
         Catch
         End Try
-        If moPreviewValues IsNot Nothing Then
+        If oPreviewValues IsNot Nothing Then
             Try
                 ' A nonzero track reference means the document is fetched from the store by
                 ' reference and version. Otherwise msPreviewSource is a file path to copy.
-                If moPreviewValues.mnTrackReference <> 0 Then
+                If oPreviewValues.mnTrackReference <> 0 Then
                     bIsCurrent = False
                     moDispatcher.Invoke(New Action(Sub()
                                                        bIsCurrent = oCurrentThread Is PreviewValues.ThreadPreviewDataSet.Item(oCurrentThread).mtThread
@@ -59,18 +59,18 @@ Partial Public Class PreviewControl
                     Try
                         ' Folder creation failures are swallowed here. A missing folder later
                         ' shows up as a missing or zero-length file and takes the not-found path.
-                        If Directory.Exists(Path.GetDirectoryName(moPreviewValues.msPreviewDoc)) = False Then
-                            If Directory.Exists(Path.GetDirectoryName(Path.GetDirectoryName(moPreviewValues.msPreviewDoc))) = False Then
-                                Directory.CreateDirectory(Path.GetDirectoryName(Path.GetDirectoryName(moPreviewValues.msPreviewDoc)))
+                        If Directory.Exists(Path.GetDirectoryName(oPreviewValues.msPreviewDoc)) = False Then
+                            If Directory.Exists(Path.GetDirectoryName(Path.GetDirectoryName(oPreviewValues.msPreviewDoc))) = False Then
+                                Directory.CreateDirectory(Path.GetDirectoryName(Path.GetDirectoryName(oPreviewValues.msPreviewDoc)))
                             End If
-                            Directory.CreateDirectory(Path.GetDirectoryName(moPreviewValues.msPreviewDoc))
+                            Directory.CreateDirectory(Path.GetDirectoryName(oPreviewValues.msPreviewDoc))
                         End If
                         If NetworkSecurity.UseAzureBlobStorage = True Then
                         End If
                     Catch
                     End Try
                     Try
-                        bFileExists = NetworkSecurity.FileExists(moPreviewValues.msPreviewDoc)
+                        bFileExists = NetworkSecurity.FileExists(oPreviewValues.msPreviewDoc)
                         bIsCurrent = False
                         moDispatcher.Invoke(New Action(Sub()
                                                            bIsCurrent = oCurrentThread Is PreviewValues.ThreadPreviewDataSet.Item(oCurrentThread).mtThread
@@ -83,7 +83,7 @@ Partial Public Class PreviewControl
                         ' existing file is previewed.
                         If bFileExists = True Then
                             Try
-                                DeleteFileHard(moPreviewValues.msPreviewDoc)
+                                DeleteFileHard(oPreviewValues.msPreviewDoc)
                                 bFileExists = False
                             Catch
                             End Try
@@ -96,9 +96,9 @@ Partial Public Class PreviewControl
                             Exit Sub
                         End If
                         If bFileExists = False Then
-                            If Directory.Exists(Path.GetDirectoryName(moPreviewValues.msPreviewDoc)) = False Then
+                            If Directory.Exists(Path.GetDirectoryName(oPreviewValues.msPreviewDoc)) = False Then
                                 Try
-                                    Directory.CreateDirectory(Path.GetDirectoryName(moPreviewValues.msPreviewDoc))
+                                    Directory.CreateDirectory(Path.GetDirectoryName(oPreviewValues.msPreviewDoc))
                                 Catch ex As Exception
                                 End Try
                             End If
@@ -120,7 +120,7 @@ Partial Public Class PreviewControl
                             Try
                                 ' The copy's return value is not what decides the outcome. The checks
                                 ' below use existence, nonzero length and file access.
-                                If FastChecks.FastFileCopy(moPreviewValues.mnTrackReference, moPreviewValues.mnVersion, moPreviewValues.msPreviewDoc) = True AndAlso moPreviewValues.msType.ToLower = "oft" Then
+                                If FastChecks.FastFileCopy(oPreviewValues.mnTrackReference, oPreviewValues.mnVersion, oPreviewValues.msPreviewDoc) = True AndAlso oPreviewValues.msType.ToLower = "oft" Then
                                 End If
                             Finally
                                 RemoveHandler NetworkSecurity.StartStopwatch, AddressOf StartStopwatch
@@ -145,11 +145,11 @@ Partial Public Class PreviewControl
                     End If
                     If bIsCurrent = True Then
                         bFileExists = False
-                        bFileExists = NetworkSecurity.FileExists(moPreviewValues.msPreviewDoc)
+                        bFileExists = NetworkSecurity.FileExists(oPreviewValues.msPreviewDoc)
                         If bFileExists = True Then
                             ' A zero-length file counts as missing, for example after a copy that
                             ' wrote nothing.
-                            If NetworkSecurity.FileLength(moPreviewValues.msPreviewDoc) = 0 Then
+                            If NetworkSecurity.FileLength(oPreviewValues.msPreviewDoc) = 0 Then
                                 bFileExists = False
                             End If
                         End If
@@ -168,7 +168,7 @@ Partial Public Class PreviewControl
                         Dim bFileAccess As Boolean = False
                         Dim nPreviewTimerStart As Long = DateTime.Now.Ticks
                         Do Until bFileAccess = True Or TimeSpan.FromTicks(DateTime.Now.Ticks - nPreviewTimerStart).TotalMilliseconds >= 1000
-                            bFileAccess = NetworkSecurity.TryFileAccess(moPreviewValues.msPreviewDoc)
+                            bFileAccess = NetworkSecurity.TryFileAccess(oPreviewValues.msPreviewDoc)
                             If bFileAccess = False Then
                                 Thread.Sleep(50)
                             End If
@@ -194,7 +194,7 @@ Partial Public Class PreviewControl
                             mnPreviewTrackReference = 0
                             ' An "about:blank" source is a deliberately empty preview, so no error
                             ' panels are shown for it.
-                            If moPreviewValues.msPreviewSource <> "about:blank" Then
+                            If oPreviewValues.msPreviewSource <> "about:blank" Then
                                 moDispatcher.Invoke(New Action(Sub()
                                                                    gNotFound.Visibility = Visibility.Visible
                                                                End Sub), DispatcherPriority.Render)
@@ -206,7 +206,7 @@ Partial Public Class PreviewControl
                                                                PreviewEmptyDoc()
                                                            End Sub), DispatcherPriority.Render)
                             Try
-                                If moPreviewValues IsNot Nothing Then
+                                If oPreviewValues IsNot Nothing Then
                                     PreviewValues.ThreadPreviewDataSet.Remove(oCurrentThread)
                                 End If
                             Catch
@@ -217,7 +217,7 @@ Partial Public Class PreviewControl
                 Else
                     ' With no track reference and an empty source, nothing is copied. The method
                     ' goes straight on to start the preview timer with an empty original.
-                    If String.IsNullOrEmpty(moPreviewValues.msPreviewSource) = False Then
+                    If String.IsNullOrEmpty(oPreviewValues.msPreviewSource) = False Then
                         bIsCurrent = False
                         moDispatcher.Invoke(New Action(Sub()
                                                            bIsCurrent = oCurrentThread Is PreviewValues.ThreadPreviewDataSet.Item(oCurrentThread).mtThread
@@ -231,9 +231,9 @@ Partial Public Class PreviewControl
                                                            End Sub), DispatcherPriority.Render)
                             ' When the source already is the temp path, it is previewed in place
                             ' with no copy or checks.
-                            If moPreviewValues.msPreviewSource <> moPreviewValues.msPreviewDoc Then
+                            If oPreviewValues.msPreviewSource <> oPreviewValues.msPreviewDoc Then
                                 Try
-                                    bFileExists = NetworkSecurity.FileExists(moPreviewValues.msPreviewDoc)
+                                    bFileExists = NetworkSecurity.FileExists(oPreviewValues.msPreviewDoc)
                                     bIsCurrent = False
                                     moDispatcher.Invoke(New Action(Sub()
                                                                        bIsCurrent = oCurrentThread Is PreviewValues.ThreadPreviewDataSet.Item(oCurrentThread).mtThread
@@ -243,7 +243,7 @@ Partial Public Class PreviewControl
                                     End If
                                     If bFileExists = True Then
                                         Try
-                                            DeleteFileHard(moPreviewValues.msPreviewDoc)
+                                            DeleteFileHard(oPreviewValues.msPreviewDoc)
                                             bFileExists = False
                                         Catch
                                         End Try
@@ -256,9 +256,9 @@ Partial Public Class PreviewControl
                                         Exit Sub
                                     End If
                                     If bFileExists = False Then
-                                        If Directory.Exists(Path.GetDirectoryName(moPreviewValues.msPreviewDoc)) = False Then
+                                        If Directory.Exists(Path.GetDirectoryName(oPreviewValues.msPreviewDoc)) = False Then
                                             Try
-                                                Directory.CreateDirectory(Path.GetDirectoryName(moPreviewValues.msPreviewDoc))
+                                                Directory.CreateDirectory(Path.GetDirectoryName(oPreviewValues.msPreviewDoc))
                                             Catch
                                             End Try
                                         End If
@@ -266,7 +266,7 @@ Partial Public Class PreviewControl
                                         AddHandler NetworkSecurity.StartStopwatch, AddressOf StartStopwatch
                                         AddHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf GetStopwatchMilliseconds
                                         Try
-                                            FastChecks.FastFileCopy(moPreviewValues.msPreviewSource, moPreviewValues.msPreviewDoc)
+                                            FastChecks.FastFileCopy(oPreviewValues.msPreviewSource, oPreviewValues.msPreviewDoc)
                                         Finally
                                             RemoveHandler NetworkSecurity.StartStopwatch, AddressOf StartStopwatch
                                             RemoveHandler NetworkSecurity.GetStopwatchMilliseconds, AddressOf GetStopwatchMilliseconds
@@ -290,9 +290,9 @@ Partial Public Class PreviewControl
                                 End If
                                 If bIsCurrent = True Then
                                     bFileExists = False
-                                    bFileExists = NetworkSecurity.FileExists(moPreviewValues.msPreviewDoc)
+                                    bFileExists = NetworkSecurity.FileExists(oPreviewValues.msPreviewDoc)
                                     If bFileExists = True Then
-                                        If NetworkSecurity.FileLength(moPreviewValues.msPreviewDoc) = 0 Then
+                                        If NetworkSecurity.FileLength(oPreviewValues.msPreviewDoc) = 0 Then
                                             bFileExists = False
                                         End If
                                     End If
@@ -308,7 +308,7 @@ Partial Public Class PreviewControl
                                     Dim bFileAccess As Boolean = False
                                     Dim nPreviewTimerStart As Long = DateTime.Now.Ticks
                                     Do Until bFileAccess = True Or TimeSpan.FromTicks(DateTime.Now.Ticks - nPreviewTimerStart).TotalMilliseconds >= 1000
-                                        bFileAccess = NetworkSecurity.TryFileAccess(moPreviewValues.msPreviewDoc)
+                                        bFileAccess = NetworkSecurity.TryFileAccess(oPreviewValues.msPreviewDoc)
                                         If bFileAccess = False Then
                                             Thread.Sleep(50)
                                         End If
@@ -330,7 +330,7 @@ Partial Public Class PreviewControl
                                         msPreviewDocName = String.Empty
                                         msPreviewDocType = String.Empty
                                         mnPreviewTrackReference = 0
-                                        If moPreviewValues.msPreviewSource <> "about:blank" Then
+                                        If oPreviewValues.msPreviewSource <> "about:blank" Then
                                             moDispatcher.Invoke(New Action(Sub()
                                                                                gNotFound.Visibility = Visibility.Visible
                                                                            End Sub), DispatcherPriority.Render)
@@ -343,7 +343,7 @@ Partial Public Class PreviewControl
                                                                            PreviewEmptyDoc()
                                                                        End Sub), DispatcherPriority.Render)
                                         Try
-                                            If moPreviewValues IsNot Nothing Then
+                                            If oPreviewValues IsNot Nothing Then
                                                 PreviewValues.ThreadPreviewDataSet.Remove(oCurrentThread)
                                             End If
                                         Catch
@@ -361,7 +361,7 @@ Partial Public Class PreviewControl
                 ' the quick removal of this thread's entry is done here, with no UI work.
                 If TypeOf ex Is ThreadAbortException Then
                     Try
-                        If moPreviewValues IsNot Nothing Then
+                        If oPreviewValues IsNot Nothing Then
                             PreviewValues.ThreadPreviewDataSet.Remove(oCurrentThread)
                         End If
                     Catch
@@ -392,7 +392,7 @@ Partial Public Class PreviewControl
                                                        PreviewEmptyDoc()
                                                    End Sub), DispatcherPriority.Render)
                     Try
-                        If moPreviewValues IsNot Nothing Then
+                        If oPreviewValues IsNot Nothing Then
                             PreviewValues.ThreadPreviewDataSet.Remove(oCurrentThread)
                         End If
                     Catch
@@ -411,7 +411,7 @@ Partial Public Class PreviewControl
                 If bIsCurrent = True Then
                     ' Success path. The original source is recorded and the preview timer is
                     ' started on the UI thread. This thread's entry is removed afterwards, below.
-                    msPreviewOriginal = moPreviewValues.msPreviewSource
+                    msPreviewOriginal = oPreviewValues.msPreviewSource
                     moDispatcher.Invoke(New Action(Sub()
                                                        StartPreviewTimer()
                                                    End Sub), DispatcherPriority.Render)
@@ -419,7 +419,7 @@ Partial Public Class PreviewControl
             Catch
             End Try
             Try
-                If moPreviewValues IsNot Nothing Then
+                If oPreviewValues IsNot Nothing Then
                     PreviewValues.ThreadPreviewDataSet.Remove(oCurrentThread)
                 End If
             Catch

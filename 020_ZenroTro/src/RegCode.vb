@@ -60,144 +60,144 @@ Friend Class RegCode
     '------------------------------------------------------------------------------------
     Friend Shared Function GetAppRegistryKey() As RegistryKey
 
-        Dim moParentRegKey As RegistryKey
-        Dim moGroupRegKey As RegistryKey
-        Dim moAppRegKey As RegistryKey
-        Dim msAppName As String = ""
+        Dim oParentRegKey As RegistryKey
+        Dim oGroupRegKey As RegistryKey
+        Dim oAppRegKey As RegistryKey
+        Dim sAppName As String = ""
 
         Try
             ' GetName.ToString gives the full display name, such as "ZenroTro,
             ' Version=...". Only the part before the first comma is used as the key name.
-            msAppName = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
-            msAppName = msAppName.Substring(0, msAppName.IndexOf(","))
+            sAppName = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
+            sAppName = sAppName.Substring(0, sAppName.IndexOf(","))
         Catch ex As Exception
         End Try
         ' "Unknown" is the fallback key name used when the assembly name could not be read.
-        If String.IsNullOrEmpty(msAppName) Then
-            msAppName = "Unknown"
+        If String.IsNullOrEmpty(sAppName) Then
+            sAppName = "Unknown"
         End If
 
         'Used the prior Registry Access Hive of CurrentUser as USERS is HKEY_USERS
         '	This user hive isn't available to the current users login...
 
         '// \\HKEY_CURRENT_USER\Software\XXXX Productions\YYYY
-        moParentRegKey = Nothing
+        oParentRegKey = Nothing
         Try
             ' Each level is opened first and only created when missing. Both use ReadWriteSubTree,
             ' so the returned key is writable. Any failure at any level returns Nothing, and the
             ' caller receives an open key that it must dispose.
-            moParentRegKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oParentRegKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If moParentRegKey Is Nothing Then
+        If oParentRegKey Is Nothing Then
             Try
-                moParentRegKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oParentRegKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
 
-        If moParentRegKey Is Nothing Then Return Nothing
+        If oParentRegKey Is Nothing Then Return Nothing
 
-        moGroupRegKey = Nothing
+        oGroupRegKey = Nothing
         Try
-            moGroupRegKey = moParentRegKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oGroupRegKey = oParentRegKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If moGroupRegKey Is Nothing Then
+        If oGroupRegKey Is Nothing Then
             Try
-                moGroupRegKey = moParentRegKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oGroupRegKey = oParentRegKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                moParentRegKey.Dispose()
+                oParentRegKey.Dispose()
                 Return Nothing
             End Try
         End If
-        moParentRegKey.Dispose()
+        oParentRegKey.Dispose()
 
-        If moGroupRegKey Is Nothing Then Return Nothing
+        If oGroupRegKey Is Nothing Then Return Nothing
 
-        moAppRegKey = Nothing
+        oAppRegKey = Nothing
         Try
-            moAppRegKey = moGroupRegKey.OpenSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oAppRegKey = oGroupRegKey.OpenSubKey(sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If moAppRegKey Is Nothing Then
+        If oAppRegKey Is Nothing Then
             Try
-                moAppRegKey = moGroupRegKey.CreateSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oAppRegKey = oGroupRegKey.CreateSubKey(sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                moGroupRegKey.Dispose()
+                oGroupRegKey.Dispose()
                 Return Nothing
             End Try
         End If
-        moGroupRegKey.Dispose()
+        oGroupRegKey.Dispose()
 
-        If moAppRegKey Is Nothing Then Return Nothing
+        If oAppRegKey Is Nothing Then Return Nothing
 
-        Return moAppRegKey
+        Return oAppRegKey
 
     End Function
     '------------------------------------------------------------------------------------
     Friend Shared Function GetLauncherRegistryKey() As RegistryKey
 
-        Dim moParentRegKey As RegistryKey
-        Dim moGroupRegKey As RegistryKey
-        Dim moAppRegKey As RegistryKey
-        Dim msAppName As String = "KHLocalFrameworkLauncher"
+        Dim oParentRegKey As RegistryKey
+        Dim oGroupRegKey As RegistryKey
+        Dim oAppRegKey As RegistryKey
+        Dim sAppName As String = "KHLocalFrameworkLauncher"
 
         'Used the prior Registry Access Hive of CurrentUser as USERS is HKEY_USERS
         '	This user hive isn't available to the current users login...
 
         '// \\HKEY_CURRENT_USER\Software\XXXX Productions\YYYY
-        moParentRegKey = Nothing
+        oParentRegKey = Nothing
         Try
-            moParentRegKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oParentRegKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If moParentRegKey Is Nothing Then
+        If oParentRegKey Is Nothing Then
             Try
-                moParentRegKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oParentRegKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
 
-        If moParentRegKey Is Nothing Then Return Nothing
+        If oParentRegKey Is Nothing Then Return Nothing
 
-        moGroupRegKey = Nothing
+        oGroupRegKey = Nothing
         Try
-            moGroupRegKey = moParentRegKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oGroupRegKey = oParentRegKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If moGroupRegKey Is Nothing Then
+        If oGroupRegKey Is Nothing Then
             Try
-                moGroupRegKey = moParentRegKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oGroupRegKey = oParentRegKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                moParentRegKey.Dispose()
+                oParentRegKey.Dispose()
                 Return Nothing
             End Try
         End If
-        moParentRegKey.Dispose()
+        oParentRegKey.Dispose()
 
-        If moGroupRegKey Is Nothing Then Return Nothing
+        If oGroupRegKey Is Nothing Then Return Nothing
 
-        moAppRegKey = Nothing
+        oAppRegKey = Nothing
         Try
-            moAppRegKey = moGroupRegKey.OpenSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oAppRegKey = oGroupRegKey.OpenSubKey(sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If moAppRegKey Is Nothing Then
+        If oAppRegKey Is Nothing Then
             Try
-                moAppRegKey = moGroupRegKey.CreateSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oAppRegKey = oGroupRegKey.CreateSubKey(sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                moGroupRegKey.Dispose()
+                oGroupRegKey.Dispose()
                 Return Nothing
             End Try
         End If
-        moGroupRegKey.Dispose()
+        oGroupRegKey.Dispose()
 
-        If moAppRegKey Is Nothing Then Return Nothing
+        If oAppRegKey Is Nothing Then Return Nothing
 
-        Return moAppRegKey
+        Return oAppRegKey
 
     End Function
 
@@ -206,63 +206,63 @@ Friend Class RegCode
     ''' </summary>
     Friend Shared Function GetDesignRegistryKey() As RegistryKey
 
-        Dim moParentRegKey As RegistryKey
-        Dim moGroupRegKey As RegistryKey
-        Dim moAppRegKey As RegistryKey
-        Dim msAppName As String = ""
+        Dim oParentRegKey As RegistryKey
+        Dim oGroupRegKey As RegistryKey
+        Dim oAppRegKey As RegistryKey
+        Dim sAppName As String = ""
 
         '// \\HKEY_CURRENT_USER\Software\XXXX Productions\YYYY
-        msAppName = "KHDesign"
-        moParentRegKey = Nothing
+        sAppName = "KHDesign"
+        oParentRegKey = Nothing
         Try
-            moParentRegKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oParentRegKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If moParentRegKey Is Nothing Then
+        If oParentRegKey Is Nothing Then
             Try
-                moParentRegKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oParentRegKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
 
-        If moParentRegKey Is Nothing Then Return Nothing
+        If oParentRegKey Is Nothing Then Return Nothing
 
-        moGroupRegKey = Nothing
+        oGroupRegKey = Nothing
         Try
-            moGroupRegKey = moParentRegKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oGroupRegKey = oParentRegKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If moGroupRegKey Is Nothing Then
+        If oGroupRegKey Is Nothing Then
             Try
-                moGroupRegKey = moParentRegKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oGroupRegKey = oParentRegKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                moParentRegKey.Dispose()
+                oParentRegKey.Dispose()
                 Return Nothing
             End Try
         End If
-        moParentRegKey.Dispose()
+        oParentRegKey.Dispose()
 
-        If moGroupRegKey Is Nothing Then Return Nothing
+        If oGroupRegKey Is Nothing Then Return Nothing
 
-        moAppRegKey = Nothing
+        oAppRegKey = Nothing
         Try
-            moAppRegKey = moGroupRegKey.OpenSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oAppRegKey = oGroupRegKey.OpenSubKey(sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If moAppRegKey Is Nothing Then
+        If oAppRegKey Is Nothing Then
             Try
-                moAppRegKey = moGroupRegKey.CreateSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oAppRegKey = oGroupRegKey.CreateSubKey(sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
-                moGroupRegKey.Dispose()
+                oGroupRegKey.Dispose()
                 Return Nothing
             End Try
         End If
-        moGroupRegKey.Dispose()
+        oGroupRegKey.Dispose()
 
-        If moAppRegKey Is Nothing Then Return Nothing
+        If oAppRegKey Is Nothing Then Return Nothing
 
-        Return moAppRegKey
+        Return oAppRegKey
 
     End Function
 
@@ -461,7 +461,7 @@ Friend Class RegCode
         Dim oRegParent As RegistryKey
         Dim oRegGroup As RegistryKey
         Dim oRegApp As RegistryKey
-        Dim msAppName As String = "Skin"
+        Dim sAppName As String = "Skin"
 
         'Used the prior Registry Access Hive of CurrentUser as USERS is HKEY_USERS
         '	This user hive isn't available to the current users login...
@@ -502,12 +502,12 @@ Friend Class RegCode
 
         oRegApp = Nothing
         Try
-            oRegApp = oRegGroup.OpenSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oRegApp = oRegGroup.OpenSubKey(sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oRegApp Is Nothing Then
             Try
-                oRegApp = oRegGroup.CreateSubKey(msAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oRegApp = oRegGroup.CreateSubKey(sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 oRegGroup.Dispose()
                 Return Nothing

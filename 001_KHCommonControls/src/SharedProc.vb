@@ -355,11 +355,11 @@ Public Class SharedProc
                     ' Signature1 and Signature2 are concatenated into "Signature". A count that is
                     ' not a number leaves iCount at 0 and yields an empty value. A missing chunk
                     ' key throws, which drops the whole cache and returns the default.
-                    For Each sCount In colCountList
-                        Dim sCountValue As String = mcolSettings(sCount & "COUNT")
+                    For Each sBaseKey In colCountList
+                        Dim sCountValue As String = mcolSettings(sBaseKey & "COUNT")
                         Dim iCount As Integer = 0
                         Dim jCount As Integer = 0
-                        Dim sTmp As String = String.Empty
+                        Dim sJoinedValue As String = String.Empty
 
                         Try
                             iCount = CInt(sCountValue)
@@ -367,15 +367,15 @@ Public Class SharedProc
                         End Try
 
                         While jCount < iCount
-                            sTmp += mcolSettings(sCount & jCount.ToString)
+                            sJoinedValue += mcolSettings(sBaseKey & jCount.ToString)
                             jCount += 1
                         End While
                         ' A stored base key comes from a later short write, so it wins over
                         ' chunks left from an earlier long value.
-                        If Not mcolSettings.ContainsKey(sCount) Then
-                            mcolSettings.Add(sCount, sTmp)
+                        If Not mcolSettings.ContainsKey(sBaseKey) Then
+                            mcolSettings.Add(sBaseKey, sJoinedValue)
                         End If
-                    Next sCount
+                    Next sBaseKey
                 Else
                     mcolSettings = Nothing
                     Return sDefaultValue

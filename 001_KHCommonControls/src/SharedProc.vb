@@ -210,16 +210,16 @@ Public Class SharedProc
             ' or empty.
             If Not String.IsNullOrEmpty(msFeeEarnerLabel) Then Return msFeeEarnerLabel
 
-            Dim sTemp As String = String.Empty
+            Dim sLabel As String = String.Empty
             Try
-                sTemp = GetConfigurationSetting("FeeEarnerLabel")
+                sLabel = GetConfigurationSetting("FeeEarnerLabel")
             Catch warning As Exception
             End Try
 
-            If String.IsNullOrEmpty(sTemp) Then
+            If String.IsNullOrEmpty(sLabel) Then
                 msFeeEarnerLabel = "Fee Earner"
             Else
-                msFeeEarnerLabel = sTemp
+                msFeeEarnerLabel = sLabel
             End If
 
             Return msFeeEarnerLabel
@@ -240,18 +240,18 @@ Public Class SharedProc
             ' refresh it.
             If Not String.IsNullOrEmpty(msFELabel) Then Return msFELabel
 
-            Dim sConfigSetting As String = String.Empty
+            Dim sLabel As String = String.Empty
 
             Try
-                sConfigSetting = FeeEarnerLabel.Trim
+                sLabel = FeeEarnerLabel.Trim
             Catch exErrorFELabel As Exception
             End Try
 
             ' Builds a two-letter label. "Fee Earner" gives "FE", "Solicitor" gives "So", and a
             ' one-character label is used unchanged.
-            If sConfigSetting.Length < 2 Then
+            If sLabel.Length < 2 Then
                 msFELabel = msFeeEarnerLabel
-            ElseIf sConfigSetting.IndexOf(" ") < 0 Then
+            ElseIf sLabel.IndexOf(" ") < 0 Then
                 msFELabel = msFeeEarnerLabel.Substring(0, 2)
             Else
                 msFELabel = msFeeEarnerLabel.Substring(0, 1).ToUpper &
@@ -267,18 +267,18 @@ Public Class SharedProc
             ' refresh it.
             If Not String.IsNullOrEmpty(msFSlashELabel) Then Return msFSlashELabel
 
-            Dim sTemp As String = String.Empty
+            Dim sLabel As String = String.Empty
 
             Try
-                sTemp = FeeEarnerLabel.Trim
+                sLabel = FeeEarnerLabel.Trim
             Catch warning As Exception
             End Try
 
             ' Builds a short label with a slash. "Fee Earner" gives "F/e", "Solicitor" gives
             ' "Sol", and labels under three characters are used unchanged.
-            If sTemp.Length < 3 Then
+            If sLabel.Length < 3 Then
                 msFSlashELabel = msFeeEarnerLabel
-            ElseIf sTemp.IndexOf(" ") < 0 Then
+            ElseIf sLabel.IndexOf(" ") < 0 Then
                 msFSlashELabel = msFeeEarnerLabel.Substring(0, 3)
             Else
                 msFSlashELabel = msFeeEarnerLabel.Substring(0, 1).ToUpper & "/" &

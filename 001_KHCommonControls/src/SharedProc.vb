@@ -435,15 +435,15 @@ Public Class SharedProc
                                                    ByVal bWithEncryption As Boolean) As String
 
         Dim sReturnValue As String = String.Empty
-        Dim sConfigSetting As String = String.Empty
+        Dim sSAMKeyName As String = String.Empty
 
         ' If it is already stored under the full SAM name then fetch it.
         Try
             ' The combined "Section_Name" key in the settings table takes precedence. Only when it
             ' is empty is the value looked up through GetSAMValue.
-            sConfigSetting = sSAMSection & "_" & sName
+            sSAMKeyName = sSAMSection & "_" & sName
 
-            sReturnValue = GetConfigurationSetting(sConfigSetting, String.Empty, bWithEncryption)
+            sReturnValue = GetConfigurationSetting(sSAMKeyName, String.Empty, bWithEncryption)
             If Not String.IsNullOrEmpty(sReturnValue) Then Return sReturnValue
         Catch
         End Try
@@ -477,7 +477,7 @@ Public Class SharedProc
         ' Writes the result back under "Section_Name" so later calls are served from the settings
         ' table. This includes a fallback default. The value here is already decrypted, so passing
         ' bWithEncryption encrypts it again for storage.
-        SetConfigurationSetting(sConfigSetting, sReturnValue, bWithEncryption)
+        SetConfigurationSetting(sSAMKeyName, sReturnValue, bWithEncryption)
 
         Return sReturnValue
     End Function

@@ -209,7 +209,7 @@ Public Class DocumentClassLookupControl
 
 #End Region
 
-    Private Sub MyLookupControl_IsVisibleChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
+    Private Sub DocumentClassLookupControl_IsVisibleChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
         If Me.IsVisible Then
             Dim oSkin As KHSkins.AppSkin = Nothing
             If Not System.Windows.Application.Current Is Nothing AndAlso Not System.Windows.Application.Current.Resources Is Nothing AndAlso System.Windows.Application.Current.Resources.Contains("MyAppSkin") Then
@@ -225,7 +225,7 @@ Public Class DocumentClassLookupControl
         End If
     End Sub
 
-    Private Sub MyLookupControl_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub DocumentClassLookupControl_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' The window is captured for LocationChanged because the popup does not move with it.
         moOwner = Window.GetWindow(Me)
     End Sub

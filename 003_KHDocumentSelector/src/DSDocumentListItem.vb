@@ -624,8 +624,8 @@ Public Class DSDocumentListItem
                 ' gives DiaryTime "14:35:10". The ":" in the format is the current culture's
                 ' time separator. A DBNull makes the cast throw, and the catch leaves
                 ' DiaryDate at Date.MinValue and DiaryTime at Nothing.
-                Dim dtemp As String = CType(oRow("DiaryDate"), DateTime).ToString("yyyyMMdd")
-                oUtilityItem.DiaryDate = Date.ParseExact(dtemp, "yyyyMMdd", CultureInfo.InvariantCulture)
+                Dim sDiaryDay As String = CType(oRow("DiaryDate"), DateTime).ToString("yyyyMMdd")
+                oUtilityItem.DiaryDate = Date.ParseExact(sDiaryDay, "yyyyMMdd", CultureInfo.InvariantCulture)
 
                 oUtilityItem.DiaryTime = CType(oRow("DiaryDate"), DateTime).ToString("HH:mm:ss")
             Catch ex As Exception
@@ -634,8 +634,8 @@ Public Class DSDocumentListItem
 
             Try
                 ' Same split as for DiaryDate, with the same result on DBNull.
-                Dim dtemp As String = CType(oRow("DocumentDate"), DateTime).ToString("yyyyMMdd")
-                oUtilityItem.DocumentDate = Date.ParseExact(dtemp, "yyyyMMdd", CultureInfo.InvariantCulture)
+                Dim sDocumentDay As String = CType(oRow("DocumentDate"), DateTime).ToString("yyyyMMdd")
+                oUtilityItem.DocumentDate = Date.ParseExact(sDocumentDay, "yyyyMMdd", CultureInfo.InvariantCulture)
 
                 oUtilityItem.DocumentTime = CType(oRow("DocumentDate"), DateTime).ToString("HH:mm:ss")
             Catch ex As Exception
@@ -919,8 +919,8 @@ Public Class DSDocumentListItem
             End If
 
             Try
-                Dim dtemp As String = CType(oRow("DiaryDate"), DateTime).ToString("yyyyMMdd")
-                oUtilityItem.DiaryDate = Date.ParseExact(dtemp, "yyyyMMdd", CultureInfo.InvariantCulture)
+                Dim sDiaryDay As String = CType(oRow("DiaryDate"), DateTime).ToString("yyyyMMdd")
+                oUtilityItem.DiaryDate = Date.ParseExact(sDiaryDay, "yyyyMMdd", CultureInfo.InvariantCulture)
 
                 oUtilityItem.DiaryTime = CType(oRow("DiaryDate"), DateTime).ToString("HH:mm:ss")
             Catch ex As Exception
@@ -928,8 +928,8 @@ Public Class DSDocumentListItem
             End Try
 
             Try
-                Dim dtemp As String = CType(oRow("DocumentDate"), DateTime).ToString("yyyyMMdd")
-                oUtilityItem.DocumentDate = Date.ParseExact(dtemp, "yyyyMMdd", CultureInfo.InvariantCulture)
+                Dim sDocumentDay As String = CType(oRow("DocumentDate"), DateTime).ToString("yyyyMMdd")
+                oUtilityItem.DocumentDate = Date.ParseExact(sDocumentDay, "yyyyMMdd", CultureInfo.InvariantCulture)
 
                 oUtilityItem.DocumentTime = CType(oRow("DocumentDate"), DateTime).ToString("HH:mm:ss")
             Catch ex As Exception

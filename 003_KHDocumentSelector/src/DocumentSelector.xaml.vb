@@ -123,7 +123,7 @@ Partial Friend Class DocumentSelectorWindow
             tbCodeWidth.Text = sClCodeWidth & "/" & sMatNumWidth
 
             'Set the recently opened cases
-            Dim mOpenedMatters As New List(Of MatterItem)
+            Dim lstOpenedMatters As New List(Of MatterItem)
             Try
                 Dim sXMLRecentMats As String = String.Empty
                 ' Asks for at most 500 cases with closed="N" for the logged-on handler.
@@ -149,7 +149,7 @@ Partial Friend Class DocumentSelectorWindow
                                     oMatter.Code = CType(oRow.Item("Code"), String)
                                     oMatter.Name = CType(oRow.Item("Name"), String)
                                     oMatter.Description = CType(oRow.Item("Description"), String)
-                                    mOpenedMatters.Add(oMatter)
+                                    lstOpenedMatters.Add(oMatter)
                                 Next
                             End If
                         End If
@@ -164,7 +164,7 @@ Partial Friend Class DocumentSelectorWindow
 
             End Try
             ' Bound even when the search failed, leaving an empty list.
-            lvRecentCases.ItemsSource = mOpenedMatters
+            lvRecentCases.ItemsSource = lstOpenedMatters
 
             Try
                 odata.Dispose()

@@ -458,10 +458,10 @@ Partial Friend Class DocumentSelectorWindow
                     Dim bCancel As Boolean = False
                     Dim oMatterTo As KHWPFMatSearch.MatterListEntry = Nothing
                     Dim oButtons As New List(Of KHWPFMatSearch.MatterSearchChoice)
-                    Dim mscChoice1 As New KHWPFMatSearch.MatterSearchChoice
-                    mscChoice1.ButtonOption = "Select"
-                    mscChoice1.DefaultOption = True
-                    oButtons.Add(mscChoice1)
+                    Dim mscSelectChoice As New KHWPFMatSearch.MatterSearchChoice
+                    mscSelectChoice.ButtonOption = "Select"
+                    mscSelectChoice.DefaultOption = True
+                    oButtons.Add(mscSelectChoice)
                     oSearch.AdvancedMatterSearchForFramework(System.Windows.Window.GetWindow(Me), Nothing, sHandler, "Select " & KHWPFMatSearch.Globals.CaseLabel, "Select " & KHWPFMatSearch.Globals.CaseLabel, bCancel, oButtons, oMatterTo, False, False, False, False, String.Empty, Nothing)
                     oSearch = Nothing
                     Try

@@ -68,8 +68,8 @@ Partial Public Class Evlavel365Authentication
         Get
             Try
                 If Not moUserPicture Is Nothing Then
-                    Dim sTest As String = System.Text.Encoding.Default.GetString(moUserPicture)
-                    If sTest.IndexOf("""code"":""ImageNotFound""") > -1 Then
+                    Dim sPictureText As String = System.Text.Encoding.Default.GetString(moUserPicture)
+                    If sPictureText.IndexOf("""code"":""ImageNotFound""") > -1 Then
                         moUserPicture = Nothing
                     End If
                 End If
@@ -265,8 +265,8 @@ Partial Public Class Evlavel365Authentication
             oXML.Save(sFile)
 
             oRegistryKey = RegCode.GetAppRegistryKey
-            Dim sTest As String = CStr(oRegistryKey.GetValue(sValue, "*NOTTHERE*"))
-            If sTest <> "*NOTTHERE*" Then
+            Dim sRegistryValue As String = CStr(oRegistryKey.GetValue(sValue, "*NOTTHERE*"))
+            If sRegistryValue <> "*NOTTHERE*" Then
                 oRegistryKey.DeleteValue(sValue)
             End If
 

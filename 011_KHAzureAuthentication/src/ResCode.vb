@@ -61,12 +61,12 @@ Friend Class ResCode
     ' Value i replaces "%" plus two digits: the first value replaces "%01" and the twelfth
     ' "%12". A null value is inserted as "".
     For i As Integer = sValues.Length To 1 Step -1
-      Dim sTemp As String = sValues(i - 1)
-      If String.IsNullOrEmpty(sTemp) Then
-        sTemp = ""
+      Dim sReplacement As String = sValues(i - 1)
+      If String.IsNullOrEmpty(sReplacement) Then
+        sReplacement = ""
       End If
       Dim sPlaceHold As String = Right("00" + i.ToString, 2)
-      sLoadedString = sLoadedString.Replace("%" + sPlaceHold, sTemp)
+      sLoadedString = sLoadedString.Replace("%" + sPlaceHold, sReplacement)
     Next
     Return sLoadedString
   End Function

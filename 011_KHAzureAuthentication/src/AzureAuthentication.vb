@@ -117,54 +117,54 @@ Public Class AzureAuthentication
 		' Keys match by prefix, ignoring case, so "user id" counts as user. Password or pwd may
 		' appear anywhere in a piece. An output changes only when a non-empty value is found.
 		For Each sPiece As String In sConnection.Split(";"c)
-			Dim sCheck As String = String.Empty
+			Dim sPieceValue As String = String.Empty
 			If sPiece.ToLower.IndexOf("server") = 0 Then
 				Try
 					' Without "=", IndexOf gives -1 and the whole piece becomes the value.
-					sCheck = sPiece.Substring(sPiece.IndexOf("=") + 1).Trim
+					sPieceValue = sPiece.Substring(sPiece.IndexOf("=") + 1).Trim
 				Catch ex As Exception
 
 				End Try
-				If Not String.IsNullOrEmpty(sCheck) Then
-					If sCheck.ToLower.IndexOf("tcp:") = 0 Then
-						sCheck = sCheck.Substring(4)
+				If Not String.IsNullOrEmpty(sPieceValue) Then
+					If sPieceValue.ToLower.IndexOf("tcp:") = 0 Then
+						sPieceValue = sPieceValue.Substring(4)
 					End If
-					If sCheck.LastIndexOf(",") > -1 Then
+					If sPieceValue.LastIndexOf(",") > -1 Then
 						' The port keeps its comma, so "tcp:host,1433" gives server "host" and
 						' port ",1433".
-						sAzurePort = sCheck.Substring(sCheck.LastIndexOf(","))
-						sAzureServer = sCheck.Substring(0, sCheck.LastIndexOf(","))
+						sAzurePort = sPieceValue.Substring(sPieceValue.LastIndexOf(","))
+						sAzureServer = sPieceValue.Substring(0, sPieceValue.LastIndexOf(","))
 					Else
 						sAzurePort = String.Empty
-						sAzureServer = sCheck
+						sAzureServer = sPieceValue
 					End If
 				End If
 			ElseIf sPiece.ToLower.IndexOf("initial catalog") = 0 Or sPiece.ToLower.IndexOf("database") = 0 Then
 				Try
-					sCheck = sPiece.Substring(sPiece.IndexOf("=") + 1).Trim
+					sPieceValue = sPiece.Substring(sPiece.IndexOf("=") + 1).Trim
 				Catch ex As Exception
 
 				End Try
-				If Not String.IsNullOrEmpty(sCheck) Then
-					sAzureDatabase = sCheck
+				If Not String.IsNullOrEmpty(sPieceValue) Then
+					sAzureDatabase = sPieceValue
 				End If
 			ElseIf sPiece.ToLower.IndexOf("user") = 0 Then
 				Try
-					sCheck = sPiece.Substring(sPiece.IndexOf("=") + 1).Trim
+					sPieceValue = sPiece.Substring(sPiece.IndexOf("=") + 1).Trim
 				Catch ex As Exception
 
 				End Try
-				If Not String.IsNullOrEmpty(sCheck) Then
-					sAzureUsername = sCheck
+				If Not String.IsNullOrEmpty(sPieceValue) Then
+					sAzureUsername = sPieceValue
 				End If
 			ElseIf sPiece.ToLower.IndexOf("password") > -1 Or sPiece.ToLower.IndexOf("pwd") > -1 Then
 				Try
-					sCheck = sPiece.Substring(sPiece.IndexOf("=") + 1).Trim
+					sPieceValue = sPiece.Substring(sPiece.IndexOf("=") + 1).Trim
 				Catch ex As Exception
 
 				End Try
-				If Not String.IsNullOrEmpty(sCheck) Then
-					sAzurePassword = sCheck
+				If Not String.IsNullOrEmpty(sPieceValue) Then
+					sAzurePassword = sPieceValue
 				End If
 			End If
 		Next

@@ -101,20 +101,20 @@ Friend Class RegCode
       End Try
       If String.IsNullOrEmpty(msAzureDeviceID) Then
         ' Still nothing?  Force one through here:
-        Dim sTmpID As String = String.Empty
+        Dim sNewDevID As String = String.Empty
         ' Loops until encryption, storing and decryption all succeed. If one of them
         ' throws, the ID stays empty and the next call tries again.
-        While String.IsNullOrEmpty(sTmpID)
+        While String.IsNullOrEmpty(sNewDevID)
           Try
-            sTmpID = Encryption.Encrypt(System.Guid.NewGuid.ToString)
-            Evlavel365Authentication.SetRoamingValue("RO", sTmpID)
-            sTmpID = Encryption.Decrypt(sTmpID)
+            sNewDevID = Encryption.Encrypt(System.Guid.NewGuid.ToString)
+            Evlavel365Authentication.SetRoamingValue("RO", sNewDevID)
+            sNewDevID = Encryption.Decrypt(sNewDevID)
           Catch ex As Exception
-            sTmpID = String.Empty
+            sNewDevID = String.Empty
             Exit While
           End Try
         End While
-        msAzureDeviceID = sTmpID
+        msAzureDeviceID = sNewDevID
       End If
 
       Return msAzureDeviceID

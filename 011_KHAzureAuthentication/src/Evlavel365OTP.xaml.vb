@@ -35,12 +35,12 @@ Public Class Evlavel365OTP
 
     ' Craft the message to send:
     Const sTemplate As String = "{0}api/Account/AuthVerifyOTPForKEYHM"
-    Dim sPayload As String = String.Format(sTemplate, msAzureMaster)
+    Dim sVerifyURL As String = String.Format(sTemplate, msAzureMaster)
 
     ' Create the URL that I'm going to send this to:
     Dim URL As Uri = Nothing
     Try
-      URL = New Uri(sPayload)
+      URL = New Uri(sVerifyURL)
     Catch ex As Exception
       ' If the base address can't be parsed, nothing is sent and the dialog stays open.
       Return

@@ -211,7 +211,7 @@ Public Partial Class RecipientBox
 
             RemoveHandler rtbTextBox.TextChanged, AddressOf CheckForNewRecipients
 
-            Dim lTemp As List(Of Object) = New List(Of Object)
+            Dim lParkedInlines As List(Of Object) = New List(Of Object)
             ' Counts the tags before the current Run, so the new object lands at the same position
             ' in ItemsSource. For example, two tags then "abc;" inserts at index 2.
             Dim iInsertIndex As Integer = 0
@@ -242,7 +242,7 @@ Public Partial Class RecipientBox
                         oFirstBlock.Inlines.Remove(oNewTarget)
 
                         While oFirstBlock.Inlines.Count > i
-                            lTemp.Add(oFirstBlock.Inlines.ElementAt(i))
+                            lParkedInlines.Add(oFirstBlock.Inlines.ElementAt(i))
 
                             oFirstBlock.Inlines.Remove(oFirstBlock.Inlines.ElementAt(i))
                         End While
@@ -255,9 +255,9 @@ Public Partial Class RecipientBox
                         End If
                         rtbTextBox.CaretPosition = oNextPosition
 
-                        While lTemp.Count > 0
-                            oFirstBlock.Inlines.Add(lTemp.First)
-                            lTemp.Remove(lTemp.First)
+                        While lParkedInlines.Count > 0
+                            oFirstBlock.Inlines.Add(lParkedInlines.First)
+                            lParkedInlines.Remove(lParkedInlines.First)
                         End While
                     End If
                 Else

@@ -104,11 +104,11 @@ Public Class DocumentSelector
 
             ' A blank or whitespace-only setting falls back to "Documents", and the result is
             ' always trimmed.
-            If String.IsNullOrEmpty(strResult.ToString.Trim) = True Then
+            If String.IsNullOrEmpty(strResult.Trim) = True Then
                 strResult = "Documents"
             End If
 
-            Return strResult.ToString.Trim
+            Return strResult.Trim
 
         End Get
     End Property

@@ -128,7 +128,7 @@ Partial Friend Class DocumentSelectorWindow
                 Dim sXMLRecentMats As String = String.Empty
                 ' Asks for at most 500 cases with closed="N" for the logged-on handler.
                 ' Apostrophes in the handler code are doubled.
-                sXMLRecentMats = "<search closed=""N"" orderby=""" & "" & """ order=""" & "ASC" & """ howmany=""" & "500" & """ handler=""" & ComponentLogon.LogonHandler.sHandler.ToString.Replace("'", "''") & """ which=""" & "2" & """ search=""" & "" & """ departmentfilter=""" & "" & """ worktypefilter=""" & "" & """ filecolourfilter=""" & "" & """ />"
+                sXMLRecentMats = "<search closed=""N"" orderby=""" & "" & """ order=""" & "ASC" & """ howmany=""" & "500" & """ handler=""" & ComponentLogon.LogonHandler.sHandler.Replace("'", "''") & """ which=""" & "2" & """ search=""" & "" & """ departmentfilter=""" & "" & """ worktypefilter=""" & "" & """ filecolourfilter=""" & "" & """ />"
 
                 Dim oXMLParam As New OleDbParameter("@Search", OleDbType.VarWChar, -1)
                 oXMLParam.Value = sXMLRecentMats

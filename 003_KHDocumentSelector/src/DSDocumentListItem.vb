@@ -1002,7 +1002,7 @@ Public Class DSDocumentListItem
     Public Shared Function GetDocumentTypeFromFileType(ByVal sFileType As String) As String
 
         If sFileType Is Nothing Then Return "Unknown"
-        Select Case sFileType.ToString.ToUpper
+        Select Case sFileType.ToUpper
 
             Case "BMP", "GIF", "G3N", "JPG", "JPEG", "JPE", "PNG", "TIF", "TIFF"
                 Return "Image"

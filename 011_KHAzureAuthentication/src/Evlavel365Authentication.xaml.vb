@@ -94,13 +94,13 @@ Partial Public Class Evlavel365Authentication
                 msDomainAndUser = String.Empty
                 Try
                     If Not String.IsNullOrEmpty(Environment.UserDomainName) Then
-                        msDomainAndUser = msDomainAndUser & Environment.UserDomainName.ToString.Trim & "\"
+                        msDomainAndUser = msDomainAndUser & Environment.UserDomainName.Trim & "\"
                     End If
                 Catch
                 End Try
                 Try
                     If Not String.IsNullOrEmpty(Environment.UserName) Then
-                        msDomainAndUser = msDomainAndUser & Environment.UserName.ToString.Trim
+                        msDomainAndUser = msDomainAndUser & Environment.UserName.Trim
                     End If
                 Catch
                 End Try
@@ -1588,7 +1588,7 @@ Partial Public Class Evlavel365Authentication
             End If
 
             sResponseFromServer = String.Empty
-            sURL = oActiveAzureGetTenantResult.WebApiUrl.ToString.Trim
+            sURL = oActiveAzureGetTenantResult.WebApiUrl.Trim
 
             If Not String.IsNullOrEmpty(oActiveAzureGetTenantResult.RestApiVersion) Then
                 Dim nRestApiIndex As Int32 = -1
@@ -1755,7 +1755,7 @@ Partial Public Class Evlavel365Authentication
             End If
 
             sResponseFromServer = String.Empty
-            sURL = oActiveAzureGetTenantResult.WebAppUrl.ToString.Trim
+            sURL = oActiveAzureGetTenantResult.WebAppUrl.Trim
 
             If sURL.Substring(sURL.Length - 1, 1) <> "/" Then
                 sURL = sURL & "/"

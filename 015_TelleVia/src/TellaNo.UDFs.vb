@@ -46,11 +46,11 @@ Partial Public Class TellaNo
                 If Not oFields Is Nothing Then
                     Dim oList2 As XmlNodeList = oFields.SelectNodes("Field")
                     If Not oList2 Is Nothing Then
-                        ' n1 drops by one with each RemoveChild, so the loop ends at the current
+                        ' nFieldCount drops by one with each RemoveChild, so the loop ends at the current
                         ' last field.
-                        Dim n1 As Integer = oList2.Count
+                        Dim nFieldCount As Integer = oList2.Count
                         Dim nC As Integer = 0
-                        While nC < n1
+                        While nC < nFieldCount
                             ' The Field list is selected again on each pass, so index nC is
                             ' counted against the children left after earlier removals.
                             Dim oField As XmlElement = oFields.SelectNodes("Field").Item(nC)
@@ -72,22 +72,22 @@ Partial Public Class TellaNo
                             ' removed. Only prefixed expressions stay in the list.
                             If oThingToCheck Is Nothing Then
                                 oFields.RemoveChild(oField)
-                                n1 = n1 - 1
+                                nFieldCount = nFieldCount - 1
                             Else
                                 If String.IsNullOrEmpty(oThingToCheck.Value) Then
                                     oFields.RemoveChild(oField)
-                                    n1 = n1 - 1
+                                    nFieldCount = nFieldCount - 1
                                 Else
                                     If oThingToCheck.Value.IndexOf(":") < 0 Then
                                         oFields.RemoveChild(oField)
-                                        n1 = n1 - 1
+                                        nFieldCount = nFieldCount - 1
                                     Else
 
                                         ' Removes expressions whose brackets do not balance once
                                         ' quoted text is ignored.
                                         If Not StringIsOkAfterIgnoringEmbeddedStrings(oThingToCheck.Value) Then
                                             oFields.RemoveChild(oField)
-                                            n1 = n1 - 1
+                                            nFieldCount = nFieldCount - 1
                                         Else
 
                                             ' Only a lower-case udf: at position 0 takes this
@@ -96,7 +96,7 @@ Partial Public Class TellaNo
                                             If oThingToCheck.Value.IndexOf("udf:") = 0 Then
                                                 If oThingToCheck.Value.Length = 4 Then
                                                     oFields.RemoveChild(oField)
-                                                    n1 = n1 - 1
+                                                    nFieldCount = nFieldCount - 1
                                                     nC = nC - 1
                                                 Else
                                                     If Not oUDFs.ContainsKey(oThingToCheck.Value) Then
@@ -173,7 +173,7 @@ Partial Public Class TellaNo
                                                     ' of the block, so the field that moves into this
                                                     ' slot is still examined.
                                                     oFields.RemoveChild(oField)
-                                                    n1 = n1 - 1
+                                                    nFieldCount = nFieldCount - 1
                                                     nC = nC - 1
                                                 End If
                                             ElseIf oThingToCheck.Value.IndexOf("udf(", 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
@@ -284,22 +284,22 @@ Partial Public Class TellaNo
                                                         If sChas.IndexOf(":") = 3 Then
                                                             If sChas.Substring(0, 1).ToLower < "a" Then
                                                                 oFields.RemoveChild(oField)
-                                                                n1 = n1 - 1
+                                                                nFieldCount = nFieldCount - 1
                                                                 nC = nC - 1
                                                             ElseIf sChas.Substring(0, 1).ToLower > "z" Then
                                                                 oFields.RemoveChild(oField)
-                                                                n1 = n1 - 1
+                                                                nFieldCount = nFieldCount - 1
                                                                 nC = nC - 1
                                                             End If
                                                         Else
                                                             oFields.RemoveChild(oField)
-                                                            n1 = n1 - 1
+                                                            nFieldCount = nFieldCount - 1
                                                             nC = nC - 1
                                                         End If
 
                                                     Else
                                                         oFields.RemoveChild(oField)
-                                                        n1 = n1 - 1
+                                                        nFieldCount = nFieldCount - 1
                                                         nC = nC - 1
                                                     End If
                                                 End If
@@ -311,16 +311,16 @@ Partial Public Class TellaNo
                                                 ' dictionary.
                                                 If oThingToCheck.Value.Substring(0, 1).ToLower < "a" Then
                                                     oFields.RemoveChild(oField)
-                                                    n1 = n1 - 1
+                                                    nFieldCount = nFieldCount - 1
                                                     nC = nC - 1
                                                 ElseIf oThingToCheck.Value.Substring(0, 1).ToLower > "z" Then
                                                     oFields.RemoveChild(oField)
-                                                    n1 = n1 - 1
+                                                    nFieldCount = nFieldCount - 1
                                                     nC = nC - 1
                                                 Else
                                                     If oThingToCheck.Value.Length = 4 Then
                                                         oFields.RemoveChild(oField)
-                                                        n1 = n1 - 1
+                                                        nFieldCount = nFieldCount - 1
                                                         nC = nC - 1
                                                     End If
                                                 End If

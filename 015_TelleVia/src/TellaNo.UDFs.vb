@@ -198,23 +198,23 @@ Partial Public Class TellaNo
                                                 Dim sPartToCheck As String = oThingToCheck.Value.ToLower
                                                 Dim sPartToUse As String = String.Empty
                                                 Dim nP As Integer = -1
-                                                Dim nP2 As Integer = -1
-                                                Dim nP3 As Integer = -1
-                                                nP2 = sPartToCheck.IndexOf("aus:")
-                                                nP3 = sPartToCheck.IndexOf("aud:")
+                                                Dim nAusPos As Integer = -1
+                                                Dim nAudPos As Integer = -1
+                                                nAusPos = sPartToCheck.IndexOf("aus:")
+                                                nAudPos = sPartToCheck.IndexOf("aud:")
                                                 ' Each pass takes whichever of aud: or aus: comes
                                                 ' first in the remaining text.
-                                                While nP3 > -1 Or nP2 > -1
-                                                    If nP3 < 0 Then
-                                                        sPartToCheck = sPartToCheck.Substring(nP2)
+                                                While nAudPos > -1 Or nAusPos > -1
+                                                    If nAudPos < 0 Then
+                                                        sPartToCheck = sPartToCheck.Substring(nAusPos)
                                                     Else
-                                                        If nP2 < 0 Then
-                                                            sPartToCheck = sPartToCheck.Substring(nP3)
+                                                        If nAusPos < 0 Then
+                                                            sPartToCheck = sPartToCheck.Substring(nAudPos)
                                                         Else
-                                                            If nP3 < nP2 Then
-                                                                sPartToCheck = sPartToCheck.Substring(nP3)
+                                                            If nAudPos < nAusPos Then
+                                                                sPartToCheck = sPartToCheck.Substring(nAudPos)
                                                             Else
-                                                                sPartToCheck = sPartToCheck.Substring(nP2)
+                                                                sPartToCheck = sPartToCheck.Substring(nAusPos)
                                                             End If
                                                         End If
                                                     End If
@@ -268,8 +268,8 @@ Partial Public Class TellaNo
                                                     If Not oAUDs.ContainsKey(sPartToUse) Then
                                                         oAUDs.Add(sPartToUse, "")
                                                     End If
-                                                    nP2 = sPartToCheck.IndexOf("aus:")
-                                                    nP3 = sPartToCheck.IndexOf("aud:")
+                                                    nAusPos = sPartToCheck.IndexOf("aus:")
+                                                    nAudPos = sPartToCheck.IndexOf("aud:")
                                                 End While
 
                                             ElseIf oThingToCheck.Value.IndexOf(":") <> 3 Then

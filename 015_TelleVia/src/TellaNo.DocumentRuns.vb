@@ -682,15 +682,15 @@ Partial Public Class TellaNo
 
                 Dim sXMLPath As String = System.IO.Path.Combine(sTempPath, "word\document.xml")
                 If NetworkSecurity.FileExists(sXMLPath) Then
-                    Dim x As New XmlDocument
-                    x.Load(sXMLPath)
+                    Dim oDocumentXml As New XmlDocument
+                    oDocumentXml.Load(sXMLPath)
 
-                    Dim nsmgr As XmlNamespaceManager = New XmlNamespaceManager(x.NameTable)
+                    Dim nsmgr As XmlNamespaceManager = New XmlNamespaceManager(oDocumentXml.NameTable)
                     nsmgr.AddNamespace("w", "http://schemas.openxmlformats.org/wordprocessingml/2006/main")
 
                     ' Only runs that are direct children of body paragraphs are read. Text inside
                     ' tables, hyperlinks or other wrapping elements is not included.
-                    For Each Node As XmlElement In x.SelectNodes("w:document/w:body/w:p", nsmgr)
+                    For Each oParagraph As XmlElement In oDocumentXml.SelectNodes("w:document/w:body/w:p", nsmgr)
                         ' A line break goes before every paragraph except while the result is
                         ' still empty, so leading empty paragraphs add nothing. For example,
                         ' paragraphs "A", "" and "B" give "A", CrLf, CrLf, "B".
@@ -698,27 +698,27 @@ Partial Public Class TellaNo
                             sResult &= vbCrLf
                         End If
 
-                        If Node.SelectNodes("w:r", nsmgr).Count > 0 Then
-                            For Each Node1 As XmlElement In Node.SelectNodes("w:r", nsmgr)
+                        If oParagraph.SelectNodes("w:r", nsmgr).Count > 0 Then
+                            For Each oRun As XmlElement In oParagraph.SelectNodes("w:r", nsmgr)
 
-                                For Each Node2 As XmlElement In Node1.ChildNodes
+                                For Each oRunChild As XmlElement In oRun.ChildNodes
                                     ' Matched on the qualified name, so this relies on the part
                                     ' using the "w" prefix for the WordprocessingML namespace.
-                                    If Node2.Name = "w:br" Then
+                                    If oRunChild.Name = "w:br" Then
                                         sResult &= vbCrLf
-                                    ElseIf Node2.Name = "w:t" Then
-                                        If Not Node2.ChildNodes Is Nothing Then
+                                    ElseIf oRunChild.Name = "w:t" Then
+                                        If Not oRunChild.ChildNodes Is Nothing Then
                                             ' Only the first child of w:t is read. Elements other
                                             ' than w:br and w:t, such as tabs, contribute nothing.
-                                            If Not Node2.ChildNodes.Count = 0 Then
+                                            If Not oRunChild.ChildNodes.Count = 0 Then
                                                 Dim oText As XmlText = Nothing
-                                                oText = TryCast(Node2.ChildNodes.Item(0), XmlText)
+                                                oText = TryCast(oRunChild.ChildNodes.Item(0), XmlText)
                                                 If Not oText Is Nothing Then
                                                     sResult &= oText.InnerText
                                                 Else
                                                     Dim oAttr As XmlAttribute = Nothing
                                                     Try
-                                                        oAttr = Node2.Attributes.GetNamedItem("xml:space")
+                                                        oAttr = oRunChild.Attributes.GetNamedItem("xml:space")
                                                     Catch
                                                     End Try
                                                     If Not oAttr Is Nothing Then
@@ -727,10 +727,10 @@ Partial Public Class TellaNo
                                                         ' text is exactly one space. Any other text of that
                                                         ' kind is dropped.
                                                         If oAttr.Value.ToLower = "preserve" Then
-                                                            'When Node2.InnerText returns " "
+                                                            'When oRunChild.InnerText returns " "
                                                             Try
-                                                                If Node2.InnerText = " " Then
-                                                                    sResult &= Node2.InnerText
+                                                                If oRunChild.InnerText = " " Then
+                                                                    sResult &= oRunChild.InnerText
                                                                 End If
                                                             Catch
                                                             End Try

@@ -124,14 +124,14 @@ Partial Class MultiSelectCaseAssociates
 
             If oDS.Tables IsNot Nothing AndAlso oDS.Tables.Count > 0 Then
                 If oDS.Tables(0).Rows IsNot Nothing AndAlso oDS.Tables(0).Rows.Count > 0 Then
-                    Dim x As Integer = 0
-                    Dim y As Integer = oDS.Tables(0).Rows.Count
+                    Dim nRowNumber As Integer = 0
+                    Dim nRowCount As Integer = oDS.Tables(0).Rows.Count
                     For Each oRow As DataRow In oDS.Tables(0).Rows
-                        x += 1
+                        nRowNumber += 1
                         Dim oRun As Documents.Run
-                        If x > 1 Then
+                        If nRowNumber > 1 Then
                             'add the comma
-                            If x < y Then
+                            If nRowNumber < nRowCount Then
                                 If msAction = "&" Or msAction = "," Then
                                     oRun = New Documents.Run(", ")
                                     tbResult.Inlines.Add(oRun)

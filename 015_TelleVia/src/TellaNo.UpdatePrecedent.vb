@@ -111,7 +111,7 @@ Partial Public Class TellaNo
                 ' bUploadFileToAzure ends True when the blob already exists or the upload
                 ' succeeded; it gates the local refresh, not an upload.
                 If (Not (oAzureResult) Is Nothing) Then
-                    If oAzureResult.ErrorCode = 0 Then
+                    If oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success Then
                         bUploadFileToAzure = True
                     End If
                 End If
@@ -131,7 +131,7 @@ Partial Public Class TellaNo
                         Catch
                         End Try
                         If (Not (oAzureResult) Is Nothing) Then
-                            If oAzureResult.ErrorCode = 0 Then
+                            If oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success Then
                                 bUploadFileToAzure = True
                             End If
                         End If

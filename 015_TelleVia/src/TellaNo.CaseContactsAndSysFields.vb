@@ -121,7 +121,7 @@ Partial Public Class TellaNo
                                             node.AppendChild(existingSF)
                                             If guideSubFields IsNot Nothing Then
                                                 ' step through the subfield of the guide
-                                                For Each sub1 As XmlElement In guideSubFields.SelectNodes("Field")
+                                                For Each guideSubField As XmlElement In guideSubFields.SelectNodes("Field")
                                                     ' create Field node
                                                     Dim newField As XmlElement = item.Fields.CreateElement("Field")
                                                     existingSF.AppendChild(newField)
@@ -143,7 +143,7 @@ Partial Public Class TellaNo
                                                     ' "lcn:Addr.City" becomes "lcn:Name.City" below.
                                                     sFieldNameFromGuide = sFieldNameFromGuide.Substring(0, sFieldNameFromGuide.IndexOf("#")) ' need to also strip off the "."
 
-                                                    guideAttr = sub1.Attributes.GetNamedItem("id")
+                                                    guideAttr = guideSubField.Attributes.GetNamedItem("id")
                                                     Dim sFieldNameFromGuideSubs As String = guideAttr.Value.Substring(4 + sFieldNameFromGuide.Length)
                                                     guideAttr = item.Fields.CreateAttribute("id")
                                                     guideAttr.Value = "lcn:" & sFieldnameRaw & sFieldNameFromGuideSubs

@@ -466,8 +466,8 @@ Partial Public Class PleaseCheckRecipients
             MsgBox("You must pick the %01 from the list and make sure you pick an appropriate Type".Replace("%01", KHWPFMatSearch.Globals.AssociateLabel), vbExclamation, "Cannot proceed")
             Return
         End If
-        Dim sCaseAssociateType As AssociateType = TryCast(Me.cmCANewAssociatetype.SelectedItem, AssociateType)
-        If sCaseAssociateType Is Nothing Then
+        Dim oCaseAssociateType As AssociateType = TryCast(Me.cmCANewAssociatetype.SelectedItem, AssociateType)
+        If oCaseAssociateType Is Nothing Then
             MsgBox("You must pick the %01 from the list and make sure you pick an appropriate Type".Replace("%01", KHWPFMatSearch.Globals.AssociateLabel), vbExclamation, "Cannot proceed")
             Return
         End If
@@ -502,7 +502,7 @@ Partial Public Class PleaseCheckRecipients
         End If
 
         'All ok we can find the selectedType and Name ok, lets do the quick add
-        RaiseEvent QuickCaseAssociate(Me.tbCANewConName.Text, Me.tbCANewConForename.Text, Me.tbCANewConSurname.Text, Me.tbCANewConAddress.Text, sCode, Me.tbCANewConEmail.Text, Me.CaseCode, sCaseAssociateType.TypeCode, bSuccess)
+        RaiseEvent QuickCaseAssociate(Me.tbCANewConName.Text, Me.tbCANewConForename.Text, Me.tbCANewConSurname.Text, Me.tbCANewConAddress.Text, sCode, Me.tbCANewConEmail.Text, Me.CaseCode, oCaseAssociateType.TypeCode, bSuccess)
         If bSuccess Then
             'Find any Addresses entered with the Associate as a new Associate
             Dim nLoop As Integer

@@ -242,7 +242,7 @@ Partial Public Class TellaNo
                 oOldList.Add(oDoc)
                 For Each sType As String In oAssociateTypes.Keys
 
-                    Dim bForm As CaseAssociateSelectionWindow
+                    Dim frmSelectAssociates As CaseAssociateSelectionWindow
                     Dim oCAList As List(Of CaseAssociate) = Nothing
                     ' The cache lives only for this call. It reuses an earlier answer when the
                     ' same document and type appear again in oList, so the user is asked once.
@@ -273,15 +273,15 @@ Partial Public Class TellaNo
                             End If
                             oAssociateCache.Add(sType & "_" & oDoc.Document, oCAList)
                         Else
-                            bForm = New CaseAssociateSelectionWindow(sCaseCode, sType, oDoc, False)
-                            bForm.Owner = oOwner
-                            bForm.ShowDialog()
-                            If Not bForm.Cancelled Then
-                                If bForm.SelectedCaseAssociates IsNot Nothing AndAlso bForm.SelectedCaseAssociates.Count <> 0 Then
-                                    oCAList = bForm.SelectedCaseAssociates
+                            frmSelectAssociates = New CaseAssociateSelectionWindow(sCaseCode, sType, oDoc, False)
+                            frmSelectAssociates.Owner = oOwner
+                            frmSelectAssociates.ShowDialog()
+                            If Not frmSelectAssociates.Cancelled Then
+                                If frmSelectAssociates.SelectedCaseAssociates IsNot Nothing AndAlso frmSelectAssociates.SelectedCaseAssociates.Count <> 0 Then
+                                    oCAList = frmSelectAssociates.SelectedCaseAssociates
                                     oAssociateCache.Add(sType & "_" & oDoc.Document, oCAList)
                                 End If
-                            ElseIf bForm.Skip Then
+                            ElseIf frmSelectAssociates.Skip Then
                                 oCAList = New List(Of CaseAssociate)
                                 oCAList.Add(New CaseAssociate)
                                 ' Seq -1 makes the rewritten ids end in "#-1" instead of a
@@ -294,7 +294,7 @@ Partial Public Class TellaNo
                                 oCAList = New List(Of CaseAssociate)
                             End If
 
-                            bForm = Nothing
+                            frmSelectAssociates = Nothing
                         End If
                     ElseIf oAssociateTypes(sType).sSeq = "99" Then
                         oCAList = CaseAssociate.ListAssociates(sCaseCode, sType, False)

@@ -101,9 +101,9 @@ Friend Partial Class TextBlockWithSearch
         If String.IsNullOrEmpty(Me.msSearch) Then
             Me.gContainer.ColumnDefinitions.Add(New ColumnDefinition)
             Me.gContainer.ColumnDefinitions(Me.gContainer.ColumnDefinitions.Count - 1).Width = GridLength.Auto
-            Dim bTemp As New SearchSnippet(False, Me.msText)
-            bTemp.SetValue(Grid.ColumnProperty, Me.gContainer.ColumnDefinitions.Count - 1)
-            Me.gContainer.Children.Add(bTemp)
+            Dim oPlainSnippet As New SearchSnippet(False, Me.msText)
+            oPlainSnippet.SetValue(Grid.ColumnProperty, Me.gContainer.ColumnDefinitions.Count - 1)
+            Me.gContainer.Children.Add(oPlainSnippet)
         Else
             Dim sText As String = If(Me.msText, String.Empty)
             ' The match ignores case under the current culture.
@@ -113,9 +113,9 @@ Friend Partial Class TextBlockWithSearch
                     'add to the left of the found text
                     Me.gContainer.ColumnDefinitions.Add(New ColumnDefinition)
                     Me.gContainer.ColumnDefinitions(Me.gContainer.ColumnDefinitions.Count - 1).Width = GridLength.Auto
-                    Dim bTemp As New SearchSnippet(False, sText.Substring(0, iLoc))
-                    bTemp.SetValue(Grid.ColumnProperty, Me.gContainer.ColumnDefinitions.Count - 1)
-                    Me.gContainer.Children.Add(bTemp)
+                    Dim oPlainSnippet As New SearchSnippet(False, sText.Substring(0, iLoc))
+                    oPlainSnippet.SetValue(Grid.ColumnProperty, Me.gContainer.ColumnDefinitions.Count - 1)
+                    Me.gContainer.Children.Add(oPlainSnippet)
                 End If
                 'add found text
                 Me.gContainer.ColumnDefinitions.Add(New ColumnDefinition)
@@ -123,9 +123,9 @@ Friend Partial Class TextBlockWithSearch
                 ' The highlighted segment is cut from the text, so it keeps the text's own
                 ' casing.
                 Dim iMatchLen As Integer = GetMatchLength(sText, iLoc, Me.msSearch)
-                Dim bFoundText As New SearchSnippet(True, sText.Substring(iLoc, iMatchLen))
-                bFoundText.SetValue(Grid.ColumnProperty, Me.gContainer.ColumnDefinitions.Count - 1)
-                Me.gContainer.Children.Add(bFoundText)
+                Dim oFoundSnippet As New SearchSnippet(True, sText.Substring(iLoc, iMatchLen))
+                oFoundSnippet.SetValue(Grid.ColumnProperty, Me.gContainer.ColumnDefinitions.Count - 1)
+                Me.gContainer.Children.Add(oFoundSnippet)
                 ' Searching continues in the remainder after the match, so matches never
                 ' overlap.
                 sText = sText.Substring(iLoc + iMatchLen)
@@ -136,9 +136,9 @@ Friend Partial Class TextBlockWithSearch
             If Not String.IsNullOrEmpty(sText) Then
                 Me.gContainer.ColumnDefinitions.Add(New ColumnDefinition)
                 Me.gContainer.ColumnDefinitions(Me.gContainer.ColumnDefinitions.Count - 1).Width = GridLength.Auto
-                Dim bTemp As New SearchSnippet(False, sText)
-                bTemp.SetValue(Grid.ColumnProperty, Me.gContainer.ColumnDefinitions.Count - 1)
-                Me.gContainer.Children.Add(bTemp)
+                Dim oPlainSnippet As New SearchSnippet(False, sText)
+                oPlainSnippet.SetValue(Grid.ColumnProperty, Me.gContainer.ColumnDefinitions.Count - 1)
+                Me.gContainer.Children.Add(oPlainSnippet)
             End If
         End If
         Me.gContainer.ColumnDefinitions.Add(New ColumnDefinition)

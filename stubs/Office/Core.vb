@@ -64,10 +64,10 @@ Namespace Microsoft.Office.Core
                 If String.Equals(p.Name, Name, StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("A document property named " & Name & " already exists")
             Next
             Dim oType As MsoDocProperties = If(Type Is Nothing OrElse TypeOf Type Is System.Reflection.Missing, MsoDocProperties.msoPropertyTypeString, CType(CInt(Type), MsoDocProperties))
-            Dim p2 As New DocumentProperty(Me, Name, oType, Value) With {.LinkToContent = LinkToContent}
-            moList.Add(p2)
+            Dim oProperty As New DocumentProperty(Me, Name, oType, Value) With {.LinkToContent = LinkToContent}
+            moList.Add(oProperty)
             RaiseEvent Changed()
-            Return p2
+            Return oProperty
         End Function
 
         Friend Sub RemoveProperty(p As DocumentProperty)

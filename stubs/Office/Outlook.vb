@@ -654,9 +654,9 @@ Namespace Microsoft.Office.Interop.Outlook
         Private ReadOnly moList As New List(Of View)
         Public Function Add(Name As String, ViewType As OlViewType, Optional SaveOption As OlViewSaveOption = OlViewSaveOption.olViewSaveOptionThisFolderEveryone) As View
             If moList.Exists(Function(v) v.Name = Name) Then Throw New COMException("A view named " & Name & " already exists")
-            Dim v2 As New View With {.Name = Name, .ViewType = ViewType, .SaveOption = SaveOption}
-            moList.Add(v2)
-            Return v2
+            Dim oView As New View With {.Name = Name, .ViewType = ViewType, .SaveOption = SaveOption}
+            moList.Add(oView)
+            Return oView
         End Function
         Public ReadOnly Property Count As Integer
             Get

@@ -1021,15 +1021,15 @@ Namespace Aspose.Pdf.Optimization
                         Dim iMax As Integer = CInt(options.MaxResolution * 11.7)
                         Dim k As Double = 1
                         If options.ResizeImages AndAlso Math.Max(b.Width, b.Height) > iMax Then k = iMax / Math.Max(b.Width, b.Height)
-                        Using b2 As New System.Drawing.Bitmap(b, Math.Max(1, CInt(b.Width * k)), Math.Max(1, CInt(b.Height * k)))
+                        Using oScaled As New System.Drawing.Bitmap(b, Math.Max(1, CInt(b.Width * k)), Math.Max(1, CInt(b.Height * k)))
                             Dim oParams As New System.Drawing.Imaging.EncoderParameters(1)
                             oParams.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, CLng(options.ImageQuality))
                             Using m As New IO.MemoryStream
-                                b2.Save(m, oJpeg, oParams)
+                                oScaled.Save(m, oJpeg, oParams)
                                 If m.Length < oImg.Stream.Length OrElse k < 1 Then
                                     oImg.Stream.Value = m.ToArray
-                                    oImg.Elements.SetInteger("/Width", b2.Width)
-                                    oImg.Elements.SetInteger("/Height", b2.Height)
+                                    oImg.Elements.SetInteger("/Width", oScaled.Width)
+                                    oImg.Elements.SetInteger("/Height", oScaled.Height)
                                     oImg.Elements.SetInteger("/Length", CInt(m.Length))
                                 End If
                             End Using

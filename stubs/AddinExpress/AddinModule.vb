@@ -245,8 +245,8 @@ Namespace AddinExpress.MSO
                 Dim e As New ADXErrorEventArgs(If(TypeOf ex Is Reflection.TargetInvocationException AndAlso ex.InnerException IsNot Nothing, ex.InnerException, ex))
                 Try
                     RaiseEvent OnError(e)
-                Catch ex2 As Exception
-                    Console.Error.WriteLine("Add-in error handler failed: " & ex2.Message)
+                Catch exHandler As Exception
+                    Console.Error.WriteLine("Add-in error handler failed: " & exHandler.Message)
                 End Try
                 If Not e.Handled Then Console.Error.WriteLine("Add-in error: " & e.ADXError.GetType().Name & ": " & e.ADXError.Message)
             End Try

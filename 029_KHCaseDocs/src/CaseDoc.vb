@@ -149,7 +149,7 @@ Public Class CaseDoc
                 Integer.TryParse(CStr(KHCommonControls.SharedProc.GetUserSetting("OfficeAutoSave", "0")), n)
             Catch
             End Try
-            If n < 0 OrElse n > 2 Then n = 0
+            If n < AutoSaveSettings.None OrElse n > AutoSaveSettings.PromptOnAllDocuments Then n = AutoSaveSettings.None
             Return CType(n, AutoSaveSettings)
         End Get
         Set(value As AutoSaveSettings)

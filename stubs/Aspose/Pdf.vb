@@ -438,7 +438,7 @@ Namespace Aspose.Pdf
             Return mPages.GetEnumerator
         End Function
 
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+        Private Function NonGenericGetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return mPages.GetEnumerator
         End Function
     End Class

@@ -16,10 +16,10 @@ Public Class AzuriteFixture
     Public Sub New()
         Dim sExe As String = Environment.GetEnvironmentVariable("AZURITE_BLOB")
         If String.IsNullOrEmpty(sExe) Then sExe = "azurite-blob"
-        Dim oPort As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        oPort.Start()
-        Dim nPort As Integer = CType(oPort.LocalEndpoint, Net.IPEndPoint).Port
-        oPort.Stop()
+        Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oListener.Start()
+        Dim nPort As Integer = CType(oListener.LocalEndpoint, Net.IPEndPoint).Port
+        oListener.Stop()
         Directory.CreateDirectory(Folder)
         moProcess = Process.Start(New ProcessStartInfo(sExe, $"--blobHost 127.0.0.1 --blobPort {nPort} --location ""{Path.Combine(Folder, "data")}"" --skipApiVersionCheck --loose --silent") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim dEnd As Date = Now.AddSeconds(30)

@@ -431,8 +431,8 @@ Public Class frmReadTop
                 Dim dImmTime As Date = Nothing
 
                 'Get the case, description and client values from UserProperties if they exist
-                Dim sClientName As String = String.Empty
                 Dim sTrackReference As String = String.Empty
+                Dim sSentStamp As String = String.Empty
                 Dim sHash As String = String.Empty
                 Dim sLegacyID As String = String.Empty
 
@@ -464,9 +464,9 @@ Public Class frmReadTop
 
                             'this is within our database
 
-                            sTrackReference = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-KHSentStamp}")
-                            If String.IsNullOrEmpty(sTrackReference) Then
-                                sTrackReference = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHSentStamp}")
+                            sSentStamp = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-KHSentStamp}")
+                            If String.IsNullOrEmpty(sSentStamp) Then
+                                sSentStamp = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHSentStamp}")
                             End If
 
                             sHash = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-KHMessageHash}")
@@ -474,9 +474,9 @@ Public Class frmReadTop
                                 sHash = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHMessageHash}")
                             End If
 
-                            sClientName = OutlookCode.GetTrackReferenceString(OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-TrackReference}"))
-                            If String.IsNullOrEmpty(sClientName) Then
-                                sClientName = OutlookCode.GetTrackReferenceString(OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/TrackReference}"))
+                            sTrackReference = OutlookCode.GetTrackReferenceString(OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-TrackReference}"))
+                            If String.IsNullOrEmpty(sTrackReference) Then
+                                sTrackReference = OutlookCode.GetTrackReferenceString(OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/TrackReference}"))
                             End If
 
                             sLegacyID = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-CaseReference}")
@@ -524,7 +524,7 @@ Public Class frmReadTop
 
                 Dim dLastSaved As Date = Globals.GetUTCTime(dImmTime)
 
-                lExistingCases = OutlookCode.ListExistingCases(objItem, objMsg, bMoved, sImmValue, dLastSaved, sClientName, sTrackReference, sHash, sLegacyID)
+                lExistingCases = OutlookCode.ListExistingCases(objItem, objMsg, bMoved, sImmValue, dLastSaved, sTrackReference, sSentStamp, sHash, sLegacyID)
                 ' Only the first matching case is used.
                 If lExistingCases.Count > 0 Then
                     moAssignedMatter = lExistingCases(0)

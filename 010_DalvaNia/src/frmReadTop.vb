@@ -434,7 +434,7 @@ Public Class frmReadTop
                 Dim sTrackReference As String = String.Empty
                 Dim sSentStamp As String = String.Empty
                 Dim sHash As String = String.Empty
-                Dim sLegacyID As String = String.Empty
+                Dim sCaseCode As String = String.Empty
 
                 Dim oMAPI As Outlook.PropertyAccessor = Nothing
                 Try
@@ -479,9 +479,9 @@ Public Class frmReadTop
                                 sTrackReference = OutlookCode.GetTrackReferenceString(OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/TrackReference}"))
                             End If
 
-                            sLegacyID = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-CaseReference}")
-                            If String.IsNullOrEmpty(sLegacyID) Then
-                                sLegacyID = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/CaseReference}")
+                            sCaseCode = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-CaseReference}")
+                            If String.IsNullOrEmpty(sCaseCode) Then
+                                sCaseCode = OutlookCode.GetStringProperty(oMAPI, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/CaseReference}")
                             End If
 
                         Else
@@ -524,7 +524,7 @@ Public Class frmReadTop
 
                 Dim dLastSaved As Date = Globals.GetUTCTime(dImmTime)
 
-                lExistingCases = OutlookCode.ListExistingCases(objItem, objMsg, bMoved, sImmValue, dLastSaved, sTrackReference, sSentStamp, sHash, sLegacyID)
+                lExistingCases = OutlookCode.ListExistingCases(objItem, objMsg, bMoved, sImmValue, dLastSaved, sTrackReference, sSentStamp, sHash, sCaseCode)
                 ' Only the first matching case is used.
                 If lExistingCases.Count > 0 Then
                     moAssignedMatter = lExistingCases(0)

@@ -127,8 +127,8 @@ Partial Public Class AddinModule
             Dim strAssignedMatterRef As String = ""
             Dim dteReminderDate As Date = Nothing
             ' This holds a string, "0" until a track reference is read.
-            Dim lngTrackReference As String = "0"
-            Dim strTrackSentDate As String = String.Empty
+            Dim strTrackReference As String = "0"
+            Dim strSentStamp As String = String.Empty
             Dim strMessageHash As String = String.Empty
 
             Dim acc As Outlook.PropertyAccessor = Nothing
@@ -147,17 +147,17 @@ Partial Public Class AddinModule
                         strTemp = BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHSiteGuid}")
                     End If
                     If strTemp = BL.OutlookCode.SiteGuid Then
-                        strTrackSentDate = BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-KHSentStamp}")
-                        If String.IsNullOrEmpty(strTrackSentDate) = True Then
-                            strTrackSentDate = BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHSentStamp}")
+                        strSentStamp = BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-KHSentStamp}")
+                        If String.IsNullOrEmpty(strSentStamp) = True Then
+                            strSentStamp = BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHSentStamp}")
                         End If
                         strMessageHash = BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-KHMessageHash}")
                         If String.IsNullOrEmpty(strMessageHash) = True Then
                             strMessageHash = BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHMessageHash}")
                         End If
-                        lngTrackReference = BL.OutlookCode.GetTrackReferenceString(BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-TrackReference}"))
-                        If String.IsNullOrEmpty(lngTrackReference) = True Then
-                            lngTrackReference = BL.OutlookCode.GetTrackReferenceString(BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/TrackReference}"))
+                        strTrackReference = BL.OutlookCode.GetTrackReferenceString(BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-TrackReference}"))
+                        If String.IsNullOrEmpty(strTrackReference) = True Then
+                            strTrackReference = BL.OutlookCode.GetTrackReferenceString(BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/TrackReference}"))
                         End If
                         strNavCaseReference = BL.OutlookCode.GetStringProperty(acc, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-CaseReference}")
                         If String.IsNullOrEmpty(strNavCaseReference) = True Then
@@ -195,7 +195,7 @@ Partial Public Class AddinModule
                     Exit Sub
                 End If
             End If
-            l = BL.OutlookCode.ListExistingCases(objF1, objF2, False, strAssignedMatterRef, GetUTCTime(dteReminderDate), lngTrackReference, strTrackSentDate, strMessageHash, strNavCaseReference)
+            l = BL.OutlookCode.ListExistingCases(objF1, objF2, False, strAssignedMatterRef, GetUTCTime(dteReminderDate), strTrackReference, strSentStamp, strMessageHash, strNavCaseReference)
 
             Try
                 If objF2 Is Nothing = False Then

@@ -173,19 +173,19 @@ Partial Public Class AddinModule
                     acc = Nothing
                 End Try
             End If
-            Dim objF1 As Object = Nothing
-            Dim objF2 As Object = Nothing
-            objF1 = GetRDOItem(objMailItem)
+            Dim objRDOItem As Object = Nothing
+            Dim objDecryptedMsg As Object = Nothing
+            objRDOItem = GetRDOItem(objMailItem)
             ' An encrypted item has to be decrypted before its cases can be listed. If decryption
             ' fails, the method stops without navigating.
-            If TypeName(objF1).ToString.ToLower.Contains("encrypted") = True Then
+            If TypeName(objRDOItem).ToString.ToLower.Contains("encrypted") = True Then
                 Try
-                    objF2 = objF1.GetDecryptedMessage
+                    objDecryptedMsg = objRDOItem.GetDecryptedMessage
                 Catch
                 End Try
-                If objF2 Is Nothing Then
+                If objDecryptedMsg Is Nothing Then
                     Try
-                        Marshal.FinalReleaseComObject(objF1)
+                        Marshal.FinalReleaseComObject(objRDOItem)
                     Catch
                     End Try
                     Try
@@ -195,21 +195,21 @@ Partial Public Class AddinModule
                     Exit Sub
                 End If
             End If
-            l = BL.OutlookCode.ListExistingCases(objF1, objF2, False, strAssignedMatterRef, GetUTCTime(dteReminderDate), strTrackReference, strSentStamp, strMessageHash, strNavCaseReference)
+            l = BL.OutlookCode.ListExistingCases(objRDOItem, objDecryptedMsg, False, strAssignedMatterRef, GetUTCTime(dteReminderDate), strTrackReference, strSentStamp, strMessageHash, strNavCaseReference)
 
             Try
-                If objF2 Is Nothing = False Then
-                    System.Runtime.InteropServices.Marshal.FinalReleaseComObject(objF2)
+                If objDecryptedMsg Is Nothing = False Then
+                    System.Runtime.InteropServices.Marshal.FinalReleaseComObject(objDecryptedMsg)
                 End If
-                objF2 = Nothing
+                objDecryptedMsg = Nothing
             Catch
             End Try
 
             Try
-                If objF1 Is Nothing = False Then
-                    System.Runtime.InteropServices.Marshal.FinalReleaseComObject(objF1)
+                If objRDOItem Is Nothing = False Then
+                    System.Runtime.InteropServices.Marshal.FinalReleaseComObject(objRDOItem)
                 End If
-                objF1 = Nothing
+                objRDOItem = Nothing
             Catch
             End Try
 

@@ -196,7 +196,7 @@ Partial Public Class AddinModule
                         If objMail IsNot Nothing Then
                             Dim vCaseData = Nothing
                             ' "0" is the track reference passed when no matching stamp is read.
-                            Dim sPropname As String = "0"
+                            Dim sTrackReference As String = "0"
                             Dim sSentStamp As String = String.Empty
                             Dim sMessageHash As String = String.Empty
                             Dim sCaseRef As String = String.Empty
@@ -210,23 +210,23 @@ Partial Public Class AddinModule
                                 Try
 
 
-                                    Dim siteGuid0386 As String = String.Empty
+                                    Dim sSiteGuid As String = String.Empty
                                     ' Each value is read under its X- prefixed name first and,
                                     ' when that comes back empty, under the unprefixed name, so
                                     ' items stamped under either spelling are recognised.
-                                    siteGuid0386 = BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-KHSiteGuid}")
-                                    If String.IsNullOrEmpty(siteGuid0386) Then siteGuid0386 = BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHSiteGuid}")
+                                    sSiteGuid = BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-KHSiteGuid}")
+                                    If String.IsNullOrEmpty(sSiteGuid) Then sSiteGuid = BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHSiteGuid}")
                                     ' Stamp values are read only when the item's site GUID equals
-                                    ' this installation's SiteGuid; otherwise sPropname stays "0",
+                                    ' this installation's SiteGuid; otherwise sTrackReference stays "0",
                                     ' the other three stay empty, and ListExistingCases is still
                                     ' called with those defaults.
-                                    If siteGuid0386 = BL.OutlookCode.SiteGuid Then
+                                    If sSiteGuid = BL.OutlookCode.SiteGuid Then
                                         sSentStamp = BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-KHSentStamp}")
                                         If String.IsNullOrEmpty(sSentStamp) Then sSentStamp = BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHSentStamp}")
                                         sMessageHash = BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-KHMessageHash}")
                                         If String.IsNullOrEmpty(sMessageHash) Then sMessageHash = BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/KHMessageHash}")
-                                        sPropname = BL.OutlookCode.GetTrackReferenceString(BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-TrackReference}"))
-                                        If String.IsNullOrEmpty(sPropname) Then sPropname = BL.OutlookCode.GetTrackReferenceString(BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/TrackReference}"))
+                                        sTrackReference = BL.OutlookCode.GetTrackReferenceString(BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-TrackReference}"))
+                                        If String.IsNullOrEmpty(sTrackReference) Then sTrackReference = BL.OutlookCode.GetTrackReferenceString(BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/TrackReference}"))
                                         sCaseRef = BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/X-CaseReference}")
                                         If String.IsNullOrEmpty(sCaseRef) Then sCaseRef = BL.OutlookCode.GetStringProperty(pa, "http://schemas.microsoft.com/mapi/string/{00020386-0000-0000-C000-000000000046}/CaseReference}")
                                     End If
@@ -244,7 +244,7 @@ Partial Public Class AddinModule
                                 End Try
                             End If
                             Dim objRDOItem As Object = Nothing
-                            Dim objRDOSession As Object = Nothing
+                            Dim objDecryptedMessage As Object = Nothing
                             objRDOItem = RedemptionCode.GetRDOItem(objMail)
                             ' When the Redemption item's type name contains "encrypted" (in any
                             ' case), a decrypted message is requested; if that throws or returns
@@ -252,16 +252,16 @@ Partial Public Class AddinModule
                             ' are not searched.
                             If TypeName(objRDOItem).ToString.ToLower.Contains("encrypted") Then
                                 Try
-                                    objRDOSession = objRDOItem.GetDecryptedMessage()
+                                    objDecryptedMessage = objRDOItem.GetDecryptedMessage()
                                 Catch
 
                                 End Try
-                                If objRDOSession Is Nothing Then
+                                If objDecryptedMessage Is Nothing Then
                                     Exit Sub
                                 End If
                             End If
 
-                            vCaseData = BL.OutlookCode.ListExistingCases(objRDOItem, objRDOSession, False, sObjectName, GetUTCTime(dItemDate), sPropname, sSentStamp, sMessageHash, sCaseRef)
+                            vCaseData = BL.OutlookCode.ListExistingCases(objRDOItem, objDecryptedMessage, False, sObjectName, GetUTCTime(dItemDate), sTrackReference, sSentStamp, sMessageHash, sCaseRef)
 
                             If vCaseData IsNot Nothing AndAlso vCaseData.Count > 0 Then
                                 ' The form gets its own thread set to STA, which Windows Forms

@@ -130,9 +130,9 @@ Partial Friend Class OutlookCode
             MsgBox("Error in DoAssignAppointments, GetHandlerFromLogin: " & vbCrLf & vbCrLf & Globals.ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
             Return False
         Finally
-            If DirectCast(ds, IDisposable) IsNot Nothing Then
+            If ds IsNot Nothing Then
                 Try
-                    DirectCast(ds, IDisposable).Dispose()
+                    ds.Dispose()
                 Catch ex As Exception
                 End Try
                 ds = Nothing
@@ -156,9 +156,9 @@ Partial Friend Class OutlookCode
             MsgBox("Error in DoAssignAppointments, GetEmailAction: " & vbCrLf & vbCrLf & Globals.ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
             Return False
         Finally
-            If DirectCast(ds, IDisposable) IsNot Nothing Then
+            If ds IsNot Nothing Then
                 Try
-                    DirectCast(ds, IDisposable).Dispose()
+                    ds.Dispose()
                 Catch ex As Exception
                 End Try
                 ds = Nothing
@@ -251,9 +251,9 @@ Partial Friend Class OutlookCode
             MsgBox("Error in DoAssignAppointments, ClientNameAndDescription: " & vbCrLf & vbCrLf & Globals.ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
             Return False
         Finally
-            If DirectCast(ds, IDisposable) IsNot Nothing Then
+            If ds IsNot Nothing Then
                 Try
-                    DirectCast(ds, IDisposable).Dispose()
+                    ds.Dispose()
                 Catch ex As Exception
                 End Try
                 ds = Nothing
@@ -282,9 +282,9 @@ Partial Friend Class OutlookCode
             MsgBox("Error in DoAssignAppointments, DefaultWorkType: " & vbCrLf & vbCrLf & Globals.ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
             Return False
         Finally
-            If DirectCast(ds, IDisposable) IsNot Nothing Then
+            If ds IsNot Nothing Then
                 Try
-                    DirectCast(ds, IDisposable).Dispose()
+                    ds.Dispose()
                 Catch ex As Exception
                 End Try
                 ds = Nothing
@@ -314,9 +314,9 @@ Partial Friend Class OutlookCode
             MsgBox("Error in DoAssignAppointments, WorkTypes: " & vbCrLf & vbCrLf & Globals.ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
             Return False
         Finally
-            If DirectCast(ds, IDisposable) IsNot Nothing Then
+            If ds IsNot Nothing Then
                 Try
-                    DirectCast(ds, IDisposable).Dispose()
+                    ds.Dispose()
                 Catch ex As Exception
                 End Try
                 ds = Nothing
@@ -369,9 +369,9 @@ Partial Friend Class OutlookCode
             MsgBox("Error in DoAssignAppointments, SelectActionCodes: " & vbCrLf & vbCrLf & Globals.ConvertHResultToHexString(ex.HResult) & " - " & ex.Message)
             Return False
         Finally
-            If DirectCast(ds, IDisposable) IsNot Nothing Then
+            If ds IsNot Nothing Then
                 Try
-                    DirectCast(ds, IDisposable).Dispose()
+                    ds.Dispose()
                 Catch ex As Exception
                 End Try
                 ds = Nothing

@@ -520,11 +520,11 @@ Public Class frmReadTop
                 Dim objItem As Object = oItemRDO
                 Dim objMsg As Object = oMsg
 
-                Dim bMoved As Boolean = False
+                Dim bSentItem As Boolean = False
 
-                Dim dLastSaved As Date = Globals.GetUTCTime(dImmTime)
+                Dim dateSent As Date = Globals.GetUTCTime(dImmTime)
 
-                lExistingCases = OutlookCode.ListExistingCases(objItem, objMsg, bMoved, sImmValue, dLastSaved, sTrackReference, sSentStamp, sHash, sCaseCode)
+                lExistingCases = OutlookCode.ListExistingCases(objItem, objMsg, bSentItem, sImmValue, dateSent, sTrackReference, sSentStamp, sHash, sCaseCode)
                 ' Only the first matching case is used.
                 If lExistingCases.Count > 0 Then
                     moAssignedMatter = lExistingCases(0)

@@ -124,8 +124,8 @@ Partial Public Class AddinModule
         End Try
 
         Try
-            Dim strAssignedMatterRef As String = ""
-            Dim dteReminderDate As Date = Nothing
+            Dim strHash As String = ""
+            Dim dteSent As Date = Nothing
             ' This holds a string, "0" until a track reference is read.
             Dim strTrackReference As String = "0"
             Dim strSentStamp As String = String.Empty
@@ -195,7 +195,7 @@ Partial Public Class AddinModule
                     Exit Sub
                 End If
             End If
-            l = BL.OutlookCode.ListExistingCases(objRDOItem, objDecryptedMsg, False, strAssignedMatterRef, GetUTCTime(dteReminderDate), strTrackReference, strSentStamp, strMessageHash, strNavCaseReference)
+            l = BL.OutlookCode.ListExistingCases(objRDOItem, objDecryptedMsg, False, strHash, GetUTCTime(dteSent), strTrackReference, strSentStamp, strMessageHash, strNavCaseReference)
 
             Try
                 If objDecryptedMsg Is Nothing = False Then

@@ -159,8 +159,8 @@ Partial Public Class AddinModule
             gbOffline = True
         End If
         If Not gbOffline Then
-            Dim sObjectName As String = ""
-            ' sObjectName and dItemDate are never assigned before being passed to
+            Dim sHash As String = ""
+            ' sHash and dItemDate are never assigned before being passed to
             ' ListExistingCases, so it always receives their initial values.
             Dim dItemDate As Date = Date.MinValue
             Dim objMail As Outlook.MailItem = Nothing
@@ -261,7 +261,7 @@ Partial Public Class AddinModule
                                 End If
                             End If
 
-                            vCaseData = BL.OutlookCode.ListExistingCases(objRDOItem, objDecryptedMessage, False, sObjectName, GetUTCTime(dItemDate), sTrackReference, sSentStamp, sMessageHash, sCaseRef)
+                            vCaseData = BL.OutlookCode.ListExistingCases(objRDOItem, objDecryptedMessage, False, sHash, GetUTCTime(dItemDate), sTrackReference, sSentStamp, sMessageHash, sCaseRef)
 
                             If vCaseData IsNot Nothing AndAlso vCaseData.Count > 0 Then
                                 ' The form gets its own thread set to STA, which Windows Forms

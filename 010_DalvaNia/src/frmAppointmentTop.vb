@@ -47,14 +47,14 @@ Public Class frmAppointmentTop
             ' Settings must be loaded before the SAVECASECODE lookup below.
             Call BL.DavSettings.LoadDavSettings()
 
-            Dim GetAppt1 As Outlook.Inspector = TryCast(MyBase.InspectorObj, Outlook.Inspector)
+            Dim oInspector As Outlook.Inspector = TryCast(MyBase.InspectorObj, Outlook.Inspector)
             goEventHandler.oAI = TryCast(MyBase.InspectorObj, Outlook.Inspector)
 
-            Dim CurrentAppt As AppointmentItem = TryCast(GetAppt1.CurrentItem, AppointmentItem)
+            Dim CurrentAppt As AppointmentItem = TryCast(oInspector.CurrentItem, AppointmentItem)
 
             If CurrentAppt Is Nothing Then Return
 
-            ' set goEventHandler.CurrentAppt before getAppt1 is destroyed.
+            ' set goEventHandler.CurrentAppt before oInspector is destroyed.
             If (Not goEventHandler Is Nothing) Then
                 If (Not goEventHandler.CurrentAppt Is Nothing) Then
                     Try
@@ -152,9 +152,9 @@ Public Class frmAppointmentTop
                 End Try
             End If
 
-            If (Not GetAppt1 Is Nothing) Then
+            If (Not oInspector Is Nothing) Then
                 Try
-                    GetAppt1 = Nothing
+                    oInspector = Nothing
                 Catch ex As System.Exception
 
                 End Try

@@ -104,22 +104,22 @@ Module RedemptionCode
                         ' Without an "@" the value is not an SMTP address, so the stored
                         ' KHEmailAddress user property is used in its place.
                         If sAddress.IndexOf("@") < 0 Then
-                            Dim test1 As Outlook.UserProperties = Nothing
+                            Dim oUserProperties As Outlook.UserProperties = Nothing
                             Try
-                                test1 = oItem.UserProperties
+                                oUserProperties = oItem.UserProperties
 
                             Catch
                             End Try
-                            If test1 IsNot Nothing Then
+                            If oUserProperties IsNot Nothing Then
                                 Try
-                                    sAddress = CheckString(BL.OutlookCode.GetOProp(test1, "KHEmailAddress"))
+                                    sAddress = CheckString(BL.OutlookCode.GetOProp(oUserProperties, "KHEmailAddress"))
                                 Catch
                                 End Try
                                 Try
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(test1)
+                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserProperties)
                                 Catch
                                 End Try
-                                test1 = Nothing
+                                oUserProperties = Nothing
                             End If
 
 

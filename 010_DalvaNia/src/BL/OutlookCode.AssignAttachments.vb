@@ -62,9 +62,9 @@ Namespace BL
             Dim sCurrentTeam As String
             Dim sEntryID As String = String.Empty
             Dim sFromAddress As String
-            Dim sFromName As String = String.Empty
-            Dim sSourceApp As String = String.Empty
-            Dim sConversationID As String = String.Empty
+            Dim sTo As String = String.Empty
+            Dim sCC As String = String.Empty
+            Dim sBCC As String = String.Empty
             Dim sEmailSubject As String = String.Empty
             Dim sEmailBody As String = String.Empty
             Dim dReceivedDate As Date
@@ -1255,9 +1255,9 @@ Namespace BL
                 End If
 
                 sFromAddress = sSenderAddress
-                sFromName = sSenderName
-                sSourceApp = sSenderUserName
-                sConversationID = sGolAccID
+                sTo = sSenderName
+                sCC = sSenderUserName
+                sBCC = sGolAccID
 
                 strCurrentAction = "Process Items - Get Subject"
                 If oRDOMail IsNot Nothing Then
@@ -2686,8 +2686,8 @@ Namespace BL
                         bSetComplete = False
                     End If
                     strCurrentAction = "Do AssignAttachments call ImportAsSingleDiaryEntry"
-                    If ImportAsSingleDiaryEntry(oRDOMail, oDecEmail, oOLMail, xml, keepAttachments, sEntryID, sFromAddress, sFromName, _
-                              sSourceApp, sConversationID, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
+                    If ImportAsSingleDiaryEntry(oRDOMail, oDecEmail, oOLMail, xml, keepAttachments, sEntryID, sFromAddress, sTo, _
+                              sCC, sBCC, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
                               sCurrentHandler, sCurrentTeam, bSetComplete, bUseFileDate, bUseEmailDateForActualFileName, bSetGenerated, sFileReference, _
                               bForSend, nLinkID, sSentStamp, sMessageHash, sCaseReference, sEmailId, bDeleteMail, bPostOnly, nTimeToPost, strCurrentAction) = True Then
                         ' On success, the case code and TrackReference of the mail's own entry are
@@ -2716,8 +2716,8 @@ Namespace BL
                         bSetComplete = False
                     End If
                     ' A failed import flags the item SaveFailed, which later blocks deletion.
-                    If ImportAsMultipleDiaryEntries(oRDOMail, oDecEmail, oOLMail, xml, keepAttachments, sEntryID, sFromAddress, sFromName, _
-                              sSourceApp, sConversationID, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
+                    If ImportAsMultipleDiaryEntries(oRDOMail, oDecEmail, oOLMail, xml, keepAttachments, sEntryID, sFromAddress, sTo, _
+                              sCC, sBCC, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
                               sCurrentHandler, sCurrentTeam, bSetComplete, bUseFileDate, bUseEmailDateForActualFileName, bSetGenerated, sFileReference, _
                               bUseAutoSaveSentOptions, sSentStamp, sMessageHash, sCaseReference, bDeleteMail, bPostOnly, nTimeToPost) = False Then
                         oAtt.SaveFailed = True
@@ -2936,9 +2936,9 @@ Namespace BL
                 Else
                     sFromAddress = sRptAddress
                 End If
-                sFromName = sRptName
-                sSourceApp = sRptUserName
-                sConversationID = sRptAccID
+                sTo = sRptName
+                sCC = sRptUserName
+                sBCC = sRptAccID
 
                 sEmailSubject = CheckString(oReportItem.Subject)
                 dReceivedDate = oRDO.ReceivedTime
@@ -3491,14 +3491,14 @@ Namespace BL
                 If bSingleAction = True Then
                     DBManager.KillKHDataObject(oKHData)
                     oKHData = Nothing
-                    ImportReadReceiptAsSingleDiaryEntry(oReportItem, keepAttachments, sEntryID, sFromAddress, sFromName, _
-                              sSourceApp, sConversationID, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
+                    ImportReadReceiptAsSingleDiaryEntry(oReportItem, keepAttachments, sEntryID, sFromAddress, sTo, _
+                              sCC, sBCC, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
                               sCurrentHandler, sCurrentTeam, bSetComplete, bUseFileDate, bUseEmailDateForActualFileName, bSetGenerated, sFileReference)
                 Else
                     DBManager.KillKHDataObject(oKHData)
                     oKHData = Nothing
-                    ImportReadReceiptAsMultipleDiaryEntries(oReportItem, keepAttachments, sEntryID, sFromAddress, sFromName, _
-                              sSourceApp, sConversationID, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
+                    ImportReadReceiptAsMultipleDiaryEntries(oReportItem, keepAttachments, sEntryID, sFromAddress, sTo, _
+                              sCC, sBCC, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
                               sCurrentHandler, sCurrentTeam, bSetComplete, bUseFileDate, bUseEmailDateForActualFileName, bSetGenerated, sFileReference)
                 End If
                 Try

@@ -1219,11 +1219,11 @@ Namespace BL
                 ' reuse a mail item's name.
                 sEmailId = sTempFolder & "_" & nFilesSaved.ToString
                 Dim sSenderAddress As String = String.Empty
-                Dim sSenderName As String = String.Empty
-                Dim sSenderUserName As String = String.Empty
-                Dim sGolAccID As String = String.Empty
+                Dim sAddressTo As String = String.Empty
+                Dim sCCTo As String = String.Empty
+                Dim sBCCTo As String = String.Empty
 
-                GetEmailInfo(oOLMail, oRDOMail, sSenderAddress, sSenderName, sSenderUserName, sGolAccID)
+                GetEmailInfo(oOLMail, oRDOMail, sSenderAddress, sAddressTo, sCCTo, sBCCTo)
 
                 If oRDOMail Is Nothing And oOLMail Is Nothing Then
                     strCurrentAction = "Process Items - Item number " & nFilesSaved.ToString & " Is Nothing!"
@@ -1255,9 +1255,9 @@ Namespace BL
                 End If
 
                 sFromAddress = sSenderAddress
-                sTo = sSenderName
-                sCC = sSenderUserName
-                sBCC = sGolAccID
+                sTo = sAddressTo
+                sCC = sCCTo
+                sBCC = sBCCTo
 
                 strCurrentAction = "Process Items - Get Subject"
                 If oRDOMail IsNot Nothing Then
@@ -2915,12 +2915,12 @@ Namespace BL
                 End If
 
                 Dim sRptAddress As String = String.Empty
-                Dim sRptName As String = String.Empty
-                Dim sRptUserName As String = String.Empty
-                Dim sRptAccID As String = String.Empty
+                Dim sRptAddressTo As String = String.Empty
+                Dim sRptCCTo As String = String.Empty
+                Dim sRptBCCTo As String = String.Empty
 
                 Dim oRpt As Outlook.MailItem = Nothing
-                GetEmailInfo(oRpt, oRDO, sRptAddress, sRptName, sRptUserName, sRptAccID)
+                GetEmailInfo(oRpt, oRDO, sRptAddress, sRptAddressTo, sRptCCTo, sRptBCCTo)
                 ' The sender comes from the report's SMTP address when Redemption gives none,
                 ' gives one without "@", or when the subject contains "delivered". Otherwise the
                 ' Redemption address is used.
@@ -2936,9 +2936,9 @@ Namespace BL
                 Else
                     sFromAddress = sRptAddress
                 End If
-                sTo = sRptName
-                sCC = sRptUserName
-                sBCC = sRptAccID
+                sTo = sRptAddressTo
+                sCC = sRptCCTo
+                sBCC = sRptBCCTo
 
                 sEmailSubject = CheckString(oReportItem.Subject)
                 dReceivedDate = oRDO.ReceivedTime

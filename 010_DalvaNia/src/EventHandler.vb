@@ -2380,11 +2380,11 @@ Partial Public Class EventHandler
                     End If
 
                     Dim sFromAddress As String = String.Empty
-                    Dim sFromName As String = String.Empty
-                    Dim sToName As String = String.Empty
-                    Dim sCcName As String = String.Empty
+                    Dim sAddressTo As String = String.Empty
+                    Dim sCCTo As String = String.Empty
+                    Dim sBCCTo As String = String.Empty
                     Dim objMessageHeader As Object = Nothing
-                    OutlookCode.GetEmailInfo(oProcessItem, objMessageHeader, sFromAddress, sFromName, sToName, sCcName)
+                    OutlookCode.GetEmailInfo(oProcessItem, objMessageHeader, sFromAddress, sAddressTo, sCCTo, sBCCTo)
                     Debug.DebugMessage(1, "ProcessInboxItem - Got Email Info: " + vbCrLf +
                                        "    From Address - " + sFromAddress)
 

@@ -63,7 +63,7 @@ Partial Public Class AddinModule
         Dim myExplorer As Microsoft.Office.Interop.Outlook.Explorer = Nothing
         Dim itemObject As Microsoft.Office.Interop.Outlook.MailItem = Nothing
         Dim myMailItem As MailItem = Nothing
-        Dim myOutspection As Inspector = Nothing
+        Dim myActiveInspector As Inspector = Nothing
 
         Dim actingMailItem As MailItem = Nothing
 
@@ -304,12 +304,12 @@ Partial Public Class AddinModule
                 '****************************************************************************************************************
                 bOKtoRun = True
                 Try
-                    myOutspection = HostApplication.ActiveInspector
+                    myActiveInspector = HostApplication.ActiveInspector
                 Catch
 
                 End Try
 
-                If myOutspection Is Nothing Then
+                If myActiveInspector Is Nothing Then
                     bOKtoRun = False
                 End If
 
@@ -320,13 +320,13 @@ Partial Public Class AddinModule
                                 TypeOf (TryCast(inspector, Microsoft.Office.Interop.Outlook.Inspector)).CurrentItem Is Microsoft.Office.Interop.Outlook.MailItem Then
                             Dim imMailItem As MailItem = TryCast(CType(inspector, Inspector).CurrentItem, Microsoft.Office.Interop.Outlook.MailItem)
                             If Not String.IsNullOrEmpty(imMailItem.Subject) And Not String.IsNullOrEmpty(imMailItem.ConversationIndex) Then
-                                actingMailItem = TryCast(myOutspection.CurrentItem, Microsoft.Office.Interop.Outlook.MailItem)
+                                actingMailItem = TryCast(myActiveInspector.CurrentItem, Microsoft.Office.Interop.Outlook.MailItem)
                             End If
                             imMailItem = Nothing
                         End If
                     Catch
                         '****************************************************************************************************************
-                        '*** Error fetching MailItem from myOutspection.CurrentItem
+                        '*** Error fetching MailItem from myActiveInspector.CurrentItem
                         '****************************************************************************************************************
                     End Try
                     If actingMailItem Is Nothing Then
@@ -645,12 +645,12 @@ Partial Public Class AddinModule
                 End Try
                 actingMailItem = Nothing
             End If
-            If Not myOutspection Is Nothing Then
+            If Not myActiveInspector Is Nothing Then
                 Try
-                    Marshal.ReleaseComObject(myOutspection)
+                    Marshal.ReleaseComObject(myActiveInspector)
                 Catch
                 End Try
-                myOutspection = Nothing
+                myActiveInspector = Nothing
             End If
             If Not myMailItem Is Nothing Then
                 Try

@@ -576,7 +576,7 @@ Partial Public Class TellaNo
             ' matches an 88-character hash.
             If HashString("Yes", msCurrentHandler & "Supervisor") = sThisSupervisorStatus Then
                 mnIsSupervisor = 1
-                mnPrivileges = -1 'all flags are set
+                mnPrivileges = MaxPrivileges 'all flags are set
             Else
                 'number does not match, visitor login, reserved for later
                 mnIsSupervisor = 2

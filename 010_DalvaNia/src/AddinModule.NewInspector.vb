@@ -418,11 +418,11 @@ Partial Public Class AddinModule
             If String.IsNullOrEmpty(sSiteGuid_U) Then
                 sSiteGuid_U = BL.OutlookCode.SiteGuid
             End If
-            ' This block runs whether or not the reply checks above passed. It only needs
-            ' myMailItem or actingMailItem to be set, and the explorer selection is read before
-            ' the ActiveInspector item. A CaseReference user property overrides the header value.
+            ' The source is read only when the reply checks above passed, and the explorer
+            ' selection is read before the ActiveInspector item. A CaseReference user property
+            ' overrides the header value.
             If sSiteGuid_U = BL.OutlookCode.SiteGuid Then
-                If Not myMailItem Is Nothing Then
+                If bOKtoRun AndAlso Not myMailItem Is Nothing Then
                     Try
                         myUserProperties = myMailItem.UserProperties
                     Catch
@@ -442,7 +442,7 @@ Partial Public Class AddinModule
                         End Try
                         myUserProperties = Nothing
                     End If
-                ElseIf Not actingMailItem Is Nothing Then
+                ElseIf bOKtoRun AndAlso Not actingMailItem Is Nothing Then
                     Try
                         myUserProperties = actingMailItem.UserProperties
                     Catch

@@ -95,7 +95,8 @@ Public Class WDManager
     ''' </summary>
     Public Shared Sub DoRequestAction(sActionRequest As String) Handles moKHMS.RequestAction
         Dim oActType As New LorroRix.SelectApptActionTypeAndHandler(IOManager.GetHandlerCode())
-        ' Reprocessing is paused while the modal dialog is open and resumed after it closes.
+        ' Reprocessing is paused while the modal dialog is open, then set back to what it was,
+        ' so the appointment search that raised this keeps it paused until that search closes.
         Dim bWasPaused As Boolean = EventHandler.PauseReprocessing
         EventHandler.PauseReprocessing = True
         oActType.ShowDialog()

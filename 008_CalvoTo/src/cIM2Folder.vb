@@ -332,10 +332,10 @@ Public Class cIM2Folders
                 oResponse = Nothing
             End If
         End Try
-        ' Each child gets its parent's name, not the parent's QualifiedName. A failed request has
-        ' already returned, so this loop only runs on success.
+        ' Each child gets its parent's QualifiedName, so a nested folder shows its full path. A
+        ' failed request has already returned, so this loop only runs on success.
         For Each oSubfolder As cIM2Folder In oFullResult.data
-            oSubfolder.SetQualifiedParentName(oFolder.name)
+            oSubfolder.SetQualifiedParentName(oFolder.QualifiedName)
         Next
         Return oFullResult
     End Function

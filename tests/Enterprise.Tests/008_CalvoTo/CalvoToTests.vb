@@ -107,6 +107,14 @@ Public Class CalvoToTests
     End Sub
 
     <Fact>
+    Public Sub SubFoldersTwoLevelsDown_QualifiedNameHoldsFullPath()
+        LogIn()
+        F.Server.Store.AddFolder(F.Server.Store.AddFolder(F.Server.Store.AddFolder(F.WorkspaceId, "Matters"), "Jones"), "Letters")
+        Dim oTop As cIM2Folder = cIM2Folders.GetFolders(New cIM2WorkSpace With {.id = F.WorkspaceId}).data.Find(Function(f) f.name = "Matters")
+        Assert.Equal("Matters\Jones\Letters", oTop.SubFolders(0).SubFolders(0).QualifiedName)
+    End Sub
+
+    <Fact>
     Public Sub DownloadID_WritesSameBytesUnderSafeName()
         LogIn()
         Dim bContent As Byte() = New Byte(9000) {}

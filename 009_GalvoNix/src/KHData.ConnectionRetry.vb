@@ -510,8 +510,8 @@ Partial Public Class KHData
           End Try
         End If
 
-        ' This runs only while msConnectionGUID is Nothing. A failure sets it to String.Empty,
-        ' so the lookup is not repeated for this shared value.
+        ' This runs only while msConnectionGUID is Nothing. A failure before the GUID is read sets
+        ' it to String.Empty, so the lookup is not repeated for this shared value.
         If msConnectionGUID Is Nothing Then
           bDispose = False
           If oConn IsNot Nothing Then
@@ -541,14 +541,15 @@ BEGIN
 END"
                 oGuidDS = FillDataSetFromStatementWithoutTransaction(sIPAddressStatement)
                 ' When the function does not exist the batch selects nothing, so indexing
-                ' Tables(0) throws. The Catch then replaces the GUID just read with
-                ' String.Empty.
+                ' Tables(0) throws. The Catch then keeps the GUID just read.
                 msAzureIP = CStr(oGuidDS.Tables(0).Rows(0).Item("IPAddress"))
               End If
 
               bDispose = True
             Catch
-              msConnectionGUID = String.Empty
+              If msConnectionGUID Is Nothing Then
+                msConnectionGUID = String.Empty
+              End If
             Finally
               If oGuidDS IsNot Nothing Then
                 Try

@@ -509,7 +509,9 @@ Partial Public Class NetworkSecurity
                             Dim pTrackReference As New OleDb.OleDbParameter("TrackReference", Data.OleDb.OleDbType.Integer)
                             pTrackReference.Value = nTrackReference
 
-                            oParams = New OleDb.OleDbParameter() {pTrackReference, pHandler}
+                            ' A new handler parameter: pHandler still belongs to the lookup's command,
+                            ' and a parameter held by one command is refused by another.
+                            oParams = New OleDb.OleDbParameter() {pTrackReference, New OleDb.OleDbParameter("Handler", Data.OleDb.OleDbType.VarChar, 10) With {.Value = sCurrentHandler}}
 
                             Try
                                 oKHD.ExecuteNonQuery("[dbo].[ky_NETSPUndoCheckoutTrackReference]", oParams, True)

@@ -143,7 +143,7 @@ Partial Public Class Pose
                     ' A trimmed workbook is saved as .xls next to the target rather than converted
                     ' directly. The nested call below then converts that file.
                     If bSplitAfter Then
-                        oExcel.Save(sToFileName.Replace(".html", ".xls"), Aspose.Cells.SaveFormat.Excel97To2003)
+                        oExcel.Save(System.IO.Path.ChangeExtension(sToFileName, ".xls"), Aspose.Cells.SaveFormat.Excel97To2003)
                     Else
                         If bHTMLOnly Then
                             oExcel.Save(sToFileName, Aspose.Cells.SaveFormat.Html)
@@ -166,7 +166,7 @@ Partial Public Class Pose
                     ' The .xls passed here has at most one sheet, 30 rows and 20 columns, so the
                     ' nested call trims nothing and does not recurse again. Its result is not
                     ' used.
-                    ConvertToHTML(sToFileName.Replace(".html", ".xls"), sToFolder, System.IO.Path.GetFileNameWithoutExtension(sToFileName), bHTMLOnly, bOverWriteIfExists, bForPreview)
+                    ConvertToHTML(System.IO.Path.ChangeExtension(sToFileName, ".xls"), sToFolder, System.IO.Path.GetFileNameWithoutExtension(sToFileName), bHTMLOnly, bOverWriteIfExists, bForPreview)
                 End If
             Case "ppt", "pptx", "pptm"
                 GetSlidesLicence()

@@ -188,6 +188,23 @@ Public Class LanneVanPoseTests
     End Sub
 
     <Fact>
+    Public Sub ConvertToHTML_MhtmlPreviewOfTwoSheets()
+        Dim sBook As String = Path.Combine(msDir, "two.xlsx")
+        Using wb As New Aspose.Cells.Workbook(Make("sheet.csv", "Kept cell,b" & vbLf & "1,2"))
+            wb.Save(sBook, Aspose.Cells.SaveFormat.Xlsx)
+        End Using
+        Using p = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(sBook, True)
+            Dim ws = p.WorkbookPart.AddNewPart(Of DocumentFormat.OpenXml.Packaging.WorksheetPart)()
+            ws.Worksheet = New DocumentFormat.OpenXml.Spreadsheet.Worksheet(New DocumentFormat.OpenXml.Spreadsheet.SheetData())
+            p.WorkbookPart.Workbook.Sheets.Append(New DocumentFormat.OpenXml.Spreadsheet.Sheet With {.Id = p.WorkbookPart.GetIdOfPart(ws), .SheetId = 9, .Name = "Second"})
+        End Using
+        Dim r As ConverterResult = Pose.ConvertToHTML(sBook, msDir, "preview", False, True, True)
+        Assert.Equal(Pose.ConverterResponse.ok, r.Response)
+        Assert.Equal(Path.Combine(msDir, "preview.mhtml"), r.ConvertedFile)
+        Assert.Contains("Kept cell", File.ReadAllText(r.ConvertedFile))
+    End Sub
+
+    <Fact>
     Public Sub ConvertToText_FailedExtractionIsReported()
         Assert.Equal(Pose.ConverterResponse.unknownerror, Pose.ConvertToText(Make("bad.msg", "not a message")).Response)
         Dim r As ConverterResult = Pose.ConvertToText(Make("bad.xlsx", "not a workbook"), msDir, "bad", True)

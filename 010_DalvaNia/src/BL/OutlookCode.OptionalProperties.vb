@@ -7,8 +7,8 @@ Partial Friend Class OutlookCode
     ''' <summary>
     ''' Looks up the active case fields and their values for sCaseCode and writes each one onto the
     ''' mail as a string property named after the field's OutlookName, then saves the item. Returns
-    ''' False when the mail item or case code is missing or empty, when no field is configured, or
-    ''' when writing a property fails.
+    ''' False when the mail item or case code is missing or empty, when no field is configured, when
+    ''' the value query fails, or when writing a property fails.
     ''' </summary>
     Friend Shared Function AddOptionalIMAPHeaders(ByVal oMailItem As Outlook.MailItem, _
                                                   ByVal sCaseCode As String) As Boolean
@@ -136,8 +136,9 @@ Partial Friend Class OutlookCode
                 Replace(oXMLDoc.InnerXml, "'", "''") & _
                 "'"
 
-        ' If the value query fails, the Fields keep no Value and are still written below, each
-        ' with an empty string.
+        ' If the value query fails (it throws, or gives back no data set), the data object is
+        ' released and False is returned, so no header on the mail is overwritten with an empty
+        ' string.
         Try
             If Not oKHData Is Nothing Then
                 oWorkDataset = oKHData.FillDataSetFromStatementWithoutTransaction(sSQL)
@@ -187,6 +188,10 @@ Partial Friend Class OutlookCode
                 oWorkDataset = Nothing
             End If
         End Try
+        If oWorkDataset Is Nothing Then
+            DBManager.KillKHDataObject(oKHData)
+            Return False
+        End If
 
         ' The data object is released before any Outlook call, so it is not held while the mail
         ' item is being changed.

@@ -2860,12 +2860,12 @@ Namespace BL
 
             Next
 
-            ' The data object is fetched again here because filing a mail item releases it.
-            If oKHData Is Nothing Then
-                oKHData = DBManager.GetGalvoNixObject()
-            End If
-
             For Each oReader In oReadReceipts
+                ' The data object is fetched again for each read receipt because filing an item
+                ' releases it.
+                If oKHData Is Nothing Then
+                    oKHData = DBManager.GetGalvoNixObject()
+                End If
                 oReportItem = oReader.oReportItem
 
                 ' Read receipts continue the running count, so each takes its own folder.

@@ -183,7 +183,7 @@ Namespace BL
                     Dim bEntryFailed As Boolean = False
 
                     ' Each entry runs in its own Try. A failure is logged and the loop continues,
-                    ' and the function can still return True.
+                    ' and the function then returns False and keeps the mail.
                     For Each oAttachment In colAttachments
                         Try
                             Dim oKHEmail As New KHEmail

@@ -3488,25 +3488,27 @@ Namespace BL
                     End If
                 End If
 
+                Dim bReceiptFiled As Boolean = False
                 If bSingleAction = True Then
                     DBManager.KillKHDataObject(oKHData)
                     oKHData = Nothing
-                    ImportReadReceiptAsSingleDiaryEntry(oReportItem, keepAttachments, sEntryID, sFromAddress, sTo, _
+                    bReceiptFiled = ImportReadReceiptAsSingleDiaryEntry(oReportItem, keepAttachments, sEntryID, sFromAddress, sTo, _
                               sCC, sBCC, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
                               sCurrentHandler, sCurrentTeam, bSetComplete, bUseFileDate, bUseEmailDateForActualFileName, bSetGenerated, sFileReference)
                 Else
                     DBManager.KillKHDataObject(oKHData)
                     oKHData = Nothing
-                    ImportReadReceiptAsMultipleDiaryEntries(oReportItem, keepAttachments, sEntryID, sFromAddress, sTo, _
+                    bReceiptFiled = ImportReadReceiptAsMultipleDiaryEntries(oReportItem, keepAttachments, sEntryID, sFromAddress, sTo, _
                               sCC, sBCC, sEmailSubject, sEmailBody, dSentDate, dReceivedDate, dSelDate, _
                               sCurrentHandler, sCurrentTeam, bSetComplete, bUseFileDate, bUseEmailDateForActualFileName, bSetGenerated, sFileReference)
                 End If
                 Try
 
                     oReportItem.Save()
-                    ' Unlike mail items, a read receipt is deleted whenever deletion was chosen,
-                    ' with no threaded-assignment check, and errors are ignored.
-                    If bDeleteMail = True Then
+                    ' Like mail items, a read receipt is deleted only when deletion was chosen and
+                    ' it was filed; unlike them, with no threaded-assignment check, and errors are
+                    ' ignored.
+                    If bDeleteMail = True And bReceiptFiled Then
                         oReportItem.Delete()
                     End If
                 Catch ex As Exception

@@ -439,7 +439,7 @@ Partial Public Class NetworkSecurity
     End Sub
     ''' <summary>
     ''' Deletes sPath under the client-documents service account. If ImpersonationClass reports that
-    ''' the path itself needs impersonation, nothing is deleted and no error is raised. Unlike
+    ''' the path itself needs impersonation, nothing is deleted and an exception is raised. Unlike
     ''' DeleteFileHard, this always logs, skips the in-use check and leaves any mirror folder.
     ''' </summary>
     Private Shared Sub DeleteFileHardForCDUser(sPath As String)
@@ -452,6 +452,7 @@ Partial Public Class NetworkSecurity
                 impClass.Dispose()
             Catch
             End Try
+            Throw New Exception("Path cannot be accessed as the client documents user")
         Else
             Try
                 impClass.Dispose()

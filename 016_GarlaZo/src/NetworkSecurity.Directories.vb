@@ -551,12 +551,13 @@ Partial Public Class NetworkSecurity
 		Dim oSecurityWrapper As ImpersonationClass = Nothing
 		oSecurityWrapper = New ImpersonationClass(sDirectory)
 		' This deletes only when the path does not call for impersonation on its own. In that case
-		' it runs under the explicit client documents account.
+		' it runs under the explicit client documents account; otherwise it throws.
 		If oSecurityWrapper.MustImpersonate = True Then
 			Try
 				oSecurityWrapper.Dispose()
 			Catch
 			End Try
+			Throw New Exception("Directory cannot be accessed as the client documents user")
 		Else
 			Try
 				oSecurityWrapper.Dispose()

@@ -283,6 +283,8 @@ Partial Public Class NetworkSecurity
             If value Is Nothing Then
                 SharedProc.SetConfigurationSetting("ClientDocumentsSecurityUserName", String.Empty)
                 msClientDocumentsSecurityUserName = String.Empty
+                msClientDocumentsSecurityDomain = String.Empty
+                msClientDocumentsSecurityUser = String.Empty
             Else
                 SharedProc.SetConfigurationSetting("ClientDocumentsSecurityUserName", Encryption.Encrypt(value))
                 msClientDocumentsSecurityUserName = Nothing

@@ -482,8 +482,9 @@ Partial Public Class AddinModule
         Try
             For Each sFileToDelete As String In sDeleteFiles
                 ' The check skips files removed since the listing was taken, and names whose
-                ' length is not the base name plus the 14-digit stamp, which belong to other documents.
-                If System.IO.File.Exists(sFileToDelete) AndAlso System.IO.Path.GetFileNameWithoutExtension(sFileToDelete).Length = System.IO.Path.GetFileNameWithoutExtension(sPath).Length + 14 Then
+                ' length is not the base name plus the 14-digit stamp or whose extension differs,
+                ' which belong to other documents.
+                If System.IO.File.Exists(sFileToDelete) AndAlso System.IO.Path.GetFileNameWithoutExtension(sFileToDelete).Length = System.IO.Path.GetFileNameWithoutExtension(sPath).Length + 14 AndAlso String.Equals(System.IO.Path.GetExtension(sFileToDelete), System.IO.Path.GetExtension(sPath), StringComparison.OrdinalIgnoreCase) Then
                     Try
                         System.IO.File.SetAttributes(sFileToDelete, FileAttributes.Normal)
                     Catch

@@ -7,8 +7,8 @@ Imports System.IO
 Imports System.Collections.ObjectModel
 
 ''' <summary>
-''' Wraps one Aspose archive. Every member catches and swallows errors, so callers must check
-''' IsValid or the results.
+''' Wraps one Aspose archive. Every member but Save catches and swallows errors, so callers must
+''' check IsValid or the results.
 ''' </summary>
 Public Class ZipFile
 	Implements IDisposable
@@ -390,11 +390,8 @@ Public Class ZipFile
         'Save zip as file
         If (moZipFile Is Nothing) Then Return
 
-        Try
-            ' A failed save is swallowed, so the caller cannot tell that nothing was written.
-            moZipFile.Save(sDestination)
-        Catch
-        End Try
+        ' A failed save is passed on, so the caller can tell that nothing was written.
+        moZipFile.Save(sDestination)
 
     End Sub
 

@@ -168,6 +168,14 @@ Public Class LanneVanPoseTests
     End Sub
 
     <Fact>
+    Public Sub ZipFile_FailedSaveIsReported()
+        Using oZip As New LanneVan.ZipFile(Path.Combine(msDir, "pack.zip"))
+            oZip.UpdateEntry("a.txt", Text.Encoding.UTF8.GetBytes("a"))
+            Assert.ThrowsAny(Of Exception)(Sub() oZip.Save(Path.Combine(msDir, "gone", "pack.zip")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SetPDFPassword_IsValidPDFThenNeedsIt()
         Dim sPdf As String = MakePdf("locked.pdf", 1)
         Assert.True(Pose.IsValidPDF(sPdf, String.Empty))

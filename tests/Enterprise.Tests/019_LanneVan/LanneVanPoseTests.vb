@@ -176,6 +176,12 @@ Public Class LanneVanPoseTests
     End Sub
 
     <Fact>
+    Public Sub CompressPDF_TargetThatCannotBeWrittenIsReported()
+        Dim r As ConverterResult = Pose.CompressPDF(MakePdf("big.pdf", 1), msDir, Path.Combine("gone", "small"), False, False, 150)
+        Assert.Equal(Pose.ConverterResponse.unknownerror, r.Response)
+    End Sub
+
+    <Fact>
     Public Sub SetPDFPassword_IsValidPDFThenNeedsIt()
         Dim sPdf As String = MakePdf("locked.pdf", 1)
         Assert.True(Pose.IsValidPDF(sPdf, String.Empty))

@@ -240,7 +240,7 @@ Public Class Globals
         Dim strSQL As String
         Dim oDS As DataSet
         Try
-            strSQL = "SELECT COUNT(1) AS [TOTAL] FROM [dbo].[diary] WITH (NOLOCK) WHERE [ACTIONID] = %01"
+            strSQL = "SELECT COUNT(1) AS [TOTAL] FROM [dbo].[diary] WITH (NOLOCK) WHERE [ACTIONID] = %01 AND [ATTACHMENTS] = 'Y'"
             strSQL = strSQL.Replace("%01", nActionID.ToString)
             oDS = Nothing
             Try
@@ -258,9 +258,9 @@ Public Class Globals
                     oDS = Nothing
                 End If
             End Try
-            ' When the count is zero or could not be read, the ATTACHMENTS flag is set to 'Y'
-            ' before strCDA runs. bStatusChanged lets the Catch put it back to 'N' if strCDA
-            ' fails.
+            ' When the action is not yet flagged or the count could not be read, its ATTACHMENTS
+            ' flag is set to 'Y' before strCDA runs. bStatusChanged lets the Catch put it back to
+            ' 'N' if strCDA fails.
             If Not bHasAttachment Then
                 strSQL = "UPDATE [DIA] SET [DIA].[ATTACHMENTS] = 'Y' " _
                     & "FROM [dbo].[diary] [DIA] " _

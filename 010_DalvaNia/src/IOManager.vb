@@ -288,9 +288,9 @@ Public Class IOManager
         Dim dsHandlerTeam As DataSet = Nothing
         Dim objKH As GalvoNix.KHData = Nothing
         Try
-            ' Uses the same GetHandlerFromLogin query as GetHandlerCode but reads TEAM from the
-            ' first row.
-            Dim strQuery As String = Globals.GetSQLStatement("GetHandlerFromLogin", GetHandlerLogon())
+            ' Uses the same GetHandlerFromLogin query as GetHandlerCode, for the given handler code,
+            ' but reads TEAM from the first row.
+            Dim strQuery As String = Globals.GetSQLStatement("GetHandlerFromLogin", handlerCode)
             objKH = DBManager.GetGalvoNixObject
             If objKH Is Nothing = False Then
 

@@ -1213,6 +1213,7 @@ Public Class Globals
         Select Case strExtension
             Case "MSG"
                 Dim objWord As Object = Nothing
+                Dim bWordRunning As Boolean = False
                 Try
 
                     ' A .msg file is saved as RTF, and Word exports that RTF. The RTF is named
@@ -1229,7 +1230,6 @@ Public Class Globals
                     objWord = EventHandler.GetOrCreateCOMObject("Word.Application")
                     ' Word is left running when it already had documents open; otherwise it is
                     ' quit after the export.
-                    Dim bWordRunning As Boolean = False
                     If Not objWord Is Nothing Then
                         If Not objWord.Documents Is Nothing Then
                             If objWord.Documents.Count > 0 Then
@@ -1279,7 +1279,7 @@ Public Class Globals
 
                 Catch ex As Exception
                     Try
-                        If Not objWord Is Nothing Then
+                        If Not objWord Is Nothing AndAlso Not bWordRunning Then
                             objWord.Quit(0)
                         End If
                     Catch
@@ -1294,11 +1294,11 @@ Public Class Globals
             Case "DOC", "DOCX", "RTF", "TXT", "HTM", "HTML", "ODT", "MHT", "MHTML"
 
                 Dim objWord As Object = Nothing
+                Dim bWordRunning As Boolean = False
 
                 Try
 
                     objWord = EventHandler.GetOrCreateCOMObject("Word.Application")
-                    Dim bWordRunning As Boolean = False
                     If Not objWord Is Nothing Then
                         If Not objWord.Documents Is Nothing Then
                             If objWord.Documents.count > 0 Then
@@ -1345,7 +1345,7 @@ Public Class Globals
 
                 Catch ex As Exception
                     Try
-                        If Not objWord Is Nothing Then
+                        If Not objWord Is Nothing AndAlso Not bWordRunning Then
                             objWord.Quit(0)
                         End If
                     Catch
@@ -1470,9 +1470,9 @@ Public Class Globals
 
                 Dim oE As Excel.Application = Nothing
                 Dim oW As Excel.Workbook = Nothing
+                Dim bExcelRunning As Boolean = False
 
                 Try
-                    Dim bExcelRunning As Boolean = False
                     oE = EventHandler.GetOrCreateCOMObject("Excel.Application")
                     If Not oE Is Nothing Then
                         If Not oE.Workbooks Is Nothing Then
@@ -1533,7 +1533,7 @@ Public Class Globals
                     Catch ex1 As Exception
                     End Try
                     Try
-                        If Not oE Is Nothing Then
+                        If Not oE Is Nothing AndAlso Not bExcelRunning Then
                             oE.Quit()
                         End If
                     Catch

@@ -162,9 +162,10 @@ Partial Class OutlookCode
         kdo = Nothing
 
         Try
+            Dim bEntryFailed As Boolean = False
             For Each oAttach As LorroRix.AttachmentEntry In colAttachments
                 ' Each attachment has its own handler, so one failing entry is logged and the loop
-                ' moves on to the next; the function can still return True.
+                ' moves on to the next; the function then returns False.
                 Try
                     Dim oDiary As New KHEmail()
 
@@ -366,6 +367,7 @@ Partial Class OutlookCode
                     End If
 
                 Catch ex As Exception
+                    bEntryFailed = True
                     Call Debug.DebugMessage(2, "Error in ImportAsMultipleDiaryEntries : " & ex.Message)
                 End Try
             Next
@@ -415,8 +417,8 @@ Partial Class OutlookCode
 
             End If
 
-            ' True means the loop finished. It does not mean every attachment was filed.
-            ImportReadReceiptAsMultipleDiaryEntries = True
+            ' True means every entry was saved; a failed document copy only warns the user.
+            ImportReadReceiptAsMultipleDiaryEntries = Not bEntryFailed
 
         Catch ex As Exception
             Debug.DebugMessage(2, "Error in ImportAsMultipleDiaryEntries() :" & ex.Message)

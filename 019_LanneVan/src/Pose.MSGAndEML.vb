@@ -850,8 +850,8 @@ Partial Public Class Pose
 
                     Try
 
-                        ' A failure while rendering stops the remaining pages without changing the
-                        ' response.
+                        ' A failure while rendering or writing a page stops the remaining pages and
+                        ' is returned as an error.
                         Dim iPageCount As Integer = oPdfDoc.Pages.Count
                         'Write file Page 1 onwards
                         For p As Integer = 1 To iPageCount
@@ -868,7 +868,10 @@ Partial Public Class Pose
                                 imageStream.Close()
                             End Using
                         Next
-                    Catch
+                    Catch ex As Exception
+                        oReturn.Data = ex.Message
+                        oReturn.Response = unknownerror
+                        Return oReturn
                     End Try
 
                 Catch

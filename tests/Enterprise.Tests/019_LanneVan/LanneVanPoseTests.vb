@@ -182,6 +182,12 @@ Public Class LanneVanPoseTests
     End Sub
 
     <Fact>
+    Public Sub ConvertToImage_PagesThatCannotBeWrittenAreReported()
+        Dim r As ConverterResult = Pose.ConvertToImage(MakePdf("pages.pdf", 1), Path.Combine(msDir, "gone", "deeper"), String.Empty, False, False, Nothing)
+        Assert.Equal(Pose.ConverterResponse.unknownerror, r.Response)
+    End Sub
+
+    <Fact>
     Public Sub SetPDFPassword_IsValidPDFThenNeedsIt()
         Dim sPdf As String = MakePdf("locked.pdf", 1)
         Assert.True(Pose.IsValidPDF(sPdf, String.Empty))

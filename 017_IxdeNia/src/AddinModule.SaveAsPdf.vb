@@ -118,7 +118,7 @@ Partial Public Class AddinModule
             ' a failed upload still runs for this host.
             bItemHandled = True
             ' This keeps the item's original Saved flag so the restore path can put the dirty
-            ' state back the way the user left it.
+            ' state back the way the user left it when the stripped item was not saved.
             bWasSaved = CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved
 
             ' must open the file in write mode to remove DocProps (out of Temp)
@@ -499,7 +499,9 @@ Partial Public Class AddinModule
             If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Excel.Application Then
                 If CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook IsNot Nothing Then
 
-                    CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved = bWasSaved
+                    ' When the stripped item was saved, the file on disk has lost its properties,
+                    ' so the item is marked unsaved; otherwise the user's own flag is put back.
+                    CType(Me.HostApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.Saved = bWasSaved AndAlso bSaveFailed
 
                     ' replace doc props values
                     Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
@@ -537,7 +539,9 @@ Partial Public Class AddinModule
             If TypeOf Me.HostApplication Is Microsoft.Office.Interop.Word.Application Then
                 If CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument IsNot Nothing Then
 
-                    CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved = bWasSaved
+                    ' When the stripped item was saved, the file on disk has lost its properties,
+                    ' so the item is marked unsaved; otherwise the user's own flag is put back.
+                    CType(Me.HostApplication, Microsoft.Office.Interop.Word.Application).ActiveDocument.Saved = bWasSaved AndAlso bSaveFailed
 
                     ' replace doc props values
                     Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
@@ -574,8 +578,10 @@ Partial Public Class AddinModule
 
             If TypeOf Me.HostApplication Is Microsoft.Office.Interop.PowerPoint.Application Then
                 If CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation IsNot Nothing Then
-                    ' The Boolean is mapped back to the MsoTriState that PowerPoint expects.
-                    CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Saved = If(bWasSaved = True, Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse)
+                    ' The Boolean is mapped back to the MsoTriState that PowerPoint expects. When
+                    ' the stripped item was saved, the file on disk has lost its properties, so the
+                    ' item is marked unsaved; otherwise the user's own flag is put back.
+                    CType(Me.HostApplication, Microsoft.Office.Interop.PowerPoint.Application).ActivePresentation.Saved = If(bWasSaved AndAlso bSaveFailed, Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse)
 
                     ' replace doc props values
                     Dim oDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
